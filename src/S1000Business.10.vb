@@ -1,0 +1,3 @@
+Partial Public Class S1000Business
+
+End Class

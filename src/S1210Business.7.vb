@@ -1,0 +1,3 @@
+Partial Public Class S1210Business
+
+End Class

@@ -1,0 +1,24 @@
+Imports System.Data.SqlClient
+Imports Dapper
+
+Partial Public Class SysTabela
+
+
+    Public Function ContaTabela(TABELA As String) As Integer
+        Try
+            Using cn = New Connection().bancoESocial
+                ' Counts across all schemas, so may exceed one.
+                Dim QUERY As String = "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_name = @TABELA"
+
+                Dim CONTAGEM As Integer = cn.Query(Of Integer)(QUERY, New With {.TABELA = TABELA}).SingleOrDefault
+                Return CONTAGEM
+            End Using
+        Catch ex As Exception
+            ' Any error yields zero, same as an absent table.
+            Return 0
+        End Try
+
+    End Function
+
+
+End Class
