@@ -39,7 +39,7 @@ Public Class ConsultaProtocoloBusiness
                 Dim multiLoteRetorno As String = ""
                 Dim certificado As System.Security.Cryptography.X509Certificates.X509Certificate2
                 certificado = (New Utils).GetCertificateBySubject([Shared].Certificado)
-                Dim consultaLote As ConsultaLoteXml = ConsultaLoteXml.novo(numeroProtocolo)
+                ConsultaLoteXml.GerarArquivoXmlConsulta(numeroProtocolo)
                 Dim multiLote As Object
                 ' multiLote is typed Object, so its ConsultarLoteEventos call below is resolved at
                 ' run time.

@@ -169,12 +169,12 @@ Public Class S5011
                             ' closing calls at the end of the record.
                             writer.WriteElementString("nrInsc", vIdeEstab.nrInsc)
                             '
-                            If Not String.IsNullOrEmpty(vIdeEstab.cnaePrep.IntegerToString) Or Not String.IsNullOrEmpty(vIdeEstab.aliqRat.DecimalToString) Or Not String.IsNullOrEmpty(vIdeEstab.fap.DecimalToString) Or Not String.IsNullOrEmpty(vIdeEstab.aliqRatAjust.DecimalToString) Or Not String.IsNullOrEmpty(vIdeEstab.indSubstPatrObra.IntegerToString) Then
+                            If Not String.IsNullOrEmpty(vIdeEstab.cnaePrep.IntegerToString) Or Not String.IsNullOrEmpty(vIdeEstab.aliqRat.IntegerToString) Or Not String.IsNullOrEmpty(vIdeEstab.fap.DecimalToString) Or Not String.IsNullOrEmpty(vIdeEstab.aliqRatAjust.DecimalToString) Or Not String.IsNullOrEmpty(vIdeEstab.indSubstPatrObra.IntegerToString) Then
                                 '
                                 writer.WriteStartElement("infoEstab")
                                 '
                                 writer.WriteElementString("cnaePrep", vIdeEstab.cnaePrep.IntegerToString)
-                                writer.WriteElementString("aliqRat", vIdeEstab.aliqRat.DecimalToString)
+                                writer.WriteElementString("aliqRat", vIdeEstab.aliqRat.IntegerToString)
                                 writer.WriteElementString("fap", vIdeEstab.fap.DecimalToString)
                                 writer.WriteElementString("aliqRatAjust", vIdeEstab.aliqRatAjust.DecimalToString)
                                 '
@@ -372,7 +372,7 @@ Public Class S5011
 
                 ' Signing runs after the Using block has closed the file, so the signer reads the
                 ' finished XML. A False result abandons the remaining records and returns Nothing.
-                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", Certificado) Then Return Nothing
+                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
 
                 '
                 existeArquivoEmUso = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")
@@ -491,7 +491,7 @@ Public Class S5012
                     writer.WriteStartElement("infoIRRF")
                     '
                     writer.WriteElementString("nrRecArqBase", v.nrRecArqBase)
-                    writer.WriteElementString("indExistInfo", v.indExistInfo.IntegerToString)
+                    writer.WriteElementString("indExistInfo", v.indExistInfo.ToString)
                     '
                     writer.WriteEndElement()
                     ' These three calls close infoIRRF, evtIrrf and eSocial, in that order.
@@ -505,7 +505,7 @@ Public Class S5012
 
                 ' As in S5011, a signing failure ends the whole call with Nothing, even if earlier
                 ' records were already added to eventoList.
-                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", Certificado) Then Return Nothing
+                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
 
                 '
                 existeArquivoEmUso = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")

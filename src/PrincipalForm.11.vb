@@ -139,7 +139,7 @@ Partial Public Class PrincipalForm
     Public Function MONTA_SITUACAO_GRID(lista As List(Of Evento)) As List(Of SituacaoGrid)
 
         Dim listaenviados As New List(Of SituacaoGrid)
-        For count = 0 To lista.Count - 1
+        For count As Integer = 0 To lista.Count - 1
 
             ' Events with idTipoRetorno = 1 are skipped, so only events not yet accepted reach the
             ' pending grid.

@@ -161,7 +161,7 @@ Partial Public Class PrincipalForm
 
         Try
             Dim additionalProperties As Object
-            Dim certificadoDigital = (New Utils).GetCertificateBySubject(Certificado)
+            Dim certificadoDigital = (New Utils).GetCertificateBySubject([Shared].Certificado)
             Dim soapClient = (New Utils).EnviarLoteEventos()
 
             ' The certificate is attached once and used for every group sent through this client.
@@ -244,7 +244,7 @@ Partial Public Class PrincipalForm
 
                 Dim caminhoAux As String = CaminhoPastaXml & "\loteEventosAux.xml"
                 Dim existefile As Boolean = System.IO.File.Exists(caminhoAux)
-                Dim xDoc = New Xml.XmlDocument
+                Dim xDoc = New System.Xml.XmlDocument
 
                 If existefile Then
                     Dim xDoc1 As String = xDoc.BaseURI
@@ -276,10 +276,10 @@ Partial Public Class PrincipalForm
 
                 ' envia para o webservice
                 Dim root As XmlElement = xDoc.DocumentElement
-                Dim xm As Xml.Linq.XElement
+                Dim xm As System.Xml.Linq.XElement
                 ' What is sent is read back from loteEventosAux.xml on disk, not taken from
                 ' xmlSave2 in memory, so the save above must come first.
-                xm = Xml.Linq.XElement.Load(CaminhoPastaXml & "\loteEventosAux.xml")
+                xm = System.Xml.Linq.XElement.Load(CaminhoPastaXml & "\loteEventosAux.xml")
                 additionalProperties = soapClient.EnviarLoteEventos(xm)
 
 
@@ -352,6 +352,21 @@ Partial Public Class PrincipalForm
     End Sub
 
 
+    Private Sub ImprimirRelacaoErros(listaErros As List(Of RelacaoErro))
+        'codigo de impresao do stimulsoft
+        Dim report As New Stimulsoft.Report.StiReport
+        Dim firma = (New FirmaBusiness()).GetFirma
+        Dim caminhoRelatorio = CaminhoPastaRelatorios & "\incosistencias.mrt"
+        report.Load(caminhoRelatorio)
+        ' With the report's own databases cleared, the template must take its data
+        ' from the registered "firma" and "list" sources and the "usuario" variable.
+        report.Dictionary.Databases.Clear()
+        report.Dictionary.Variables("usuario").Value = Usuario
+        report.RegData("firma", firma)
+        report.RegData("list", listaErros)
+        report.Show()
+    End Sub
+
     Public Sub VALIDA_XSD()
         statusLabel.Text = "Status: Validando Arquivo Xml ...."
         Try
@@ -365,6 +380,7 @@ Partial Public Class PrincipalForm
             erroTextBox.Text = ""
             relacaoErroRichTextBox.Text = ""
             Dim listaErros As New List(Of RelacaoErro)
+            ultimaListaErros = listaErros
             BarraCarregamento.EditValue = 0
             BarraCarregamento.Properties.Maximum = eventoList.Count
 
@@ -444,18 +460,7 @@ Partial Public Class PrincipalForm
                 End If
                 Dim result As DialogResult = MessageBox.Show("Gostaria de Imprimir encontradas? ", "Erros Encontrados", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
                 If result = DialogResult.Yes Then
-                    'codigo de impresao do stimulsoft
-                    Dim report As New Stimulsoft.Report.StiReport
-                    Dim firma = (New FirmaBusiness()).GetFirma
-                    Dim caminhoRelatorio = CaminhoPastaRelatorios & "\incosistencias.mrt"
-                    report.Load(caminhoRelatorio)
-                    ' With the report's own databases cleared, the template must take its data
-                    ' from the registered "firma" and "list" sources and the "usuario" variable.
-                    report.Dictionary.Databases.Clear()
-                    report.Dictionary.Variables("usuario").Value = Usuario
-                    report.RegData("firma", firma)
-                    report.RegData("list", listaErros)
-                    report.Show()
+                    ImprimirRelacaoErros(listaErros)
                 End If
                 ' After errors the method stops here, whether or not the user exported or printed.
                 Return

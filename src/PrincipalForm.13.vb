@@ -135,9 +135,9 @@ Partial Public Class PrincipalForm
     ''' this must run before that extraction.
     ''' </summary>
     Public Function VerificaCertificadoSelecionado() As Boolean
-        Certificado = GetSetting("Folha", "Padrao", "certificado", "")
+        [Shared].Certificado = GetSetting("Folha", "Padrao", "certificado", "")
         Dim sucesso =
-            New Utils().ValidadorDeCertificadoDigital(Certificado)
+            New Utils().ValidadorDeCertificadoDigital([Shared].Certificado)
         Return sucesso
     End Function
 
@@ -308,8 +308,8 @@ Partial Public Class PrincipalForm
             ' after the first ":". For "AB:12345678000199" InStr gives 3 and Substring(3, 14)
             ' returns "12345678000199". With no colon InStr gives 0 and the first 14 characters
             ' are taken. Too short a string throws, and the Catch below handles it.
-            Dim lastNumber As Integer = InStr(Certificado, ":")
-            CNPJTransmissor = Certificado.Substring(lastNumber, 14)
+            Dim lastNumber As Integer = InStr([Shared].Certificado, ":")
+            CNPJTransmissor = [Shared].Certificado.Substring(lastNumber, 14)
 
             exibirErro(False)
             ' The form stays disabled while the XML is built, validated and transmitted, and is

@@ -28,7 +28,7 @@ Partial Public Class PrincipalForm
 
             For Each aux In tipoEventoList
 
-                Dim eventListAux As New List(Of Bo.Evento)
+                Dim eventListAux As New List(Of Evento)
 
                 ' The match is exact and lowercase. A type not listed here generates nothing.
                 Select Case aux.ToString()

@@ -61,7 +61,7 @@ Partial Public Class PrincipalForm
 
             Dim numeroProtocolo As String = ""
 
-            Dim xCert As X509Certificate2 = New Utils().GetCertificateBySubject(Certificado)
+            Dim xCert As X509Certificate2 = New Utils().GetCertificateBySubject([Shared].Certificado)
 
             Dim servico = New Utils().EnviarLoteEventos()
             servico.ClientCredentials.ClientCertificate.Certificate = xCert
@@ -212,7 +212,7 @@ Partial Public Class PrincipalForm
     End Sub
 #End Region
 
-    Private Sub gerarButton_EnabledChanged(sender As Object, e As EventArgs)
+    Private Sub gerarButton_EnabledChanged(sender As Object, e As EventArgs) Handles transmitirButton.EnabledChanged
         If eventoLabels IsNot Nothing Then
             For i As Integer = 0 To eventoLabels.Count - 1 Step 1
                 If transmitirButton.Enabled Then
@@ -306,8 +306,8 @@ Partial Public Class PrincipalForm
                 xmlTextBox.Text = ""
                 erroTextBox.Text = ""
 
-                Dim inicioLogin As Integer = InStr(Certificado, ":")
-                CNPJTransmissor = Certificado.Substring(inicioLogin, 14)
+                Dim inicioLogin As Integer = InStr([Shared].Certificado, ":")
+                CNPJTransmissor = [Shared].Certificado.Substring(inicioLogin, 14)
 
                 'Bloqueia o Formulario
                 Me.Enabled = False

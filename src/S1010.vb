@@ -159,7 +159,7 @@ Public Class S1010
                     xml.Dispose()
                 End Using
                 If Not (New Utils).SignXmlFile2(CaminhoPastaXml & "\evento.xml",
-                                               CaminhoPastaXml & "\eventoSigned.xml", Certificado) Then
+                                               CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
                     Return Nothing
                 End If
                 usoCertificado = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")
@@ -257,7 +257,7 @@ Public Class S1010
                     xml.Dispose()
                 End Using
                 If Not (New Utils).SignXmlFile2(CaminhoPastaXml & "\evento.xml",
-                                               CaminhoPastaXml & "\eventoSigned.xml", Certificado) Then
+                                               CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
                     Return Nothing
                 End If
                 ' The record is returned whether or not its envelope succeeds. Only eventoList

@@ -134,7 +134,7 @@ Public Class S1020
                 ' The shared evento.xml must be signed and enveloped here, before the next record
                 ' overwrites it.
                 If Not (New Utils).SignXmlFile2(CaminhoPastaXml & "\evento.xml",
-                                               CaminhoPastaXml & "\eventoSigned.xml", Certificado) Then
+                                               CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
                     Return Nothing
                 End If
                 usoCertificado = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")
@@ -220,7 +220,7 @@ Public Class S1020
             System.Windows.Forms.Application.DoEvents()
             PrincipalForm.BarraCarregamento.EditValue += 1
             If Not (New Utils).SignXmlFile2(CaminhoPastaXml & "\evento.xml",
-                                           CaminhoPastaXml & "\eventoSigned.xml", Certificado) Then
+                                           CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
                 Return Nothing
             End If
             ' The records are returned even when Envelopar fails. Only eventoList depends on it.

@@ -11,14 +11,14 @@ Imports System.Data.SqlClient
 ''' stores and reads the government returns.
 ''' </summary>
 Public Class S1020Business
-    Public Function [Get]() As List(Of S1020_Mapping.S1020Mapping)
+    Public Function [Get]() As List(Of S1020Mapping)
         Try
             Using conexao = New Connection().banco
-                Dim S1020 As New List(Of S1020_Mapping.S1020Mapping)
+                Dim S1020 As New List(Of S1020Mapping)
 
                 Dim sb As String = "SELECT AF.CodFirma AS CodLotacao, AF.LotacaoTributaria AS tpLotacao, AF.CodFpas AS Fpas, AF.CodTerc AS CodTercs FROM AFPAI02 AF WHERE AF.codemp = @emp AND AF.codfirma = @fir AND AF.ano = @ano AND AF.mes = @mes"
 
-                Dim ListaFolha = conexao.Query(Of S1020_Mapping.S1020Mapping)(sb, New With {.emp = [Shared].Empresa, .fir = [Shared].Firma, .ano = [Shared].Ano, .mes = [Shared].Mes}).ToList
+                Dim ListaFolha = conexao.Query(Of S1020Mapping)(sb, New With {.emp = [Shared].Empresa, .fir = [Shared].Firma, .ano = [Shared].Ano, .mes = [Shared].Mes}).ToList
 
                 Using conexaoEsocial = New Connection().bancoESocial
                     ' The period key is Ano followed by the month padded to two digits, so month 3
@@ -190,7 +190,7 @@ Public Class S1020Business
         Try
 
             Using conexao = New Connection().bancoESocial
-                Dim listaS1020Banco As New List(Of S1020_Mapping.S1020Mapping)
+                Dim listaS1020Banco As New List(Of S1020Mapping)
 
                 For Each item In listaIDesocial
                     Dim inicio As String = [Shared].Ano & "-" & [Shared].Mes.PadLeft(2, "0")
@@ -207,12 +207,12 @@ Public Class S1020Business
                                             " GROUP BY codLotacao, iniValid" _
                                             & " ) AS result ON s.codLotacao = result.codLotacao AND s.iniValid = result.iniValid AND s.dataHora = result.dataHora" _
                                             & " WHERE s.idTipoRetorno = 1"
-                    Dim listaESocial = conexao.Query(Of S1020_Mapping.S1020Mapping)(str, New With {.inicio = inicio}).ToList
+                    Dim listaESocial = conexao.Query(Of S1020Mapping)(str, New With {.inicio = inicio}).ToList
 
-                    Dim S1020Banco As S1020_Mapping.S1020Mapping
+                    Dim S1020Banco As S1020Mapping
 
                     Dim buscaDadosEventoExcluido As String = "Select codLotacao, iniValid from S1020 where IDESocial = @IDESocial"
-                    Dim infoFicha = conexao.Query(Of S1020_Mapping.S1020Mapping)(buscaDadosEventoExcluido, New With {.IDESocial = item.IdESocial}).SingleOrDefault
+                    Dim infoFicha = conexao.Query(Of S1020Mapping)(buscaDadosEventoExcluido, New With {.IDESocial = item.IdESocial}).SingleOrDefault
 
                     If IsNothing(infoFicha) = True Then
                         Return Nothing
@@ -242,7 +242,7 @@ Public Class S1020Business
         End Try
 
     End Function
-    Public Function ListESocial() As List(Of S1020_Mapping.S1020Mapping)
+    Public Function ListESocial() As List(Of S1020Mapping)
         Try
             Using conexao = New Connection().bancoESocial
                 Dim inicio As String = [Shared].Ano & "-" & [Shared].Mes.PadLeft(2, "0")
@@ -312,7 +312,7 @@ Public Class S1020Business
     ''' <summary>
     ''' All accepted rows of the current environment across every period, oldest first.
     ''' </summary>
-    Public Function ListESocialSucesso() As List(Of S1020_Mapping.S1020Mapping)
+    Public Function ListESocialSucesso() As List(Of S1020Mapping)
         Try
             Using conexao = New Connection().bancoESocial
                 Dim str As String = "SELECT s.codLotacao, s.iniValid, S.tpLotacao, s.fpas, s.codTercs, S.protocolo, S.retornoProcessamento, S.idTipoRetorno, S.IdESocial, S.dataHora, S.numeroRecibo, s.idOperacao" _
@@ -334,8 +334,8 @@ Public Class S1020Business
     ''' The method has no Try, so a Nothing returned by ListESocial or ListFolha makes Count throw
     ''' to the caller.
     ''' </summary>
-    Public Function RETORNA_DADOS() As List(Of S1020_Mapping.S1020Mapping)
-        Dim listaRETORNO As New List(Of S1020_Mapping.S1020Mapping)
+    Public Function RETORNA_DADOS() As List(Of S1020Mapping)
+        Dim listaRETORNO As New List(Of S1020Mapping)
 
         Dim listaESocial As List(Of S1020Mapping) = New S1020Business().ListESocial
         Dim listaFolha As List(Of S1020Mapping) = New S1020Business().ListFolha

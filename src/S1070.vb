@@ -322,7 +322,7 @@ Public Class S1070
                         (xProjudPro.IdVara = projudPro.IdVara) = False Or
                         ((xProjudPro.listaInfoSusp.Count > 0 Or projudPro.listaInfoSusp.Count > 0) And (projudPro.IDOperacao = "1" Or projudPro.IDOperacao = "2") And projudPro.idTipoRetorno = 1) Then
                             For ix = 0 To xProjudPro.listaInfoSusp.Count - 1
-                                For ip = 0 To projudPro.listaInfoSusp.Count - 1
+                                For ip As Integer = 0 To projudPro.listaInfoSusp.Count - 1
                                     ' Suspension entries are paired only by IdESocial. An entry
                                     ' with no partner of the same IdESocial on the other side
                                     ' never sets processado.

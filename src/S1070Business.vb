@@ -176,13 +176,13 @@ Public Class S1070Business
                 "( SELECT nrProc, iniValid, MAX (dataHora) AS dataHora FROM S1070 where iniValid = @aaaa_mm and tpAmb = " & TipoAmbiente & " GROUP BY nrProc, iniValid ) AS TB " &
                 "WHERE TB.nrProc = S.nrProc AND TB.iniValid = S.iniValid AND TB.dataHora = S.dataHora AND S.inivalid = @aaaa_mm ORDER BY S.dataHora DESC"
 
-                Dim list As List(Of S1070Mapping) = esocial.Query(Of S1070Mapping)(strSQL, New With {aaaa_mm}, True, Nothing, Nothing).ToList
+                Dim list As List(Of S1070Mapping) = esocial.Query(Of S1070Mapping)(strSQL, New With {aaaa_mm}, Nothing, True, Nothing, Nothing).ToList
 
                 ' Suspensions are loaded with one query per row, matched by idEsocial.
                 For Each S1070 In list
                     Dim select1070 = "Select IdEsocial, codSusp, indSusp, dtDecisao, indDeposito from S1070InfoSusp where idEsocial = @IdESocial"
 
-                    Dim listInfoSusp As List(Of S1070InfoSusp) = esocial.Query(Of S1070InfoSusp)(select1070, New With {S1070.IdESocial}, True, Nothing, Nothing).ToList
+                    Dim listInfoSusp As List(Of S1070InfoSusp) = esocial.Query(Of S1070InfoSusp)(select1070, New With {S1070.IdESocial}, Nothing, True, Nothing, Nothing).ToList
                     S1070.listaInfoSusp = listInfoSusp
                 Next
                 Return list
@@ -293,13 +293,13 @@ Public Class S1070Business
                     Dim select1070 = "SELECT result.tpProc, result.nrProc, result.iniValid, result.dataHora, s.IDOperacao, s.idTipoRetorno FROM S1070 s INNER JOIN ( SELECT tpProc, nrProc, iniValid, MAX (dataHora) AS dataHora FROM S1070 WHERE iniValid = @aaaa_mm and tpAmb = " & TipoAmbiente & " GROUP BY tpProc, nrProc, iniValid ) AS result " &
                     "ON s.tpProc = result.tpProc AND s.nrProc = result.nrProc AND s.iniValid = result.iniValid AND s.dataHora = result.dataHora WHERE s.idTipoRetorno = 1"
 
-                    Dim listess = dbESocial.Query(Of S1070Mapping)(select1070, New With {aaaa_mm}, True, Nothing, Nothing).ToList
+                    Dim listess = dbESocial.Query(Of S1070Mapping)(select1070, New With {aaaa_mm}, Nothing, True, Nothing, Nothing).ToList
 
                     Dim select1070Folha = "Select tpProc, nrProc, iniValid from S1070 where IDESocial = @IdESocial"
 
                     ' An IdESocial with no S1070 row leaves listaS1070 as Nothing. The filter
                     ' below then throws and the method returns Nothing.
-                    Dim listaS1070 As S1070Mapping = dbESocial.Query(Of S1070Mapping)(select1070Folha, New With {item.IdESocial}, True, Nothing, Nothing).SingleOrDefault
+                    Dim listaS1070 As S1070Mapping = dbESocial.Query(Of S1070Mapping)(select1070Folha, New With {item.IdESocial}, Nothing, True, Nothing, Nothing).SingleOrDefault
 
                     listess = listess.Where(Function(x) x.TpProc = listaS1070.TpProc And x.NrProc = listaS1070.NrProc And x.IniValid = listaS1070.IniValid).ToList
 

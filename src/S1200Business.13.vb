@@ -313,7 +313,7 @@ Partial Public Class S1200Business
 
     Function BuscaIDTrabalhador(matricula As String) As Integer?
         Try
-            Using cn As SqlConnection = (New BraleLio.Connection).banco()
+            Using cn As SqlConnection = (New BraleLio.Connection).banco
                 Dim values As List(Of String) = matricula.Split("-").ToList
                 Dim sql As String = "Select ID from afpai09 where chapa = @chapa and codemp = @codemp and codfirma = @codfirma"
                 ' Only the part of matricula before the first hyphen is used as chapa, scoped to
@@ -330,7 +330,7 @@ Partial Public Class S1200Business
 
     Function BuscaNomeFolha(matricula As String) As String
         Try
-            Using cn As SqlConnection = (New BraleLio.Connection).banco()
+            Using cn As SqlConnection = (New BraleLio.Connection).banco
                 Dim values As List(Of String) = matricula.Split("-").ToList
                 Dim sql As String = "Select nome FROM afpai09 where codemp = @codemp and codfirma = @codfirma and chapa = @chapa"
                 ' Uses the same key as BuscaIDTrabalhador, but errors are swallowed without a

@@ -195,7 +195,7 @@ Partial Public Class S1200Business
                         ' Only the first demonstrativo found for a CPF is kept. Later rows with
                         ' the same CPF fail the Count check, so each worker gets at most one
                         ' DmDev.
-                        If itemTabelalista.cpf = itemDmDev.cpf And listaItensDmDev.Count(Function(c) c.cpf = itemDmDev.cpf) = 0 Then
+                        If itemTabelalista.cpf = itemDmDev.cpf And listaItensDmDev.AsEnumerable().Count(Function(c) c.cpf = itemDmDev.cpf) = 0 Then
                             Dim objS1200DmDev As New S1200Dmdev
                             objS1200DmDev.cpf = itemDmDev.cpf
                             objS1200DmDev.ideDmDev = itemDmDev.ideDmDev
@@ -208,7 +208,7 @@ Partial Public Class S1200Business
                                 ' the Count check drops the repeats.
                                 If codMovimento.cpf = itemTabelalista.cpf And
                                     objS1200DmDev.ideDmDev = codMovimento.ideDmDev And
-                                    listaInforPerApurIdeEstabLot.Count(
+                                    listaInforPerApurIdeEstabLot.AsEnumerable().Count(
                                     Function(c) c.cpf = codMovimento.cpf AndAlso c.ideDmDev = codMovimento.ideDmDev) = 0 Then
 
                                     Dim objS1200InfIdeLot As New S1200InfoPerApurIdeEstabLot
@@ -247,7 +247,7 @@ Partial Public Class S1200Business
                                                     ' A code shared with another worker or row goes to
                                                     ' the branch below, which keeps one row per code for
                                                     ' this worker.
-                                                    If listaGeralItensRemun.Count(
+                                                    If listaGeralItensRemun.AsEnumerable().Count(
                                                         Function(c) c.codRubr = itenRemun.codRubr) = 1 Then
 
                                                         Dim item As New S1200InfoPerApurItensRemun
@@ -260,7 +260,7 @@ Partial Public Class S1200Business
                                                         item.vrRubr = itenRemun.vrRubr.FormatDecimalPlaces(2)
                                                         item.indApurIR = itenRemun.indApurIR
                                                         listaItensRemun.Add(item)
-                                                    ElseIf listaGeralItensRemun.Count(
+                                                    ElseIf listaGeralItensRemun.AsEnumerable().Count(
                                                             Function(c) c.codRubr = itenRemun.codRubr) > 1 Then
 
                                                         ' All item rows of this worker and demonstrativo,
@@ -289,7 +289,7 @@ Partial Public Class S1200Business
                                                             ' Only the first row per codRubr is added, so
                                                             ' repeats of a code in the same demonstrativo
                                                             ' produce one itemsRemun entry.
-                                                            If listaItensRemun.Count(Function(c) c.codRubr = itenRemun.codRubr) = 0 Then
+                                                            If listaItensRemun.AsEnumerable().Count(Function(c) c.codRubr = itenRemun.codRubr) = 0 Then
                                                                 Dim item As New S1200InfoPerApurItensRemun
                                                                 item.IDTrabalhador = ItemOficial.IDTrabalhador
                                                                 item.ideDmDev = ItemOficial.ideDmDev
@@ -306,7 +306,7 @@ Partial Public Class S1200Business
                                                             Dim ItemOficial As S1200InfoPerApurItensRemun = (From c In itemExcludente
                                                                                                              Where c.ideTabRubr = itenRemun.ideTabRubr).SingleOrDefault
 
-                                                            If listaItensRemun.Count(Function(c) c.codRubr = itenRemun.codRubr) = 0 Then
+                                                            If listaItensRemun.AsEnumerable().Count(Function(c) c.codRubr = itenRemun.codRubr) = 0 Then
                                                                 Dim item As New S1200InfoPerApurItensRemun
                                                                 item.IDTrabalhador = ItemOficial.IDTrabalhador
                                                                 item.ideDmDev = ItemOficial.ideDmDev

@@ -134,7 +134,7 @@ Partial Public Class S1200Business
                 Dim listaRemunPerApurComCategEExposicaoMapeada = cn.Query(Of S1200RemunPerApur)(listaRemunPerApurComCategEExposicao, New With {.Ano = [Shared].Ano, .Mes = [Shared].Mes}).ToList
 
                 ' A record is added for every CPF here, even when no payslip below matches it.
-                For Each principal In listaCpfNoESocialMapeada
+                For Each principal As S1200Mapping In listaCpfNoESocialMapeada
                     Dim infoStat As New S1200Mapping
                     infoStat.cpf = principal.cpf
                     infoStat.nome = listaCpfBasePrincipalMapeada.Where(Function(x) x.cpf = principal.cpf).FirstOrDefault.nome

@@ -695,7 +695,7 @@ Partial Public Class S1200Business
                     For Each ideDmDevs In cpfsConcatDmdev1200
                         ' This is counted over ideDmDevLista, which holds only this CPF's accepted
                         ' demonstrativos, skipping any with an empty ideDmDev.
-                        Dim ideDmDevsContador As Integer = ideDmDevLista.Count(
+                        Dim ideDmDevsContador As Integer = ideDmDevLista.AsEnumerable().Count(
                             Function(x) x.cpf = item.cpf AndAlso Not String.IsNullOrEmpty(x.ideDmDev))
 
                         ' An Integer compared with Nothing tests for zero, so a demonstrativo is
@@ -741,7 +741,7 @@ Partial Public Class S1200Business
                                     For Each remunPerApur In remunPerApurs
 
                                         ' artifício para resolver bug que não lista IDTrabalhador e naoversaoo subselect para departamento
-                                        Dim remunPerApurContador As Integer = remunPerApurs_temp.Count(
+                                        Dim remunPerApurContador As Integer = remunPerApurs_temp.AsEnumerable().Count(
                                         Function(x) x.nrInsc = remunPerApur.nrInsc)
 
                                         ' A remunPerApur must share cpf and ideDmDev with the
@@ -772,7 +772,7 @@ Partial Public Class S1200Business
                                                     ' the current demonstrativo. With one row the item
                                                     ' is copied as is; with more, a single item is
                                                     ' chosen by categoria and CodIncFGTS below.
-                                                    Dim contadorinfoRemun As Integer = itensRemunLista.Count(Function(x) x.IDTrabalhador = itensRemun.IDTrabalhador)
+                                                    Dim contadorinfoRemun As Integer = itensRemunLista.AsEnumerable().Count(Function(x) x.IDTrabalhador = itensRemun.IDTrabalhador)
 
                                                     If contadorinfoRemun = 1 Then
 
@@ -911,7 +911,7 @@ Partial Public Class S1200Business
                                     ' remunPerApur, and only the first such establishment per CPF
                                     ' is kept in this demonstrativo.
                                     If remunPerApurs_temp.Count > 0 Then
-                                        Dim IdEstabLotContador As Integer = estabLots.Count(
+                                        Dim IdEstabLotContador As Integer = estabLots.AsEnumerable().Count(
                                             Function(x) Not String.IsNullOrEmpty(x.cpf) AndAlso x.cpf = estabLot.cpf)
 
                                         If IdEstabLotContador = Nothing Then

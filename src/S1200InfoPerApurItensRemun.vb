@@ -23,6 +23,10 @@ Public Class S1200InfoPerApurItensRemun
     Public Property categoria As Nullable(Of Integer)
     Public Property CodIncFGTS As String
     Public Property categoriaEsocial As String
+    ''' <summary>
+    ''' Compared between rows to find a repeated rubric; no query fills it, so it stays Nothing.
+    ''' </summary>
+    Public Property ideEstabLot As String
     Public Property natRubr As String
 
 End Class

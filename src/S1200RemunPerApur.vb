@@ -5,6 +5,7 @@ Public Class S1200RemunPerApur
 
     Public Property ideDmDev As String
     Public Property codCateg As String
+    Public Property categoria As Nullable(Of Integer)
     Public Property nrInsc As String
     Public Property matricula As String
     Public Property indSimples As Nullable(Of Integer)

@@ -13,8 +13,6 @@ Partial Public Class S1202Business
 #Region "Com Base Afpai07,Movimento e AFPAI16"
 #Region "Variáveis"
 
-        Dim objConnection As SqlConnection
-
 #End Region
         Try
             ' The connection is disposed when the Using block ends, on the normal return or when
@@ -211,7 +209,7 @@ Partial Public Class S1202Business
                                                             ' If one worker's rows for this item carry more than
                                                             ' one category, SingleOrDefault throws. The Catch
                                                             ' below then ends the whole method with Nothing.
-                                                            Dim categoria As Integer = (From x In varitens Select x.categoria).Distinct.SingleOrDefault
+                                                            Dim categoria As Integer = (From x In varitens Select cat = x.categoria).Distinct.SingleOrDefault
                                                             If categoria = 20 Or categoria = 12 Or categoria = 19 Or categoria = 2 Then
                                                                 Dim varItensCat = (From x In varitens Where x.IDTrabalhador = loop4_S1200.IDTrabalhador And x.IDTrabalhador = loop4_S1200.IDTrabalhador).SingleOrDefault
                                                                 Dim verificaListaItens = (From x In listaInfoIten Where x.IDTrabalhador = loop4_S1200.IDTrabalhador And x.codRubr = loop4_S1200.codRubr).ToList.Count

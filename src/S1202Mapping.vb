@@ -79,6 +79,7 @@ Public Class S1202InfoPerApurIdeEstab
     Public Property ideDmDev As String
     Public Property tpInsc As Nullable(Of Integer)
     Public Property nrInsc As String
+    Public Property codLotacao As String
     Public Property CategoriaEsocial As Nullable(Of Integer)
     Public Property listaInfoPerApurRemunPerApur As List(Of S1202InfoPerApurRenumPerApur)
 

@@ -312,13 +312,13 @@ Partial Public Class S1210Business
                               "LEFT JOIN AFPAI09A ON AFPAI07A.CODEMP = AFPAI09A.CODEMP and AFPAI09A.CODFIRMA = AFPAI07A.CODFIRMA and AFPAI09A.CHAPA = AFPAI07A.CHAPA"
 
 
-                Dim cpfFolhaSelectTRB1 = banco.Query(Of S1210Mapping)(sqlTRB1, Nothing, Nothing, True, Nothing, Nothing).ToList()
+                Dim cpfFolhaSelectTRB1 = banco.Query(Of S1210Mapping)(sqlTRB1).ToList()
 
                 Dim sqlTRB2 = "SELECT DISTINCT AFPAI09A.cpf, AFPAI09A.Nome as Nome FROM AFPAI07A " &
                               "LEFT JOIN AFPAI09A ON AFPAI07A.CODEMP = AFPAI09A.CODEMP and AFPAI09A.CODFIRMA = AFPAI07A.CODFIRMA and AFPAI09A.CHAPA = AFPAI07A.CHAPA"
 
 
-                Dim cpfFolhaSelectTRB2 = banco.Query(Of S1210Mapping)(sqlTRB2, Nothing, Nothing, True, Nothing, Nothing).ToList()
+                Dim cpfFolhaSelectTRB2 = banco.Query(Of S1210Mapping)(sqlTRB2).ToList()
 
                 For Each folha In cpfFolhaSelectTRB1
 

@@ -130,7 +130,7 @@ Public Class S2190
 
                 ' A signing failure ends the whole run with Nothing. Employees already processed
                 ' are dropped from the result, but events already added to eventoList stay there.
-                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", Certificado) Then Return Nothing
+                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
                 um = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")
                 'Envelopa o XML
                 If New Utils().Envelopar(evento) Then

@@ -247,7 +247,7 @@ Public Class S2210
 
 
                 '<SIGN FILE EVENTO.XML>
-                Dim retorno1 = New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", Certificado)
+                Dim retorno1 = New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)
                 ' A signing failure ends the whole run, so the remaining records are not
                 ' processed.
                 If Not retorno1 Then

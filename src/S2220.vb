@@ -150,7 +150,7 @@ Public Class S2220
                 End Using
 
                 '<SIGN FILE EVENTO.XML>
-                Dim retorno1 = New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", Certificado)
+                Dim retorno1 = New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)
                 ' A signing failure ends the run for the remaining records.
                 If Not retorno1 Then
                     Return Nothing

@@ -131,7 +131,7 @@ Public Class S2221
                 End Using
 
                 '<SIGN FILE EVENTO.XML>
-                Dim retorno1 = New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", Certificado)
+                Dim retorno1 = New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)
                 ' A signing failure ends the run, and events already added stay in eventoList.
                 If Not retorno1 Then
                     Return Nothing

@@ -7,7 +7,7 @@ Partial Public Class S2240Business
     Function RetornaIDOperacao(ByVal IDTrabalhador As Integer, ByVal IDRisco As Integer, ByVal dataHora As DateTime) As Integer?
 
         Try
-            Using con As SqlConnection = New Connection().bancoESocial()
+            Using con As SqlConnection = New Connection().bancoESocial
                 Dim q As String = "SELECT IDOperacao FROM S2240 WHERE IDTrabalhador = @IDTrabalhador AND IDRisco = @IDRisco and dataHora = @dataHora"
                 ' More than one match throws, which is caught below, so both no match and
                 ' duplicates return Nothing.
@@ -24,7 +24,7 @@ Partial Public Class S2240Business
     Public Function GetIdesocial(ByVal idEsocial As String) As S2240Mapping
 
         Try
-            Using con As SqlConnection = New Connection().bancoESocial()
+            Using con As SqlConnection = New Connection().bancoESocial
                 Dim sql As String = "select * from s2240 where idEsocial = @idEsocial;"
                 Dim t = con.Query(Of S2240Mapping)(sql, New With {.idEsocial = idEsocial}).SingleOrDefault()
                 Return t
@@ -40,7 +40,7 @@ Partial Public Class S2240Business
 
         Try
 
-            Using con As SqlConnection = New Connection().bancoESocial()
+            Using con As SqlConnection = New Connection().bancoESocial
 
                 ' The newest row per worker and risk is chosen before the accepted and not-deleted
                 ' filters apply, so a pair whose latest row was rejected is left out entirely.

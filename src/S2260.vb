@@ -63,7 +63,7 @@ Public Class S2260
                     ' VB string comparison treats Nothing as empty, so a Nothing Id is not equal
                     ' to "0" and is caught by IsNothing instead of throwing.
                     If itemS2260Mapping.IdESocial = "0" OrElse IsNothing(itemS2260Mapping.IdESocial) Then
-                        Evento.Id = Utils.GetID(CNPJEmpregador, Origem.S2206) & countID.ToString.PadLeft(5, "0")
+                        Evento.Id = Utils.GetID(CNPJEmpregador, 8) & countID.ToString.PadLeft(5, "0")
                         countID += 1
                     Else
                         '----------------------------------------------------------------------------------------------------------------------
@@ -169,7 +169,7 @@ Public Class S2260
                 End Using
                 '------------------------------------------------------------------------------------
 
-                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", Certificado) Then Return Nothing
+                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
 
                 Aberta = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")
 

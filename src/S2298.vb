@@ -55,7 +55,7 @@ Public Class S2298
                     ' A Nothing Id is not equal to "0" under VB string comparison, so it is caught
                     ' by IsNothing.
                     If itemS2298Mapping.IdESocial = "0" OrElse IsNothing(itemS2298Mapping.IdESocial) Then
-                        Evento.Id = Utils.GetID(CNPJEmpregador, Origem.S2206) & countID.ToString.PadLeft(5, "0")
+                        Evento.Id = Utils.GetID(CNPJEmpregador, 8) & countID.ToString.PadLeft(5, "0")
                         countID += 1
                     Else
                         '----------------------------------------------------------------------------------------------------------------------
@@ -121,7 +121,7 @@ Public Class S2298
                 End Using
                 '------------------------------------------------------------------------------------
 
-                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", Certificado) Then Return Nothing
+                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
 
                 Aberta = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")
 

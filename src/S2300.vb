@@ -421,7 +421,7 @@ Public Class S2300
 
                 ' A signing failure ends the whole run with Nothing, dropping records already
                 ' collected in listaRetorno.
-                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", Certificado) Then Return Nothing
+                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
 
                 bUsed = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")
 

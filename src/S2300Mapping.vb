@@ -25,6 +25,11 @@ Public Class S2300Mapping
     ''' parsing them to Integer would drop them.
     ''' </summary>
     Public Property Cpf As String
+    ''' <summary>
+    ''' The event's cpfTrab is held in Cpf; nothing fills this one, so S2306 matching on the pair
+    ''' (Cpf, CPFTrab) compares Cpf alone.
+    ''' </summary>
+    Public Property CPFTrab As String
     Public Property nmTrab As String
     Public Property sexo As String
     Public Property racaCor As Integer?

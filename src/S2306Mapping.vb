@@ -13,6 +13,10 @@ Public Class S2306Mapping
     Property nrInsc As String
     Property nmTrab As String
     Property Cpf As String
+    ''' <summary>
+    ''' Not filled anywhere (the event's cpfTrab is held in Cpf); see S2300Mapping.CPFTrab.
+    ''' </summary>
+    Property CPFTrab As String
     Property matricula As String
     Property codCateg As Integer?
     Property dtAlteracao As Date?

@@ -199,7 +199,7 @@ Public Class S2399
                                     If (Not String.IsNullOrEmpty(itemListaDetVerbas.qtdRubr.DecimalToString())) Then writer.WriteElementString("qtdRubr", itemListaDetVerbas.qtdRubr.DecimalToString())
                                     If (Not String.IsNullOrEmpty(itemListaDetVerbas.fatorRubr.DecimalToString())) Then writer.WriteElementString("fatorRubr", itemListaDetVerbas.fatorRubr.DecimalToString())
                                     writer.WriteElementString("vrRubr", itemListaDetVerbas.vrRubr.DecimalToString())
-                                    If (Not String.IsNullOrEmpty(itemListaDetVerbas.indApurIR.IntegerToString())) Then writer.WriteElementString("indApurIR", itemListaDetVerbas.indApurIR.DecimalToString())
+                                    If (Not String.IsNullOrEmpty(itemListaDetVerbas.indApurIR.IntegerToString())) Then writer.WriteElementString("indApurIR", itemListaDetVerbas.indApurIR.IntegerToString())
                                     writer.WriteEndElement()
                                     'fim detVerbas
                                 Next
@@ -223,7 +223,7 @@ Public Class S2399
                                 writer.WriteStartElement("procJudTrab")
                                 writer.WriteElementString("tpTrib", itemProc.tpTrib.IntegerToString())
                                 writer.WriteElementString("nrProcJud", itemProc.nrProcJud)
-                                If (Not String.IsNullOrEmpty(itemProc.codSusp.IntegerToString())) Then writer.WriteElementString("codSusp", itemProc.codSusp.IntegerToString())
+                                If (Not String.IsNullOrEmpty(itemProc.codSusp.ToString())) Then writer.WriteElementString("codSusp", itemProc.codSusp.ToString())
                                 writer.WriteEndElement()
                             Next
                         End If

@@ -64,7 +64,7 @@ Public Class S5013
                     ' An IdESocial of "0" or Nothing marks a record not yet sent, and only that
                     ' case takes a fresh id.
                     If s5013Bind.IdESocial = "0" OrElse IsNothing(s5013Bind.IdESocial) Then
-                        baseEvento.Id = Utils.GetID(CNPJEmpregador, EventoEnvio.S5013) & ideEventoId.ToString.PadLeft(5, "0")
+                        baseEvento.Id = Utils.GetID(CNPJEmpregador, 8) & ideEventoId.ToString.PadLeft(5, "0")
                         ideEventoId += 1
                     Else
                         'Evento Já Enviado
@@ -175,7 +175,7 @@ Public Class S5013
 
                 ' A signing failure ends the whole run with Nothing. Events already added to
                 ' eventoList for earlier records stay there.
-                If Not (New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", Certificado)) Then
+                If Not (New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)) Then
                     'Condições de Sair com Erro
                     Return Nothing
                 End If

@@ -10,7 +10,7 @@ Imports System.CodeDom
 ''' </summary>
 Public Class Connection
 
-    Public bancoMysql As New MySql.Data.MySqlClient.MySqlConnection("Server=203.0.113.10;Port=3309;Database=esocial;Uid=root;Pwd=<senha>;")
+    Public bancoMysql As New MySql.Data.MySqlClient.MySqlConnection("Server=" & [Shared].WebIp & ";Port=3309;Database=esocial;Uid=root;Pwd=<senha>;")
     Public banco As New SqlConnection("Server=" & [Shared].IP & ";Database=" & [Shared].BancoDeDados & ";User Id=" & [Shared].UsuarioBanco & ";Password=" & [Shared].SenhaBanco & ";")
     Public bancoESocial As New SqlConnection("Server=" & [Shared].IP & ";Database=" & [Shared].BancoDeDadoESocial & ";User Id=" & [Shared].UsuarioBanco & ";Password=" & [Shared].SenhaBanco & "; Connect Timeout=99999;")
     Public bancoBW As New SqlConnection("Server=" & [Shared].IP & ";Database=FolhaAuxiliar;User Id=" & [Shared].UsuarioBanco & ";Password=" & [Shared].SenhaBanco & ";")
@@ -24,6 +24,7 @@ Friend Module X509Certificate2Extension
     ''' Order matters: the context is acquired first, the PIN set on it, then the handle attached to
     ''' the certificate so later key use reuses the unlocked context.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Sub SetPinForPrivateKey(ByVal certificate As System.Security.Cryptography.X509Certificates.X509Certificate2, ByVal pin As String)
 
         If certificate Is Nothing Then
@@ -31,7 +32,7 @@ Friend Module X509Certificate2Extension
         End If
 
         ' Throws InvalidCastException unless the private key is a CSP-backed RSA key.
-        Dim privateKey As Security.Cryptography.RSACryptoServiceProvider = DirectCast(certificate.PrivateKey, Security.Cryptography.RSACryptoServiceProvider)
+        Dim privateKey As System.Security.Cryptography.RSACryptoServiceProvider = DirectCast(certificate.PrivateKey, System.Security.Cryptography.RSACryptoServiceProvider)
         Dim handle As IntPtr = IntPtr.Zero
 
         ' Non-ASCII characters become '?', and a Nothing pin throws.

@@ -97,7 +97,7 @@ Public Class TesteForm
 
             ' teste.xml and eventoSigned.xml are shared with GeraS1005, so each run overwrites the
             ' previous event.
-            Me.SignXmlFile("teste.xml", "eventoSigned.xml", Certificado)
+            Me.SignXmlFile("teste.xml", "eventoSigned.xml", [Shared].Certificado)
             Gera = True
 
         Catch ex As Exception
@@ -190,11 +190,11 @@ Public Class TesteForm
 
         ' Reads the certificate subject saved under Folha/Padrao. An empty default means no colon,
         ' so the message below is shown.
-        Certificado = GetSetting("Folha", "Padrao", "certificado", "")
+        [Shared].Certificado = GetSetting("Folha", "Padrao", "certificado", "")
         CNPJEmpregador = "11222333000181"
 
         ' InStr returns 0 when there is no colon. CNPJTransmissor is then left unset.
-        Dim PosDoisPontos As Integer = InStr(Certificado, ":")
+        Dim PosDoisPontos As Integer = InStr([Shared].Certificado, ":")
 
         If 0 = PosDoisPontos Then
             Utils.MsgBox10("Certificado inválido!", "Favor selecionar um certificado do tipo A3 ou A1", MsgBoxStyle.OkCancel)
@@ -202,7 +202,7 @@ Public Class TesteForm
             ' InStr is 1-based, so as a 0-based index PosDoisPontos points just past the colon.
             ' For "X:11222333000181", InStr gives 2 and Substring(2, 14) takes the 14 characters
             ' after the colon. Fewer than 14 characters after the colon makes Substring throw.
-            CNPJTransmissor = Certificado.Substring(PosDoisPontos, 14)
+            CNPJTransmissor = [Shared].Certificado.Substring(PosDoisPontos, 14)
         End If
     End Sub
 
@@ -347,7 +347,7 @@ Public Class TesteForm
                 wtr.WriteEndElement()
             End Using
 
-            Me.SignXmlFile("teste.xml", "eventoSigned.xml", Certificado)
+            Me.SignXmlFile("teste.xml", "eventoSigned.xml", [Shared].Certificado)
             GeraS1005 = True
 
         Catch ex As Exception

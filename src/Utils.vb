@@ -17,6 +17,29 @@ Public Class Utils
     Private msgValidaXml As String 'Propriedade que guardará os erros durante a validação do xsd
     Private tagErros As New List(Of String)
     ''' <summary>
+    ''' IDOperacao values, numbered as the rows SysTabela seeds in Operacao.
+    ''' </summary>
+    Public Enum OperacaoEvento
+        INCLUSAO = 1
+        ALTERACAO = 2
+    End Enum
+    ''' <summary>
+    ''' idTipoRetorno values, numbered as the rows SysTabela seeds in tiposRetorno; NAO_GERADO is
+    ''' "Aguardando Envio".
+    ''' </summary>
+    Public Enum TipoRetorno
+        SUCESSO = 1
+        REJEITADOS = 2
+        AGUARDANDO_PROCESSAMENTO = 3
+        NAO_GERADO = 4
+    End Enum
+    ''' <summary>
+    ''' Keeps only the digits: "12.345.678/0001-95" gives "12345678000195", and Nothing gives "".
+    ''' </summary>
+    Shared Function RetornaSomenteNumeros(ByVal texto As String) As String
+        Return New String(If(texto, "").Where(Function(c) Char.IsDigit(c)).ToArray())
+    End Function
+    ''' <summary>
     ''' Returns the stored sent XML for id. A missing row, a NULL column or text that does not parse
     ''' as XML all return Nothing.
     ''' </summary>

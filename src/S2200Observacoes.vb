@@ -1,0 +1,3 @@
+Public Class S2200Observacoes
+    Public Property observacao As String
+End Class

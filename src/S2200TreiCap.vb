@@ -1,0 +1,3 @@
+Public Class S2200TreiCap
+    Public Property codTreiCap As Integer?
+End Class

@@ -1,0 +1,21 @@
+'------------------------------------------------------------------------------
+' Service reference WsConsultarLoteEventos_S_1_0: WCF client of the eSocial batch-query (produção restrita) service.
+' Endpoint and binding come from app.config (contract "WsConsultarLoteEventos_S_1_0.ServicoConsultarLoteEventos").
+'------------------------------------------------------------------------------
+Namespace WsConsultarLoteEventos_S_1_0
+
+    <System.ServiceModel.ServiceContractAttribute([Namespace]:="http://www.esocial.gov.br/servicos/empregador/lote/eventos/envio/consulta/retornoProcessamento/v1_1_0", ConfigurationName:="WsConsultarLoteEventos_S_1_0.ServicoConsultarLoteEventos")>
+    Public Interface ServicoConsultarLoteEventos
+        <System.ServiceModel.OperationContractAttribute(Action:="http://www.esocial.gov.br/servicos/empregador/lote/eventos/envio/consulta/retornoProcessamento/v1_1_0/ServicoConsultarLoteEventos/ConsultarLoteEventos", ReplyAction:="http://www.esocial.gov.br/servicos/empregador/lote/eventos/envio/consulta/retornoProcessamento/v1_1_0/ServicoConsultarLoteEventos/ConsultarLoteEventosResponse")>
+        Function ConsultarLoteEventos(ByVal consulta As System.Xml.Linq.XElement) As System.Xml.Linq.XElement
+    End Interface
+
+    Public Class ServicoConsultarLoteEventosClient
+        Inherits System.ServiceModel.ClientBase(Of ServicoConsultarLoteEventos)
+
+        Public Function ConsultarLoteEventos(ByVal consulta As System.Xml.Linq.XElement) As System.Xml.Linq.XElement
+            Return Channel.ConsultarLoteEventos(consulta)
+        End Function
+    End Class
+
+End Namespace
