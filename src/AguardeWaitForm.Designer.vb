@@ -48,7 +48,7 @@ Partial Class AguardeWaitForm
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.ClientSize = New System.Drawing.Size(284, 72)
+        Me.ClientSize = New System.Drawing.Size(284, 80)
         Me.ControlBox = False
         Me.Controls.Add(Me.aguardeProgressBar)
         Me.Controls.Add(Me.aguardeLabel)

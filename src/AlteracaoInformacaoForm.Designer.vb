@@ -93,6 +93,7 @@ Partial Class AlteracaoInformacaoForm
         '
         'dataAlteracaoDateTimePicker
         '
+        Me.dataAlteracaoDateTimePicker.Enabled = False
         Me.dataAlteracaoDateTimePicker.Format = System.Windows.Forms.DateTimePickerFormat.[Short]
         Me.dataAlteracaoDateTimePicker.Location = New System.Drawing.Point(20, 152)
         Me.dataAlteracaoDateTimePicker.Name = "dataAlteracaoDateTimePicker"

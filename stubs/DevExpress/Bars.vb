@@ -82,6 +82,7 @@ Namespace DevExpress.XtraBars.Ribbon
 
         Protected Overrides Sub OnCreateControl()
             MyBase.OnCreateControl()
+            If Controls.Count > 0 Then Return
             For Each item In Pages.SelectMany(Function(p) p.Groups).SelectMany(Function(g) g.ItemLinks).OfType(Of DevExpress.XtraBars.BarButtonItem)()
                 Dim b As New Button With {.Text = item.Caption, .AutoSize = True, .Height = 40}
                 AddHandler b.Click, Sub() item.PerformClick()
@@ -218,6 +219,7 @@ Namespace DevExpress.XtraBars.Navigation
 
         Protected Overrides Sub OnCreateControl()
             MyBase.OnCreateControl()
+            If Controls.Count > 0 Then Return
             If Not Appearance.AccordionControl.BackColor.IsEmpty Then BackColor = Appearance.AccordionControl.BackColor
             For Each group In Elements
                 AddButton(group, 0)
@@ -307,10 +309,10 @@ Namespace DevExpress.XtraBars.Docking2010.Customization
                                     canClose As Predicate(Of DialogResult)) As DialogResult
             Using dialog As New Form With {.Text = action.Caption, .FormBorderStyle = FormBorderStyle.FixedDialog, .ControlBox = False,
                     .ShowInTaskbar = False, .StartPosition = FormStartPosition.CenterParent, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink}
-                Dim panel As New FlowLayoutPanel With {.FlowDirection = FlowDirection.TopDown, .AutoSize = True, .Padding = New Padding(12)}
+                Dim panel As New FlowLayoutPanel With {.FlowDirection = FlowDirection.TopDown, .WrapContents = False, .AutoSize = True, .Padding = New Padding(12)}
                 panel.Controls.Add(New Label With {.Text = action.Caption, .AutoSize = True, .Font = New Font(dialog.Font, FontStyle.Bold)})
                 panel.Controls.Add(New Label With {.Text = action.Description, .AutoSize = True, .MaximumSize = New Size(480, 0)})
-                Dim buttons As New FlowLayoutPanel With {.AutoSize = True}
+                Dim buttons As New FlowLayoutPanel With {.WrapContents = False, .AutoSize = True}
                 For Each flyoutCommand In action.Commands
                     buttons.Controls.Add(New Button With {.Text = flyoutCommand.Text, .DialogResult = flyoutCommand.Result, .Size = properties.ButtonSize})
                 Next

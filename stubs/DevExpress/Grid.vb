@@ -420,9 +420,13 @@ Namespace DevExpress.XtraGrid.Views.Grid
             SortChanged()
         End Sub
 
+        ''' <summary>Sets each column's Width to fit its caption and the texts of its cells.</summary>
         Public Sub BestFitColumns()
+            If _gridControl Is Nothing Then Return
+            Dim font = _gridControl.Grid.Font
             For Each c In Columns.List
-                If c.Col IsNot Nothing Then c.Width = c.Col.GetPreferredWidth(DataGridViewAutoSizeColumnMode.AllCells, True)
+                Dim texts = rows.Select(Function(o) If(c.Prop?.GetValue(o), "").ToString()).Concat({c.Caption})
+                c.Width = texts.Max(Function(t) TextRenderer.MeasureText(t, font).Width) + 8
             Next
         End Sub
 

@@ -23,7 +23,7 @@ Module Program
 
     Private Function ExecFile(database As String, file As String) As Integer
         Dim s As New Session(Nothing)
-        s.Open(If(Environment.GetEnvironmentVariable("SQLSERVER_USER"), "sa"), If(Environment.GetEnvironmentVariable("SQLSERVER_PASSWORD"), ""), database)
+        s.Open(If(Environment.GetEnvironmentVariable("SQLSERVER_USER"), "sa"), If(Environment.GetEnvironmentVariable("SQLSERVER_PASSWORD"), "Senha123"), database)
         Dim batches = Text.RegularExpressions.Regex.Split(IO.File.ReadAllText(file), "^\s*GO\s*$", Text.RegularExpressions.RegexOptions.Multiline Or Text.RegularExpressions.RegexOptions.IgnoreCase)
         For Each b In batches
             s.Execute(b, Nothing, False)

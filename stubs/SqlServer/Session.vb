@@ -276,14 +276,12 @@ Friend Class Session
             ElseIf t Is GetType(Decimal) Then
                 kinds(j) = "D"c
                 scales(j) = rows.Select(Function(v) If(v(jj) Is Nothing, 0, (Decimal.GetBits(CDec(v(jj)))(3) >> 16) And &HFF)).DefaultIfEmpty(0).Max()
-            ElseIf t Is GetType(Double) OrElse t Is GetType(Single) Then
-                kinds(j) = "F"c
             ElseIf t Is GetType(Date) Then
-                kinds(j) = If(c.DataTypeName = "date", "d"c, "T"c)
+                kinds(j) = "T"c
+            ElseIf t Is GetType(DateOnly) Then
+                kinds(j) = "d"c
             ElseIf t Is GetType(Byte()) Then
                 kinds(j) = "X"c
-            ElseIf t Is GetType(Guid) Then
-                kinds(j) = "G"c
             Else
                 kinds(j) = "S"c
             End If
@@ -295,10 +293,8 @@ Friend Class Session
                 Case "2"c, "4"c, "8"c : w.Write(New Byte() {&H26, AscW(kinds(j)) - 48})
                 Case "B"c : w.Write(New Byte() {&H68, 1})
                 Case "D"c : w.Write(New Byte() {&H6A, 17, 38, scales(j)})
-                Case "F"c : w.Write(New Byte() {&H6D, 8})
                 Case "T"c : w.Write(New Byte() {&H6F, 8})
                 Case "d"c : w.Write(CByte(&H28))
-                Case "G"c : w.Write(New Byte() {&H24, 16})
                 Case "X"c : w.Write(New Byte() {&HA5, &HFF, &HFF})
                 Case Else : w.Write(New Byte() {&HE7, &HFF, &HFF}) : w.Write(Collation)
             End Select
@@ -323,7 +319,6 @@ Friend Class Session
             Case "4"c : w.Write(CByte(4)) : w.Write(CInt(v))
             Case "8"c : w.Write(CByte(8)) : w.Write(CLng(v))
             Case "B"c : w.Write(CByte(1)) : w.Write(CByte(If(CBool(v), 1, 0)))
-            Case "F"c : w.Write(CByte(8)) : w.Write(CDbl(v))
             Case "D"c
                 Dim d = CDec(v), bits = Decimal.GetBits(d)
                 Dim m As New Numerics.BigInteger(New Byte() {}.Concat(BitConverter.GetBytes(bits(0))).Concat(BitConverter.GetBytes(bits(1))).Concat(BitConverter.GetBytes(bits(2))).Concat({CByte(0)}).ToArray())
@@ -337,9 +332,8 @@ Friend Class Session
                 If t300 >= 25920000 Then days += 1 : t300 = 0
                 w.Write(CByte(8)) : w.Write(days) : w.Write(CInt(t300))
             Case "d"c
-                Dim days = CInt(CDate(v).Ticks \ TimeSpan.TicksPerDay)
+                Dim days = CType(v, DateOnly).DayNumber
                 w.Write(CByte(3)) : w.Write(CByte(days And &HFF)) : w.Write(CByte((days >> 8) And &HFF)) : w.Write(CByte(days >> 16))
-            Case "G"c : w.Write(CByte(16)) : w.Write(CType(v, Guid).ToByteArray())
             Case Else
                 Dim b = If(kind = "X"c, CType(v, Byte()), Encoding.Unicode.GetBytes(If(TypeOf v Is IFormattable, CType(v, IFormattable).ToString(Nothing, Globalization.CultureInfo.InvariantCulture), v.ToString())))
                 w.Write(CLng(b.Length))
@@ -434,23 +428,10 @@ Friend Class Reader
         Loop
     End Function
 
-    Private Shared Function DateTime(v As Byte()) As Date
-        Return New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(v, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(v, 4) * 10 / 3.0))
-    End Function
-
     Public Function Value() As Object
         Dim t = B()
         Select Case t
-            Case &H1F : Return Nothing
-            Case &H30 : Return CInt(B())
-            Case &H32 : Return B() <> 0
-            Case &H34 : Return BitConverter.ToInt16(Bytes(2), 0)
-            Case &H38 : Return BitConverter.ToInt32(Bytes(4), 0)
-            Case &H7F : Return BitConverter.ToInt64(Bytes(8), 0)
-            Case &H3B : Return BitConverter.ToSingle(Bytes(4), 0)
-            Case &H3E : Return BitConverter.ToDouble(Bytes(8), 0)
-            Case &H3D : Return DateTime(Bytes(8))
-            Case &H26, &H68, &H6D, &H6F, &H24
+            Case &H26, &H68, &H6F
                 B()
                 Dim n = B()
                 If n = 0 Then Return Nothing
@@ -458,9 +439,7 @@ Friend Class Reader
                 Select Case t
                     Case &H26 : Return If(n = 1, CLng(v(0)), If(n = 2, BitConverter.ToInt16(v, 0), If(n = 4, BitConverter.ToInt32(v, 0), BitConverter.ToInt64(v, 0))))
                     Case &H68 : Return v(0) <> 0
-                    Case &H6D : Return If(n = 4, BitConverter.ToSingle(v, 0), BitConverter.ToDouble(v, 0))
-                    Case &H6F : Return If(n = 4, New Date(1900, 1, 1).AddDays(BitConverter.ToUInt16(v, 0)).AddMinutes(BitConverter.ToUInt16(v, 2)), DateTime(v))
-                    Case Else : Return New Guid(v)
+                    Case Else : Return New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(v, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(v, 4) * 10 / 3.0))
                 End Select
             Case &H6A, &H6C
                 B() : B()
@@ -469,24 +448,9 @@ Friend Class Reader
                 Dim sign = B(), m(11) As Byte
                 Array.Copy(Bytes(n - 1), m, Math.Min(12, n - 1))
                 Return New Decimal(BitConverter.ToInt32(m, 0), BitConverter.ToInt32(m, 4), BitConverter.ToInt32(m, 8), sign = 0, scale)
-            Case &H28
-                If B() = 0 Then Return Nothing
-                Dim v = Bytes(3)
-                Return New Date(0).AddDays(v(0) Or v(1) << 8 Or v(2) << 16)
-            Case &H2A
-                Dim scale = B(), n = B()
-                If n = 0 Then Return Nothing
-                Dim v = Bytes(n), tl = n - 3, ticks = 0L
-                For j = tl - 1 To 0 Step -1
-                    ticks = ticks * 256 + v(j)
-                Next
-                Return New Date(0).AddDays(v(tl) Or v(tl + 1) << 8 Or v(tl + 2) << 16).AddTicks(ticks * CLng(10 ^ (7 - scale)))
-            Case &HA7, &HAF, &HE7, &HEF, &HA5, &HAD
-                Dim max = U16(), enc As Encoding = Nothing
-                If t <> &HA5 AndAlso t <> &HAD Then
-                    Bytes(5)
-                    enc = If(t = &HE7 OrElse t = &HEF, Encoding.Unicode, Encoding.GetEncoding(1252))
-                End If
+            Case &HA7, &HE7
+                Dim max = U16()
+                Bytes(5)
                 Dim v As Byte()
                 If max = &HFFFF Then
                     v = Plp()
@@ -495,7 +459,7 @@ Friend Class Reader
                     v = If(n = &HFFFF, Nothing, Bytes(n))
                 End If
                 If v Is Nothing Then Return Nothing
-                Return If(enc Is Nothing, CObj(v), enc.GetString(v))
+                Return If(t = &HE7, Encoding.Unicode, Encoding.GetEncoding(1252)).GetString(v)
             Case &HF1
                 If B() = 1 Then Text(B()) : Text(B()) : Text(U16())
                 Dim v = Plp()

@@ -124,14 +124,11 @@ Friend Module TSql
 
     Private Function Starts(cur As List(Of Tok), t As Tok, nxt As Tok) As Boolean
         Dim first = cur(0), prev = cur(cur.Count - 1)
-        If t.IsWord("INSERT", "CREATE", "TRUNCATE") Then Return True
+        If t.IsWord("INSERT", "CREATE") Then Return True
         If t.IsWord("ALTER") Then Return nxt IsNot Nothing AndAlso nxt.IsWord("TABLE", "DATABASE")
         If t.IsWord("DROP") Then Return Not first.IsWord("ALTER")
         If t.IsWord("UPDATE", "DELETE") Then Return Not prev.IsWord("ON")
-        If t.IsWord("SELECT") Then
-            If prev.IsWord("UNION", "ALL", "EXCEPT", "INTERSECT") Then Return False
-            Return Not first.IsWord("INSERT", "CREATE") OrElse cur.Any(Function(x) x.IsWord("VALUES"))
-        End If
+        If t.IsWord("SELECT") Then Return Not first.IsWord("INSERT", "CREATE") OrElse cur.Any(Function(x) x.IsWord("VALUES"))
         Return False
     End Function
 
@@ -158,7 +155,7 @@ Friend Module TSql
                 ts = ts.Take(open + 1).Concat(Join(defs, ",")).Concat(ts.Skip(close)).ToList()
             End If
         ElseIf ts.Count >= 5 AndAlso ts(0).IsWord("ALTER") AndAlso ts(1).IsWord("TABLE") Then
-            If ts(3).IsWord("ADD") AndAlso Not ts(4).IsWord("CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK") Then
+            If ts(3).IsWord("ADD") Then
                 Dim adds = Items(ts, 4, ts.Count).Select(Function(item) Lex(" ADD").Concat(ColumnDef(item)).ToList()).ToList()
                 ts = ts.Take(3).Concat(Join(adds, ",")).ToList()
             ElseIf ts(3).IsWord("ALTER") AndAlso ts(4).IsWord("COLUMN") AndAlso ts.Count >= 7 Then
@@ -188,10 +185,6 @@ Friend Module TSql
 
     ' --- names: [x] and x fold to lower case; dbo is dropped; db.dbo.t and db..t become schema.t
 
-    Private ReadOnly PgOnlyReserved As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
-        "analyse", "analyze", "array", "asymmetric", "both", "do", "limit", "offset", "only", "placing",
-        "returning", "symmetric", "variadic", "window", "leading", "trailing", "lateral", "verbose", "freeze",
-        "ilike", "notnull", "similar", "concurrently", "overlaps", "tablesample", "localtime", "localtimestamp"}
 
     Private Function Names(st As List(Of Tok)) As List(Of Tok)
         Dim r As New List(Of Tok), k = 0
@@ -210,11 +203,9 @@ Friend Module TSql
                 End If
             Loop
             Dim kept = parts.Where(Function(p, idx) idx = parts.Count - 1 OrElse (p IsNot Nothing AndAlso Not p.Text.Equals("dbo", StringComparison.OrdinalIgnoreCase))).ToList()
-            Dim isCall = j < st.Count AndAlso st(j).IsSym("(")
-            Dim texts = kept.Select(Function(p) NameText(p, kept.Count > 1 OrElse isCall)).ToList()
+            Dim texts = kept.Select(Function(p) NameText(p)).ToList()
             If texts.Count = 2 AndAlso (texts(0).Equals("information_schema", StringComparison.OrdinalIgnoreCase) OrElse
                 (texts(0).Equals("sys", StringComparison.OrdinalIgnoreCase) AndAlso texts(1).Equals("databases", StringComparison.OrdinalIgnoreCase))) Then texts(0) = "mssql"
-
             Dim nt As New Tok(If(parts.Count = 1 AndAlso t.Kind = TokKind.Word, TokKind.Word, TokKind.Quoted), String.Join(".", texts))
             nt.Pre = t.Pre
             r.Add(nt)
@@ -223,11 +214,8 @@ Friend Module TSql
         Return r
     End Function
 
-    Private Function NameText(p As Tok, plain As Boolean) As String
-        If p.Kind = TokKind.Word Then
-            If plain Then Return p.Text
-            Return If(PgOnlyReserved.Contains(p.Text), """" & p.Text.ToLowerInvariant() & """", p.Text)
-        End If
+    Private Function NameText(p As Tok) As String
+        If p.Kind = TokKind.Word Then Return p.Text
         Dim s = p.Text.Trim().ToLowerInvariant()
         If s = "information_schema" OrElse s = "sys" Then Return s
         Return """" & s.Replace("""", """""") & """"
@@ -254,7 +242,6 @@ Friend Module TSql
         Select Case True
             Case TypeOf v Is Date : s = CDate(v).ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture)
             Case TypeOf v Is Boolean : s = If(CBool(v), "1", "0")
-            Case TypeOf v Is Byte() : s = "\x" & Convert.ToHexString(CType(v, Byte()))
             Case TypeOf v Is IFormattable : s = CType(v, IFormattable).ToString(Nothing, Globalization.CultureInfo.InvariantCulture)
             Case Else : s = v.ToString()
         End Select
@@ -264,9 +251,7 @@ Friend Module TSql
     ' --- DDL: column types, IDENTITY, collation
 
     Private Function ColumnDef(item As List(Of Tok)) As List(Of Tok)
-        If item.Count < 2 OrElse item(0).IsWord("CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK") Then
-            Return item.Where(Function(x) Not x.IsWord("CLUSTERED", "NONCLUSTERED")).ToList()
-        End If
+        If item.Count < 2 Then Return item
         Dim r As New List(Of Tok) From {item(0)}, k = 2
         r.AddRange(TypeAt(item, 1, True, k))
         Do While k < item.Count
@@ -276,7 +261,7 @@ Friend Module TSql
                 If k + 1 < item.Count AndAlso item(k + 1).IsSym("(") Then k = Match(item, k + 1)
             ElseIf t.IsWord("COLLATE") Then
                 k += 1
-            ElseIf Not t.IsWord("CLUSTERED", "NONCLUSTERED") Then
+            Else
                 r.Add(t)
             End If
             k += 1
@@ -293,7 +278,6 @@ Friend Module TSql
         r.AddRange(type)
         r.Add(Raw("USING " & col.Text & "::" & Emit(plain).Trim()))
         If k < ts.Count AndAlso ts(k).IsWord("NULL") Then r.Add(Raw(", ALTER COLUMN " & col.Text & " DROP NOT NULL"))
-        If k + 1 < ts.Count AndAlso ts(k).IsWord("NOT") Then r.Add(Raw(", ALTER COLUMN " & col.Text & " SET NOT NULL"))
         Return r
     End Function
 
@@ -308,23 +292,13 @@ Friend Module TSql
         End If
         Dim s As String, text = False
         Select Case name
-            Case "NVARCHAR", "VARCHAR", "NCHAR", "CHAR"
+            Case "NVARCHAR", "VARCHAR"
                 text = True
-                If size IsNot Nothing AndAlso size.Equals("max", StringComparison.OrdinalIgnoreCase) Then
-                    s = "text"
-                Else
-                    s = If(name.EndsWith("VARCHAR"), "varchar(", "char(") & If(size, If(ddl, "1", "30")) & ")"
-                End If
-            Case "NTEXT", "TEXT", "XML" : s = "text" : text = True
+                s = If(size IsNot Nothing AndAlso size.Equals("max", StringComparison.OrdinalIgnoreCase), "text", "varchar(" & If(size, If(ddl, "1", "30")) & ")")
+            Case "XML" : s = "text" : text = True
             Case "DATETIME" : s = "timestamp(3)"
-            Case "SMALLDATETIME" : s = "timestamp(0)"
-            Case "DATETIME2" : s = "timestamp" & If(size Is Nothing, "", "(" & size & ")")
             Case "BIT" : s = "mssql.bit"
-            Case "TINYINT" : s = "smallint"
-            Case "FLOAT" : s = "double precision"
-            Case "MONEY" : s = "numeric(19,4)"
-            Case "UNIQUEIDENTIFIER" : s = "uuid"
-            Case "VARBINARY", "BINARY", "IMAGE" : s = "bytea"
+            Case "VARBINARY" : s = "bytea"
             Case Else : s = ts(k).Text & If(size Is Nothing, "", "(" & size & ")")
         End Select
         If ddl AndAlso text Then s &= " COLLATE mssql.ci"
@@ -370,7 +344,7 @@ Friend Module TSql
                 End If
             ElseIf t.IsWord("SELECT") Then
                 Dim p = k + 1
-                If p < ts.Count AndAlso ts(p).IsWord("DISTINCT", "ALL") Then p += 1
+                If p < ts.Count AndAlso ts(p).IsWord("DISTINCT") Then p += 1
                 If p + 1 < ts.Count AndAlso ts(p).IsWord("TOP") Then
                     Dim last = If(ts(p + 1).IsSym("("), Match(ts, p + 1), p + 1)
                     Dim n = String.Concat(ts.Skip(p + 1).Take(last - p).Select(Function(x) x.Pre & x.Text))
@@ -385,7 +359,6 @@ Friend Module TSql
                 Dim e = k + 1
                 If ts(e).IsSym("(") Then e = Match(ts, e) Else If e + 1 < ts.Count AndAlso ts(e + 1).IsSym("(") Then e = Match(ts, e + 1)
                 ts.Insert(e + 1, Raw("COLLATE ""default"""))
-
             End If
             k += 1
         Loop
@@ -396,7 +369,7 @@ Friend Module TSql
     Private Function OrderBy(ts As List(Of Tok), start As Integer) As List(Of Tok)
         Dim depth = 0, k = start
         Do
-            Dim endItem = k >= ts.Count OrElse (depth = 0 AndAlso (ts(k).IsSym(",") OrElse ts(k).IsSym(")") OrElse ts(k).IsWord("LIMIT", "OFFSET", "FOR", "UNION")))
+            Dim endItem = k >= ts.Count OrElse (depth = 0 AndAlso (ts(k).IsSym(",") OrElse ts(k).IsSym(")") OrElse ts(k).IsWord("LIMIT")))
             If endItem Then
                 If k > start Then
                     ts.InsertRange(k, Lex(If(ts(k - 1).IsWord("DESC"), " NULLS LAST", " NULLS FIRST")))

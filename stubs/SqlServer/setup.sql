@@ -17,7 +17,21 @@ DO $$ BEGIN
   CREATE OPERATOR mssql.+ (LEFTARG = text, RIGHTARG = text, FUNCTION = pg_catalog.textcat);
 EXCEPTION WHEN duplicate_function THEN NULL; END $$;
 
+-- Text compared with a number is read as a number, as SQL Server converts it.
+DO $$ DECLARE op text; n int := 0; BEGIN
+  FOREACH op IN ARRAY ARRAY['=', '<>', '<', '>', '<=', '>='] LOOP
+    n := n + 1;
+    EXECUTE format('CREATE OR REPLACE FUNCTION mssql.tn%s(text, numeric) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS %L', n, 'SELECT $1::numeric ' || op || ' $2');
+    EXECUTE format('CREATE OR REPLACE FUNCTION mssql.nt%s(numeric, text) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS %L', n, 'SELECT $1 ' || op || ' $2::numeric');
+    IF NOT EXISTS (SELECT FROM pg_operator WHERE oprname = op AND oprnamespace = 'mssql'::regnamespace AND oprleft = 'text'::regtype) THEN
+      EXECUTE format('CREATE OPERATOR mssql.%s (LEFTARG = text, RIGHTARG = numeric, FUNCTION = mssql.tn%s)', op, n);
+      EXECUTE format('CREATE OPERATOR mssql.%s (LEFTARG = numeric, RIGHTARG = text, FUNCTION = mssql.nt%s)', op, n);
+    END IF;
+  END LOOP;
+END $$;
+
 -- Each SQL Server database is a schema; the current one is the first of search_path.
+
 CREATE OR REPLACE VIEW mssql.databases AS
   SELECT nspname::text COLLATE mssql.ci AS name, oid::int AS database_id
   FROM pg_namespace
