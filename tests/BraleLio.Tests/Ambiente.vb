@@ -1,0 +1,106 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Brings the program to the state its start leaves, with the stand-ins that tests/run brings up and the
+''' settings stubs/up writes: PrincipalForm's own Load (registry settings, payroll checks, XSD list, certificate),
+''' then the database steps of its Shown that come before the first-synchronization check. The tests begin behind
+''' that check and never record a synchronization.
+''' </summary>
+Public Module Ambiente
+
+    Private bancoCriado As Boolean
+
+    Public Function NovoPrincipal() As PrincipalForm
+        If Not bancoCriado Then
+            [Shared].IP = Interaction.GetSetting("Folha", "Padrao", "IP")
+            [Shared].UsuarioBanco = Interaction.GetSetting("Folha", "Padrao", "Usuario")
+            [Shared].SenhaBanco = Interaction.GetSetting("Folha", "Padrao", "SENHA")
+            [Shared].BancoDeDados = Interaction.GetSetting("Folha", "Padrao", "UltimoBanco")
+            Dim esocial = Interaction.GetSetting("Folha", "Padrao", "eSocial")
+            Using banco = New Connection().banco
+                If banco.ExecuteScalar(Of Integer)("SELECT COUNT(*) FROM sys.databases WHERE name = @esocial", New With {esocial}) > 0 Then
+                    banco.Execute("DROP DATABASE " & esocial)
+                End If
+            End Using
+        End If
+        Dim form = Abrir(New PrincipalForm())
+        If Not bancoCriado Then
+            Dim tabelas As New SysTabela()
+            tabelas.VerificaCriarBancoDeDados()
+            tabelas.VerificaCriaTabelaVersao()
+            tabelas.InserirUltimaVersao(Application.ProductVersion)
+            ' The first start creates the tables; a later maintenance run adds the newer columns.
+            tabelas.VerificaTabela()
+            tabelas.VerificaTabela()
+            bancoCriado = True
+        End If
+        Dim parametro = New Business.ValorParametroBusiness().Item()
+        [Shared].Grupo = parametro.grupo
+        form.GetType().GetField("listaDescricaoErrosRelatorio", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).SetValue(form, New RelatorioErroDescricaoBusiness().ListarErrosEventos())
+        Return form
+    End Function
+
+    ''' <summary>Runs a method of the program, private ones included, as its own events would.</summary>
+    Public Function Chamar(alvo As Object, metodo As String, ParamArray argumentos() As Object) As Object
+        Dim tipo = alvo.GetType()
+        Do
+            Dim m = tipo.GetMethod(metodo, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
+            If m IsNot Nothing Then Return m.Invoke(alvo, argumentos)
+            tipo = tipo.BaseType
+        Loop
+    End Function
+
+    ''' <summary>A field or control of a form, private ones included.</summary>
+    Public Function Campo(alvo As Object, nome As String) As Object
+        Const todos = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
+        Dim p = alvo.GetType().GetProperty(nome, todos)
+        If p IsNot Nothing Then Return p.GetValue(alvo)
+        Return alvo.GetType().GetField(nome, todos).GetValue(alvo)
+    End Function
+
+    ''' <summary>Clicks a menu element: raises its Click as the menu does.</summary>
+    Public Sub Clicar(form As Object, elemento As String)
+        Chamar(Campo(form, elemento), "RaiseClick")
+    End Sub
+
+    ''' <summary>Clicks a button of a form (a ribbon item or a button).</summary>
+    Public Sub ClicarBotao(form As Object, botao As String)
+        Dim alvo = Campo(form, botao)
+        If TypeOf alvo Is Control Then Chamar(alvo, "OnClick", EventArgs.Empty) Else Chamar(alvo, "PerformClick")
+    End Sub
+
+    ''' <summary>Runs a form's Load, as showing it does.</summary>
+    Public Function Abrir(Of T As Form)(form As T) As T
+        Chamar(form, "OnLoad", EventArgs.Empty)
+        Return form
+    End Function
+
+    ''' <summary>
+    ''' Answers every dialog the program opens (message boxes, the flyout box) with the given result while
+    ''' acao runs, as a user pressing that button would.
+    ''' </summary>
+    Public Sub Respondendo(resposta As DialogResult, acao As Action, Optional principal As Form = Nothing)
+        Dim relogio As New Timer With {.Interval = 300}
+        AddHandler relogio.Tick, Sub()
+                                     For Each aberto As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                         If aberto.Modal AndAlso aberto IsNot principal Then aberto.DialogResult = resposta
+                                     Next
+                                 End Sub
+        relogio.Start()
+        Try
+            acao()
+        Finally
+            relogio.Stop()
+        End Try
+    End Sub
+
+    Public Function Consulta(Of T)(sql As String, Optional parametros As Object = Nothing) As List(Of T)
+        Using banco = New Connection().bancoESocial
+            Return banco.Query(Of T)(sql, parametros).ToList()
+        End Using
+    End Function
+
+End Module
