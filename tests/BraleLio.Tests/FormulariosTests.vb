@@ -1,0 +1,101 @@
+Imports System.Windows.Forms
+
+''' <summary>The program's other windows, each opened as its caller opens it, on data in the stand-ins.</summary>
+Public Class FormulariosTests
+
+    Private Shared Sub Executar(sql As String)
+        Using banco = New Connection().bancoESocial
+            banco.Execute(sql)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CertificadoEscolhidoEOQueAAssinaturaUsa()
+        NovoPrincipal()
+        Dim sujeito = Interaction.GetSetting("Folha", "Padrao", "certificado")
+        Dim serial = Interaction.GetSetting("Folha", "Padrao", "Serial")
+        Interaction.SaveSetting("Folha", "Padrao", "Serial", "")
+        [Shared].Serial = ""
+        Using form As New CertificadoForm()
+            form.Show()
+            Dim grade = CType(Campo(Campo(form, "certificadoGridControl"), "Grid"), DataGridView)
+            Dim lista = CType(CType(Campo(form, "certificadoGridControl"), DevExpress.XtraGrid.GridControl).DataSource, List(Of Certificado))
+            grade.CurrentCell = grade.Rows(lista.FindIndex(Function(c) c.Nome = sujeito)).Cells(0)
+
+            ClicarBotao(form, "selecionarSimpleButton")
+        End Using
+
+        Assert.Equal(serial, Interaction.GetSetting("Folha", "Padrao", "Serial"))
+        Assert.Equal(sujeito, Interaction.GetSetting("Folha", "Padrao", "certificado"))
+        Assert.True(New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", sujeito))
+    End Sub
+
+    <Fact>
+    Public Sub ConversaoDeMatriculaSalvaELidaDeNovo()
+        NovoPrincipal()
+        Using form = Abrir(New ConversaoMatriculaForm())
+            CType(Campo(form, "matriculaAnteriorTextBox"), TextBox).Text = "ANT-77"
+            CType(Campo(form, "matriculaBWTextBox"), TextBox).Text = "4321"
+
+            ClicarBotao(form, "salvarBarButtonItem")
+
+            Dim linhas = CType(CType(Campo(form, "deparaGridControl"), DevExpress.XtraGrid.GridControl).DataSource, List(Of DeparaMatricula))
+            Assert.Contains(linhas, Function(d) d.idMatriculaAnterior = "ANT-77" AndAlso d.idMatriculaBW = 4321)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ConferenciaS5001PoeFolhaAoLadoDoEsocial()
+        NovoPrincipal()
+        Executar("DELETE FROM S5001; DELETE FROM S5001IdeEstabLot; DELETE FROM S5001InfoCategIncid; DELETE FROM S5001InfoBaseCS")
+        Executar("INSERT INTO S5001 (idESocial, IDEvento, cpf, perApur, tpAmb, excluido) VALUES ('X1', 'EV1', '12345678901', '2026-05', 2, 0)")
+        Executar("INSERT INTO S5001IdeEstabLot (IDEsocial, nrInsc, codLotacao) VALUES ('X1', '12345678000195', 'LOT1')")
+        Executar("INSERT INTO S5001InfoCategIncid (IDEsocial, matricula, codCateg, indSimples) VALUES ('X1', '10-1', 101, 0)")
+        Executar("INSERT INTO S5001InfoBaseCS (IDEsocial, ind13, tpValor, valor) VALUES ('X1', 0, 11, 1500.00)")
+        Using folha = New Connection().banco
+            folha.Execute("DELETE FROM VALORES WHERE CODEMP = 17 AND CODFIRMA = 1 AND ANO = 2026 AND MES = 5")
+            folha.Execute("INSERT INTO VALORES (CODEMP, CODFIRMA, ANO, MES, CHAPA, rescisao, BASEPREV, vrSalMat) VALUES (17, 1, 2026, 5, 10, 'não', 1400.00, 0)")
+        End Using
+
+        Using form As New S5001Form With {.idEsocial = "X1"}
+            Abrir(form)
+            Dim linha = Assert.Single(CType(CType(Campo(form, "pesquisaReciboGridControl"), DevExpress.XtraGrid.GridControl).DataSource, List(Of S5001MontaGrid)))
+            Assert.Equal(1500D, linha.ValorEsocial.Value)
+            Assert.Equal(1400D, linha.ValorFolha.Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RelatorioDeConferenciaListaAsLinhasDoEvento()
+        NovoPrincipal()
+        Executar("DELETE FROM S5011; DELETE FROM S5011InfoCRContrib")
+        Executar("INSERT INTO S5011 (idEsocial, perApur, tpAmb, excluido) VALUES ('Y1', '2026-05', 2, 0)")
+        Executar("INSERT INTO S5011InfoCRContrib (IDEsocial, tpCR, vrCR) VALUES ('Y1', '108201', 321.45)")
+        Using form As New RelatoriosConferenciaForm()
+            form.Show()
+            CType(Campo(form, "relatorioComboBox"), ComboBox).SelectedValue = "S5011"
+
+            ClicarBotao(form, "gerarBarButtonItem")
+
+            Dim linhas = CType(CType(Campo(form, "relatorioGridControl"), DevExpress.XtraGrid.GridControl).DataSource, IEnumerable).Cast(Of Object)().ToList()
+            Assert.Equal(321.45D, CDec(Assert.Single(linhas).vrCR))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DataDeAlteracaoSalvaNosParametros()
+        NovoPrincipal()
+        Using form = Abrir(New AlteracaoInformacaoForm())
+            CType(Campo(form, "possuiAlteracaoDataCheckBox"), CheckBox).Checked = True
+            CType(Campo(form, "dataAlteracaoDateTimePicker"), DateTimePicker).Value = New Date(2026, 3, 15)
+
+            Respondendo(DialogResult.OK, Sub() ClicarBotao(form, "salvarBarButtonItem"))
+        End Using
+
+        Dim salvo = New Business.ValorParametroBusiness().Item()
+        Assert.True(salvo.possuiAlteracaoData)
+        Assert.Equal(New Date(2026, 3, 15), salvo.dataAlteracao.Value)
+        Assert.Equal(New Date(2026, 3, 15), [Shared].DataAlteracao.Value)
+    End Sub
+
+End Class
