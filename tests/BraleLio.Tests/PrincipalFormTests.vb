@@ -120,6 +120,31 @@ Public Class PrincipalFormTests
         relatorio.Close()
     End Sub
 
+    ''' <summary>The S-1000 generator signs the employer's event into the batch (its layouts go up to S-1.2).</summary>
+    <Fact>
+    Public Sub S1000AssinadoEntraNoLote()
+        Dim form = NovoPrincipal()
+        Consulta(Of Integer)("DELETE FROM S1000")
+        Dim versao = [Shared].VersaoEsocial
+        [Shared].VersaoEsocial = "Versão S-1.2"
+        Try
+            Clicar(form, "s1000Element")
+            Respondendo(DialogResult.OK, Sub() form.MONTA_XML(), form)
+        Finally
+            [Shared].VersaoEsocial = versao
+        End Try
+
+        Dim lote As New Xml.XmlDocument With {.PreserveWhitespace = True}
+        lote.Load([Shared].CaminhoPastaXml & "\loteEventos.xml")
+        Dim evento = CType(Assert.Single(lote.GetElementsByTagName("evtInfoEmpregador").Cast(Of Xml.XmlElement)()).ParentNode, Xml.XmlElement)
+        Assert.Equal("99", evento.GetElementsByTagName("classTrib")(0).InnerText)
+        Dim documento As New Xml.XmlDocument()
+        documento.LoadXml(evento.OuterXml)
+        Dim assinatura As New System.Security.Cryptography.Xml.SignedXml(documento)
+        assinatura.LoadXml(CType(documento.GetElementsByTagName("Signature")(0), Xml.XmlElement))
+        Assert.True(assinatura.CheckSignature())
+    End Sub
+
     <Fact>
     Public Sub GradeDePendentesDeixaForaOsAceitos()
         Dim form As New PrincipalForm()
