@@ -83,6 +83,23 @@ Public Class FormulariosTests
     End Sub
 
     <Fact>
+    Public Sub TelaDeValoresCarregaESalvaOsParametros()
+        NovoPrincipal()
+        Dim importacao = New Date(2026, 2, 1)
+        Using form = Abrir(New ValroesForm())
+            Assert.Equal("4", CType(Campo(form, "grupoTextBox"), TextBox).Text)
+            CType(Campo(form, "grupoTextBox"), TextBox).Text = "3"
+            CType(Campo(form, "dataImportacaoTextBox"), TextBox).Text = importacao.ToString()
+
+            Respondendo(DialogResult.OK, Sub() ClicarBotao(form, "salvarBarButtonItem"))
+        End Using
+
+        Dim salvo = New Business.ValorParametroBusiness().Item()
+        Assert.Equal(3, salvo.grupo)
+        Assert.Equal(importacao, CDate(salvo.dataImportacao))
+    End Sub
+
+    <Fact>
     Public Sub DataDeAlteracaoSalvaNosParametros()
         NovoPrincipal()
         Using form = Abrir(New AlteracaoInformacaoForm())

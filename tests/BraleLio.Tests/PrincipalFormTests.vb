@@ -95,6 +95,24 @@ Public Class PrincipalFormTests
         Assert.Equal("Rejeitado", Assert.Single(Linhas(Of SituacaoGrid)(form, "situacaoGridControl")).Status)
     End Sub
 
+    ''' <summary>A batch the service does not answer for keeps its events waiting, with no receipt.</summary>
+    <Fact>
+    Public Sub LoteSemRetornoContinuaAguardando()
+        Dim form = NovoPrincipal()
+        Consulta(Of Integer)("DELETE FROM S1020")
+        Clicar(form, "s1020Element")
+        Dim registro As New S1020Mapping With {.IdESocial = "ID1123456780000002026121400000000001", .CodLotacao = "1", .IniValid = "2026-05", .TpLotacao = "01",
+            .Fpas = 515, .CodTercs = "0000", .dataHora = Now, .IDOperacao = 1, .Protocolo = "1.2.202612.0000000000000999999"}
+        Assert.True(New S1020Business().Insert(registro, 3))
+
+        form.ProcessoPendentes()
+
+        Dim aguardando = Assert.Single(Consulta(Of S1020Mapping)("SELECT idTipoRetorno, numeroRecibo FROM S1020"))
+        Assert.Equal(3, aguardando.idTipoRetorno)
+        Assert.True(String.IsNullOrEmpty(aguardando.numeroRecibo))
+        Assert.Equal("Aguardando Processamento", Assert.Single(Linhas(Of SituacaoGrid)(form, "situacaoGridControl")).Status)
+    End Sub
+
     <Fact>
     Public Sub ImprimirMostraOsErrosDaUltimaValidacao()
         Dim form = NovoPrincipal()
