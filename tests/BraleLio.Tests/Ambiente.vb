@@ -80,13 +80,16 @@ Public Module Ambiente
 
     ''' <summary>
     ''' Answers every dialog the program opens (message boxes, the flyout box) with the given result while
-    ''' acao runs, as a user pressing that button would.
+    ''' acao runs, as a user pressing that button would; lendo sees each dialog first.
     ''' </summary>
-    Public Sub Respondendo(resposta As DialogResult, acao As Action, Optional principal As Form = Nothing)
+    Public Sub Respondendo(resposta As DialogResult, acao As Action, Optional principal As Form = Nothing, Optional lendo As Action(Of Form) = Nothing)
         Dim relogio As New Timer With {.Interval = 300}
         AddHandler relogio.Tick, Sub()
                                      For Each aberto As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                         If aberto.Modal AndAlso aberto IsNot principal Then aberto.DialogResult = resposta
+                                         If aberto.Modal AndAlso aberto IsNot principal Then
+                                             If lendo IsNot Nothing Then lendo(aberto)
+                                             aberto.DialogResult = resposta
+                                         End If
                                      Next
                                  End Sub
         relogio.Start()

@@ -68,6 +68,15 @@ Public Class PrincipalFormTests
             Assert.Equal(1, mysql.ExecuteScalar(Of Integer)("SELECT COUNT(*) FROM historicosnumerosprotocolos WHERE Protocolo = @protocolo", New With {enviado.Protocolo}))
         End Using
         Assert.Contains("retornoEvento", Consulta(Of String)("SELECT CAST(xml_retorno AS nvarchar(max)) FROM logXML WHERE id = @id", New With {.id = enviado.IdESocial}).Single())
+
+        ' The XML button of the sent row shows what was sent and what came back.
+        Dim grade = CType(Campo(Campo(form, "enviadosGridControl"), "Grid"), DataGridView)
+        grade.CurrentCell = grade.Rows(0).Cells(1)
+        Dim textos As New List(Of String)
+        Respondendo(DialogResult.OK, Sub() Chamar(Campo(form, "repositorioEnviados"), "RaiseButtonClick"), form,
+                    Sub(janela) textos.AddRange({CType(Campo(janela, "WebBrowser1"), Control).Text, CType(Campo(janela, "WebBrowser2"), Control).Text}))
+        Assert.Contains("evtTabLotacao", textos(0))
+        Assert.Contains(enviado.numeroRecibo, textos(1))
     End Sub
 
     ''' <summary>A batch still being processed, or rejected events, keep their own return type.</summary>
