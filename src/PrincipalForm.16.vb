@@ -1,5 +1,3 @@
-Imports System.Xml
-
 Partial Public Class PrincipalForm
 
     ''' <summary>
@@ -175,7 +173,7 @@ Partial Public Class PrincipalForm
                 Next
                 Dim idTipoRetorno = If(sucesso, 1, 2)
 
-                Dim xmlRetorno As New XmlDocument()
+                Dim xmlRetorno As New System.Xml.XmlDocument()
                 xmlRetorno.LoadXml(retornoEvento.ToString())
                 Dim gravouLog = New Utils().GravaLOG(evento.Id, evento.Nome, Nothing, xmlRetorno, idTipoRetorno)
                 GravarProcessamento(evento, sucesso, mensagem, idTipoRetorno, If(sucesso, Valor(retornoEvento, "nrRecibo"), Nothing))

@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 ''' <summary>The program's other windows, each opened as its caller opens it, on data in the stand-ins.</summary>
 Public Class FormulariosTests
 

@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 Public Class PrincipalFormTests
 
     Private Shared Function Linhas(Of T)(form As PrincipalForm, grade As String) As List(Of T)
