@@ -6,18 +6,11 @@ Partial Public Class PrincipalForm
     Private ultimaListaErros As List(Of RelacaoErro)
 
     ''' <summary>
-    ''' An event element of the menu: selects its event type for the next batch and loads its grids. A
-    ''' batch holds one group, so choosing an event of another group starts a new selection.
+    ''' An event element of the menu (joined in Load to each of eventoElements): selects its event type for
+    ''' the next batch and loads its grids. A batch holds one group, so choosing an event of another group
+    ''' starts a new selection.
     ''' </summary>
-    Private Sub eventoElement_Click(sender As Object, e As EventArgs) Handles s1000Element.Click, s1005Element.Click, s1010Element.Click, s1020Element.Click, s1070Element.Click, _
-            s1200Element.Click, s1202Element.Click, s1207Element.Click, s1210Element.Click, s1260Element.Click, _
-            s1280Element.Click, s1295Element.Click, s1298Element.Click, s1299Element.Click, s1300Element.Click, _
-            s2190Element.Click, s2200Element.Click, s2205Element.Click, s2206Element.Click, s2210Element.Click, _
-            s2220Element.Click, s2221Element.Click, s2230Element.Click, s2231Element.Click, s2240Element.Click, _
-            s2298Element.Click, s2299Element.Click, s2300Element.Click, s2306Element.Click, s2399Element.Click, _
-            s2400Element.Click, s2405Element.Click, s2410Element.Click, s2416Element.Click, s2418Element.Click, _
-            s2420Element.Click, s3000Element.Click, s5001Element.Click, s5002Element.Click, s5003Element.Click, _
-            s5011Element.Click, s5012Element.Click, s5013Element.Click
+    Private Sub eventoElement_Click(sender As Object, e As EventArgs)
         Dim elemento = CType(sender, DevExpress.XtraBars.Navigation.AccordionControlElement)
         Dim nome = RetornaNomeEvento(elemento.Name)
         If nome Is Nothing Then Return

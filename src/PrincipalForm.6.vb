@@ -569,6 +569,9 @@ Partial Public Class PrincipalForm
             s2230Element, s2231Element, s2240Element, s2298Element, s2299Element, s2300Element,
             s2306Element, s2399Element, s2400Element, s2405Element, s2410Element, s2416Element,
             s2418Element, s2420Element, s3000Element, s5001Element, s5002Element, s5003Element, s5011Element, s5012Element, s5013Element}
+            For Each elemento In eventoElements
+                AddHandler elemento.Click, AddressOf eventoElement_Click
+            Next
 
             separatorLabels = {separator1Label, separator2Label, separator3Label, separator4Label,
             separator5Label, separator6Label, separator7Label}
