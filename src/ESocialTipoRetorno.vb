@@ -1,10 +1,10 @@
 ''' <summary>
-''' idTipoRetorno values, numbered as the rows SysTabela seeds in tiposRetorno (the same numbers as
-''' Utils.TipoRetorno).
+''' idTipoRetorno values under the names S2400Business uses; the numbers are those of Utils.TipoRetorno
+''' (the rows SysTabela seeds in tiposRetorno).
 ''' </summary>
 Public Enum ESocialTipoRetorno
-    EnvioProcessado = 1
-    EnvioRejeitado = 2
-    AguardandoProcessamento = 3
-    AguardandoEnvio = 4
+    EnvioProcessado = Utils.TipoRetorno.SUCESSO
+    EnvioRejeitado = Utils.TipoRetorno.REJEITADOS
+    AguardandoProcessamento = Utils.TipoRetorno.AGUARDANDO_PROCESSAMENTO
+    AguardandoEnvio = Utils.TipoRetorno.NAO_GERADO
 End Enum
