@@ -4,6 +4,18 @@ Public Class PrincipalFormTests
         Return CType(CType(Campo(form, grade), DevExpress.XtraGrid.GridControl).DataSource, List(Of T))
     End Function
 
+    ''' <summary>
+    ''' The main window with S1020 chosen on an empty S1020 table, and the transmitter's CNPJ taken from the
+    ''' certificate, as Transmitir takes it.
+    ''' </summary>
+    Private Shared Function PrincipalComS1020() As PrincipalForm
+        Dim form = NovoPrincipal()
+        Consulta(Of Integer)("DELETE FROM S1020")
+        Clicar(form, "s1020Element")
+        [Shared].CNPJTransmissor = [Shared].Certificado.Substring(InStr([Shared].Certificado, ":"), 14)
+        Return form
+    End Function
+
     <Fact>
     Public Sub ClicarEventoCarregaSuasGrades()
         Dim form = NovoPrincipal()
@@ -45,10 +57,7 @@ Public Class PrincipalFormTests
     ''' </summary>
     <Fact>
     Public Sub EventoTransmitidoRecebeReciboDoLote()
-        Dim form = NovoPrincipal()
-        Consulta(Of Integer)("DELETE FROM S1020")
-        Clicar(form, "s1020Element")
-        [Shared].CNPJTransmissor = [Shared].Certificado.Substring(InStr([Shared].Certificado, ":"), 14)
+        Dim form = PrincipalComS1020()
 
         Respondendo(DialogResult.Yes, Sub()
                                           form.MONTA_XML()
@@ -80,10 +89,7 @@ Public Class PrincipalFormTests
     ''' <summary>A batch still being processed, or rejected events, keep their own return type.</summary>
     <Fact>
     Public Sub EventoRejeitadoGuardaAMensagemSemRecibo()
-        Dim form = NovoPrincipal()
-        Consulta(Of Integer)("DELETE FROM S1020")
-        Clicar(form, "s1020Element")
-        [Shared].CNPJTransmissor = [Shared].Certificado.Substring(InStr([Shared].Certificado, ":"), 14)
+        Dim form = PrincipalComS1020()
         Respondendo(DialogResult.Yes, Sub()
                                           form.MONTA_XML()
                                           form.VALIDA_XSD()
@@ -122,10 +128,7 @@ Public Class PrincipalFormTests
 
     <Fact>
     Public Sub ImprimirMostraOsErrosDaUltimaValidacao()
-        Dim form = NovoPrincipal()
-        Consulta(Of Integer)("DELETE FROM S1020")
-        Clicar(form, "s1020Element")
-        [Shared].CNPJTransmissor = [Shared].Certificado.Substring(InStr([Shared].Certificado, ":"), 14)
+        Dim form = PrincipalComS1020()
         Respondendo(DialogResult.No, Sub()
                                          form.MONTA_XML()
                                          Dim lote = IO.File.ReadAllText([Shared].CaminhoPastaXml & "\loteEventos.xml")
