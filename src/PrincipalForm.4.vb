@@ -156,7 +156,7 @@ Partial Public Class PrincipalForm
 
             End If
 
-            If [Shared].VersaoEsocial = "Versão S-1.2" Then
+            If [Shared].VersaoEsocial = "Versão S-1.2" Or [Shared].VersaoEsocial = "Versão S-1.3" Then
 
                 Dim listESocialFiltro1000vs1_2 = New S1000Business().ListESocialVs1_2()
                 Dim listFolhaFiltro1000vs1_2 = New S1000Business().ListFolhaVs1_2()

@@ -19,7 +19,7 @@ Partial Public Class S1000Business
                 parametros.Add("nomeMaquina", Environment.MachineName)
                 parametros.Add("versaoAplicativo", VersaoAplicativoEsocial)
 
-                ' S-1.0, S-1.1 and S-1.2 write the same 18 columns. Only 2.5 also writes
+                ' S-1.0, S-1.1, S-1.2 and S-1.3 write the same 18 columns. Only 2.5 also writes
                 ' processing results, validity end and the contact and public-entity fields.
                 If VersaoEsocial = "Versão S-1.0" Then
                     Dim sql As String = "INSERT INTO S1000 " &
@@ -61,7 +61,7 @@ Partial Public Class S1000Business
 
                     Dim tes = cn.Execute(sql, parametros)
                     Return True
-                ElseIf VersaoEsocial = "Versão S-1.2" Then
+                ElseIf VersaoEsocial = "Versão S-1.2" Or VersaoEsocial = "Versão S-1.3" Then
                     Dim sql As String = "INSERT INTO S1000 " &
                                          "( idESocial, CNPJ, iniValid, classTrib, indCoop, indConstr, indDesFolha, indOptRegEletron, dataHora, usuario, maquina, idTipoRetorno, idOperacao, cnpjEFR, verProc, tpAmb, versaoEsocial, protocolo)" &
                                          " VALUES ( @idESocial, @CNPJ, @iniValid, @classTrib, @indCoop, @indConstr, @indDesFolha, @indOptRegEletron, @dataHora, @usuarioBanco, @nomeMaquina, " & IDTipoRetorno & ", @idOperacao, @cnpjEFR, @versaoAplicativo, " & TipoAmbiente & ",'" & VersaoEsocial & "', @protocolo);"

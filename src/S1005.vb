@@ -560,15 +560,15 @@ Public Class S1005
 
             Dim listFuncionarios As New List(Of S1005Mapping)
 
-            ' Version strings are compared exactly. Only "Versão 2.5" and "Versão S-1.0" are
-            ' routed here, so any other value, S-1.1 and S-1.2 included, returns Nothing without a
+            ' Version strings are compared exactly. Only "Versão 2.5", "Versão S-1.0" and "Versão S-1.3"
+            ' are routed here, so any other value, S-1.1 and S-1.2 included, returns Nothing without a
             ' message.
             If [Shared].VersaoEsocial = "Versão 2.5" Then
                 listFuncionarios = ExclusaoV2_5(eventoList, IDEsocial)
                 Return listFuncionarios
             End If
 
-            If [Shared].VersaoEsocial = "Versão S-1.0" Then
+            If [Shared].VersaoEsocial = "Versão S-1.0" Or [Shared].VersaoEsocial = "Versão S-1.3" Then
                 listFuncionarios = ExclusaoVs1_0(eventoList, IDEsocial)
                 Return listFuncionarios
             End If
@@ -595,9 +595,9 @@ Public Class S1005
                 Return listFuncionarios
             End If
 
-            ' S-1.0, S-1.1 and S-1.2 share one layout. Any other version string falls through and
+            ' S-1.0, S-1.1, S-1.2 and S-1.3 share one layout. Any other version string falls through and
             ' returns Nothing without a message.
-            If [Shared].VersaoEsocial = "Versão S-1.0" Or [Shared].VersaoEsocial = "Versão S-1.1" Or [Shared].VersaoEsocial = "Versão S-1.2" Then
+            If [Shared].VersaoEsocial = "Versão S-1.0" Or [Shared].VersaoEsocial = "Versão S-1.1" Or [Shared].VersaoEsocial = "Versão S-1.2" Or [Shared].VersaoEsocial = "Versão S-1.3" Then
                 listFuncionarios = GeraVs1_0(eventoList)
                 Return listFuncionarios
             End If
