@@ -90,7 +90,9 @@ Partial Public Class PrincipalForm
 
     ''' <summary>
     ''' Stores the events of an accepted batch in their eSocial tables with the batch's protocol and the
-    ''' given return type. With a list of ids only the events sent in that batch are stored.
+    ''' given return type. With a list of ids only the events sent in that batch are stored. Each row is
+    ''' stored with the time it is stored, so that the exclusion of a table event, which comes with no
+    ''' date-time or the sent row's, is the latest row of its key, as a generated row is.
     ''' </summary>
     Private Sub InserirEventosNoBanco(idTipoRetorno As Integer, protocolo As String, ids As List(Of String))
         InserirLista(s1000List, protocolo, ids, Sub(r) Call New S1000Business().Insert(r, idTipoRetorno))
@@ -132,6 +134,7 @@ Partial Public Class PrincipalForm
         For Each registro As Object In lista
             If ids Is Nothing OrElse ids.Contains(registro.IdESocial) Then
                 registro.Protocolo = protocolo
+                registro.dataHora = Now
                 inserir(registro)
             End If
         Next
