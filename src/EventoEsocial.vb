@@ -12,12 +12,6 @@ Public Class Evento
     Public Property Grupo As Integer
     Public Property Schema As String
     Public Property XSD As String
-    ''' <summary>
-    ''' Read when a batch label is clicked: evento is matched with the label's file name and idEvento
-    ''' is looked up in loteEventos.xml.
-    ''' </summary>
-    Public Property evento As String
-    Public Property idEvento As String
     Public Property IniValid As String
     Public Property FimValid As String
     Public Property IDOperacao As Integer

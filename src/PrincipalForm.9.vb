@@ -193,13 +193,12 @@ Partial Public Class PrincipalForm
 
             sender.Appearance.ForeColor = Color.White
 
-            Dim eventosList = eventoList.Where(Function(x) x.evento = CType(sender, DevExpress.XtraEditors.LabelControl).Name.Replace("evento", "").Replace("Label", "").ToUpper & ".xml").ToList
-            Dim xdoc As XDocument = XDocument.Load("loteEventos.xml")
+            Dim xdoc As XDocument = XDocument.Load([Shared].CaminhoPastaXml & "\loteEventos.xml")
             Dim novoXML As String = ""
-            For Each cod As Evento In eventosList
-                Dim evento = From tb In xdoc.Descendants()
-                    Where tb.ToString.Contains(cod.idEvento)
-                novoXML += evento.First.ToString
+            ' The label's Text is the event type; its events are read from the batch itself, since a
+            ' transmission ends with eventoList cleared.
+            For Each evento In xdoc.Descendants().Where(Function(tb) tb.Name.LocalName = Utils.eventoXml(CType(sender, DevExpress.XtraEditors.LabelControl).Text.ToUpper))
+                novoXML += evento.Parent.ToString
             Next
 
             Dim posicao1 As Integer = InStr(novoXML, "<Signature")
