@@ -86,6 +86,38 @@ Public Class PrincipalFormTests
         Assert.Contains(enviado.numeroRecibo, textos(1))
     End Sub
 
+    ''' <summary>
+    ''' Exclusão of a sent table event, from the steps its handler runs after the daily code: the exclusion
+    ''' is stored as the latest row of its key, so the batch query gives it its receipt and Enviados shows it.
+    ''' </summary>
+    <Fact>
+    Public Sub ExclusaoDeEventoEnviadoRecebeRecibo()
+        Dim form = PrincipalComS1020()
+        Respondendo(DialogResult.Yes, Sub()
+                                          form.MONTA_XML()
+                                          form.VALIDA_XSD()
+                                          form.TRANSMISSAO()
+                                      End Sub, form)
+        Dim linha = Assert.Single(Linhas(Of EnviadosGrid)(form, "enviadosGridControl"))
+        linha.Selecione = True
+
+        Respondendo(DialogResult.Yes, Sub()
+                                          Dim eventos = CType(Campo(form, "eventoList"), List(Of Evento))
+                                          Dim excluidos As New List(Of Evento)
+                                          eventos.Clear()
+                                          Assert.True(New Envelope().Gera(1, eventos))
+                                          form.GetType().GetField("s1020List", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).SetValue(form, New S1020().Exclusao(excluidos, {linha}.ToList()))
+                                          eventos.AddRange(excluidos)
+                                          form.VALIDA_XSD()
+                                          form.TRANSMISSAO()
+                                      End Sub, form)
+
+        Dim exclusao = Assert.Single(Consulta(Of S1020Mapping)("SELECT idTipoRetorno, numeroRecibo FROM S1020 WHERE IDOperacao = 4"))
+        Assert.Equal(1, exclusao.idTipoRetorno)
+        Assert.Matches("^1\.2\.\d{19}$", exclusao.numeroRecibo)
+        Assert.Contains(Linhas(Of EnviadosGrid)(form, "enviadosGridControl"), Function(l) l.Operacao = "Exclusão" AndAlso l.numeroRecibo = exclusao.numeroRecibo)
+    End Sub
+
     ''' <summary>A batch still being processed, or rejected events, keep their own return type.</summary>
     <Fact>
     Public Sub EventoRejeitadoGuardaAMensagemSemRecibo()
@@ -148,29 +180,56 @@ Public Class PrincipalFormTests
         relatorio.Close()
     End Sub
 
-    ''' <summary>The S-1000 generator signs the employer's event into the batch (its layouts go up to S-1.2).</summary>
-    <Fact>
-    Public Sub S1000AssinadoEntraNoLote()
+    ''' <summary>The main window with S1000 and S1005 chosen and sent in one batch, under the company's own version (S-1.3).</summary>
+    Private Shared Function PrincipalComS1000ES1005Enviados() As PrincipalForm
         Dim form = NovoPrincipal()
-        Consulta(Of Integer)("DELETE FROM S1000")
-        Dim versao = [Shared].VersaoEsocial
-        [Shared].VersaoEsocial = "Versão S-1.2"
-        Try
-            Clicar(form, "s1000Element")
-            Respondendo(DialogResult.OK, Sub() form.MONTA_XML(), form)
-        Finally
-            [Shared].VersaoEsocial = versao
-        End Try
+        Consulta(Of Integer)("DELETE FROM S1000; DELETE FROM S1005")
+        [Shared].CNPJTransmissor = [Shared].Certificado.Substring(InStr([Shared].Certificado, ":"), 14)
+        Clicar(form, "s1000Element")
+        Assert.Equal("S1000", Assert.Single(Linhas(Of SituacaoGrid)(form, "situacaoGridControl")).Evento)
+        Clicar(form, "s1005Element")
+        Respondendo(DialogResult.Yes, Sub()
+                                          form.MONTA_XML()
+                                          form.VALIDA_XSD()
+                                          form.TRANSMISSAO()
+                                      End Sub, form)
+        Return form
+    End Function
 
-        Dim lote As New Xml.XmlDocument With {.PreserveWhitespace = True}
-        lote.Load([Shared].CaminhoPastaXml & "\loteEventos.xml")
-        Dim evento = CType(Assert.Single(lote.GetElementsByTagName("evtInfoEmpregador").Cast(Of Xml.XmlElement)()).ParentNode, Xml.XmlElement)
-        Assert.Equal("99", evento.GetElementsByTagName("classTrib")(0).InnerText)
-        Dim documento As New Xml.XmlDocument()
-        documento.LoadXml(evento.OuterXml)
-        Dim assinatura As New System.Security.Cryptography.Xml.SignedXml(documento)
-        assinatura.LoadXml(CType(documento.GetElementsByTagName("Signature")(0), Xml.XmlElement))
-        Assert.True(assinatura.CheckSignature())
+    ''' <summary>
+    ''' The employer's and the establishment's events are sent and accepted; the batch result of each type is
+    ''' read when it is chosen and Transmitir is pressed.
+    ''' </summary>
+    <Fact>
+    Public Sub S1000ES1005SaoEnviadosNaVersaoDaEmpresa()
+        Dim form = PrincipalComS1000ES1005Enviados()
+        Clicar(form, "s1000Element")
+        Respondendo(DialogResult.Yes, Sub() form.TRANSMISSAO(), form)
+
+        For Each tabela In {"S1000", "S1005"}
+            Dim enviado = Assert.Single(Consulta(Of S1000Mapping)("SELECT idTipoRetorno, numeroRecibo FROM " & tabela))
+            Assert.Equal(1, enviado.idTipoRetorno)
+            Assert.Matches("^1\.2\.\d{19}$", enviado.numeroRecibo)
+        Next
+        Assert.Equal("S1000", Assert.Single(Linhas(Of EnviadosGrid)(form, "enviadosGridControl")).Evento)
+    End Sub
+
+    ''' <summary>On the "Estrutura XML / Mensagem" tab, each event name shows that type's events of the last batch, unsigned.</summary>
+    <Fact>
+    Public Sub NomeDoEventoMostraSeuXmlDoLote()
+        Dim form = PrincipalComS1000ES1005Enviados()
+        CType(Campo(form, "principalXtraTabControl"), DevExpress.XtraTab.XtraTabControl).SelectedTabPageIndex = 2
+        Chamar(form, "XtraTabControl1_SelectedPageChanged", Nothing, Nothing)
+        Dim rotulos = CType(Campo(form, "eventoLabels"), DevExpress.XtraEditors.LabelControl())
+        Dim texto = CType(Campo(form, "xmlTextBox"), RichTextBox)
+
+        Chamar(form, "evento1Label_Click", rotulos(0), EventArgs.Empty)
+        Assert.Contains("evtInfoEmpregador", texto.Text)
+        Assert.DoesNotContain("evtTabEstab", texto.Text)
+        Assert.Contains("<Signature />", texto.Text)
+        Chamar(form, "evento1Label_Click", rotulos(1), EventArgs.Empty)
+        Assert.Contains("evtTabEstab", texto.Text)
+        Assert.DoesNotContain("evtInfoEmpregador", texto.Text)
     End Sub
 
     <Fact>
