@@ -31,6 +31,31 @@ Partial Public Class PrincipalForm
         AlimentaLabelEvento()
         selecionarCheckBox.Checked = False
         ConsultaPendentes()
+        If tipo = "s3000" Then EscolherEventoExclusao()
+    End Sub
+
+    ''' <summary>
+    ''' S-3000: the user picks the type of event to exclude (ListarTiposExclusao; ID 0 is nothing chosen) and, in
+    ''' pesquisaReciboForm, its accepted event; that receipt fills s3000List for MONTA_XML. Nothing chosen leaves it empty.
+    ''' </summary>
+    Private Sub EscolherEventoExclusao()
+        Dim id As Integer
+        Dim tipoComboBox As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Dock = DockStyle.Top, .DataSource = New parametrosBusiness().ListarTiposExclusao(), .DisplayMember = "descricao", .ValueMember = "ID"}
+        Dim okButton As New Button With {.Text = "OK", .Dock = DockStyle.Bottom, .DialogResult = DialogResult.OK}
+        Using tipoForm As New Form With {.Text = "Exclusão de Eventos", .AcceptButton = okButton, .StartPosition = FormStartPosition.CenterScreen, .ClientSize = New Size(500, 60)}
+            tipoForm.Controls.AddRange({tipoComboBox, okButton})
+            If tipoForm.ShowDialog() = DialogResult.OK Then id = CInt(tipoComboBox.SelectedValue)
+        End Using
+        If id = 0 Then Return
+
+        retornaTabelaS3000 = New parametrosBusiness().GetNomeTabela(id)
+        Using reciboForm As New pesquisaReciboForm With {.getNomeEvento = retornaTabelaS3000}
+            reciboForm.ShowDialog()
+            retornaNumeroReciboS3000 = reciboForm.numeroRecibo
+            If retornaNumeroReciboS3000 Is Nothing Then Return
+            Dim recibos As New List(Of PesquisaRecibo) From {New PesquisaRecibo With {.numeroRecibo = retornaNumeroReciboS3000, .IDesocial = reciboForm.IDesocial}}
+            s3000List = New S3000().GeraAux(New parametrosBusiness().GetNomeCodigo(id), retornaTabelaS3000, recibos)
+        End Using
     End Sub
 
     ''' <summary>

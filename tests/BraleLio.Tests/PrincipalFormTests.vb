@@ -173,6 +173,37 @@ Public Class PrincipalFormTests
         Assert.True(assinatura.CheckSignature())
     End Sub
 
+    ''' <summary>
+    ''' S-3000 after an accepted S-2230: choosing s3000, the S-2230 type and its receipt, Transmitir sends the exclusion,
+    ''' which is accepted and marks the S-2230 excluded.
+    ''' </summary>
+    <Fact>
+    Public Sub S3000ExcluiEventoAceito()
+        Dim form = NovoPrincipal()
+        Consulta(Of Integer)("DELETE FROM S2230; DELETE FROM S3000")
+        Assert.True(New S2230Business().Insert(New S2230Mapping With {.idESocial = "ID1123456780000002026050100000000001", .numeroRecibo = "1.2.0000000000000000001",
+            .cpf = "12345678909", .nmTrab = "FULANO", .IDTrabalhador = 1, .IDAfastamento = 1, .dataHora = Now, .tpAmb = [Shared].TipoAmbiente}, 1))
+        [Shared].CNPJTransmissor = [Shared].Certificado.Substring(InStr([Shared].Certificado, ":"), 14)
+
+        Respondendo(DialogResult.OK, Sub() Clicar(form, "s3000Element"), form,
+                    Sub(janela)
+                        For Each tipo In janela.Controls.OfType(Of ComboBox)()
+                            tipo.SelectedIndex = tipo.FindStringExact("S-2230 - Afastamento Temporário")
+                        Next
+                        If TypeOf janela Is pesquisaReciboForm Then Chamar(Campo(Campo(janela, "pesquisaGridControl"), "Grid"), "OnDoubleClick", EventArgs.Empty)
+                    End Sub)
+        Respondendo(DialogResult.Yes, Sub()
+                                          form.MONTA_XML()
+                                          form.VALIDA_XSD()
+                                          form.TRANSMISSAO()
+                                      End Sub, form)
+
+        Dim exclusao = Assert.Single(Consulta(Of S3000Mapping)("SELECT tpEvento, nrRecEvt, idTipoRetorno FROM S3000"))
+        Assert.Equal({"S-2230", "1.2.0000000000000000001"}, {exclusao.tpEvento, exclusao.nrRecEvt})
+        Assert.Equal(1, exclusao.idTipoRetorno)
+        Assert.True(Consulta(Of Boolean)("SELECT excluido FROM S2230").Single())
+    End Sub
+
     <Fact>
     Public Sub GradeDePendentesDeixaForaOsAceitos()
         Dim form As New PrincipalForm()
