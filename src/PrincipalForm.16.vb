@@ -30,6 +30,8 @@ Partial Public Class PrincipalForm
         NomeEventoSelecionado = nome
         AlimentaLabelEvento()
         selecionarCheckBox.Checked = False
+        mostarDiferencasCheckBox.Checked = False
+        mostarDiferencasCheckBox.Visible = {"S5001", "S5002", "S5003", "S5011", "S5013"}.Contains(nome)
         ConsultaPendentes()
     End Sub
 
@@ -170,6 +172,22 @@ Partial Public Class PrincipalForm
                 xmlRetorno.LoadXml(retornoEvento.ToString())
                 Dim gravouLog = New Utils().GravaLOG(evento.Id, evento.Nome, Nothing, xmlRetorno, idTipoRetorno)
                 GravarProcessamento(evento, sucesso, mensagem, idTipoRetorno, If(sucesso, Valor(retornoEvento, "nrRecibo"), Nothing))
+
+                ' The totalizers (S-5001 … S-5013) the service returns with a processed periodic event, each with its log.
+                For Each tot In retornoEvento.Descendants().Where(Function(x) x.Name.LocalName = "tot")
+                    Dim totalizador = tot.Elements().First()
+                    Dim log As New LogXml With {.id = CStr(totalizador.Elements().First().Attribute("Id")), .evento = CStr(tot.Attribute("tipo")), .xml_retorno = totalizador.ToString(), .dataHora = Now,
+                        .usuario = UsuarioBanco, .maquina = Environment.MachineName, .IDTipoAmbiente = TipoAmbiente, .IDTipoRetorno = idTipoRetorno, .protocolo = protocolo}
+                    Call New Utils().GravaLOG(log.id, log.evento, Nothing, Nothing, idTipoRetorno, New List(Of LogXml) From {log})
+                    Select Case log.evento
+                        Case "S5001" : Call New S5001Business().Insert(New S5001Business().FiltraDados(log, evento))
+                        Case "S5002" : Call New S5002Business().Insert(New S5002Business().FiltraDados(log, evento))
+                        Case "S5003" : Call New S5003Business().Insert(New S5003Business().FiltraDados(log, evento))
+                        Case "S5011" : Call New S5011Business().Insert(New S5011Business().FiltraDados(log, evento))
+                        Case "S5012" : Call New S5012Business().Insert(New S5012Business().FiltraDados(log, evento))
+                        Case "S5013" : Call New S5013Business().Insert(New S5013Business().FiltraDados(log, evento))
+                    End Select
+                Next
             Next
         Next
     End Sub

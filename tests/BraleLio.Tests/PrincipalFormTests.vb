@@ -173,6 +173,52 @@ Public Class PrincipalFormTests
         Assert.True(assinatura.CheckSignature())
     End Sub
 
+    ''' <summary>
+    ''' Two workers paid by one rubric (a monthly contribution base in S-1010); the second's payroll base differs from
+    ''' what was sent. Transmitting S-1200 with S-1299 brings back their S-5001, and Mostrar Diferenças keeps the second.
+    ''' </summary>
+    <Fact>
+    Public Sub TotalizadoresVoltamEMostrarDiferencasFicaComODiferente()
+        Dim form = PrincipalComS1020()
+        Using banco = New Connection().banco
+            For Each tabela In {"AFPAI03", "ItemESocial", "AFPAI07", "AFPAI09", "AFPAI12", "Movimento", "VALORES"}
+                banco.Execute("DELETE FROM " & tabela)
+            Next
+            banco.Execute("INSERT INTO AFPAI03 (CODEMP, CODFIRMA, ANO, MES, CODVENDES, DESRES, Natureza, TetoConstitucional) VALUES (17, 1, 2026, 5, 1, 'SALARIO', 0, 0);
+                INSERT INTO ItemESocial (ID, CodEmp, CodFirma, Ano, Mes, IDTipoCalculo, CodVendes, CodRubr, NatRubr, CodIncCP, CodIncFGTS, CodIncIRRF) VALUES (1, 17, 1, 2026, 5, 10, 1, '1', 1000, 11, '11', 11);
+                INSERT INTO Movimento (ID, CodEmp, CodFirma, ANO, Mes, MOVTO, IDTipoCalculo, Pagamento, Encerrado) VALUES (1, 17, 1, 2026, 5, 1, 10, '2026-05-29', 'S')")
+            For Each t In {New With {.chapa = 1, .cpf = "11144477735", .valor = 3000, .base = 3000}, New With {.chapa = 2, .cpf = "52998224725", .valor = 2000, .base = 2500}}
+                banco.Execute("INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (@chapa, 17, 1, @chapa, 'TRABALHADOR', @cpf);
+                    INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, TIPOPREV, NaoGerarEsocial, TIPMOVTO, CategoriaEsocial) VALUES (17, 1, 2026, 5, @chapa, 1, 0, 1, 101);
+                    INSERT INTO AFPAI12 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 1, @chapa, 1, @valor);
+                    INSERT INTO VALORES (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, TIPOPREV, rescisao, BASEPREV) VALUES (17, 1, 2026, 5, 1, @chapa, 1, 'não', @base)", t)
+            Next
+        End Using
+        ' The program reads the totalizers' decimals as a Brazilian Windows does.
+        Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-BR")
+        Try
+            For Each eventos In {({"s1010Element"}), ({"s1200Element", "s1299Element"})}
+                For Each elemento In eventos
+                    Clicar(form, elemento)
+                Next
+                Respondendo(DialogResult.Yes, Sub()
+                                                  form.MONTA_XML()
+                                                  form.VALIDA_XSD()
+                                                  form.TRANSMISSAO()
+                                              End Sub, form)
+            Next
+            Clicar(form, "s5001Element")
+            Assert.Equal(2, Linhas(Of EnviadosGrid)(form, "enviadosGridControl").Count)
+            CType(Campo(form, "mostarDiferencasCheckBox"), CheckBox).Checked = True
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+
+        Dim diferente = Assert.Single(Linhas(Of EnviadosGrid)(form, "enviadosGridControl"))
+        Assert.Equal("52998224725", Consulta(Of String)("SELECT cpf FROM S5001 WHERE idESocial = @IdESocial", diferente).Single())
+    End Sub
+
     <Fact>
     Public Sub GradeDePendentesDeixaForaOsAceitos()
         Dim form As New PrincipalForm()
