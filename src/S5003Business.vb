@@ -741,12 +741,12 @@ Public Class S5003Business
                                                                                 basePerApur.infoBaseFgts_id = dtBasePerApurRow("infoBaseFgts_id").ToString()
 
                                                                                 If Not String.IsNullOrEmpty(dtBasePerApurRow("tpValor").ToString()) Then
-                                                                                    basePerApur.tpValor = dtBasePerApurRow("tpValor")
+                                                                                    basePerApur.tpValor = CInt(dtBasePerApurRow("tpValor"))
                                                                                 Else
                                                                                     basePerApur.tpValor = Nothing
                                                                                 End If
                                                                                 If Not String.IsNullOrEmpty(dtBasePerApurRow("indIncid").ToString()) Then
-                                                                                    basePerApur.indIncid = dtBasePerApurRow("indIncid")
+                                                                                    basePerApur.indIncid = CInt(dtBasePerApurRow("indIncid"))
                                                                                 Else
                                                                                     basePerApur.indIncid = Nothing
                                                                                 End If

@@ -175,11 +175,12 @@ Public Class PrincipalFormTests
 
     ''' <summary>
     ''' Two workers paid by one rubric (a monthly contribution base in S-1010); the second's payroll base differs from
-    ''' what was sent. Transmitting S-1200 with S-1299 brings back their S-5001, and Mostrar Diferenças keeps the second.
+    ''' what was sent. Transmitting S-1010, S-1200, then S-1299 brings back their S-5001, and Mostrar Diferenças keeps the second.
     ''' </summary>
     <Fact>
     Public Sub TotalizadoresVoltamEMostrarDiferencasFicaComODiferente()
-        Dim form = PrincipalComS1020()
+        Dim form = NovoPrincipal()
+        [Shared].CNPJTransmissor = [Shared].Certificado.Substring(InStr([Shared].Certificado, ":"), 14)
         Using banco = New Connection().banco
             For Each tabela In {"AFPAI03", "ItemESocial", "AFPAI07", "AFPAI09", "AFPAI12", "Movimento", "VALORES"}
                 banco.Execute("DELETE FROM " & tabela)
@@ -198,10 +199,8 @@ Public Class PrincipalFormTests
         Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-BR")
         Try
-            For Each eventos In {({"s1010Element"}), ({"s1200Element", "s1299Element"})}
-                For Each elemento In eventos
-                    Clicar(form, elemento)
-                Next
+            For Each elemento In {"s1010Element", "s1200Element", "s1299Element"}
+                Clicar(form, elemento)
                 Respondendo(DialogResult.Yes, Sub()
                                                   form.MONTA_XML()
                                                   form.VALIDA_XSD()
