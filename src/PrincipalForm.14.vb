@@ -227,12 +227,14 @@ Partial Public Class PrincipalForm
             IDVersaoSistema = versaoAtual.ID
         End If
 
-        ' With no version row, the current version is recorded and the tables are checked. The
+        ' With no version row, the current version is recorded and the tables are checked twice: the
+        ' first check creates them, the second adds the columns a new table lacks. The
         ' process then ends, and the user must restart before the screen is usable.
         If IsNothing(versaoAtual) Then
 
             SysTabela.InserirUltimaVersao(versao)
 
+            SysTabela.VerificaTabela()
             SysTabela.VerificaTabela()
             versaoAtual = SysTabela.UltimaVersao()
             ' This assumes UltimaVersao returns the row just inserted; a Nothing here throws.

@@ -9,8 +9,9 @@ Partial Public Class SysTabela
     ''' <summary>
     ''' For each table the program uses, this creates the table through CriarTabela when ContaTabela
     ''' reports 0, or else checks its columns through VerificaCriarColuna, and then runs
-    ''' VerificaRegistro. It runs at every startup, so any step added here has to leave a database
-    ''' that is already current unchanged, as the key drop further down does.
+    ''' VerificaRegistro. It runs twice on the first start and again at each version change, so any
+    ''' step added here has to leave a database that is already current unchanged, as the key drop
+    ''' further down does.
     ''' </summary>
     Function VerificaTabela()
 
@@ -34,7 +35,8 @@ Partial Public Class SysTabela
             nomeTabela = "LogXml"
             ' Columns are checked only in the Else branch. A table created in this run gets only
             ' the columns CriarTabela defines. A column listed in an Else branch but missing from
-            ' that definition appears at the next startup, once the table exists.
+            ' that definition appears at the next run, once the table exists, which is why the first
+            ' start runs this check twice.
             qtd = ContaTabela(nomeTabela)
             If qtd = 0 Then
                 'criar
@@ -148,7 +150,7 @@ Partial Public Class SysTabela
             Else
                 resp = VerificaCriarColuna("ID", "int", "", 0, False, False, False, nomeTabela)
                 ' ComparaDadosRelatoriosErrosDescricoes runs only when the table already existed.
-                ' In the run that creates the table it is skipped until the next startup.
+                ' In the run that creates the table it is skipped until the next run.
                 Dim respComparador As Boolean = ComparaDadosRelatoriosErrosDescricoes()
             End If
 
@@ -1696,7 +1698,7 @@ Partial Public Class SysTabela
 
                         ' The key is counted first because the drop needs exactly one key to act
                         ' on. Once the key is gone the count is 0 and nothing else runs, so this
-                        ' step can repeat on every startup without effect.
+                        ' step can repeat on every run without effect.
                         Dim sql As String = "SELECT count(*) FROM INFORMATION_SCHEMA.TABLE_CONSTRAINTS WHERE TABLE_NAME = 'S2299InfoPerApurIdeEstabLot' AND CONSTRAINT_TYPE = 'PRIMARY KEY';"
 
                         Dim resultadoPk As Integer
@@ -2094,7 +2096,7 @@ Partial Public Class SysTabela
                 resp = VerificaCriarColuna("IDDependente", "int", "", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("cpf", "nvarchar", "11", 0, True, False, False, nomeTabela)
 
-                ' AlterarTabelaNulo runs on every startup for an existing S2400Dependentes, not
+                ' AlterarTabelaNulo runs on every check of an existing S2400Dependentes, not
                 ' only when IDTrabalhador was just added. Its result is compared with True and the
                 ' Boolean is stored in an Integer, which Visual Basic turns into -1 for True and 0
                 ' for False.
