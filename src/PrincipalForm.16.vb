@@ -63,6 +63,8 @@ Partial Public Class PrincipalForm
     Public Function MONTA_ENVIADO_GRID(lista As List(Of Evento)) As List(Of EnviadosGrid)
 
         Dim listaenviados As New List(Of EnviadosGrid)
+        ' ALIMENTA_SUCESSO hands Nothing after a failed query, once it has shown the error.
+        If IsNothing(lista) Then Return listaenviados
         For Each evento In lista
 
             Dim obj As New EnviadosGrid
