@@ -2,9 +2,9 @@
 
 ''' <summary>
 ''' Brings the program to the state its start leaves, with the stand-ins that tests/run brings up and the
-''' settings stubs/up writes: PrincipalForm's own Load (registry settings, payroll checks, XSD list, certificate),
-''' then the database steps of its Shown that come before the first-synchronization check. The tests begin behind
-''' that check and never record a synchronization.
+''' settings stubs/up writes: PrincipalForm's own Load (registry settings, payroll checks, XSD list, certificate)
+''' and Shown, once as the first start on a new eSocial database, then as the restart, up to the
+''' first-synchronization check. The tests begin behind that check and never record a synchronization.
 ''' </summary>
 Public Module Ambiente
 
@@ -22,23 +22,33 @@ Public Module Ambiente
                     banco.Execute("DROP DATABASE " & esocial)
                 End If
             End Using
-        End If
-        Dim form = Abrir(New PrincipalForm())
-        If Not bancoCriado Then
-            Dim tabelas As New SysTabela()
-            tabelas.VerificaCriarBancoDeDados()
-            tabelas.VerificaCriaTabelaVersao()
-            tabelas.InserirUltimaVersao(Application.ProductVersion)
-            ' The first start creates the tables; a later maintenance run adds the newer columns.
-            tabelas.VerificaTabela()
-            tabelas.VerificaTabela()
+            Iniciar(Abrir(New PrincipalForm()))
             bancoCriado = True
         End If
-        Dim parametro = New Business.ValorParametroBusiness().Item()
-        [Shared].Grupo = parametro.grupo
-        form.GetType().GetField("listaDescricaoErrosRelatorio", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).SetValue(form, New RelatorioErroDescricaoBusiness().ListarErrosEventos())
+        Dim form = Abrir(New PrincipalForm())
+        Iniciar(form)
         Return form
     End Function
+
+    ''' <summary>
+    ''' Runs the window's Shown up to the first box it opens, where the program waits for the user: the restart
+    ''' request of a first start (the process ends after it) or the first-synchronization prompt. The box is left
+    ''' unanswered: the steps stop there.
+    ''' </summary>
+    Private Sub Iniciar(form As Form)
+        Dim caixa As Form = Nothing
+        Try
+            Respondendo(DialogResult.None, Sub() Chamar(form, "OnShown", EventArgs.Empty), form,
+                        Sub(aberta)
+                            caixa = aberta
+                            Throw New OperationCanceledException()
+                        End Sub)
+        Catch ex As Exception When TypeOf ex.GetBaseException() Is OperationCanceledException
+            ' Leaving the box's modal loop by the exception leaves the box open and the window it disabled disabled.
+            caixa.Dispose()
+            form.Enabled = True
+        End Try
+    End Sub
 
     ''' <summary>Runs a method of the program, private ones included, as its own events would.</summary>
     Public Function Chamar(alvo As Object, metodo As String, ParamArray argumentos() As Object) As Object

@@ -187,4 +187,15 @@ Public Class PrincipalFormTests
         Assert.Equal("R01", linha.Descricao)
     End Sub
 
+    ''' <summary>On the new eSocial database the first start made, S1010 lists the payroll's rubrics.</summary>
+    <Fact>
+    Public Sub S1010ListaAsRubricasDaFolhaNumBancoNovo()
+        Dim form = NovoPrincipal()
+
+        Respondendo(DialogResult.OK, Sub() Clicar(form, "s1010Element"))
+
+        Dim pendente = Assert.Single(Linhas(Of SituacaoGrid)(form, "situacaoGridControl"))
+        Assert.Equal("R100 - SALARIO", pendente.Descricao)
+    End Sub
+
 End Class
