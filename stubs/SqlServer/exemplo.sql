@@ -10,6 +10,6 @@ INSERT INTO AFPAI02 (CODEMP, CODFIRMA, ANO, MES, NOMFIRMA, CGC, codEstabelecimen
 DELETE FROM AFPAI03 WHERE CODEMP = 17 AND CODFIRMA = 1 AND ANO = 2026 AND MES = 5;
 INSERT INTO AFPAI03 (CODEMP, CODFIRMA, ANO, MES, CODVENDES, DESRES, Natureza, TetoConstitucional) VALUES (17, 1, 2026, 5, 100, 'SALARIO', 0, 0);
 DELETE FROM ItemESocial WHERE CodEmp = 17 AND CodFirma = 1 AND Ano = 2026 AND Mes = 5;
-INSERT INTO ItemESocial (ID, CodEmp, CodFirma, Ano, Mes, CodVendes, CodRubr, NatRubr, CodIncCP, CodIncFGTS, CodIncIRRF, codIncPisPasep) VALUES (1, 17, 1, 2026, 5, 100, 'R100', 1000, 11, '11', 11, 0);
+INSERT INTO ItemESocial (ID, CodEmp, CodFirma, Ano, Mes, IDTipoCalculo, CodVendes, CodRubr, NatRubr, CodIncCP, CodIncFGTS, CodIncIRRF, codIncPisPasep) VALUES (1, 17, 1, 2026, 5, 10, 100, 'R100', 1000, 11, '11', 11, 0);
 DELETE FROM BRAZAO;
 INSERT INTO BRAZAO (BRAZAO) VALUES (NULL);

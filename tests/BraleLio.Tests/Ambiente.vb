@@ -2,9 +2,11 @@
 
 ''' <summary>
 ''' Brings the program to the state its start leaves, with the stand-ins that tests/run brings up and the
-''' settings stubs/up writes: PrincipalForm's own Load (registry settings, payroll checks, XSD list, certificate)
-''' and Shown, once as the first start on a new eSocial database, then as the restart, up to the
-''' first-synchronization check. The tests begin behind that check and never record a synchronization.
+''' settings stubs/up writes: PrincipalForm's own Load (registry settings, payroll checks, XSD list, certificate),
+''' with its Shown once, as the first start on a new eSocial database, up to the restart box; then, for the
+''' restart, Load and what Shown sets before the first-synchronization check (Shown itself is not run again:
+''' leaving a box by an exception more than once leaves Mono's later dialogs unshown). The tests begin behind
+''' that check and never record a synchronization.
 ''' </summary>
 Public Module Ambiente
 
@@ -26,14 +28,15 @@ Public Module Ambiente
             bancoCriado = True
         End If
         Dim form = Abrir(New PrincipalForm())
-        Iniciar(form)
+        ' The restart's Shown stops at the first-synchronization prompt; what it sets before that:
+        [Shared].Grupo = New Business.ValorParametroBusiness().Item().grupo
+        form.GetType().GetField("listaDescricaoErrosRelatorio", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).SetValue(form, New RelatorioErroDescricaoBusiness().ListarErrosEventos())
         Return form
     End Function
 
     ''' <summary>
-    ''' Runs the window's Shown up to the first box it opens, where the program waits for the user: the restart
-    ''' request of a first start (the process ends after it) or the first-synchronization prompt. The box is left
-    ''' unanswered: the steps stop there.
+    ''' Runs the window's Shown up to the first box it opens, where the program waits for the user: on a first
+    ''' start, the restart request (the process ends after it). The box is left unanswered: the steps stop there.
     ''' </summary>
     Private Sub Iniciar(form As Form)
         Dim caixa As Form = Nothing

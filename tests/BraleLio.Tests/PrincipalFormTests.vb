@@ -92,7 +92,10 @@ Public Class PrincipalFormTests
     ''' </summary>
     <Fact>
     Public Sub ExclusaoDeEventoEnviadoRecebeRecibo()
-        Dim form = PrincipalComS1020()
+        Dim form = NovoPrincipal()
+        Consulta(Of Integer)("DELETE FROM S1010")
+        Clicar(form, "s1010Element")
+        [Shared].CNPJTransmissor = [Shared].Certificado.Substring(InStr([Shared].Certificado, ":"), 14)
         Respondendo(DialogResult.Yes, Sub()
                                           form.MONTA_XML()
                                           form.VALIDA_XSD()
@@ -106,13 +109,13 @@ Public Class PrincipalFormTests
                                           Dim excluidos As New List(Of Evento)
                                           eventos.Clear()
                                           Assert.True(New Envelope().Gera(1, eventos))
-                                          form.GetType().GetField("s1020List", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).SetValue(form, New S1020().Exclusao(excluidos, {linha}.ToList()))
+                                          form.GetType().GetField("s1010List", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).SetValue(form, New S1010().Exclusao(excluidos, {linha}.ToList()))
                                           eventos.AddRange(excluidos)
                                           form.VALIDA_XSD()
                                           form.TRANSMISSAO()
                                       End Sub, form)
 
-        Dim exclusao = Assert.Single(Consulta(Of S1020Mapping)("SELECT idTipoRetorno, numeroRecibo FROM S1020 WHERE IDOperacao = 4"))
+        Dim exclusao = Assert.Single(Consulta(Of S1010Mapping)("SELECT idTipoRetorno, numeroRecibo FROM S1010 WHERE IDOperacao = 4"))
         Assert.Equal(1, exclusao.idTipoRetorno)
         Assert.Matches("^1\.2\.\d{19}$", exclusao.numeroRecibo)
         Assert.Contains(Linhas(Of EnviadosGrid)(form, "enviadosGridControl"), Function(l) l.Operacao = "Exclusão" AndAlso l.numeroRecibo = exclusao.numeroRecibo)
@@ -270,18 +273,17 @@ Public Class PrincipalFormTests
     <Fact>
     Public Sub TotalizadoresVoltamEMostrarDiferencasFicaComODiferente()
         Dim form = NovoPrincipal()
+        Consulta(Of Integer)("DELETE FROM S1010")
         [Shared].CNPJTransmissor = [Shared].Certificado.Substring(InStr([Shared].Certificado, ":"), 14)
         Using banco = New Connection().banco
-            For Each tabela In {"AFPAI03", "ItemESocial", "AFPAI07", "AFPAI09", "AFPAI12", "Movimento", "VALORES"}
+            For Each tabela In {"AFPAI07", "AFPAI09", "AFPAI12", "Movimento", "VALORES"}
                 banco.Execute("DELETE FROM " & tabela)
             Next
-            banco.Execute("INSERT INTO AFPAI03 (CODEMP, CODFIRMA, ANO, MES, CODVENDES, DESRES, Natureza, TetoConstitucional) VALUES (17, 1, 2026, 5, 1, 'SALARIO', 0, 0);
-                INSERT INTO ItemESocial (ID, CodEmp, CodFirma, Ano, Mes, IDTipoCalculo, CodVendes, CodRubr, NatRubr, CodIncCP, CodIncFGTS, CodIncIRRF) VALUES (1, 17, 1, 2026, 5, 10, 1, '1', 1000, 11, '11', 11);
-                INSERT INTO Movimento (ID, CodEmp, CodFirma, ANO, Mes, MOVTO, IDTipoCalculo, Pagamento, Encerrado) VALUES (1, 17, 1, 2026, 5, 1, 10, '2026-05-29', 'S')")
+            banco.Execute("INSERT INTO Movimento (ID, CodEmp, CodFirma, ANO, Mes, MOVTO, IDTipoCalculo, Pagamento, Encerrado) VALUES (1, 17, 1, 2026, 5, 1, 10, '2026-05-29', 'S')")
             For Each t In {New With {.chapa = 1, .cpf = "11144477735", .valor = 3000, .base = 3000}, New With {.chapa = 2, .cpf = "52998224725", .valor = 2000, .base = 2500}}
                 banco.Execute("INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (@chapa, 17, 1, @chapa, 'TRABALHADOR', @cpf);
                     INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, TIPOPREV, NaoGerarEsocial, TIPMOVTO, CategoriaEsocial) VALUES (17, 1, 2026, 5, @chapa, 1, 0, 1, 101);
-                    INSERT INTO AFPAI12 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 1, @chapa, 1, @valor);
+                    INSERT INTO AFPAI12 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 1, @chapa, 100, @valor);
                     INSERT INTO VALORES (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, TIPOPREV, rescisao, BASEPREV) VALUES (17, 1, 2026, 5, 1, @chapa, 1, 'não', @base)", t)
             Next
         End Using
@@ -326,6 +328,7 @@ Public Class PrincipalFormTests
     <Fact>
     Public Sub S1010ListaAsRubricasDaFolhaNumBancoNovo()
         Dim form = NovoPrincipal()
+        Consulta(Of Integer)("DELETE FROM S1010")
 
         Respondendo(DialogResult.OK, Sub() Clicar(form, "s1010Element"))
 
