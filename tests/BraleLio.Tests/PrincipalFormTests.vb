@@ -16,6 +16,19 @@ Public Class PrincipalFormTests
         Return form
     End Function
 
+    ''' <summary>
+    ''' Transmitir after its synchronization guard: the transmitter's CNPJ taken from the certificate, then generate,
+    ''' sign, validate and send, every question answered Yes.
+    ''' </summary>
+    Private Shared Sub Transmitir(form As PrincipalForm)
+        [Shared].CNPJTransmissor = [Shared].Certificado.Substring(InStr([Shared].Certificado, ":"), 14)
+        Respondendo(DialogResult.Yes, Sub()
+                                          form.MONTA_XML()
+                                          form.VALIDA_XSD()
+                                          form.TRANSMISSAO()
+                                      End Sub, form)
+    End Sub
+
     <Fact>
     Public Sub ClicarEventoCarregaSuasGrades()
         Dim form = NovoPrincipal()
@@ -59,11 +72,7 @@ Public Class PrincipalFormTests
     Public Sub EventoTransmitidoRecebeReciboDoLote()
         Dim form = PrincipalComS1020()
 
-        Respondendo(DialogResult.Yes, Sub()
-                                          form.MONTA_XML()
-                                          form.VALIDA_XSD()
-                                          form.TRANSMISSAO()
-                                      End Sub, form)
+        Transmitir(form)
 
         Dim enviado = Assert.Single(Consulta(Of S1020Mapping)("SELECT IdESocial, idTipoRetorno, numeroRecibo, protocolo FROM S1020"))
         Assert.Equal(1, enviado.idTipoRetorno)
@@ -95,12 +104,7 @@ Public Class PrincipalFormTests
         Dim form = NovoPrincipal()
         Consulta(Of Integer)("DELETE FROM S1010")
         Clicar(form, "s1010Element")
-        [Shared].CNPJTransmissor = [Shared].Certificado.Substring(InStr([Shared].Certificado, ":"), 14)
-        Respondendo(DialogResult.Yes, Sub()
-                                          form.MONTA_XML()
-                                          form.VALIDA_XSD()
-                                          form.TRANSMISSAO()
-                                      End Sub, form)
+        Transmitir(form)
         Dim linha = Assert.Single(Linhas(Of EnviadosGrid)(form, "enviadosGridControl"))
         linha.Selecione = True
 
@@ -187,15 +191,10 @@ Public Class PrincipalFormTests
     Private Shared Function PrincipalComS1000ES1005Enviados() As PrincipalForm
         Dim form = NovoPrincipal()
         Consulta(Of Integer)("DELETE FROM S1000; DELETE FROM S1005")
-        [Shared].CNPJTransmissor = [Shared].Certificado.Substring(InStr([Shared].Certificado, ":"), 14)
         Clicar(form, "s1000Element")
         Assert.Equal("S1000", Assert.Single(Linhas(Of SituacaoGrid)(form, "situacaoGridControl")).Evento)
         Clicar(form, "s1005Element")
-        Respondendo(DialogResult.Yes, Sub()
-                                          form.MONTA_XML()
-                                          form.VALIDA_XSD()
-                                          form.TRANSMISSAO()
-                                      End Sub, form)
+        Transmitir(form)
         Return form
     End Function
 
@@ -245,7 +244,6 @@ Public Class PrincipalFormTests
         Consulta(Of Integer)("DELETE FROM S2230; DELETE FROM S3000")
         Assert.True(New S2230Business().Insert(New S2230Mapping With {.idESocial = "ID1123456780000002026050100000000001", .numeroRecibo = "1.2.0000000000000000001",
             .cpf = "12345678909", .nmTrab = "FULANO", .IDTrabalhador = 1, .IDAfastamento = 1, .dataHora = Now, .tpAmb = [Shared].TipoAmbiente}, 1))
-        [Shared].CNPJTransmissor = [Shared].Certificado.Substring(InStr([Shared].Certificado, ":"), 14)
 
         Respondendo(DialogResult.OK, Sub() Clicar(form, "s3000Element"), form,
                     Sub(janela)
@@ -254,11 +252,7 @@ Public Class PrincipalFormTests
                         Next
                         If TypeOf janela Is pesquisaReciboForm Then Chamar(Campo(Campo(janela, "pesquisaGridControl"), "Grid"), "OnDoubleClick", EventArgs.Empty)
                     End Sub)
-        Respondendo(DialogResult.Yes, Sub()
-                                          form.MONTA_XML()
-                                          form.VALIDA_XSD()
-                                          form.TRANSMISSAO()
-                                      End Sub, form)
+        Transmitir(form)
 
         Dim exclusao = Assert.Single(Consulta(Of S3000Mapping)("SELECT tpEvento, nrRecEvt, idTipoRetorno FROM S3000"))
         Assert.Equal({"S-2230", "1.2.0000000000000000001"}, {exclusao.tpEvento, exclusao.nrRecEvt})
@@ -274,7 +268,6 @@ Public Class PrincipalFormTests
     Public Sub TotalizadoresVoltamEMostrarDiferencasFicaComODiferente()
         Dim form = NovoPrincipal()
         Consulta(Of Integer)("DELETE FROM S1010")
-        [Shared].CNPJTransmissor = [Shared].Certificado.Substring(InStr([Shared].Certificado, ":"), 14)
         Using banco = New Connection().banco
             For Each tabela In {"AFPAI07", "AFPAI09", "AFPAI12", "Movimento", "VALORES"}
                 banco.Execute("DELETE FROM " & tabela)
@@ -293,11 +286,7 @@ Public Class PrincipalFormTests
         Try
             For Each elemento In {"s1010Element", "s1200Element", "s1299Element"}
                 Clicar(form, elemento)
-                Respondendo(DialogResult.Yes, Sub()
-                                                  form.MONTA_XML()
-                                                  form.VALIDA_XSD()
-                                                  form.TRANSMISSAO()
-                                              End Sub, form)
+                Transmitir(form)
             Next
             Clicar(form, "s5001Element")
             Assert.Equal(2, Linhas(Of EnviadosGrid)(form, "enviadosGridControl").Count)
