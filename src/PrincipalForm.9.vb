@@ -197,7 +197,8 @@ Partial Public Class PrincipalForm
             Dim novoXML As String = ""
             ' The label's Text is the event type; its events are read from the batch itself, since a
             ' transmission ends with eventoList cleared.
-            For Each evento In xdoc.Descendants().Where(Function(tb) tb.Name.LocalName = Utils.eventoXml(CType(sender, DevExpress.XtraEditors.LabelControl).Text.ToUpper))
+            Dim elementoEvento = Utils.eventoXml(CType(sender, DevExpress.XtraEditors.LabelControl).Text.ToUpper)
+            For Each evento In xdoc.Descendants().Where(Function(tb) tb.Name.LocalName = elementoEvento)
                 novoXML += evento.Parent.ToString
             Next
 
