@@ -291,7 +291,7 @@ Module Program
     End Function
 
     Function El(nome As String, ParamArray conteudo() As Object) As XElement
-        Return New XElement(nome, conteudo)
+        Return E(XNamespace.None, nome, conteudo)
     End Function
 
     Function E(ns As XNamespace, nome As String, ParamArray conteudo() As Object) As XElement
