@@ -54,7 +54,7 @@ Module Program
             Dim bytes = System.Text.Encoding.UTF8.GetBytes(envelope.ToString(SaveOptions.DisableFormatting))
             ctx.Response.StatusCode = codigo
             ctx.Response.ContentType = "text/xml; charset=utf-8"
-            ' One reply per connection, with its length: Mono's WCF client was seen to wait past its timeout for a reply on a reused connection.
+            ' One reply per connection, with its length.
             ctx.Response.KeepAlive = False
             ctx.Response.ContentLength64 = bytes.Length
             ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)

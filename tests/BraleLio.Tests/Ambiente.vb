@@ -13,6 +13,10 @@ Public Module Ambiente
     Private bancoCriado As Boolean
 
     Public Function NovoPrincipal() As PrincipalForm
+        ' The forms stay off the test thread's synchronization context: with the one WinForms installs there, Mono's
+        ' HTTP client was seen to post the end of a web-service call to this thread while the program's synchronous
+        ' call blocks it, so the call waited out its timeout. Nothing pumps this thread but the program's own dialogs.
+        WindowsFormsSynchronizationContext.AutoInstall = False
         If Not bancoCriado Then
             [Shared].IP = Interaction.GetSetting("Folha", "Padrao", "IP")
             [Shared].UsuarioBanco = Interaction.GetSetting("Folha", "Padrao", "Usuario")
