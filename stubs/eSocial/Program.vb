@@ -117,8 +117,8 @@ Module Program
             Return E(ns, "eSocial", E(ns, "retornoProcessamentoLoteEventos",
                      E(ns, "status", E(ns, "cdResposta", "501"), E(ns, "descResposta", "Solicitação de Consulta Incorreta - protocolo '" & protocolo & "' desconhecido."))))
         End If
-        Dim lote = XElement.Load(arquivo)
         lotes = Directory.GetFiles(pasta, "*.xml").OrderBy(Function(f) f).Select(Function(f) XElement.Load(f)).ToList()
+        Dim lote = lotes.Single(Function(l) l.@protocolo = protocolo)
         Dim envio = lote.Elements().First()
         Dim dh = Now.ToString("yyyy-MM-ddTHH:mm:ss.ff")
         Dim retornos = Filho(envio, "eventos").Elements().Select(Function(evento) E(ns, "evento", New XAttribute("Id", evento.@Id),
