@@ -280,20 +280,13 @@ Public Class PrincipalFormTests
                     INSERT INTO VALORES (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, TIPOPREV, rescisao, BASEPREV) VALUES (17, 1, 2026, 5, 1, @chapa, 1, 'não', @base)", t)
             Next
         End Using
-        ' The program reads the totalizers' decimals as a Brazilian Windows does.
-        Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
-        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-BR")
-        Try
-            For Each elemento In {"s1010Element", "s1200Element", "s1299Element"}
-                Clicar(form, elemento)
-                Transmitir(form)
-            Next
-            Clicar(form, "s5001Element")
-            Assert.Equal(2, Linhas(Of EnviadosGrid)(form, "enviadosGridControl").Count)
-            CType(Campo(form, "mostarDiferencasCheckBox"), CheckBox).Checked = True
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = cultura
-        End Try
+        For Each elemento In {"s1010Element", "s1200Element", "s1299Element"}
+            Clicar(form, elemento)
+            Transmitir(form)
+        Next
+        Clicar(form, "s5001Element")
+        Assert.Equal(2, Linhas(Of EnviadosGrid)(form, "enviadosGridControl").Count)
+        CType(Campo(form, "mostarDiferencasCheckBox"), CheckBox).Checked = True
 
         Dim diferente = Assert.Single(Linhas(Of EnviadosGrid)(form, "enviadosGridControl"))
         Assert.Equal("52998224725", Consulta(Of String)("SELECT cpf FROM S5001 WHERE idESocial = @IdESocial", diferente).Single())
