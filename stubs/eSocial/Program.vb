@@ -189,7 +189,7 @@ Module Program
                             El("basesCp", BasesCp.Select(Function(f) El(f.Key, Soma(c.Where(Function(b) V(b, "tpValor") = f.Value).Select(Function(b) V(b, "valor"))))))))))))
                 Dim estabFgts = fgts.GroupBy(Function(b) V(b.Parent.Parent.Parent.Parent, "nrInsc")).Select(Function(g) El("ideEstab", El("tpInsc", V(g.First().Parent.Parent.Parent.Parent, "tpInsc")), El("nrInsc", g.Key),
                     g.GroupBy(Function(b) V(b.Parent.Parent.Parent, "codLotacao")).Select(Function(l) El("ideLotacao", El("codLotacao", l.Key), El("tpLotacao", Lotacao(l.Key, "tpLotacao")),
-                        l.GroupBy(Function(b) V(b, "tpValor")).Select(Function(t) El("basePerApur", El("tpValor", t.Key), El("indIncid", "1"), El("baseFGTS", Soma(t.Select(Function(b) V(b, "remFGTS"))))))))))
+                        l.GroupBy(Function(b) V(b, "tpValor")).Select(Function(t) El("basePerApur", El("tpValor", t.Key), El("indIncid", "1"), El("baseFGTS", Soma(t.Select(Function(b) V(b, "remFGTS")))), El("vrFGTS", Soma(t.Select(Function(b) V(b, "dpsFGTS"))))))))))
                 Return {Tot("S5011", "evtCS", evt, {El("infoCS", info, El("infoContrib", El("classTrib", Desce(Enviados("evtInfoEmpregador").LastOrDefault(), "classTrib"))), cs)}),
                         Tot("S5012", "evtIrrf", evt, {El("infoIRRF", info, irrf.GroupBy(Function(t) V(t, "CRMen")).Select(Function(g) El("infoCRMen", El("CRMen", g.Key), El("vrCRMen", Soma(g.Select(Function(t) V(t, "vlrCRMen")))))))}),
                         Tot("S5013", "evtFGTS", evt, {El("infoFGTS", info, estabFgts)})}
@@ -197,11 +197,17 @@ Module Program
         Return Nothing
     End Function
 
-    ''' <summary>A tot element: the totalizer event (Id from the event's, one per type), with ideEvento and ideEmpregador.</summary>
+    ''' <summary>
+    ''' A tot element: the totalizer event, with ideEvento and ideEmpregador. Its Id is the employer's part of the event's
+    ''' Id, then the batch's number (14 digits, where an event's Id has its date and time) and the event's place in the
+    ''' batch with the type's last digit (5 digits): no event and no other totalizer has it.
+    ''' </summary>
     Function Tot(tipo As String, nome As String, evt As XElement, conteudo As IEnumerable(Of XElement)) As XElement
         Dim ns As XNamespace = "http://www.esocial.gov.br/schema/evt/" & nome & "/" & evt.Name.NamespaceName.Split("/"c).Last()
         Dim periodico = nome = "evtBasesTrab" OrElse nome = "evtBasesFGTS" OrElse nome = "evtIrrfBenef"
-        Dim totalizador = El(nome, New XAttribute("Id", evt.@Id.Substring(0, 31) & (CInt(evt.@Id.Substring(31)) Mod 1000).ToString("D3") & tipo.Substring(3)),
+        Dim protocolo = evt.Ancestors("lote").First().@protocolo
+        Dim lugar = evt.Parent.Parent.ElementsBeforeSelf().Count() + 1
+        Dim totalizador = El(nome, New XAttribute("Id", evt.@Id.Substring(0, 17) & protocolo.Substring(protocolo.Length - 14) & (lugar * 10 + CInt(tipo.Substring(4))).ToString("D5")),
             El("ideEvento", If(periodico, El("nrRecArqBase", Recibo(evt)), Nothing), If(nome = "evtIrrf" OrElse nome = "evtIrrfBenef", Nothing, El("indApuracao", If(Valor(evt, "ideEvento", "indApuracao"), "1"))), El("perApur", Periodo(evt))),
             El("ideEmpregador", El("tpInsc", Valor(evt, "ideEmpregador", "tpInsc")), El("nrInsc", Valor(evt, "ideEmpregador", "nrInsc"))), conteudo)
         For Each elemento In totalizador.DescendantsAndSelf()
@@ -226,7 +232,14 @@ Module Program
                 El("infoFGTS", linhas.GroupBy(Function(r) Acima(r, "tpInsc") & " " & Acima(r, "nrInsc")).Select(Function(g) El("ideEstab", El("tpInsc", Acima(g.First(), "tpInsc")), El("nrInsc", Acima(g.First(), "nrInsc")),
                     g.GroupBy(Function(r) Acima(r, "codLotacao")).Select(Function(l) El("ideLotacao", El("codLotacao", l.Key), El("tpLotacao", Lotacao(l.Key, "tpLotacao")),
                         l.GroupBy(Function(r) Acima(r, "matricula") & " " & Acima(r, "codCateg")).Select(Function(c) El("infoTrabFGTS", El("matricula", Acima(c.First(), "matricula")), El("codCateg", Acima(c.First(), "codCateg")),
-                            El("infoBaseFGTS", c.GroupBy(Function(r) BaseFGTS(Incidencia(r, "codIncFGTS"))).Select(Function(b) El("basePerApur", El("tpValor", b.Key), El("indIncid", "1"), El("remFGTS", Soma(b.Select(Function(r) V(r, "vrRubr"))))))))))))))}
+                            El("infoBaseFGTS", c.GroupBy(Function(r) BaseFGTS(Incidencia(r, "codIncFGTS"))).Select(Function(b) BasePerApur(b.Key, Soma(b.Select(Function(r) V(r, "vrRubr"))), c.First()))))))))))}
+    End Function
+
+    ''' <summary>An FGTS base of S-5003 with its deposit: 8% of the base, 2% for an apprentice (category 103).</summary>
+    Function BasePerApur(tpValor As String, remFGTS As String, item As XElement) As XElement
+        Dim aliquota = If(Acima(item, "codCateg") = "103", 0.02D, 0.08D)
+        Dim deposito = Math.Round(Decimal.Parse(remFGTS, Globalization.CultureInfo.InvariantCulture) * aliquota, 2)
+        Return El("basePerApur", El("tpValor", tpValor), El("indIncid", "1"), El("remFGTS", remFGTS), El("dpsFGTS", deposito.ToString("0.00", Globalization.CultureInfo.InvariantCulture)))
     End Function
 
     ''' <summary>S-5002 of a payment: per payment, the IRRF incidences of the demonstrative it pays (in the latest S-1200 of the worker and period).</summary>

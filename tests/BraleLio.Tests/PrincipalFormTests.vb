@@ -261,8 +261,9 @@ Public Class PrincipalFormTests
     End Sub
 
     ''' <summary>
-    ''' Two workers paid by one rubric (a monthly contribution base in S-1010); the second's payroll base differs from
-    ''' what was sent. Transmitting S-1010, S-1200, then S-1299 brings back their S-5001, and Mostrar Diferenças keeps the second.
+    ''' Two workers paid by one rubric (a monthly contribution and FGTS base in S-1010); the second's payroll base and FGTS
+    ''' differ from what was sent. Transmitting S-1010, S-1200, then S-1299 brings back their S-5001 and S-5003, each with a
+    ''' log row of its own; Mostrar Diferenças keeps the second, and the S-5013 Conferencia puts both FGTS values side by side.
     ''' </summary>
     <Fact>
     Public Sub TotalizadoresVoltamEMostrarDiferencasFicaComODiferente()
@@ -273,23 +274,34 @@ Public Class PrincipalFormTests
                 banco.Execute("DELETE FROM " & tabela)
             Next
             banco.Execute("INSERT INTO Movimento (ID, CodEmp, CodFirma, ANO, Mes, MOVTO, IDTipoCalculo, Pagamento, Encerrado) VALUES (1, 17, 1, 2026, 5, 1, 10, '2026-05-29', 'S')")
-            For Each t In {New With {.chapa = 1, .cpf = "11144477735", .valor = 3000, .base = 3000}, New With {.chapa = 2, .cpf = "52998224725", .valor = 2000, .base = 2500}}
+            For Each t In {New With {.chapa = 1, .cpf = "11144477735", .valor = 3456.78D, .base = 3456.78D, .fgts = 276.54D}, New With {.chapa = 2, .cpf = "52998224725", .valor = 1234.56D, .base = 2500D, .fgts = 100D}}
                 banco.Execute("INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (@chapa, 17, 1, @chapa, 'TRABALHADOR', @cpf);
                     INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, TIPOPREV, NaoGerarEsocial, TIPMOVTO, CategoriaEsocial) VALUES (17, 1, 2026, 5, @chapa, 1, 0, 1, 101);
                     INSERT INTO AFPAI12 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 1, @chapa, 100, @valor);
-                    INSERT INTO VALORES (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, TIPOPREV, rescisao, BASEPREV) VALUES (17, 1, 2026, 5, 1, @chapa, 1, 'não', @base)", t)
+                    INSERT INTO VALORES (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, TIPOPREV, rescisao, BASEPREV, BASEFGTS, FGTS) VALUES (17, 1, 2026, 5, 1, @chapa, 1, 'não', @base, @valor, @fgts)", t)
             Next
         End Using
         For Each elemento In {"s1010Element", "s1200Element", "s1299Element"}
             Clicar(form, elemento)
             Transmitir(form)
         Next
-        Clicar(form, "s5001Element")
-        Assert.Equal(2, Linhas(Of EnviadosGrid)(form, "enviadosGridControl").Count)
-        CType(Campo(form, "mostarDiferencasCheckBox"), CheckBox).Checked = True
+        For Each tipo In {"S5001", "S5003"}
+            Clicar(form, tipo.ToLower() & "Element")
+            Dim totalizadores = Linhas(Of EnviadosGrid)(form, "enviadosGridControl")
+            Assert.Equal(2, totalizadores.Count)
+            Assert.All(totalizadores, Sub(t) Assert.Equal(tipo, Consulta(Of String)("SELECT evento FROM logXML WHERE id = @IdESocial", t).Single()))
+            CType(Campo(form, "mostarDiferencasCheckBox"), CheckBox).Checked = True
 
-        Dim diferente = Assert.Single(Linhas(Of EnviadosGrid)(form, "enviadosGridControl"))
-        Assert.Equal("52998224725", Consulta(Of String)("SELECT cpf FROM S5001 WHERE idESocial = @IdESocial", diferente).Single())
+            Dim diferente = Assert.Single(Linhas(Of EnviadosGrid)(form, "enviadosGridControl"))
+            Assert.Equal("52998224725", Consulta(Of String)("SELECT cpf FROM " & tipo & " WHERE idESocial = @IdESocial", diferente).Single())
+            CType(Campo(form, "mostarDiferencasCheckBox"), CheckBox).Checked = False
+        Next
+
+        Clicar(form, "s5013Element")
+        Using conferencia = Abrir(New S5013Form With {.idEsocial = Linhas(Of EnviadosGrid)(form, "enviadosGridControl").Last().IdESocial})
+            Dim fgts = Assert.Single(CType(CType(Campo(conferencia, "pesquisaReciboGridControl"), DevExpress.XtraGrid.GridControl).DataSource, List(Of S5013MontaGrid)))
+            Assert.Equal({375.3D, 376.54D}, {fgts.vrFGTS.Value, fgts.vrFGTSFolha.Value})
+        End Using
     End Sub
 
     <Fact>
