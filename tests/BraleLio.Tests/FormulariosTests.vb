@@ -83,11 +83,11 @@ Public Class FormulariosTests
     <Fact>
     Public Sub TelaDeValoresCarregaESalvaOsParametros()
         NovoPrincipal()
-        Dim importacao = New Date(2026, 2, 1)
+        Dim importacao = New Date(2026, 3, 15)
         Using form = Abrir(New ValroesForm())
             Assert.Equal("4", CType(Campo(form, "grupoTextBox"), TextBox).Text)
             CType(Campo(form, "grupoTextBox"), TextBox).Text = "3"
-            CType(Campo(form, "dataImportacaoTextBox"), TextBox).Text = importacao.ToString()
+            CType(Campo(form, "dataImportacaoTextBox"), TextBox).Text = "15/03/2026"
 
             Respondendo(DialogResult.OK, Sub() ClicarBotao(form, "salvarBarButtonItem"))
         End Using
