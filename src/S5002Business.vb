@@ -965,7 +965,8 @@ Public Class S5002Business
 
                 Dim sql As String
                 ' Only items whose CodIncIRRF is 31 to 35 are read. Movimento.id is returned as
-                ' ideDmDev so it can be matched against the eSocial demonstrative id.
+                ' ideDmDev so it can be matched against the first part of the eSocial demonstrative
+                ' id ("<Movimento.id>-<codCateg>").
                 sql = "SELECT AFPAI09.CPF AS cpf, Movimento.id as ideDmDev, ItemESocial.CodIncIRRF AS IDTipo, CAST(AFPAI12.VALVENDES AS DECIMAL ( 18, 2) ) AS valor FROM AFPAI07 LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA LEFT JOIN AFPAI12 ON AFPAI07.CODEMP = AFPAI12.CODEMP AND AFPAI07.CODFIRMA = AFPAI12.CODFIRMA AND AFPAI07.ANO = AFPAI12.ANO AND AFPAI07.MES = AFPAI12.MES AND AFPAI07.CHAPA = AFPAI12.CHAPA LEFT JOIN ItemESocial ON AFPAI12.CODEMP = ItemESocial.CodEmp AND AFPAI12.CODFIRMA = ItemESocial.CodFirma AND AFPAI12.ANO = ItemESocial.Ano AND AFPAI12.MES = ItemESocial.Mes AND AFPAI12.CODVENDES = ItemESocial.CodVendes LEFT JOIN Movimento ON Movimento.CodEmp = AFPAI12.CODEMP AND Movimento.CodFirma = AFPAI12.CODFIRMA AND Movimento.ANO = AFPAI12.ANO AND Movimento.Mes = AFPAI12.MES AND Movimento.MOVTO = AFPAI12.MOVTO AND Movimento.IDTipoCalculo = ItemESocial.IDTipoCalculo WHERE AFPAI07.ANO = @ano AND AFPAI07.MES = @mes AND CodIncIRRF IN ( 31, 32, 33, 34, 35 )"
                 Dim lista As List(Of S5002MontaFolhaGrid)
                 lista = Banco.Query(Of S5002MontaFolhaGrid)(sql, New With {.ano = [Shared].Ano, .mes = [Shared].Mes}).ToList
@@ -986,9 +987,10 @@ Public Class S5002Business
 
                     For Each list In listAll
                         ' A payroll row is kept when at least one eSocial row has the same cpf and
-                        ' ideDmDev, and the value is not compared here. If ValoresEsocial returned
+                        ' Movimento id, and the value is not compared here. If ValoresEsocial returned
                         ' Nothing this throws, and the method returns Nothing.
-                        Dim instance = esocial.Where(Function(x) x.cpf = list.cpf And x.ideDmDev = list.ideDmDev).Count
+                        Dim iguais = esocial.Where(Function(x) x.cpf = list.cpf And Split(x.ideDmDev, "-")(0) = list.ideDmDev)
+                        Dim instance = iguais.Count
 
                         If instance > 0 Then
 
@@ -998,7 +1000,8 @@ Public Class S5002Business
                             add.IDEsocial = idEsocial
                             add.cpf = list.cpf
                             add.IDTipo = list.IDTipo
-                            add.ideDmDev = list.ideDmDev
+                            ' The eSocial ideDmDev, by which ComparaFolhaEsocial pairs the rows.
+                            add.ideDmDev = iguais.First().ideDmDev
                             add.valor = list.valor
 
                             listaf.Add(add)

@@ -242,17 +242,17 @@ Module Program
         Return El("basePerApur", El("tpValor", tpValor), El("indIncid", "1"), El("remFGTS", remFGTS), El("dpsFGTS", deposito.ToString("0.00", Globalization.CultureInfo.InvariantCulture)))
     End Function
 
-    ''' <summary>S-5002 of a payment: per payment, the IRRF incidences of the demonstrative it pays (in the latest S-1200 of the worker and period).</summary>
+    ''' <summary>S-5002 of a payment: the beneficiary with, per payment, the IRRF incidences of the demonstrative it pays (in the latest S-1200 of the worker and period).</summary>
     Function S5002(evt As XElement) As XElement()
         Dim cpf = Desce(evt, "cpfBenef")
-        Return {El("ideTrabalhador", El("cpfBenef", cpf)), evt.Descendants().Where(Function(p) p.Name.LocalName = "infoPgto").Select(Function(p)
+        Return {El("ideTrabalhador", El("cpfBenef", cpf), evt.Descendants().Where(Function(p) p.Name.LocalName = "infoPgto").Select(Function(p)
                     Dim linhas = Ultimos({"evtRemun", "evtDeslig", "evtTSVTermino"}, evt, "cpfTrab", V(p, "perRef")).Where(Function(r) Desce(r, "cpfTrab") = cpf).SelectMany(Function(r) Rubricas(r)).
                         Where(Function(r) Acima(r, "ideDmDev") = V(p, "ideDmDev") AndAlso Not Incidencia(r, "codIncIRRF").StartsWith("0")).ToList()
                     Dim retido = linhas.Where(Function(r) Incidencia(r, "codIncIRRF") = "31").Select(Function(r) V(r, "vrRubr"))
                     Return El("dmDev", El("perRef", V(p, "perRef")), El("ideDmDev", V(p, "ideDmDev")), El("tpPgto", V(p, "tpPgto")), El("dtPgto", V(p, "dtPgto")), El("codCateg", If(linhas.Count = 0, Nothing, Acima(linhas(0), "codCateg"))),
                              linhas.GroupBy(Function(r) Incidencia(r, "codIncIRRF")).Select(Function(g) El("infoIR", El("tpInfoIR", g.Key), El("valor", Soma(g.Select(Function(r) V(r, "vrRubr")))))),
                              If(retido.Any(), El("totApurMen", El("CRMen", "056107"), El("vlrCRMen", Soma(retido))), Nothing))
-                End Function)}
+                End Function))}
     End Function
 
     ''' <summary>The rubrics of the event's period (items with codRubr and vrRubr, infoPerAnt left out).</summary>

@@ -29,6 +29,26 @@ Public Class PrincipalFormTests
                                       End Sub, form)
     End Sub
 
+    ''' <summary>
+    ''' The payroll of 2026-05 with one Movimento (paid on 2026-05-29) and these workers (chapa, cpf; valor of rubric 100 and
+    ''' BASEFGTS, base for BASEPREV, fgts), category 101, none of it sent yet (S-1010, S-1200, S-1210 and S-1299 emptied).
+    ''' </summary>
+    Private Shared Sub Folha(trabalhadores As IEnumerable(Of Object))
+        Consulta(Of Integer)("DELETE FROM S1010; DELETE FROM S1200; DELETE FROM S1210; DELETE FROM S1299")
+        Using banco = New Connection().banco
+            For Each tabela In {"AFPAI07", "AFPAI09", "AFPAI12", "Movimento", "VALORES"}
+                banco.Execute("DELETE FROM " & tabela)
+            Next
+            banco.Execute("INSERT INTO Movimento (ID, CodEmp, CodFirma, ANO, Mes, MOVTO, IDTipoCalculo, Pagamento, Encerrado) VALUES (1, 17, 1, 2026, 5, 1, 10, '2026-05-29', 'S')")
+            For Each t In trabalhadores
+                banco.Execute("INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (@chapa, 17, 1, @chapa, 'TRABALHADOR', @cpf);
+                    INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, TIPOPREV, NaoGerarEsocial, TIPMOVTO, CategoriaEsocial) VALUES (17, 1, 2026, 5, @chapa, 1, 0, 1, 101);
+                    INSERT INTO AFPAI12 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 1, @chapa, 100, @valor);
+                    INSERT INTO VALORES (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, TIPOPREV, rescisao, BASEPREV, BASEFGTS, FGTS) VALUES (17, 1, 2026, 5, 1, @chapa, 1, 'não', @base, @valor, @fgts)", t)
+            Next
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ClicarEventoCarregaSuasGrades()
         Dim form = NovoPrincipal()
@@ -268,19 +288,7 @@ Public Class PrincipalFormTests
     <Fact>
     Public Sub TotalizadoresVoltamEMostrarDiferencasFicaComODiferente()
         Dim form = NovoPrincipal()
-        Consulta(Of Integer)("DELETE FROM S1010")
-        Using banco = New Connection().banco
-            For Each tabela In {"AFPAI07", "AFPAI09", "AFPAI12", "Movimento", "VALORES"}
-                banco.Execute("DELETE FROM " & tabela)
-            Next
-            banco.Execute("INSERT INTO Movimento (ID, CodEmp, CodFirma, ANO, Mes, MOVTO, IDTipoCalculo, Pagamento, Encerrado) VALUES (1, 17, 1, 2026, 5, 1, 10, '2026-05-29', 'S')")
-            For Each t In {New With {.chapa = 1, .cpf = "11144477735", .valor = 3456.78D, .base = 3456.78D, .fgts = 276.54D}, New With {.chapa = 2, .cpf = "52998224725", .valor = 1234.56D, .base = 2500D, .fgts = 100D}}
-                banco.Execute("INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (@chapa, 17, 1, @chapa, 'TRABALHADOR', @cpf);
-                    INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, TIPOPREV, NaoGerarEsocial, TIPMOVTO, CategoriaEsocial) VALUES (17, 1, 2026, 5, @chapa, 1, 0, 1, 101);
-                    INSERT INTO AFPAI12 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 1, @chapa, 100, @valor);
-                    INSERT INTO VALORES (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, TIPOPREV, rescisao, BASEPREV, BASEFGTS, FGTS) VALUES (17, 1, 2026, 5, 1, @chapa, 1, 'não', @base, @valor, @fgts)", t)
-            Next
-        End Using
+        Folha({New With {.chapa = 1, .cpf = "11144477735", .valor = 3456.78D, .base = 3456.78D, .fgts = 276.54D}, New With {.chapa = 2, .cpf = "52998224725", .valor = 1234.56D, .base = 2500D, .fgts = 100D}})
         For Each elemento In {"s1010Element", "s1200Element", "s1299Element"}
             Clicar(form, elemento)
             Transmitir(form)
@@ -302,6 +310,54 @@ Public Class PrincipalFormTests
             Dim fgts = Assert.Single(CType(CType(Campo(conferencia, "pesquisaReciboGridControl"), DevExpress.XtraGrid.GridControl).DataSource, List(Of S5013MontaGrid)))
             Assert.Equal({375.3D, 376.54D}, {fgts.vrFGTS.Value, fgts.vrFGTSFolha.Value})
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' Two workers with income tax withheld (rubric 600, codIncIRRF 31), their S-1200 accepted and the import date set in Valores:
+    ''' S-1210 lists and sends their payments, S-5002 comes back with the payroll's IRRF beside it in its Conferencia, and
+    ''' S-1299 brings back an S-5012 with the month's IRRF.
+    ''' </summary>
+    <Fact>
+    Public Sub S1210PagamentosVoltamComIrrfNoS5002ENoS5012()
+        Dim form = NovoPrincipal()
+        Folha({New With {.chapa = 1, .cpf = "11144477735", .valor = 3456.78D, .base = 3456.78D, .fgts = 276.54D}, New With {.chapa = 2, .cpf = "52998224725", .valor = 1234.56D, .base = 1234.56D, .fgts = 98.76D}})
+        Using banco = New Connection().banco
+            banco.Execute("INSERT INTO AFPAI03 (CODEMP, CODFIRMA, ANO, MES, CODVENDES, DESRES, Natureza, TetoConstitucional) VALUES (17, 1, 2026, 5, 600, 'IRRF', 1, 0);
+                INSERT INTO ItemESocial (ID, CodEmp, CodFirma, Ano, Mes, IDTipoCalculo, CodVendes, CodRubr, NatRubr, CodIncCP, CodIncFGTS, CodIncIRRF, codIncPisPasep) VALUES (2, 17, 1, 2026, 5, 10, 600, 'R600', 9201, 0, '00', 31, 0);
+                INSERT INTO AFPAI12 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 1, 1, 600, 123.45), (17, 1, 2026, 5, 1, 2, 600, 45.67)")
+        End Using
+        Try
+            For Each elemento In {"s1010Element", "s1200Element"}
+                Clicar(form, elemento)
+                Transmitir(form)
+            Next
+            Using valores = Abrir(New ValroesForm())
+                CType(Campo(valores, "dataImportacaoTextBox"), TextBox).Text = "01/05/2026"
+                Respondendo(DialogResult.OK, Sub() ClicarBotao(valores, "salvarBarButtonItem"))
+            End Using
+            Respondendo(DialogResult.OK, Sub() Clicar(form, "s1210Element"))
+            Assert.Equal(2, Linhas(Of SituacaoGrid)(form, "situacaoGridControl").Count)
+            Transmitir(form)
+            Assert.Equal(2, Consulta(Of Integer)("SELECT COUNT(*) FROM S1210 WHERE IDTipoRetorno = 1 AND numeroRecibo IS NOT NULL").Single())
+
+            Clicar(form, "s5002Element")
+            Dim s5002 = Linhas(Of EnviadosGrid)(form, "enviadosGridControl")
+            Assert.Equal(2, s5002.Count)
+            Using conferencia = Abrir(New S5002Form With {.idEsocial = s5002.First(Function(t) Consulta(Of String)("SELECT cpf FROM S5002 WHERE idESocial = @IdESocial", t).Single() = "11144477735").IdESocial})
+                Dim esocial = CType(CType(Campo(conferencia, "pesquisaReciboEsocialGridControl"), DevExpress.XtraGrid.GridControl).DataSource, List(Of S5002MontaEsocialGrid))
+                Dim folha = Assert.Single(CType(CType(Campo(conferencia, "valorFolhaGridControl"), DevExpress.XtraGrid.GridControl).DataSource, List(Of S5002MontaFolhaGrid)))
+                Assert.Equal({123.45D, 123.45D}, {esocial.Single(Function(l) l.IDTipo = 31).valor.Value, folha.valor.Value})
+            End Using
+
+            Clicar(form, "s1299Element")
+            Transmitir(form)
+            Dim irrf = Assert.Single(Consulta(Of S5012InfoCRMen)("SELECT CRMen, vrCRMen FROM S5012InfoCRMen WHERE idEsocial = (SELECT idEsocial FROM S5012 WHERE perApur = '2026-05')"))
+            Assert.Equal({"056107", "169.12"}, {irrf.CRMen, irrf.vrCRMen.Value.ToString(Globalization.CultureInfo.InvariantCulture)})
+        Finally
+            Using banco = New Connection().banco
+                banco.Execute("DELETE FROM AFPAI03 WHERE CODVENDES = 600; DELETE FROM ItemESocial WHERE CodVendes = 600")
+            End Using
+        End Try
     End Sub
 
     <Fact>
