@@ -989,7 +989,7 @@ Public Class S5002Business
                         ' A payroll row is kept when at least one eSocial row has the same cpf and
                         ' Movimento id, and the value is not compared here. If ValoresEsocial returned
                         ' Nothing this throws, and the method returns Nothing.
-                        Dim iguais = esocial.Where(Function(x) x.cpf = list.cpf And Split(x.ideDmDev, "-")(0) = list.ideDmDev)
+                        Dim iguais = esocial.Where(Function(x) x.cpf = list.cpf And Split(x.ideDmDev, "-")(0) = list.ideDmDev).ToList()
                         Dim instance = iguais.Count
 
                         If instance > 0 Then
