@@ -1,6 +1,6 @@
 Public Class PrincipalFormTests
 
-    Private Shared Function Linhas(Of T)(form As PrincipalForm, grade As String) As List(Of T)
+    Private Shared Function Linhas(Of T)(form As Form, grade As String) As List(Of T)
         Return CType(CType(Campo(form, grade), DevExpress.XtraGrid.GridControl).DataSource, List(Of T))
     End Function
 
@@ -307,7 +307,7 @@ Public Class PrincipalFormTests
 
         Clicar(form, "s5013Element")
         Using conferencia = Abrir(New S5013Form With {.idEsocial = Linhas(Of EnviadosGrid)(form, "enviadosGridControl").Last().IdESocial})
-            Dim fgts = Assert.Single(CType(CType(Campo(conferencia, "pesquisaReciboGridControl"), DevExpress.XtraGrid.GridControl).DataSource, List(Of S5013MontaGrid)))
+            Dim fgts = Assert.Single(Linhas(Of S5013MontaGrid)(conferencia, "pesquisaReciboGridControl"))
             ' eSocial's side sums every worker of the employer and period the stand-in has been sent, these two at least.
             Assert.InRange(fgts.vrFGTS.Value, 375.3D, Decimal.MaxValue)
             Assert.Equal(376.54D, fgts.vrFGTSFolha.Value)
@@ -346,8 +346,8 @@ Public Class PrincipalFormTests
             Dim s5002 = Linhas(Of EnviadosGrid)(form, "enviadosGridControl")
             Assert.Equal(2, s5002.Count)
             Using conferencia = Abrir(New S5002Form With {.idEsocial = s5002.First(Function(t) Consulta(Of String)("SELECT cpf FROM S5002 WHERE idESocial = @IdESocial", t).Single() = "11144477735").IdESocial})
-                Dim esocial = CType(CType(Campo(conferencia, "pesquisaReciboEsocialGridControl"), DevExpress.XtraGrid.GridControl).DataSource, List(Of S5002MontaEsocialGrid))
-                Dim folha = Assert.Single(CType(CType(Campo(conferencia, "valorFolhaGridControl"), DevExpress.XtraGrid.GridControl).DataSource, List(Of S5002MontaFolhaGrid)))
+                Dim esocial = Linhas(Of S5002MontaEsocialGrid)(conferencia, "pesquisaReciboEsocialGridControl")
+                Dim folha = Assert.Single(Linhas(Of S5002MontaFolhaGrid)(conferencia, "valorFolhaGridControl"))
                 Assert.Equal({123.45D, 123.45D}, {esocial.Single(Function(l) l.IDTipo = 31).valor.Value, folha.valor.Value})
             End Using
 
