@@ -315,18 +315,21 @@ Public Class PrincipalFormTests
     End Sub
 
     ''' <summary>
-    ''' Two workers with income tax withheld (rubric 600, codIncIRRF 31), their S-1200 accepted and the import date set in Valores:
-    ''' S-1210 lists and sends their payments, S-5002 comes back with the payroll's IRRF beside it in its Conferencia, and
-    ''' S-1299 brings back an S-5012 with the month's IRRF.
+    ''' Two workers with income tax withheld (rubric 600, codIncIRRF 31), the first also paying alimony to his dependant (rubric
+    ''' 700, codIncIRRF 51), their S-1200 accepted and the import date set in Valores: S-1210 lists and sends their payments, the
+    ''' first with the alimony deduction, S-5002 comes back with the payroll's IRRF beside it in its Conferencia, and S-1299
+    ''' brings back an S-5012 with the month's IRRF.
     ''' </summary>
     <Fact>
     Public Sub S1210PagamentosVoltamComIrrfNoS5002ENoS5012()
         Dim form = NovoPrincipal()
         Folha({New With {.chapa = 1, .cpf = "11144477735", .valor = 3456.78D, .base = 3456.78D, .fgts = 276.54D}, New With {.chapa = 2, .cpf = "52998224725", .valor = 1234.56D, .base = 1234.56D, .fgts = 98.76D}})
         Using banco = New Connection().banco
-            banco.Execute("INSERT INTO AFPAI03 (CODEMP, CODFIRMA, ANO, MES, CODVENDES, DESRES, Natureza, TetoConstitucional) VALUES (17, 1, 2026, 5, 600, 'IRRF', 1, 0);
-                INSERT INTO ItemESocial (ID, CodEmp, CodFirma, Ano, Mes, IDTipoCalculo, CodVendes, CodRubr, NatRubr, CodIncCP, CodIncFGTS, CodIncIRRF, codIncPisPasep) VALUES (2, 17, 1, 2026, 5, 10, 600, 'R600', 9201, 0, '00', 31, 0);
-                INSERT INTO AFPAI12 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 1, 1, 600, 123.45), (17, 1, 2026, 5, 1, 2, 600, 45.67)")
+            banco.Execute("INSERT INTO AFPAI03 (CODEMP, CODFIRMA, ANO, MES, CODVENDES, DESRES, Natureza, TetoConstitucional) VALUES (17, 1, 2026, 5, 600, 'IRRF', 1, 0), (17, 1, 2026, 5, 700, 'PENSAO', 1, 0);
+                INSERT INTO ItemESocial (ID, CodEmp, CodFirma, Ano, Mes, IDTipoCalculo, CodVendes, CodRubr, NatRubr, CodIncCP, CodIncFGTS, CodIncIRRF, codIncPisPasep) VALUES (2, 17, 1, 2026, 5, 10, 600, 'R600', 9201, 0, '00', 31, 0), (3, 17, 1, 2026, 5, 10, 700, 'R700', 9213, 0, '00', 51, 0);
+                INSERT INTO AFPAI12 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 1, 1, 600, 123.45), (17, 1, 2026, 5, 1, 2, 600, 45.67), (17, 1, 2026, 5, 1, 1, 700, 800.00);
+                INSERT INTO AFPAI08 (CODEMP, CODFIRMA, ANO, MES, CHAPA, CODIGO, NomDep, CPF) VALUES (17, 1, 2026, 5, 1, 1, 'LUCAS', '12345678909');
+                INSERT INTO AFWAI07 (CODEMP, CODFIRMA, ANO, MES, Movto, CHAPA, CODVENDES, CodigoDependente) VALUES (17, 1, 2026, 5, 1, 1, 700, '1')")
         End Using
         Try
             For Each elemento In {"s1010Element", "s1200Element"}
@@ -341,6 +344,9 @@ Public Class PrincipalFormTests
             Assert.Equal(2, Linhas(Of SituacaoGrid)(form, "situacaoGridControl").Count)
             Transmitir(form)
             Assert.Equal(2, Consulta(Of Integer)("SELECT COUNT(*) FROM S1210 WHERE IDTipoRetorno = 1 AND numeroRecibo IS NOT NULL").Single())
+            Dim enviado = XElement.Parse(Consulta(Of String)("SELECT CAST(xml_envio AS nvarchar(max)) FROM logXML WHERE id = (SELECT idESocial FROM S1210 WHERE Cpf = '11144477735')").Single())
+            Dim pensao = Assert.Single(enviado.Descendants().Where(Function(x) x.Name.LocalName = "penAlim"))
+            Assert.Equal({"11", "12345678909", "800.00"}, pensao.Elements().Select(Function(x) x.Value))
 
             Clicar(form, "s5002Element")
             Dim s5002 = Linhas(Of EnviadosGrid)(form, "enviadosGridControl")
@@ -358,7 +364,7 @@ Public Class PrincipalFormTests
             Assert.InRange(irrf.vrCRMen.Value, 169.12D, Decimal.MaxValue)
         Finally
             Using banco = New Connection().banco
-                banco.Execute("DELETE FROM AFPAI03 WHERE CODVENDES = 600; DELETE FROM ItemESocial WHERE CodVendes = 600")
+                banco.Execute("DELETE FROM AFPAI03 WHERE CODVENDES IN (600, 700); DELETE FROM ItemESocial WHERE CodVendes IN (600, 700); DELETE FROM AFPAI08; DELETE FROM AFWAI07")
             End Using
         End Try
     End Sub
