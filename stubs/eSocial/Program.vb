@@ -190,7 +190,10 @@ Module Program
                 Dim estabFgts = fgts.GroupBy(Function(b) V(b.Parent.Parent.Parent.Parent, "nrInsc")).Select(Function(g) El("ideEstab", El("tpInsc", V(g.First().Parent.Parent.Parent.Parent, "tpInsc")), El("nrInsc", g.Key),
                     g.GroupBy(Function(b) V(b.Parent.Parent.Parent, "codLotacao")).Select(Function(l) El("ideLotacao", El("codLotacao", l.Key), El("tpLotacao", Lotacao(l.Key, "tpLotacao")),
                         l.GroupBy(Function(b) V(b, "tpValor")).Select(Function(t) El("basePerApur", El("tpValor", t.Key), El("indIncid", "1"), El("baseFGTS", Soma(t.Select(Function(b) V(b, "remFGTS")))), El("vrFGTS", Soma(t.Select(Function(b) V(b, "dpsFGTS"))))))))))
-                Return {Tot("S5011", "evtCS", evt, {El("infoCS", info, El("infoContrib", El("classTrib", Desce(Enviados("evtInfoEmpregador").LastOrDefault(), "classTrib"))), cs)}),
+                Dim total = Function(tipos As IEnumerable(Of String)) bases.Where(Function(b) tipos.Contains(V(b, "tpValor"))).Sum(Function(b) Decimal.Parse(V(b, "valor"), Globalization.CultureInfo.InvariantCulture))
+                ' The contributions due: the workers' own (108201, their CP discounts) and the employer's 20% of the bases (113801).
+                Dim contrib = {CRContrib("108201", total({"21"})), CRContrib("113801", total({"vrBcCp00", "vrBcCp15", "vrBcCp20", "vrBcCp25"}.Select(Function(f) BasesCp(f))) * 0.2D)}
+                Return {Tot("S5011", "evtCS", evt, {El("infoCS", info, El("infoContrib", El("classTrib", Desce(Enviados("evtInfoEmpregador").LastOrDefault(), "classTrib"))), cs, contrib)}),
                         Tot("S5012", "evtIrrf", evt, {El("infoIRRF", info, irrf.GroupBy(Function(t) V(t, "CRMen")).Select(Function(g) El("infoCRMen", El("CRMen", g.Key), El("vrCRMen", Soma(g.Select(Function(t) V(t, "vlrCRMen")))))))}),
                         Tot("S5013", "evtFGTS", evt, {El("infoFGTS", info, estabFgts)})}
         End Select
@@ -233,6 +236,11 @@ Module Program
                     g.GroupBy(Function(r) Acima(r, "codLotacao")).Select(Function(l) El("ideLotacao", El("codLotacao", l.Key), El("tpLotacao", Lotacao(l.Key, "tpLotacao")),
                         l.GroupBy(Function(r) Acima(r, "matricula") & " " & Acima(r, "codCateg")).Select(Function(c) El("infoTrabFGTS", El("matricula", Acima(c.First(), "matricula")), El("codCateg", Acima(c.First(), "codCateg")),
                             El("infoBaseFGTS", c.GroupBy(Function(r) BaseFGTS(Incidencia(r, "codIncFGTS"))).Select(Function(b) BasePerApur(b.Key, Soma(b.Select(Function(r) V(r, "vrRubr"))), c.First()))))))))))}
+    End Function
+
+    ''' <summary>An infoCRContrib of S-5011: the contribution due under a revenue code, or Nothing when it is 0.</summary>
+    Function CRContrib(tpCR As String, valor As Decimal) As XElement
+        Return If(valor = 0, Nothing, El("infoCRContrib", El("tpCR", tpCR), El("vrCR", Math.Round(valor, 2).ToString("0.00", Globalization.CultureInfo.InvariantCulture))))
     End Function
 
     ''' <summary>An FGTS base of S-5003 with its deposit: 8% of the base, 2% for an apprentice (category 103).</summary>

@@ -31,10 +31,10 @@ Public Class PrincipalFormTests
 
     ''' <summary>
     ''' The payroll of 2026-05 with one Movimento (paid on 2026-05-29) and these workers (chapa, cpf; valor of rubric 100 and
-    ''' BASEFGTS, base for BASEPREV, fgts), category 101, none of it sent yet (S-1010, S-1200, S-1210 and S-1299 emptied).
+    ''' BASEFGTS, base for BASEPREV, fgts), category 101, none of it sent yet (S-1010, S-1200, S-1210, S-1299 and S-5011 emptied).
     ''' </summary>
     Private Shared Sub Folha(trabalhadores As IEnumerable(Of Object))
-        Consulta(Of Integer)("DELETE FROM S1010; DELETE FROM S1200; DELETE FROM S1210; DELETE FROM S1299")
+        Consulta(Of Integer)("DELETE FROM S1010; DELETE FROM S1200; DELETE FROM S1210; DELETE FROM S1299; DELETE FROM S5011; DELETE FROM S5011InfoCRContrib")
         Using banco = New Connection().banco
             For Each tabela In {"AFPAI07", "AFPAI09", "AFPAI12", "Movimento", "VALORES"}
                 banco.Execute("DELETE FROM " & tabela)
@@ -281,37 +281,60 @@ Public Class PrincipalFormTests
     End Sub
 
     ''' <summary>
-    ''' Two workers paid by one rubric (a monthly contribution and FGTS base in S-1010); the second's payroll base and FGTS
-    ''' differ from what was sent. Transmitting S-1010, S-1200, then S-1299 brings back their S-5001 and S-5003, each with a
-    ''' log row of its own; Mostrar Diferenças keeps the second, and the S-5013 Conferencia puts both FGTS values side by side.
+    ''' Two workers paid by one rubric (a monthly contribution and FGTS base in S-1010) and with a CP discount (rubric 500,
+    ''' codIncCP 31); the second's payroll base and FGTS differ from what was sent. Transmitting S-1010, S-1200, then S-1299
+    ''' brings back their S-5001 and S-5003, each with a log row of its own; Mostrar Diferenças keeps the second, the S-5013
+    ''' Conferencia puts both FGTS values side by side, and the S-5011 conference report lists the contributions due.
     ''' </summary>
     <Fact>
     Public Sub TotalizadoresVoltamEMostrarDiferencasFicaComODiferente()
         Dim form = NovoPrincipal()
         Folha({New With {.chapa = 1, .cpf = "11144477735", .valor = 3456.78D, .base = 3456.78D, .fgts = 276.54D}, New With {.chapa = 2, .cpf = "52998224725", .valor = 1234.56D, .base = 2500D, .fgts = 100D}})
-        For Each elemento In {"s1010Element", "s1200Element", "s1299Element"}
-            Clicar(form, elemento)
-            Transmitir(form)
-        Next
-        For Each tipo In {"S5001", "S5003"}
-            Clicar(form, tipo.ToLower() & "Element")
-            Dim totalizadores = Linhas(Of EnviadosGrid)(form, "enviadosGridControl")
-            Assert.Equal(2, totalizadores.Count)
-            Assert.All(totalizadores, Sub(t) Assert.Equal(tipo, Consulta(Of String)("SELECT evento FROM logXML WHERE id = @IdESocial", t).Single()))
-            CType(Campo(form, "mostarDiferencasCheckBox"), CheckBox).Checked = True
-
-            Dim diferente = Assert.Single(Linhas(Of EnviadosGrid)(form, "enviadosGridControl"))
-            Assert.Equal("52998224725", Consulta(Of String)("SELECT cpf FROM " & tipo & " WHERE idESocial = @IdESocial", diferente).Single())
-            CType(Campo(form, "mostarDiferencasCheckBox"), CheckBox).Checked = False
-        Next
-
-        Clicar(form, "s5013Element")
-        Using conferencia = Abrir(New S5013Form With {.idEsocial = Linhas(Of EnviadosGrid)(form, "enviadosGridControl").Last().IdESocial})
-            Dim fgts = Assert.Single(Linhas(Of S5013MontaGrid)(conferencia, "pesquisaReciboGridControl"))
-            ' eSocial's side sums every worker of the employer and period the stand-in has been sent, these two at least.
-            Assert.InRange(fgts.vrFGTS.Value, 375.3D, Decimal.MaxValue)
-            Assert.Equal(376.54D, fgts.vrFGTSFolha.Value)
+        Using banco = New Connection().banco
+            banco.Execute("INSERT INTO AFPAI03 (CODEMP, CODFIRMA, ANO, MES, CODVENDES, DESRES, Natureza, TetoConstitucional) VALUES (17, 1, 2026, 5, 500, 'INSS', 1, 0);
+                INSERT INTO ItemESocial (ID, CodEmp, CodFirma, Ano, Mes, IDTipoCalculo, CodVendes, CodRubr, NatRubr, CodIncCP, CodIncFGTS, CodIncIRRF, codIncPisPasep) VALUES (4, 17, 1, 2026, 5, 10, 500, 'R500', 9201, 31, '00', 41, 0);
+                INSERT INTO AFPAI12 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 1, 1, 500, 380.25), (17, 1, 2026, 5, 1, 2, 500, 98.76);
+                UPDATE VALORES SET VALOR_FUNC = (SELECT VALVENDES FROM AFPAI12 WHERE AFPAI12.CHAPA = VALORES.CHAPA AND CODVENDES = 500)")
         End Using
+        Try
+            For Each elemento In {"s1010Element", "s1200Element", "s1299Element"}
+                Clicar(form, elemento)
+                Transmitir(form)
+            Next
+            For Each tipo In {"S5001", "S5003"}
+                Clicar(form, tipo.ToLower() & "Element")
+                Dim totalizadores = Linhas(Of EnviadosGrid)(form, "enviadosGridControl")
+                Assert.Equal(2, totalizadores.Count)
+                Assert.All(totalizadores, Sub(t) Assert.Equal(tipo, Consulta(Of String)("SELECT evento FROM logXML WHERE id = @IdESocial", t).Single()))
+                CType(Campo(form, "mostarDiferencasCheckBox"), CheckBox).Checked = True
+
+                Dim diferente = Assert.Single(Linhas(Of EnviadosGrid)(form, "enviadosGridControl"))
+                Assert.Equal("52998224725", Consulta(Of String)("SELECT cpf FROM " & tipo & " WHERE idESocial = @IdESocial", diferente).Single())
+                CType(Campo(form, "mostarDiferencasCheckBox"), CheckBox).Checked = False
+            Next
+
+            Clicar(form, "s5013Element")
+            Using conferencia = Abrir(New S5013Form With {.idEsocial = Linhas(Of EnviadosGrid)(form, "enviadosGridControl").Last().IdESocial})
+                Dim fgts = Assert.Single(Linhas(Of S5013MontaGrid)(conferencia, "pesquisaReciboGridControl"))
+                ' eSocial's side sums every worker of the employer and period the stand-in has been sent, these two at least.
+                Assert.InRange(fgts.vrFGTS.Value, 375.3D, Decimal.MaxValue)
+                Assert.Equal(376.54D, fgts.vrFGTSFolha.Value)
+            End Using
+
+            ' The contributions due by revenue code: the CP discounts, and 20% of the bases; these two workers' at least.
+            Using relatorio = Abrir(New RelatoriosConferenciaForm())
+                CType(Campo(relatorio, "relatorioComboBox"), ComboBox).SelectedValue = "S5011"
+                ClicarBotao(relatorio, "gerarBarButtonItem")
+                Dim devidas = Linhas(Of S5011ValoresRelatorio)(relatorio, "relatorioGridControl").OrderBy(Function(l) l.tpCr).ToList()
+                Assert.Equal({"108201 CP SEGURADOS – EMPREGADOS/AVULSO", "113801 Empresa (s/Empreg/Avulsos)- 20%"}, devidas.Select(Function(l) l.tpCr & " " & l.descricao))
+                Assert.InRange(devidas(0).vrCr.Value, 479.01D, Decimal.MaxValue)
+                Assert.InRange(devidas(1).vrCr.Value, 938.27D, Decimal.MaxValue)
+            End Using
+        Finally
+            Using banco = New Connection().banco
+                banco.Execute("DELETE FROM AFPAI03 WHERE CODVENDES = 500; DELETE FROM ItemESocial WHERE CodVendes = 500")
+            End Using
+        End Try
     End Sub
 
     ''' <summary>
