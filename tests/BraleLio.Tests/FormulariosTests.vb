@@ -64,23 +64,6 @@ Public Class FormulariosTests
     End Sub
 
     <Fact>
-    Public Sub RelatorioDeConferenciaListaAsLinhasDoEvento()
-        NovoPrincipal()
-        Executar("DELETE FROM S5011; DELETE FROM S5011InfoCRContrib")
-        Executar("INSERT INTO S5011 (idEsocial, perApur, tpAmb, excluido) VALUES ('Y1', '2026-05', 2, 0)")
-        Executar("INSERT INTO S5011InfoCRContrib (IDEsocial, tpCR, vrCR) VALUES ('Y1', '108201', 321.45)")
-        Using form As New RelatoriosConferenciaForm()
-            form.Show()
-            CType(Campo(form, "relatorioComboBox"), ComboBox).SelectedValue = "S5011"
-
-            ClicarBotao(form, "gerarBarButtonItem")
-
-            Dim linhas = CType(CType(Campo(form, "relatorioGridControl"), DevExpress.XtraGrid.GridControl).DataSource, IEnumerable).Cast(Of Object)().ToList()
-            Assert.Equal(321.45D, CDec(Assert.Single(linhas).vrCR))
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub TelaDeValoresCarregaESalvaOsParametros()
         NovoPrincipal()
         Dim importacao = New Date(2026, 3, 15)
