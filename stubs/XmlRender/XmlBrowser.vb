@@ -27,6 +27,8 @@ Namespace XmlRender
             End Get
             Set(value As String)
                 texto = If(value, "")
+                ' Mono's TextBox throws when its text is replaced while it is scrolled down with text selected.
+                [Select](0, 0)
                 Try
                     Text = System.Xml.Linq.XDocument.Parse(texto).ToString
                 Catch ex As System.Xml.XmlException

@@ -109,8 +109,21 @@ Public Class PrincipalFormTests
         Dim grade = CType(Campo(Campo(form, "enviadosGridControl"), "Grid"), DataGridView)
         grade.CurrentCell = grade.Rows(0).Cells(1)
         Dim textos As New List(Of String)
+        Dim visualizador As Form = Nothing
         Respondendo(DialogResult.OK, Sub() Chamar(Campo(form, "repositorioEnviados"), "RaiseButtonClick"), form,
-                    Sub(janela) textos.AddRange({CType(Campo(janela, "WebBrowser1"), Control).Text, CType(Campo(janela, "WebBrowser2"), Control).Text}))
+                    Sub(janela)
+                        visualizador = janela
+                        textos.AddRange({CType(Campo(janela, "WebBrowser1"), Control).Text, CType(Campo(janela, "WebBrowser2"), Control).Text})
+                        ' The right pane scrolled down with its text selected, as a click on its scroll bar leaves it, in a
+                        ' window made smaller so that the reply runs past the pane; the window then closes.
+                        Dim direita = CType(Campo(janela, "WebBrowser2"), TextBoxBase)
+                        janela.Height = 300
+                        direita.Focus()
+                        direita.SelectionStart = direita.TextLength * 2 \ 3
+                        direita.ScrollToCaret()
+                        direita.SelectAll()
+                    End Sub)
+        Assert.False(visualizador.Visible)
         Assert.Contains("evtTabLotacao", textos(0))
         Assert.Contains(enviado.numeroRecibo, textos(1))
     End Sub
