@@ -85,6 +85,7 @@ Public Class AuxliaresEsocialForm
         ' The values form opens modally, while the report, protocol and conversion forms open
         ' modelessly and can be opened more than once.
         f.ShowDialog()
+        f.Dispose()
     End Sub
 
     Private Sub siteBarButtonItem_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs) Handles siteBarButtonItem.ItemClick
@@ -95,6 +96,7 @@ Public Class AuxliaresEsocialForm
 
         Dim f As New ImportaXmlForm
         f.ShowDialog()
+        f.Dispose()
 
     End Sub
 
