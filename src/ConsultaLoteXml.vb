@@ -44,6 +44,7 @@ Public Class ConsultaLoteXml
 
         Catch ex As Exception
 
+            Throw
 
         End Try
 
