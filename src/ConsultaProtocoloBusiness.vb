@@ -80,8 +80,8 @@ Public Class ConsultaProtocoloBusiness
                 fs.Write(info, 0, info.Length)
             End Using
         Catch ex As Exception
-            ' Write errors go only to the console; the caller is not told.
-            Console.WriteLine(ex.ToString())
+            ' Write errors are shown to the user; the caller is not told.
+            MsgBox(ex.ToString)
         End Try
     End Sub
 
