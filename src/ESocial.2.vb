@@ -36,11 +36,12 @@ Public Class S5011
 
     ''' <summary>
     ''' Records whose envelope fails are skipped, and the loop goes on. A signing failure or any
-    ''' exception returns Nothing. By then, eventoList may already hold the events added for earlier
-    ''' records.
+    ''' exception returns Nothing. After a signing failure, eventoList may already hold the events
+    ''' added for earlier records; an exception removes them.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento)) As List(Of S5011Mapping)
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
 
             Dim result As New List(Of S5011Mapping)()
@@ -87,6 +88,8 @@ Public Class S5011
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S2206 já enviado", MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             evento.Id = v.IdESocial
                             isRetificacao = True
+                        Else
+                            Continue For
                         End If
                     End If
                     '
@@ -153,7 +156,7 @@ Public Class S5011
                             writer.WriteEndElement()
                         End If
 
-                        writer.WriteEndElement()
+                        If Not String.IsNullOrEmpty(v.indCoop.IntegerToString) Or Not String.IsNullOrEmpty(v.indConstr.IntegerToString) Or Not String.IsNullOrEmpty(v.percRedContrib.DecimalToString) Then writer.WriteEndElement()
                     End If
                     '
                     writer.WriteEndElement()
@@ -394,6 +397,7 @@ Public Class S5011
 
         Catch ex As Exception
             '
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
             ' The full exception text is shown to the user. The caller must treat Nothing as a
             ' failure for the whole batch.
@@ -425,10 +429,12 @@ Public Class S5012
     End Function
 
     ''' <summary>
-    ''' Unlike S5011, an exception here returns Nothing without showing any message.
+    ''' An exception here shows an error message, removes the events this call added to eventoList
+    ''' and returns Nothing.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento)) As List(Of S5012Mapping)
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
 
             Dim result As New List(Of S5012Mapping)()
@@ -465,6 +471,8 @@ Public Class S5012
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S5012 já enviado", MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             evento.Id = v.IdESocial
                             isRetificacao = True
+                        Else
+                            Continue For
                         End If
                     End If
                     '
@@ -525,6 +533,8 @@ Public Class S5012
 
         Catch ex As Exception
             '
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S5012!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
             '
         End Try
