@@ -25,6 +25,7 @@ Public Class S2418
 
     'Reativação de Benefício - Entes Públicos
     Public Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2418Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         ' Any exception discards the batch and returns Nothing.
         Try
             Dim ListRest As List(Of S2418Mapping) = New List(Of S2418Mapping)
@@ -68,6 +69,8 @@ Public Class S2418
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S2418 já enviado", MsgBoxStyle.YesNo) = Windows.Forms.DialogResult.Yes Then
                             evento.Id = ReativBen.IdESocial
                             Excluir = True
+                        Else
+                            Continue For
                         End If
                     End If
                     ' The record keeps the Id the event got, so the returned list carries the Ids
@@ -136,6 +139,8 @@ Public Class S2418
 
             Return ListRest
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S2418!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
 
