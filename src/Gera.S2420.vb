@@ -25,6 +25,7 @@ Public Class S2420
     'Cadastro de Benefício - Entes Públicos - Término
 
     Public Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2420Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         ' Any exception returns Nothing for the whole batch.
         Try
             Dim ListRest As List(Of S2420Mapping) = New List(Of S2420Mapping)
@@ -66,6 +67,8 @@ Public Class S2420
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S2420 já enviado", MsgBoxStyle.YesNo) = Windows.Forms.DialogResult.Yes Then
                             evento.Id = BeneTer.IdESocial
                             Excluir = True
+                        Else
+                            Continue For
                         End If
                     End If
                     ' The record is updated with the event's Id, so the caller sees the Id that
@@ -140,6 +143,8 @@ Public Class S2420
 
             Return ListRest
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S2420!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
 
