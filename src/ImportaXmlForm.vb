@@ -55,6 +55,8 @@ Public Class ImportaXmlForm
                     Catch ex As System.Security.SecurityException
                         MsgBox(ex.ToString)
                         Exit Sub
+                    Catch ex As Exception
+                        MsgBox(entry & ": " & ex.Message, MsgBoxStyle.Exclamation)
                     End Try
                 Next
                 MessageBox.Show("Acabou", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
