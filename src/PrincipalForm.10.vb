@@ -190,7 +190,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.Nome = "S2190"
                     eventoRetorno.Descricao = "Registro Preliminar de Trabalhador"
                     eventoRetorno.Grupo = CStr(New Utils().GetGrupo(eventoRetorno.Nome))
-                    eventoRetorno.Schema = "http://www.esocial.gov.br/schema/evt/evtAdmPrelim /" + Utils.RetornaVersaoXSD(Utils.eventoXml(eventoRetorno.Nome), [Shared].VersaoEsocial)
+                    eventoRetorno.Schema = "http://www.esocial.gov.br/schema/evt/evtAdmPrelim/" + Utils.RetornaVersaoXSD(Utils.eventoXml(eventoRetorno.Nome), [Shared].VersaoEsocial)
                     eventoRetorno.XSD = Utils.eventoXml(eventoRetorno.Nome)
                     eventoRetorno.Protocolo = sucessoItem.Protocolo
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
@@ -561,7 +561,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.Nome = "S2416"
                     eventoRetorno.Descricao = ""
                     eventoRetorno.Grupo = CStr(New Utils().GetGrupo(eventoRetorno.Nome))
-                    eventoRetorno.Schema = "http://www.esocial.gov.br/schema/evt/evtCdBenIn/" + Utils.RetornaVersaoXSD(Utils.eventoXml(eventoRetorno.Nome), [Shared].VersaoEsocial)
+                    eventoRetorno.Schema = "http://www.esocial.gov.br/schema/evt/evtCdBenAlt/" + Utils.RetornaVersaoXSD(Utils.eventoXml(eventoRetorno.Nome), [Shared].VersaoEsocial)
                     eventoRetorno.XSD = Utils.eventoXml(eventoRetorno.Nome)
                     eventoRetorno.Protocolo = sucessoItem.Protocolo
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
@@ -586,7 +586,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.Nome = "S2418"
                     eventoRetorno.Descricao = ""
                     eventoRetorno.Grupo = CStr(New Utils().GetGrupo(eventoRetorno.Nome))
-                    eventoRetorno.Schema = "http://www.esocial.gov.br/schema/evt/evtCdBenIn/" + Utils.RetornaVersaoXSD(Utils.eventoXml(eventoRetorno.Nome), [Shared].VersaoEsocial)
+                    eventoRetorno.Schema = "http://www.esocial.gov.br/schema/evt/evtReativBen/" + Utils.RetornaVersaoXSD(Utils.eventoXml(eventoRetorno.Nome), [Shared].VersaoEsocial)
                     eventoRetorno.XSD = Utils.eventoXml(eventoRetorno.Nome)
                     eventoRetorno.Protocolo = sucessoItem.Protocolo
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
