@@ -279,6 +279,7 @@ Partial Public Class PrincipalForm
         ' The form stays disabled while validation runs and the splash is shown. Every exit path
         ' must close the splash and re-enable the form, or the screen stays locked.
         Me.Enabled = False
+        Try
 
         SplashScreenManager.ShowForm(GetType(AguardeWaitForm), True, True)
         ' Lets the splash form paint before the validation loop blocks the UI thread.
@@ -348,9 +349,11 @@ Partial Public Class PrincipalForm
             transmitirButton.Enabled = True
         End If
 
+        Finally
         Application.DoEvents()
         SplashScreenManager.CloseForm(False, True)
         Me.Enabled = True
+        End Try
 
     End Sub
 
