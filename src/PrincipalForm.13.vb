@@ -298,6 +298,7 @@ Partial Public Class PrincipalForm
                 MessageBox.Show("Favor Verifique o Certificado Digital", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Dim certificadosForm = New CertificadoForm
                 certificadosForm.ShowDialog()
+                certificadosForm.Dispose()
                 Exit Sub
             End If
 
@@ -335,7 +336,10 @@ Partial Public Class PrincipalForm
             principalXtraTabControl.SelectedTabPageIndex = 0
             Cursor.Current = Cursors.Arrow
         Catch ex As Exception
+            Me.Enabled = True
+            Cursor.Current = Cursors.Arrow
             MsgBox(ex.ToString)
+            LimparListas()
         End Try
     End Sub
     ''' <summary>
@@ -348,7 +352,7 @@ Partial Public Class PrincipalForm
             Dim envelopeEvento = New Envelope
             Dim resultEnvelope As Boolean = envelopeEvento.Gera(CInt(novoGrupo), eventoList)
             If resultEnvelope = False Then
-                Exit Sub
+                Throw New InvalidOperationException("Falha ao gerar o envelope do arquivo Xml.")
             End If
 
             ' tipoEventoList entries must be the lowercase names below. An unmatched name leaves
@@ -428,7 +432,7 @@ Partial Public Class PrincipalForm
             Next
 
         Catch ex As Exception
-            MsgBox(ex.ToString())
+            Throw
         End Try
     End Sub
 End Class
