@@ -275,6 +275,7 @@ Partial Public Class PrincipalForm
             End If
 
             Me.Enabled = True
+            Me.Cursor = Cursors.Default
             Cursor.Current = Cursors.Arrow
             DevExpress.XtraSplashScreen.SplashScreenManager.CloseForm(False, True)
             Application.DoEvents()
@@ -361,6 +362,7 @@ Partial Public Class PrincipalForm
             Me.Enabled = False
             DevExpress.XtraSplashScreen.SplashScreenManager.ShowForm(GetType(AguardeWaitForm), True, True)
             Application.DoEvents()
+            Try
 
             Dim listaBusinessConsulta As List(Of String) = New List(Of String)()
             ' This relies on the grid currently holding a List(Of EnviadosGrid) for the selected
@@ -516,9 +518,11 @@ Partial Public Class PrincipalForm
                 RealimentaGridEnviados(listaS5013GridEnviados)
             End If
 
+            Finally
             Application.DoEvents()
             DevExpress.XtraSplashScreen.SplashScreenManager.CloseForm(False, True)
             Me.Enabled = True
+            End Try
         Else
             ConsultaPendentes()
         End If
@@ -533,6 +537,7 @@ Partial Public Class PrincipalForm
     Private Sub AuliaresSimpleButton_Click(sender As Object, e As EventArgs) Handles AuliaresSimpleButton.Click
         Dim auliaresEsocialForm = New AuxliaresEsocialForm()
         auliaresEsocialForm.ShowDialog()
+        auliaresEsocialForm.Dispose()
     End Sub
 
     Private Sub enviarCargaInicialSimpleButton_Click(sender As Object, e As EventArgs) Handles enviarCargaInicialSimpleButton.Click
