@@ -36,7 +36,7 @@ Partial Public Class PrincipalForm
             ' The log is built before the dialog opens, so it is fetched even if the user cancels.
             Dim erros As String = exportaLog.BuscarXmlLog(lista)
             Me.exportaRejeitadosSaveFileDialog.Title = "Salvar Arquivo Erros"
-            Me.exportaRejeitadosSaveFileDialog.Filter = "XML File|.XML"
+            Me.exportaRejeitadosSaveFileDialog.Filter = "XML File|*.XML"
             Me.exportaRejeitadosSaveFileDialog.FilterIndex = 0
             Me.exportaRejeitadosSaveFileDialog.DefaultExt = ".XML"
             Me.exportaRejeitadosSaveFileDialog.InitialDirectory = "C:\"
