@@ -26,7 +26,7 @@ Partial Public Class PrincipalForm
 
     ''' <summary>
     ''' This shows the sent event XML and the government's reply for the focused row. Any exception
-    ''' ends the click with no message and no viewer.
+    ''' ends the click with an error message and no viewer.
     ''' </summary>
     Private Sub repositorio_ButtonClick(sender As Object, e As ButtonPressedEventArgs) Handles repositorio.ButtonClick
         Try
@@ -74,7 +74,7 @@ Partial Public Class PrincipalForm
             ' The viewer is modal, so the grid can't change focus until it closes.
             XmlViewerForm.ShowDialog()
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message)
         End Try
 
 
@@ -120,14 +120,14 @@ Partial Public Class PrincipalForm
         End If
         XmlViewerForm.ShowDialog()
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message)
         End Try
 
     End Sub
 
     ''' <summary>
     ''' This follows the same steps but reads the key from a column named IDSocial. If the focused
-    ''' row has no such value, the catch ends the click and nothing opens.
+    ''' row has no such value, the catch shows the error and the viewer does not open.
     ''' </summary>
     Private Sub repositorio2_ButtonClick(sender As Object, e As ButtonPressedEventArgs) Handles repositorio2.ButtonClick
         Try
@@ -165,7 +165,7 @@ Partial Public Class PrincipalForm
         End If
         XmlViewerForm.ShowDialog()
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message)
         End Try
 
     End Sub
