@@ -62,7 +62,7 @@ Partial Public Class PrincipalForm
             XmlViewerForm.ShowDialog()
 
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message)
         End Try
     End Sub
 
@@ -83,6 +83,7 @@ Partial Public Class PrincipalForm
                 ' until the form is closed.
                 formS5001.idEsocial = EventIdEsocial.ToString()
                 formS5001.ShowDialog()
+                formS5001.Dispose()
 
             End If
 
@@ -93,6 +94,7 @@ Partial Public Class PrincipalForm
                 formS5002.idEsocial = EventIdEsocial.ToString()
 
                 formS5002.ShowDialog()
+                formS5002.Dispose()
             End If
 
             If NomeEventoSelecionado = "S5003" Then
@@ -102,6 +104,7 @@ Partial Public Class PrincipalForm
                 formS5003.idEsocial = EventIdEsocial.ToString()
 
                 formS5003.ShowDialog()
+                formS5003.Dispose()
             End If
 
             If NomeEventoSelecionado = "S5011" Then
@@ -111,6 +114,7 @@ Partial Public Class PrincipalForm
                 formS5011.idEsocial = EventIdEsocial.ToString()
 
                 formS5011.ShowDialog()
+                formS5011.Dispose()
             End If
 
             If NomeEventoSelecionado = "S5013" Then
@@ -120,10 +124,11 @@ Partial Public Class PrincipalForm
                 formS5013.idEsocial = EventIdEsocial.ToString()
 
                 formS5013.ShowDialog()
+                formS5013.Dispose()
             End If
 
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message)
         End Try
 
     End Sub
