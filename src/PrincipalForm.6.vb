@@ -597,6 +597,7 @@ Partial Public Class PrincipalForm
 
         Catch ex As Exception
             MsgBox("Erro Load: " & ex.Message.ToString)
+            Environment.Exit(0)
         End Try
 
 
