@@ -87,11 +87,11 @@ Partial Public Class PrincipalForm
                                 For Each itemGrid In gridSelecionado
 
                                     ' One selected row that is awaiting processing stops all of
-                                    ' MONTA_XML. Event types handled earlier in the loop keep what
-                                    ' they added to eventoList, and the caller still goes on to
-                                    ' VALIDA_XSD and TRANSMISSAO.
+                                    ' MONTA_XML. eventoList is emptied, so the caller's VALIDA_XSD
+                                    ' and TRANSMISSAO find nothing to send.
                                     If itemGrid.Status = "Aguardando Processamento" Then
                                         MessageBox.Show("Não é possivel Gerar xml com Status Aguardando Processamento", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                                        eventoList.Clear()
                                         Exit Sub
                                     End If
 
@@ -387,6 +387,7 @@ Partial Public Class PrincipalForm
 
                 Dim ceritificadoForm As New CertificadoForm()
                 ceritificadoForm.ShowDialog()
+                ceritificadoForm.Dispose()
                 Exit Sub
 
             End If
@@ -433,6 +434,9 @@ Partial Public Class PrincipalForm
 
         Catch ex As Exception
             MsgBox(ex.ToString)
+            LimparListas()
+            Me.Enabled = True
+            Cursor.Current = Cursors.Arrow
         End Try
 
     End Sub
