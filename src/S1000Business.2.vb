@@ -133,10 +133,11 @@ Partial Public Class S1000Business
                 (itemfolha.indConstr <> retorno.indConstr) Or
                 (itemfolha.indDesFolha <> retorno.indDesFolha)) And
                 (retorno.IDOperacao = "1" Or
-                retorno.IDOperacao = "2") Then
+                retorno.IDOperacao = "2") And
+                retorno.idTipoRetorno = 1 Then
 
-                    ' Payroll fields differ from an accepted or pending new or changed record, so
-                    ' a change event is queued.
+                    ' Payroll fields differ from an accepted new or changed record, so a change
+                    ' event is queued.
                     Dim novoesocial As New S1000Mapping
                     novoesocial.CNPJ = itemfolha.CNPJ
                     ' A change keeps the period, eSocial id, protocol and receipt of the record it
