@@ -95,13 +95,13 @@ Partial Public Class S1000Business
                             ' operation was an inclusion (1) or a change (2). A pending deletion
                             ' is never turned into a change.
                             If ((row.indOptRegEletron <> rowFolha.indOptRegEletron) Or
-                             (row.CNPJ <> rowFolha.CNPJ) Or
+                             (Utils.RetornaSomenteNumeros(row.CNPJ) <> Utils.RetornaSomenteNumeros(rowFolha.CNPJ)) Or
                              (row.classTrib <> rowFolha.classTrib) Or
                              (row.indCoop <> rowFolha.indCoop) Or
                              (row.indConstr <> rowFolha.indConstr) Or
                              (row.indDesFolha <> rowFolha.indDesFolha)) And
                              ((rowFolha.IDOperacao = "1") Or
-                             (rowFolha.IDOperacao = "2")) Then
+                             (rowFolha.IDOperacao = "2")) And rowFolha.idTipoRetorno = 1 Then
                                 ' Unlike a new inclusion, a change carries over the sent IniValid,
                                 ' protocol, receipt and eSocial Id.
                                 Dim eve As New Evento
@@ -140,7 +140,7 @@ Partial Public Class S1000Business
                             ElseIf rowFolha.idTipoRetorno = 2 Then
                                 Dim eve As New Evento
                                 eve.Nome = "S1000"
-                                eve.Descricao = "Tabela de Ambientes de Trabalho"
+                                eve.Descricao = "Informações do Empregador / Contribuinte / Orgão Público"
                                 eve.IniValid = rowFolha.IniValid
                                 eve.Grupo = (New Utils).GetGrupo(eve.Nome)
                                 eve.Schema = "http://www.esocial.gov.br/schema/evt/evtInfoEmpregador/" & Utils.RetornaVersaoXSD(Utils.eventoXml(eve.Nome), Global.BraleLio.[Shared].VersaoEsocial)
@@ -206,7 +206,7 @@ Partial Public Class S1000Business
                         ElseIf row.idTipoRetorno = 3 Then
                             Dim eve As New Evento
                             eve.Nome = "S1000"
-                            eve.Descricao = "Tabela de Ambientes de Trabalho"
+                            eve.Descricao = "Informações do Empregador / Contribuinte / Orgão Público"
                             eve.IniValid = row.IniValid
                             eve.Grupo = (New Utils).GetGrupo(eve.Nome)
                             eve.Schema = "http://www.esocial.gov.br/schema/evt/evtInfoEmpregador/" & Utils.RetornaVersaoXSD(Utils.eventoXml(eve.Nome), Global.BraleLio.[Shared].VersaoEsocial)
