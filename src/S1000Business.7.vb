@@ -65,10 +65,12 @@ Partial Public Class S1000Business
 
       Next
 
-      For Each row As DataRow In rwsS1000Recibo.Tables("recibo").Rows
-        Dim numRecibo = row("nrRecibo").ToString
-        objEntity.numeroRecibo = numRecibo
-      Next
+      If Not IsNothing(rwsS1000Recibo.Tables("recibo")) Then
+        For Each row As DataRow In rwsS1000Recibo.Tables("recibo").Rows
+          Dim numRecibo = row("nrRecibo").ToString
+          objEntity.numeroRecibo = numRecibo
+        Next
+      End If
 
       ' A receipt number means return type 1, and the receipt XML is kept as the processing
       ' message. Without one the type is 2.
@@ -174,8 +176,8 @@ Partial Public Class S1000Business
                 Next
 
               End If
-              If rowCadastro.Table.Columns.Contains("infoOrgInternacional") Then
-                objEntity.indAcordoIsenMulta = CInt(CInt(rowCadastro("indAcordoIsenMulta")).ToString())
+              If Not IsNothing(rwsS1000Evento.Tables("infoOrgInternacional")) AndAlso rwsS1000Evento.Tables("infoOrgInternacional").Rows.Count > 0 Then
+                objEntity.indAcordoIsenMulta = CInt(CInt(rwsS1000Evento.Tables("infoOrgInternacional").Rows(0)("indAcordoIsenMulta")).ToString())
               End If
             Next
           End If
@@ -244,8 +246,8 @@ Partial Public Class S1000Business
                   Next
 
                 End If
-                If rowCadastro.Table.Columns.Contains("infoOrgInternacional") Then
-                  objEntity.indAcordoIsenMulta = CInt(CInt(rowCadastro("indAcordoIsenMulta")).ToString())
+                If Not IsNothing(rwsS1000Evento.Tables("infoOrgInternacional")) AndAlso rwsS1000Evento.Tables("infoOrgInternacional").Rows.Count > 0 Then
+                  objEntity.indAcordoIsenMulta = CInt(CInt(rwsS1000Evento.Tables("infoOrgInternacional").Rows(0)("indAcordoIsenMulta")).ToString())
                 End If
               Next
             End If
@@ -275,14 +277,17 @@ Partial Public Class S1000Business
       If Not IsNothing(objEntity) Then
 
         ' Insert and log happen only when no S1000 row has this idESocial, so a repeated message
-        ' is skipped without notice. A failed lookup also returns 0, so the insert is still tried.
+        ' is skipped without notice. A failed lookup returns -1, so the insert is skipped.
         Dim verificaExistenciaS1000 = VerificaRegitroS1000(objEntity.idESocial)
         If verificaExistenciaS1000 = 0 Then
-          Insert(objEntity, objEntity.idTipoRetorno)
-          Dim statusLog = Utils.InsertLog(objEntity.idESocial.ToString, "S1000", strXmlS1000, strXmlReciboEventoS1000, objEntity.dataHora, objEntity.Protocolo)
+          If Insert(objEntity, objEntity.idTipoRetorno) Then
+            Dim statusLog = Utils.InsertLog(objEntity.idESocial.ToString, "S1000", strXmlS1000, strXmlReciboEventoS1000, objEntity.dataHora, objEntity.Protocolo)
+          End If
         End If
 
       End If
+
+      Return objEntity
 
     Catch ex As Exception
       MsgBox(ex.ToString)
@@ -310,7 +315,7 @@ Partial Public Class S1000Business
 
   ''' <summary>
   ''' Counts the S1000 rows stored for this event id. On a database error it shows the error and
-  ''' returns 0, which callers read as "not stored".
+  ''' returns -1, which callers do not read as "not stored".
   ''' </summary>
   Function VerificaRegitroS1000(ByVal idEsocial As String) As Integer
     Try
@@ -325,7 +330,7 @@ Partial Public Class S1000Business
       End Using
     Catch ex As Exception
       MsgBox(ex.ToString)
-      Return 0
+      Return -1
     End Try
   End Function
 
