@@ -126,7 +126,7 @@ Partial Public Class S1000Business
 
                             ' A change is queued only when the last operation was 1 or 2. The
                             ' string literals are compared numerically against the integer.
-                            Dim criaNovaOpExcl As Boolean? = (atualizaFolha And ("1" = s.IDOperacao Or "2" = s.IDOperacao))
+                            Dim criaNovaOpExcl As Boolean? = (atualizaFolha And ("1" = s.IDOperacao Or "2" = s.IDOperacao) And s.idTipoRetorno = 1)
 
                             If criaNovaOpExcl Then
                                 Dim c As New S1000Mapping
@@ -218,13 +218,9 @@ Partial Public Class S1000Business
                 For Each s In S1000Retorno
 
 
-                    ' A submitted record counts as still present when CNPJ and the four indicators
-                    ' match; IniValid, indOptRegEletron and cnpjEFR are not compared here.
-                    Dim identical = folhaList.Where(Function(x) x.CNPJ = s.CNPJ And
-                                                     x.classTrib = s.classTrib And
-                                                     x.indCoop = s.indCoop And
-                                                     x.indConstr = s.indConstr And
-                                                     x.indDesFolha = s.indDesFolha).Count()
+                    ' A submitted record counts as still present when its CNPJ matches; IniValid
+                    ' and the indicators are not compared here.
+                    Dim identical = folhaList.Where(Function(x) x.CNPJ = s.CNPJ).Count()
                     If identical = 0 Then
 
                         Dim isIncluir As Boolean? = s.idTipoRetorno = 1
