@@ -114,7 +114,7 @@ Partial Public Class S1000Business
                                                              itemFolha.indConstr <> itemESocial.indConstr Or
                                                              itemFolha.indDesFolha <> itemESocial.indDesFolha Or
                                                              alterarClasseTrib) 'ENVIAR APENAS SE ALGUMA INF FOI ALTERADA
-                            Dim enviarinc_alt2 As Boolean? = (itemESocial.IDOperacao = "1" Or itemESocial.IDOperacao = "2")
+                            Dim enviarinc_alt2 As Boolean? = ((itemESocial.IDOperacao = "1" Or itemESocial.IDOperacao = "2") AndAlso itemESocial.idTipoRetorno = 1)
 
                             ' A change (IDOperacao 2) is offered only when some field differs and
                             ' the last operation was an inclusion or a change. It reuses the sent
