@@ -248,13 +248,13 @@ Partial Public Class S1000Business
                 ' "2018-01".
                 If EnviarCargaInicialEsocial = True Then needleAno = "2017-01" Else : needleAno = Ano & "-" & Mes.PadLeft(2, "0")
 
-                ' The cnpj column always carries the first InformacaoEmpregador row's CNPJ,
-                ' whichever row is being read. iniValid comes from the LEFT JOIN and is NULL when
+                ' The cnpj column carries the CNPJ of the InformacaoEmpregador row being read.
+                ' iniValid comes from the LEFT JOIN and is NULL when
                 ' no S1000 record exists for @iniValid. Unlike the ListESocial queries, the
                 ' MAX(dataHora) subquery here covers every tpAmb. Only employers whose Contato has
                 ' a row in ResponsavelInformacoesEletronica are returned.
                 Dim ogQuery As String = "SELECT " &
-                "(SELECT TOP 1 InformacaoEmpregador.cnpjEmpregador FROM InformacaoEmpregador)" & " as cnpj, " &
+                "InformacaoEmpregador.cnpjEmpregador" & " as cnpj, " &
                 "result.iniValid AS iniValid, " &
                 "InformacaoEmpregador.ClassificacaoTributaria AS classTrib, " &
                 "InformacaoEmpregador.Cooperativa AS indCoop, " &
@@ -300,7 +300,7 @@ Partial Public Class S1000Business
                 If EnviarCargaInicialEsocial = True Then needleAno = "2017-01" Else : needleAno = Ano & "-" & Mes.PadLeft(2, "0")
 
                 Dim ogQuery As String = "SELECT " &
-                "(SELECT TOP 1 InformacaoEmpregador.cnpjEmpregador FROM InformacaoEmpregador)" & " as cnpj, " &
+                "InformacaoEmpregador.cnpjEmpregador" & " as cnpj, " &
                 "result.iniValid AS iniValid, " &
                 "InformacaoEmpregador.ClassificacaoTributaria AS classTrib, " &
                 "InformacaoEmpregador.Cooperativa AS indCoop, " &
