@@ -26,6 +26,7 @@ Public Class S1005
     ''' Geracao das versões S-1.0, S-1.1 e S-1.2
     ''' </summary>
     Public Function GeraVs1_0(ByVal eventoList As List(Of Evento)) As List(Of S1005Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim listaGeral As New List(Of S1005Mapping)
 
@@ -183,8 +184,9 @@ Public Class S1005
             Return listaGeral
 
         Catch ex As Exception
-            ' Any exception shows this message and returns Nothing. Events already added to
-            ' eventoList are not removed.
+            ' Any exception shows this message, removes the events this call added to
+            ' eventoList and returns Nothing.
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             Utils.MsgBox10("Erro ao gerar arquivo XML do evento S1005!", "Favor informar a MILELOR Sistemas antes de efetuar o envio", MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
@@ -241,7 +243,7 @@ Public Class S1005
                 listFuncionarios(0).IdESocial = evento.Id
 
                 Writter.WriteStartElement("ideEvento")
-                Writter.WriteElementString("tpAmb", 2)
+                Writter.WriteElementString("tpAmb", [Shared].TipoAmbiente)
                 Writter.WriteElementString("procEmi", 1)
                 Writter.WriteElementString("verProc", [Shared].VersaoAplicativoEsocial)
                 Writter.WriteEndElement()
@@ -270,8 +272,8 @@ Public Class S1005
 
                 '<tpInsc>1</tpInsc>
                 Writter.WriteElementString("tpInsc", 1)
-                ' nrInsc here is the full employer CNPJ, not a CNPJ taken from the record.
-                Writter.WriteElementString("nrInsc", [Shared].CNPJEmpregador)
+                ' nrInsc here is the CNPJ taken from the first record.
+                Writter.WriteElementString("nrInsc", listFuncionarios(0).CNPJ)
 
                 '<iniValid>2017-03</iniValid>
                 Writter.WriteElementString("iniValid", listFuncionarios(0).IniValid)
@@ -319,7 +321,7 @@ Public Class S1005
     ''' period, and aliqRat is always written.
     ''' </summary>
     Public Function GeraV2_5(ByVal eventoList As List(Of Evento)) As List(Of S1005Mapping)
-
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim listaGeralContribuinte As New List(Of S1005Mapping)
 
@@ -430,6 +432,7 @@ Public Class S1005
             Return listaGeralContribuinte
 
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             Utils.MsgBox10("Erro ao gerar arquivo XML do evento S1005!", "Favor informar a MILELOR Sistemas antes de efetuar o envio", MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
@@ -483,7 +486,7 @@ Public Class S1005
                 listFuncionarios(0).IdESocial = evento.Id
 
                 Writter.WriteStartElement("ideEvento")
-                Writter.WriteElementString("tpAmb", 2)
+                Writter.WriteElementString("tpAmb", [Shared].TipoAmbiente)
                 Writter.WriteElementString("procEmi", 1)
                 Writter.WriteElementString("verProc", [Shared].VersaoAplicativoEsocial)
                 Writter.WriteEndElement()
@@ -510,7 +513,7 @@ Public Class S1005
 
                 '<tpInsc>1</tpInsc>
                 Writter.WriteElementString("tpInsc", 1)
-                Writter.WriteElementString("nrInsc", [Shared].CNPJEmpregador)
+                Writter.WriteElementString("nrInsc", listFuncionarios(0).CNPJ)
 
                 '<iniValid>2017-03</iniValid>
                 Writter.WriteElementString("iniValid", listFuncionarios(0).IniValid)
