@@ -44,9 +44,11 @@ Public Class S1020
     ''' <summary>
     ''' Builds one signed, enveloped event per record with idTipoRetorno 2 or 4. It returns the
     ''' records whose envelope succeeded, in the order their events were added to eventoList. Any
-    ''' exception returns Nothing with no message shown.
+    ''' exception shows an error message, removes the events this call added to eventoList and
+    ''' returns Nothing.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento)) As List(Of S1020Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim mapping As New List(Of S1020Mapping)
             Dim mappingList As List(Of S1020Mapping) = (New S1020Business).RETORNA_DADOS
@@ -151,6 +153,10 @@ Public Class S1020
             Next
             Return mapping
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then
+                eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            End If
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S1020!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
     End Function
