@@ -108,9 +108,9 @@ Public Class S1020Business
         Try
             Using conexao = New Connection().bancoESocial
                 ' Treats the five characters starting at position 32 of IdeSocial as a sequence
-                ' number, so a stored 00041 yields 42. An empty table gives 0 through
-                ' SingleOrDefault, so the first id is 1. Any failure also returns 1.
-                Dim idESocial As Integer = conexao.Query(Of Integer)("SELECT ISNULL(CONVERT(INTEGER, SUBSTRING(IdeSocial,32 ,5)), 0) AS IdESocial FROM S1020").SingleOrDefault()
+                ' number and takes the highest, so a stored 00041 yields 42. An empty table gives 0
+                ' through ISNULL, so the first id is 1. Any failure also returns 1.
+                Dim idESocial As Integer = conexao.Query(Of Integer)("SELECT ISNULL(MAX(CONVERT(INTEGER, SUBSTRING(IdeSocial,32 ,5))), 0) AS IdESocial FROM S1020").SingleOrDefault()
 
                 Return idESocial + 1
             End Using
@@ -784,11 +784,13 @@ Public Class S1020Business
             Next
             Dim tabReciboPrincipal As DataTable = docRecibo.Tables("recibo")
             ''Preenche o numeroRecibo de acordo com o XML de recibo
-            For Each row As DataRow In tabReciboPrincipal.Rows
-                Dim nrRecibo As String
-                nrRecibo = row("nrRecibo").ToString()
-                S1020BancoNovo.numeroRecibo = nrRecibo
-            Next
+            If Not IsNothing(tabReciboPrincipal) Then
+                For Each row As DataRow In tabReciboPrincipal.Rows
+                    Dim nrRecibo As String
+                    nrRecibo = row("nrRecibo").ToString()
+                    S1020BancoNovo.numeroRecibo = nrRecibo
+                Next
+            End If
             'Preenche o retornoProcessamento, idTipoRetorno e mensagemProcessamento de acordo com o XML de recibo
             If Not String.IsNullOrEmpty(S1020BancoNovo.numeroRecibo) Then
                 S1020BancoNovo.idTipoRetorno = 1
@@ -906,8 +908,9 @@ Public Class S1020Business
                 ' insert. The mapping is returned either way.
                 Dim ExisteS1020 As Integer = VerificaRegitroS1020(S1020BancoNovo.IdESocial)
                 If ExisteS1020 = 0 Then
-                    Insert(S1020BancoNovo, S1020BancoNovo.idTipoRetorno)
-                    Dim ExisteLog As Boolean = Utils.InsertLog(S1020BancoNovo.IdESocial.ToString, "S1020", retorno, objetoXMLrecibo, S1020BancoNovo.dataHora, S1020BancoNovo.Protocolo)
+                    If Insert(S1020BancoNovo, S1020BancoNovo.idTipoRetorno) Then
+                        Dim ExisteLog As Boolean = Utils.InsertLog(S1020BancoNovo.IdESocial.ToString, "S1020", retorno, objetoXMLrecibo, S1020BancoNovo.dataHora, S1020BancoNovo.Protocolo)
+                    End If
                 End If
             End If
 
@@ -934,8 +937,8 @@ Public Class S1020Business
     End Function
 
     ''' <summary>
-    ''' Returns how many S1020 rows carry this id, and 0 on error, so a failed check lets
-    ''' DeserializeXML attempt an insert.
+    ''' Returns how many S1020 rows carry this id, and -1 on error, so a failed check keeps
+    ''' DeserializeXML from attempting an insert.
     ''' </summary>
     Function VerificaRegitroS1020(idEsocial As String) As Integer
         Try
@@ -947,7 +950,7 @@ Public Class S1020Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return 0
+            Return -1
         End Try
     End Function
 
