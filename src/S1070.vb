@@ -35,6 +35,7 @@ Public Class S1070
     End Function
 
     Public Function Gera(ByVal eventoList As List(Of Evento)) As List(Of S1070Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim mappingList As List(Of S1070Mapping) = New List(Of S1070Mapping)()
             Dim rjroList As List(Of S1070Mapping) = RETORNA_DADOS()
@@ -123,7 +124,7 @@ Public Class S1070
                     ' alteration.
                     If projudPro.IDOperacao = 1 Or projudPro.IDOperacao = 2 Then
                         writer.WriteStartElement("dadosProc")
-                        If (String.IsNullOrEmpty(projudPro.IndAutoria) = False) Or projudPro.IndAutoria = 2 Then
+                        If (String.IsNullOrEmpty(projudPro.IndAutoria) = False) Or projudPro.IndAutoria = "2" Then
                             writer.WriteElementString("indAutoria", projudPro.IndAutoria)
                         End If
                         ' TpProc 3 always sends indMatProc 6, whatever is stored.
@@ -193,6 +194,8 @@ Public Class S1070
             Next
             Return mappingList
         Catch _error As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S1070!", _error.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
     End Function
@@ -323,10 +326,10 @@ Public Class S1070
                         ((xProjudPro.listaInfoSusp.Count > 0 Or projudPro.listaInfoSusp.Count > 0) And (projudPro.IDOperacao = "1" Or projudPro.IDOperacao = "2") And projudPro.idTipoRetorno = 1) Then
                             For ix = 0 To xProjudPro.listaInfoSusp.Count - 1
                                 For ip As Integer = 0 To projudPro.listaInfoSusp.Count - 1
-                                    ' Suspension entries are paired only by IdESocial. An entry
-                                    ' with no partner of the same IdESocial on the other side
-                                    ' never sets processado.
-                                    If xProjudPro.listaInfoSusp(ix).IdESocial = projudPro.listaInfoSusp(ip).IdESocial Then
+                                    ' Suspension entries are paired by IdESocial and code. An
+                                    ' entry with no partner on the other side is caught after
+                                    ' the loops.
+                                    If xProjudPro.listaInfoSusp(ix).IdESocial = projudPro.listaInfoSusp(ip).IdESocial And xProjudPro.listaInfoSusp(ix).CodSusp = projudPro.listaInfoSusp(ip).CodSusp Then
                                         'verifica o nó inteiro
                                         If xProjudPro.listaInfoSusp(ix).CodSusp <> projudPro.listaInfoSusp(ip).CodSusp Or xProjudPro.listaInfoSusp(ix).IndSusp <> projudPro.listaInfoSusp(ip).IndSusp Or xProjudPro.listaInfoSusp(ix).DtDecisao <> projudPro.listaInfoSusp(ip).DtDecisao Or xProjudPro.listaInfoSusp(ix).IndDeposito <> projudPro.listaInfoSusp(ip).IndDeposito Then
                                             processado = 1
@@ -335,9 +338,14 @@ Public Class S1070
                                 Next ip
                             Next ix
 
+                            If xProjudPro.listaInfoSusp.Any(Function(s) Not projudPro.listaInfoSusp.Any(Function(p) p.IdESocial = s.IdESocial And p.CodSusp = s.CodSusp)) Or
+                            projudPro.listaInfoSusp.Any(Function(p) Not xProjudPro.listaInfoSusp.Any(Function(s) s.IdESocial = p.IdESocial And s.CodSusp = p.CodSusp)) Then
+                                processado = 1
+                            End If
+
                             ' The header is checked again because the outer gate may have opened
-                            ' only through the suspension clause. With equal headers and no
-                            ' differing pair, no entry is produced.
+                            ' only through the suspension clause. With equal headers, no
+                            ' differing pair and no unpaired entry, no entry is produced.
                             If (xProjudPro.TpProc = projudPro.TpProc) = False Or
                             xProjudPro.NrProc <> projudPro.NrProc Or
                             (xProjudPro.IndAutoria = projudPro.IndAutoria) = False Or
