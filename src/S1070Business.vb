@@ -7,7 +7,7 @@ Public Class S1070Business
             Using bdESocial = New Connection().bancoESocial
                 ' Reads the five characters from position 32 of IdeSocial as a number, so a stored
                 ' sequence of 00041 returns 42. An empty table gives 0, so the result is 1.
-                Dim ide As Integer = bdESocial.Query(Of Integer)("SELECT ISNULL(CONVERT(INTEGER, SUBSTRING(IdeSocial,32 ,5)), 0) AS IdESocial FROM S1070").SingleOrDefault()
+                Dim ide As Integer = bdESocial.Query(Of Integer)("SELECT ISNULL(MAX(CONVERT(INTEGER, SUBSTRING(IdeSocial,32 ,5))), 0) AS IdESocial FROM S1070").SingleOrDefault()
                 Return ide + 1
             End Using
 
@@ -53,20 +53,24 @@ Public Class S1070Business
     Public Function Insert(S1070 As S1070Mapping, idTipoRetorno As Integer) As Boolean
         Try
             Using bdESocial = New Connection().bancoESocial
+                If bdESocial.State = ConnectionState.Closed Then bdESocial.Open()
+                Using tran = bdESocial.BeginTransaction()
                 ' The timestamp is written month-first, matching Update. ListESocial and
                 ' RetornaIDOperacao rely on dataHora to pick and find the latest row. The
                 ' affected-row count is not checked.
-                Dim inserts As Integer = bdESocial.Execute("INSERT INTO S1070 (idEsocial, tpProc, nrProc, iniValid, indAutoria, indMatProc, observacao, ufVara, codMunic, idVara, dataHora, usuario, maquina, idTipoRetorno, IDOperacao, verProc, tpAmb, versaoEsocial, protocolo) VALUES (@IDesocial, @tpProc, @nrProc, @iniValid, @indAutoria, @indMatProc, @observacao, @ufVara, @codMunic, @idVara, '" & Now.ToString("MM/dd/yyyy HH:mm:ss") & "', '" & UsuarioBanco & "', '" & Environment.MachineName & "', " & idTipoRetorno & ", @IDOperacao, '" & VersaoAplicativoEsocial & "', " & TipoAmbiente & ", '" & VersaoEsocial & "', @protocolo)", S1070)
+                Dim inserts As Integer = bdESocial.Execute("INSERT INTO S1070 (idEsocial, tpProc, nrProc, iniValid, indAutoria, indMatProc, observacao, ufVara, codMunic, idVara, dataHora, usuario, maquina, idTipoRetorno, IDOperacao, verProc, tpAmb, versaoEsocial, protocolo) VALUES (@IDesocial, @tpProc, @nrProc, @iniValid, @indAutoria, @indMatProc, @observacao, @ufVara, @codMunic, @idVara, '" & Now.ToString("MM/dd/yyyy HH:mm:ss") & "', '" & UsuarioBanco & "', '" & Environment.MachineName & "', " & idTipoRetorno & ", @IDOperacao, '" & VersaoAplicativoEsocial & "', " & TipoAmbiente & ", '" & VersaoEsocial & "', @protocolo)", S1070, tran)
 
-                ' Each suspension is inserted with its own statement and no transaction. If one
-                ' fails, the header and earlier suspensions stay and the method returns False. A
+                ' Each suspension is inserted with its own statement in one transaction. If one
+                ' fails, the header and earlier suspensions roll back and the method returns False. A
                 ' Nothing listaInfoSusp inserts the header only.
                 If Not IsNothing(S1070.listaInfoSusp) Then
                     For Each info In S1070.listaInfoSusp
-                        bdESocial.Execute("INSERT INTO S1070InfoSusp (idEsocial, tpProc, nrProc, codSusp, indSusp, dtDecisao, indDeposito) VALUES (@idEsocial, @tpProc, @nrProc, @codSusp, @indSusp, @dtDecisao, @indDeposito)", New With {S1070.IdESocial, S1070.TpProc, S1070.NrProc, info.CodSusp, info.IndSusp, info.DtDecisao, info.IndDeposito})
+                        bdESocial.Execute("INSERT INTO S1070InfoSusp (idEsocial, tpProc, nrProc, codSusp, indSusp, dtDecisao, indDeposito) VALUES (@idEsocial, @tpProc, @nrProc, @codSusp, @indSusp, @dtDecisao, @indDeposito)", New With {S1070.IdESocial, S1070.TpProc, S1070.NrProc, info.CodSusp, info.IndSusp, info.DtDecisao, info.IndDeposito}, tran)
                     Next
                 End If
+                tran.Commit()
                 Return True
+                End Using
             End Using
         Catch ex As Exception
             MsgBox("Erro ao inserir evento S1070 na base de dados do eSocial!", MsgBoxStyle.Critical)
@@ -82,15 +86,15 @@ Public Class S1070Business
                 ' so the row reads as awaiting send again.
                 Dim updateS1070 = bdESocial.Execute("UPDATE S1070 SET indAutoria=@indAutoria, indMatProc=@indMatProc, observacao=@observacao, ufVara=@ufVara, codMunic=@codMunic, idVara=@idVara, retornoProcessamento = null, mensagemProcessamento = null, dataHora = '" + DateAndTime.Now.ToString("MM/dd/yyyy HH:mm:ss") + "', usuario = '" + UsuarioBanco + "', maquina = '" + Environment.MachineName + "', idTipoRetorno = " & idTipoRetorno & " WHERE tpProc = @tpProc AND nrProc = @nrProc AND iniValid = @iniValid AND fimValid IS NULL AND protocolo IS NULL", S1070)
 
-                ' Suspensions are replaced wholesale. Every row for this type and number is
-                ' deleted, then the current list is inserted, even if the update above matched
-                ' nothing.
-                Dim delete = bdESocial.Execute("DELETE FROM S1070InfoSusp WHERE tpProc=@tpProc AND nrProc=@nrProc", New With {S1070.TpProc, S1070.NrProc})
+                ' Suspensions are replaced wholesale. Those of the open unsent row for this type,
+                ' number and validity start are deleted, then the current list is inserted under
+                ' that row's idEsocial.
+                Dim delete = bdESocial.Execute("DELETE FROM S1070InfoSusp WHERE idEsocial IN (SELECT idEsocial FROM S1070 WHERE tpProc=@tpProc AND nrProc=@nrProc AND iniValid=@iniValid AND fimValid IS NULL AND protocolo IS NULL)", New With {S1070.TpProc, S1070.NrProc, S1070.IniValid})
 
                 ' listaInfoSusp must not be Nothing here, unlike in Insert. Otherwise the header
                 ' update and the delete stay and the method returns False.
                 For Each susp As S1070InfoSusp In S1070.listaInfoSusp
-                    bdESocial.Execute("INSERT INTO S1070InfoSusp (tpProc, nrProc, codSusp, indSusp, dtDecisao, indDeposito) VALUES (@tpProc, @nrProc, @codSusp, @indSusp, @dtDecisao, @indDeposito)", New With {S1070.TpProc, S1070.NrProc, susp.CodSusp, susp.IndSusp, susp.DtDecisao, susp.IndDeposito})
+                    bdESocial.Execute("INSERT INTO S1070InfoSusp (idEsocial, tpProc, nrProc, codSusp, indSusp, dtDecisao, indDeposito) SELECT idEsocial, @tpProc, @nrProc, @codSusp, @indSusp, @dtDecisao, @indDeposito FROM S1070 WHERE tpProc = @tpProc AND nrProc = @nrProc AND iniValid = @iniValid AND fimValid IS NULL AND protocolo IS NULL", New With {S1070.TpProc, S1070.NrProc, S1070.IniValid, susp.CodSusp, susp.IndSusp, susp.DtDecisao, susp.IndDeposito})
                 Next
                 Return True
             End Using
@@ -442,20 +446,24 @@ Public Class S1070Business
                     Dim countdiferente As Integer = 0
 
                     ' Suspensions are paired by IdESocial, which ListFolha copies from the
-                    ' process's latest eSocial row. Any paired suspension that differs in decision
-                    ' date, code, indicator or deposit flag marks the process as changed.
+                    ' process's latest eSocial row, and by code. Any paired suspension that differs
+                    ' in decision date, indicator or deposit flag marks the process as changed.
                     For i As Integer = 0 To itemFolha.listaInfoSusp.Count - 1
                         For ii As Integer = 0 To S1070Esocial.listaInfoSusp.Count - 1
-                            If itemFolha.listaInfoSusp(i).IdESocial = S1070Esocial.listaInfoSusp(ii).IdESocial Then
+                            If itemFolha.listaInfoSusp(i).IdESocial = S1070Esocial.listaInfoSusp(ii).IdESocial And itemFolha.listaInfoSusp(i).CodSusp = S1070Esocial.listaInfoSusp(ii).CodSusp Then
                                 If itemFolha.listaInfoSusp(i).DtDecisao <> S1070Esocial.listaInfoSusp(ii).DtDecisao Or itemFolha.listaInfoSusp(i).CodSusp <> S1070Esocial.listaInfoSusp(ii).CodSusp Or itemFolha.listaInfoSusp(i).IndSusp <> S1070Esocial.listaInfoSusp(ii).IndSusp Or itemFolha.listaInfoSusp(i).IndDeposito <> S1070Esocial.listaInfoSusp(ii).IndDeposito Then
                                     countdiferente = 1
-                                    i = i + 1
+                                    Exit For
                                 Else
-                                    i = i + 1
+                                    Exit For
                                 End If
                             End If
                         Next
                     Next
+                    If itemFolha.listaInfoSusp.Any(Function(s) Not S1070Esocial.listaInfoSusp.Any(Function(p) p.IdESocial = s.IdESocial And p.CodSusp = s.CodSusp)) Or
+                    S1070Esocial.listaInfoSusp.Any(Function(p) Not itemFolha.listaInfoSusp.Any(Function(s) s.IdESocial = p.IdESocial And s.CodSusp = p.CodSusp)) Then
+                        countdiferente = 1
+                    End If
 
                     ' A change event (operation 2) is offered only when the latest row was
                     ' accepted as operation 1 or 2 and some header field or suspension differs. It
