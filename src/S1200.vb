@@ -34,6 +34,7 @@ Public Class S1200
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento), Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S1200Mapping)
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
 
             Dim listaMapS1200 As New List(Of S1200Mapping)
@@ -128,13 +129,14 @@ Public Class S1200
                 xmlw.WriteStartElement("ideTrabalhador")
                 xmlw.WriteElementString("cpfTrab", itemS1200Mapping.cpf)
                 '#####Grupo (minimo 0 e maximo 1)
-                If (Not (String.IsNullOrEmpty(ExtendedMethods.IntegerToString(itemS1200Mapping.indMV))) Or
-                    Not IsNothing(itemS1200Mapping.listaRemunOutrEmpr)) Then
+                ' infoMV is written only with its required indMV.
+                If Not String.IsNullOrEmpty(ExtendedMethods.IntegerToString(itemS1200Mapping.indMV)) Then
                     '##infoMV
 
                     xmlw.WriteStartElement("infoMV")
                     xmlw.WriteElementString("indMV", CStr(itemS1200Mapping.indMV.Value))
                     '#remunOutrEmpr
+                    If Not IsNothing(itemS1200Mapping.listaRemunOutrEmpr) Then
                     For Each itemRemunOutrEmpr As S1200RemunOutrEmpr In itemS1200Mapping.listaRemunOutrEmpr
                         xmlw.WriteStartElement("remunOutrEmpr")
                             xmlw.WriteElementString("tpInsc", ExtendedMethods.IntegerToString(itemRemunOutrEmpr.tpInsc))
@@ -143,6 +145,7 @@ Public Class S1200
                             xmlw.WriteElementString("vlrRemunOE", ExtendedMethods.DecimalToString(itemRemunOutrEmpr.vlrRemunOE))
                         xmlw.WriteEndElement() 'remunOutrEmpr
                     Next
+                    End If
 
                     xmlw.WriteEndElement() 'infoMV
                 End If
@@ -319,13 +322,18 @@ Public Class S1200
                                             xmlw.WriteStartElement("itensRemun")
                                             xmlw.WriteElementString("codRubr", itemS1200InfoperAntItensRemun.codRubr)
                                             xmlw.WriteElementString("ideTabRubr", itemS1200InfoperAntItensRemun.ideTabRubr)
-                                            ' In infoPerAnt, qtdRubr, fatorRubr and indApurIR are
-                                            ' always written, even when empty. In infoPerApur they
-                                            ' are skipped when empty.
-                                            xmlw.WriteElementString("qtdRubr", ExtendedMethods.DecimalToString(itemS1200InfoperAntItensRemun.qtdRubr))
-                                            xmlw.WriteElementString("fatorRubr", ExtendedMethods.DecimalToString(itemS1200InfoperAntItensRemun.fatorRubr))
+                                            ' In infoPerAnt, as in infoPerApur, qtdRubr, fatorRubr
+                                            ' and indApurIR are skipped when empty.
+                                            If Not String.IsNullOrEmpty(ExtendedMethods.DecimalToString(itemS1200InfoperAntItensRemun.qtdRubr)) Then
+                                                xmlw.WriteElementString("qtdRubr", ExtendedMethods.DecimalToString(itemS1200InfoperAntItensRemun.qtdRubr))
+                                            End If
+                                            If Not String.IsNullOrEmpty(ExtendedMethods.DecimalToString(itemS1200InfoperAntItensRemun.fatorRubr)) Then
+                                                xmlw.WriteElementString("fatorRubr", ExtendedMethods.DecimalToString(itemS1200InfoperAntItensRemun.fatorRubr))
+                                            End If
                                             xmlw.WriteElementString("vrRubr", ExtendedMethods.DecimalToString(itemS1200InfoperAntItensRemun.vrRubr))
-                                            xmlw.WriteElementString("indApurIR", ExtendedMethods.IntegerToString(itemS1200InfoperAntItensRemun.indApurIR))
+                                            If Not String.IsNullOrEmpty(ExtendedMethods.IntegerToString(itemS1200InfoperAntItensRemun.indApurIR)) Then
+                                                xmlw.WriteElementString("indApurIR", ExtendedMethods.IntegerToString(itemS1200InfoperAntItensRemun.indApurIR))
+                                            End If
                                             xmlw.WriteEndElement() 'itensRemun
                                         Next
                                         If Not String.IsNullOrEmpty(ExtendedMethods.IntegerToString(itemS1200RemunPerAnt.grauExp)) Then
@@ -405,6 +413,7 @@ Public Class S1200
         Catch ex As Exception
             ' Any exception, including .Value on a missing Nullable or For Each over a Nothing
             ' list, ends the run here. Callers must expect Nothing as well as a list.
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
             Return Nothing
         End Try
