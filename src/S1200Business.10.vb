@@ -118,10 +118,10 @@ Partial Public Class S1200Business
                                                 ' Items attach by worker ID and statement ID, so an
                                                 ' entry only gets items from its own worker.
                                                 If irm.IDTrabalhador = rmn.IDTrabalhador And irm.ideDmDev = rmn.ideDmDev Then
-                                                    ' The count covers every row with this statement ID
-                                                    ' in the whole list, not just this worker's rows,
-                                                    ' and picks the single-item or multi-item path.
-                                                    Dim contItensD As Integer = listaItensRemuneracao.Where(Function(remunList2) remunList2.ideDmDev = irm.ideDmDev).Count()
+                                                    ' The count covers this worker's rows with this
+                                                    ' statement ID in the whole list, and picks the
+                                                    ' single-item or multi-item path.
+                                                    Dim contItensD As Integer = listaItensRemuneracao.Where(Function(remunList2) remunList2.ideDmDev = irm.ideDmDev And remunList2.IDTrabalhador = irm.IDTrabalhador).Count()
                                                     ' Exactly one item row for the statement.
                                                     If contItensD = 1 Then
                                                         If irm.categoria = 20 Or irm.categoria = 12 Or irm.categoria = 19 Or irm.categoria = 2 Then
@@ -164,7 +164,7 @@ Partial Public Class S1200Business
                                                     ElseIf contItensD > 1 Then
 
 
-                                                        Dim itensRemuneracaoMaiorQUm1 As List(Of S1200InfoPerApurItensRemun) = listaItensRemuneracao.Where(Function(remunList2) remunList2.ideDmDev = irm.ideDmDev).ToList
+                                                        Dim itensRemuneracaoMaiorQUm1 As List(Of S1200InfoPerApurItensRemun) = listaItensRemuneracao.Where(Function(remunList2) remunList2.ideDmDev = irm.ideDmDev And remunList2.IDTrabalhador = irm.IDTrabalhador).ToList
                                                         ' SingleOrDefault throws if the statement's items
                                                         ' carry more than one distinct category, which ends
                                                         ' in the empty result. With no items it yields 0,
@@ -220,12 +220,12 @@ Partial Public Class S1200Business
 
                                             Next
 
-                                            ' The grade is looked up by worker only, not by
-                                            ' statement. No row leaves the grade at its default
-                                            ' through the blank record, and more than one row for
-                                            ' the worker makes SingleOrDefault throw, so the whole
-                                            ' call returns an empty list.
-                                            remunListItem.grauExp = listaRemPerApurGrauExp.Where(Function(ptx) ptx.IDTrabalhador = rmn.IDTrabalhador).DefaultIfEmpty(New S1200RemunPerApur).SingleOrDefault.grauExp
+                                            ' The grade is looked up by worker and statement. No
+                                            ' row leaves the grade at its default through the
+                                            ' blank record, and more than one row for the worker
+                                            ' and statement makes SingleOrDefault throw, so the
+                                            ' whole call returns an empty list.
+                                            remunListItem.grauExp = listaRemPerApurGrauExp.Where(Function(ptx) ptx.IDTrabalhador = rmn.IDTrabalhador And ptx.ideDmDev = rmn.ideDmDev).DefaultIfEmpty(New S1200RemunPerApur).SingleOrDefault.grauExp
 
 
                                             remunListItem.listaInfoPerApurItensRemun = itensRemuneracao
