@@ -48,8 +48,9 @@ Partial Public Class S1200Business
             Using db = New Connection().bancoESocial
                 Dim query = "select * from s1200 where idEsocial = @idEsocial;"
                 Dim param As New With {.idEsocial = idEsocial}
-                ' If no row matches, reading numeroRecibo below throws, and the catch returns 0.
+                ' If no row matches, 0 is returned.
                 Dim retorno = db.Query(Of S1202Mapping)(query, param).SingleOrDefault()
+                If retorno Is Nothing Then Return 0
 
                 Dim queryS1202 = "select count(nrRecibo) from s1200 where nrRecibo = @numeroRecibo and IDTipoRetorno = 3"
                 Dim paramS1202 As New With {.numeroRecibo = retorno.numeroRecibo}
@@ -162,13 +163,13 @@ Partial Public Class S1200Business
 
                             For Each ex As S5001ControleExclusao In exclusoes
                                 If ex.idEvento = "S1200" Then
-                                    Dim sqlUpdateExclusao = "update S5001 set excluido = @excluido where idEsocial = @id"
+                                    Dim sqlUpdateExclusao = "update S5003 set excluido = @excluido where idEsocial = @id"
                                     Dim resultadoExclusao = db.Execute(sqlUpdateExclusao,
                                                                          New With {.excluido = ex.S1200Excluido,
                                                                                  .id = ex.idEsocial}) <> 0
                                 End If
                                 If ex.idEvento = "S3000" Then
-                                    Dim sqlUpdateExclusao = "update S5001 set excluido = @excluido where idEsocial = @id"
+                                    Dim sqlUpdateExclusao = "update S5003 set excluido = @excluido where idEsocial = @id"
                                     Dim resultadoExclusao = db.Execute(sqlUpdateExclusao,
                                                                          New With {.excluido = ex.S3000Excluido,
                                                                                  .id = ex.idEsocial}) <> 0
@@ -207,11 +208,11 @@ Partial Public Class S1200Business
 
                 Dim response = db.Query(Of S1200Mapping)(query, New With {.tpAmb = TipoAmbiente, .ano = "%" & Ano & "%"}).ToList
 
-                ' In December, rows whose perApur is exactly the year are appended after the LIKE
-                ' results.
+                ' In December, rows whose perApur is exactly the year and that the LIKE results
+                ' do not already hold are appended after them.
                 If Mes = 12 Then
                     Dim query2 = "SELECT  s.idESocial, S.cpf, s.perApur FROM S1200 S WHERE S.idTipoRetorno = 1 and s.excluido <> 1 and s.perApur = @ano and s.tpAmb = @tpAmb ORDER BY S.dataHora"
-                    response.AddRange(db.Query(Of S1200Mapping)(query2, New With {.ano = Ano, .tpAmb = TipoAmbiente}).ToList)
+                    response.AddRange(db.Query(Of S1200Mapping)(query2, New With {.ano = Ano, .tpAmb = TipoAmbiente}).Where(Function(a) Not response.Any(Function(r) r.IdESocial = a.IdESocial)).ToList)
                 End If
 
                 Return response
