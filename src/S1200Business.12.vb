@@ -19,14 +19,14 @@ Partial Public Class S1200Business
                 ' Mes is left-padded to two digits, so "3" becomes "03" and "12" stays "12".
                 Dim perApur As String = [Shared].Ano + "-" + [Shared].Mes.PadLeft(2, "0"c)
 
-                ' Firma appears only in the establishment query, where it is returned as
-                ' codLotacao.
-                Dim parametros = New With {Key .Ano = [Shared].Ano, Key .Mes = [Shared].Mes, Key .Firma = [Shared].Firma}
+                ' Empresa and Firma limit the driving query to the current firm. Firma is also
+                ' returned as codLotacao in the establishment query.
+                Dim parametros = New With {Key .Empresa = [Shared].Empresa, Key .Ano = [Shared].Ano, Key .Mes = [Shared].Mes, Key .Firma = [Shared].Firma}
 
                 ' This query decides which workers get a record. The filter on
                 ' AFPAI09A.NaoGerarEsocial removes the unmatched rows the LEFT JOIN would keep.
                 ' With no DISTINCT, a CPF in several AFPAI07A rows yields one mapping per row.
-                Dim sqlCpf As String = "SELECT AFPAI09A.CPF AS cpf FROM AFPAI07A LEFT JOIN AFPAI09A ON AFPAI07A.CODEMP = AFPAI09A.CODEMP AND AFPAI07A.CODFIRMA = AFPAI09A.CODFIRMA AND AFPAI09A.CHAPA = AFPAI07A.CHAPA WHERE AFPAI07A.ANO = @Ano AND AFPAI07A.MES = @Mes AND AFPAI07A.codCateg IN (701,711,712,741,751,781,903,904) AND AFPAI09A.NaoGerarEsocial = 0"
+                Dim sqlCpf As String = "SELECT AFPAI09A.CPF AS cpf FROM AFPAI07A LEFT JOIN AFPAI09A ON AFPAI07A.CODEMP = AFPAI09A.CODEMP AND AFPAI07A.CODFIRMA = AFPAI09A.CODFIRMA AND AFPAI09A.CHAPA = AFPAI07A.CHAPA WHERE AFPAI07A.ANO = @Ano AND AFPAI07A.MES = @Mes AND AFPAI07A.codCateg IN (701,711,712,741,751,781,903,904) AND AFPAI09A.NaoGerarEsocial = 0 AND AFPAI07A.CODEMP = @Empresa AND AFPAI07A.CODFIRMA = @Firma"
                 Dim listaAFPAI09A As List(Of S1200Mapping) = dbConn.Query(Of S1200Mapping)(sqlCpf, parametros).ToList
 
                 ' No NaoGerarEsocial filter here. This list can hold CPFs that the driving query
@@ -125,12 +125,12 @@ Partial Public Class S1200Business
 
                     End If
 
-                    ' SingleOrDefault throws when the CPF has more than one row in listaNmTrab,
-                    ' for example when it appears in several AFPAI07A rows. The catch below then
-                    ' discards the whole month. DefaultIfEmpty only covers the no-row case, which
+                    ' FirstOrDefault takes the first row when the CPF has more than one row in
+                    ' listaNmTrab, for example when it appears in several AFPAI07A rows.
+                    ' DefaultIfEmpty covers the no-row case, which
                     ' leaves nmTrab as Nothing.
-                    mapping.nmTrab = listaNmTrab.Where(Function(x) x.cpf = infAFPAI09A.cpf).DefaultIfEmpty(New S1200Mapping).SingleOrDefault.nmTrab
-                    mapping.dtNascto = listaNmTrab.Where(Function(x) x.cpf = infAFPAI09A.cpf).DefaultIfEmpty(New S1200Mapping).SingleOrDefault.dtNascto
+                    mapping.nmTrab = listaNmTrab.Where(Function(x) x.cpf = infAFPAI09A.cpf).DefaultIfEmpty(New S1200Mapping).FirstOrDefault.nmTrab
+                    mapping.dtNascto = listaNmTrab.Where(Function(x) x.cpf = infAFPAI09A.cpf).DefaultIfEmpty(New S1200Mapping).FirstOrDefault.dtNascto
 
                     Dim listaDmDevTmp As New List(Of S1200Dmdev)
 
@@ -212,9 +212,9 @@ Partial Public Class S1200Business
                             mapdmDev.listaInfoPerApurIdeEstabLot = listaInfoPerApurIdeEstabLotTemp
 
                             ' Same rule as the name lookup. Two rows with the same CPF and
-                            ' ideDmDev throw, and that empties the whole result. No row gives a
+                            ' ideDmDev give the first one. No row gives a
                             ' blank S1200Dmdev, so codCBO is Nothing.
-                            mapdmDev.codCBO = listaAFPAI09ACPF.Where(Function(x) x.cpf = infAFPAI09A.cpf And x.ideDmDev = dmDev.ideDmDev).DefaultIfEmpty(New S1200Dmdev).SingleOrDefault.codCBO
+                            mapdmDev.codCBO = listaAFPAI09ACPF.Where(Function(x) x.cpf = infAFPAI09A.cpf And x.ideDmDev = dmDev.ideDmDev).DefaultIfEmpty(New S1200Dmdev).FirstOrDefault.codCBO
 
                             listaDmDevTmp.Add(mapdmDev)
                         End If
