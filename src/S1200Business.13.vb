@@ -36,7 +36,7 @@ Partial Public Class S1200Business
             S1210.Maquina = System.Environment.MachineName
 
 
-            ' A missing recepcao or recibo table makes Tables() return Nothing and the loop throw,
+            ' A missing recepcao table makes Tables() return Nothing and the loop throw,
             ' so the whole call returns Nothing. When there are several rows, the last one wins.
             For Each row As DataRow In DataRet.Tables("recepcao").Rows
                 Dim txt As String = row("dhRecepcao").ToString()
@@ -48,10 +48,12 @@ Partial Public Class S1200Business
                 S1210.Protocolo = txt
             Next
 
-            For Each row As DataRow In DataRet.Tables("recibo").Rows
-                Dim txt As String = row("nrRecibo").ToString()
-                S1210.numeroRecibo = txt
-            Next
+            If Not IsNothing(DataRet.Tables("recibo")) Then
+                For Each row As DataRow In DataRet.Tables("recibo").Rows
+                    Dim txt As String = row("nrRecibo").ToString()
+                    S1210.numeroRecibo = txt
+                Next
+            End If
 
             ' A receipt number marks the return as type 1 and keeps the return eSocial XML as the
             ' processing message. Otherwise the type is 2.
@@ -155,11 +157,13 @@ Partial Public Class S1200Business
                     p.ideDmDev = rowPeriodo("ideDmDev").ToString()
                     p.codCateg = rowPeriodo("codCateg").ToString()
 
-                    ' The last infoComplCont row with a codCBO column wins, and every dmDev gets
-                    ' that same value.
+                    ' The infoComplCont row nested under this dmDev gives its codCBO.
                     Dim dataInfoComplCont As DataTable = DataS1200.Tables("infoComplCont")
                     If Not IsNothing(dataInfoComplCont) Then
                         For Each rowinfoComplCont As DataRow In dataInfoComplCont.Rows
+                            If Not PertenceALinha(rowinfoComplCont, rowPeriodo) Then
+                                Continue For
+                            End If
                             If rowinfoComplCont.Table.Columns.Contains("codCBO") Then
                                 p.codCBO = rowinfoComplCont("codCBO").ToString()
                             End If
@@ -170,9 +174,11 @@ Partial Public Class S1200Business
                     Dim dataIdeEstabLot As DataTable = DataS1200.Tables("ideEstabLot")
                     If Not IsNothing(dataIdeEstabLot) Then
                         ' ReadXml flattens the XML into one table per element name. These loops
-                        ' read every row in the document, not only the rows under the current
-                        ' dmDev or lot.
+                        ' skip rows that are not nested under the current dmDev or lot.
                         For Each rowinfoPerApurIdeEstabLot As DataRow In dataIdeEstabLot.Rows
+                            If Not PertenceALinha(rowinfoPerApurIdeEstabLot, rowPeriodo) Then
+                                Continue For
+                            End If
                             Dim ideEstabLot = New S1200InfoPerApurIdeEstabLot()
                             ideEstabLot.IDEsocial = S1210.IdESocial
                             ideEstabLot.tpInsc = rowinfoPerApurIdeEstabLot("tpInsc").ToString()
@@ -183,6 +189,9 @@ Partial Public Class S1200Business
                             Dim dataremunPerApur As DataTable = DataS1200.Tables("remunPerApur")
                             If Not IsNothing(dataremunPerApur) Then
                                 For Each rowremunPerApur As DataRow In dataremunPerApur.Rows
+                                    If Not PertenceALinha(rowremunPerApur, rowinfoPerApurIdeEstabLot) Then
+                                        Continue For
+                                    End If
                                     If Not IsNothing(ideEstabLot.ideDmDev) Then
                                         If ideEstabLot.ideDmDev.Count > 0 Then
                                             Continue For
@@ -196,11 +205,14 @@ Partial Public Class S1200Business
                                     End If
 
                                     Dim remunIsenta As New List(Of S1200InfoPerApurItensRemun)
-                                    ' Every itensRemun row in the document goes into the item list
-                                    ' of each remunPerApur.
+                                    ' Only the itensRemun rows nested under this remunPerApur go
+                                    ' into its item list.
                                     Dim dataitensRemun As DataTable = DataS1200.Tables("itensRemun")
                                     If Not IsNothing(dataitensRemun) Then
                                         For Each rowitensRemun As DataRow In dataitensRemun.Rows
+                                            If Not PertenceALinha(rowitensRemun, rowremunPerApur) Then
+                                                Continue For
+                                            End If
                                             Dim itens = New S1200InfoPerApurItensRemun()
                                             itens.IDEsocial = S1210.IdESocial
 
@@ -225,13 +237,16 @@ Partial Public Class S1200Business
                                         Next
                                     End If
 
-                                    ' The last grauExp found in the whole document is used. It is
+                                    ' The grauExp nested under this remunPerApur is used. It is
                                     ' assigned only when non-empty, so otherwise remunGravada
                                     ' keeps its default.
                                     Dim grauExposicao As String = ""
                                     Dim dataInfoAgNocivo As DataTable = DataS1200.Tables("infoAgNocivo")
                                     If Not IsNothing(dataInfoAgNocivo) Then
                                         For Each rowInfoAgNocivo As DataRow In dataInfoAgNocivo.Rows
+                                            If Not PertenceALinha(rowInfoAgNocivo, rowremunPerApur) Then
+                                                Continue For
+                                            End If
                                             If rowInfoAgNocivo.Table.Columns.Contains("grauExp") = True Then
                                                 grauExposicao = rowInfoAgNocivo("grauExp").ToString()
                                             End If
@@ -256,8 +271,8 @@ Partial Public Class S1200Business
                                 Next
                             End If
                             Dim contaLot As Integer = p.listaInfoPerApurIdeEstabLot.Count
-                            ' Only the first ideEstabLot row is attached to each dmDev. The later
-                            ' rows are built and then dropped.
+                            ' Only the first ideEstabLot row of each dmDev is attached to it. The
+                            ' later rows are built and then dropped.
                             If contaLot = 0 Then
                                 p.listaInfoPerApurIdeEstabLot.Add(ideEstabLot)
                             End If
@@ -274,15 +289,16 @@ Partial Public Class S1200Business
 
             If Not IsNothing(S1210) Then
                 ' Saves only when no s1200 row has this idEsocial yet, so importing the same event
-                ' again adds neither a record nor a log entry. VerificaRegitroS1200 also gives 0
-                ' when its query fails, and the event is then treated as new.
+                ' again adds neither a record nor a log entry. VerificaRegitroS1200 gives -1
+                ' when its query fails, and nothing is stored.
                 Dim existe = VerificaRegitroS1200(S1210.IdESocial)
                 If existe = 0 Then
-                    Insert(S1210, S1210.idTipoRetorno)
+                    If Insert(S1210, S1210.idTipoRetorno) Then
 
-                    ' The log gets the evento XML and the return eSocial XML as text, with the
-                    ' reception time and protocol.
-                    Dim inserttabelalog = BraleLio.Utils.InsertLog(S1210.IdESocial.ToString, "S1200", evtstr, eenvstr, S1210.dataHora, S1210.Protocolo)
+                        ' The log gets the evento XML and the return eSocial XML as text, with the
+                        ' reception time and protocol.
+                        Dim inserttabelalog = BraleLio.Utils.InsertLog(S1210.IdESocial.ToString, "S1200", evtstr, eenvstr, S1210.dataHora, S1210.Protocolo)
+                    End If
                 End If
             End If
 
@@ -294,6 +310,21 @@ Partial Public Class S1200Business
             MsgBox(ex.ToString)
             Return Nothing
         End Try
+    End Function
+
+    'verifica se a linha está aninhada sob a linha ancestral
+    Private Function PertenceALinha(ByVal row As DataRow, ByVal ancestral As DataRow) As Boolean
+        Dim atual As DataRow = row
+        While atual IsNot Nothing
+            If atual Is ancestral Then Return True
+            Dim pai As DataRow = Nothing
+            For Each rel As DataRelation In atual.Table.ParentRelations
+                pai = atual.GetParentRow(rel)
+                If pai IsNot Nothing Then Exit For
+            Next
+            atual = pai
+        End While
+        Return False
     End Function
 
     'função busca elementos do xml
@@ -352,9 +383,8 @@ Partial Public Class S1200Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            ' Nothing converts to 0 in an Integer function, so a failed count reads as "not
-            ' saved".
-            Return Nothing
+            ' -1 is kept apart from 0, so a failed count does not read as "not saved".
+            Return -1
         End Try
     End Function
 
