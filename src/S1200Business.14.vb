@@ -279,12 +279,13 @@ Partial Public Class S1200Business
                                                                                     Select categoriaItem = c.categoria).Distinct().SingleOrDefault()
                                                         ' For categories 20, 12, 19, 2 and 21 the row to
                                                         ' keep is found by codRubr. For any other category
-                                                        ' it is found by ideTabRubr. Either SingleOrDefault
+                                                        ' it is found by ideTabRubr. The codRubr lookup takes
+                                                        ' the first matching row. The ideTabRubr SingleOrDefault
                                                         ' throws if two of this worker's rows share the key.
                                                         If categoria = 20 Or categoria = 12 Or categoria = 19 Or categoria = 2 Or categoria = 21 Then
 
                                                             Dim ItemOficial As S1200InfoPerApurItensRemun = (From c In itemExcludente
-                                                                                                             Where c.codRubr = itenRemun.codRubr).SingleOrDefault
+                                                                                                             Where c.codRubr = itenRemun.codRubr).FirstOrDefault
 
                                                             ' Only the first row per codRubr is added, so
                                                             ' repeats of a code in the same demonstrativo
@@ -328,7 +329,7 @@ Partial Public Class S1200Business
                                             ' that object's default value. More than one match
                                             ' makes SingleOrDefault throw.
                                             objS1200RemunPerApur.grauExp = (From c In listaGrauExp
-                                                                            Where c.cpf = objRemunPerApur.cpf And
+                                                                            Where c.IDTrabalhador = objRemunPerApur.IDTrabalhador And
                                                                         c.ideDmDev = codMovimento.ideDmDev).DefaultIfEmpty(New S1200RemunPerApur).SingleOrDefault.grauExp
                                             listaS1200RemunPerApur.Add(objS1200RemunPerApur)
                                         End If
