@@ -32,8 +32,8 @@ Partial Public Class S1200Business
                 ' changing a filter in one query alone silently drops or orphans rows.
                 Dim listaCpfNoESocial = "SELECT DISTINCT AFPAI09.CPF FROM AFPAI09 INNER JOIN AFPAI07 ON AFPAI09.CODEMP = AFPAI07.CODEMP AND AFPAI09.CODFIRMA = AFPAI07.CODFIRMA AND AFPAI09.CHAPA = AFPAI07.CHAPA INNER JOIN AFPAI06 ON AFPAI07.CODEMP = AFPAI06.CODEMP AND AFPAI07.CODFIRMA = AFPAI06.CODFIRMA AND AFPAI07.ANO = AFPAI06.ANO AND AFPAI07.MES = AFPAI06.MES AND AFPAI06.CODFUN = AFPAI07.CGFUNCAO INNER JOIN AFPAI20 ON AFPAI07.CODEMP = AFPAI20.CODEMP AND AFPAI07.CODFIRMA = AFPAI20.CODFIRMA AND AFPAI07.CHAPA = AFPAI20.CHAPA AND AFPAI07.ANO = AFPAI20.ANO AND AFPAI07.MES = AFPAI20.MES INNER JOIN ItemESocial ON AFPAI20.CODEMP = ItemESocial.CodEmp AND AFPAI20.CODFIRMA = ItemESocial.CodFirma AND AFPAI20.ANO = ItemESocial.Ano AND AFPAI20.MES = ItemESocial.Mes AND AFPAI20.CODVENDES = ItemESocial.CodVendes INNER JOIN Movimento ON Movimento.CodEmp = AFPAI20.CODEMP AND Movimento.CodFirma = AFPAI20.CODFIRMA AND Movimento.ANO = AFPAI20.ANO AND Movimento.Mes = AFPAI20.MES AND Movimento.MOVTO = AFPAI20.MOVTO AND Movimento.IDTipoCalculo = ItemESocial.IDTipoCalculo WHERE AFPAI07.ano = @Ano AND AFPAI07.mes = @Mes AND AFPAI06.Regime = 2 AND AFPAI07.NaoGerarEsocial = 0 AND Movimento.IDTipoCalculo IN(30,31) AND AFPAI07.TIPMOVTO IN ( 1, 2, 8, 13, 20, 22) AND AFPAI07.TIPOPREV = 1"
                 Dim listaCpfNoESocialMapeada = cn.Query(Of S1200Mapping)(listaCpfNoESocial, New With {.Ano = [Shared].Ano, .Mes = [Shared].Mes}).ToList
-                ' Every CPF from the first query must have a row here. Otherwise FirstOrDefault
-                ' yields Nothing, reading .nome throws, and the Catch empties the whole result.
+                ' A CPF from the first query with no row here gets a blank record, so its nome
+                ' keeps its default.
                 Dim listaCpfBasePrincipal As String = "SELECT DISTINCT CPF, NOME FROM AFPAI09 WHERE codemp = @Empresa AND codfirma = @Firma"
                 Dim listaCpfBasePrincipalMapeada = cn.Query(Of S1200Mapping)(listaCpfBasePrincipal, New With {.Empresa = [Shared].Empresa, .Firma = [Shared].Firma}).ToList
 
@@ -137,7 +137,7 @@ Partial Public Class S1200Business
                 For Each principal As S1200Mapping In listaCpfNoESocialMapeada
                     Dim infoStat As New S1200Mapping
                     infoStat.cpf = principal.cpf
-                    infoStat.nome = listaCpfBasePrincipalMapeada.Where(Function(x) x.cpf = principal.cpf).FirstOrDefault.nome
+                    infoStat.nome = listaCpfBasePrincipalMapeada.Where(Function(x) x.cpf = principal.cpf).DefaultIfEmpty(New S1200Mapping).FirstOrDefault.nome
                     infoStat.indApuracao = 1
                     infoStat.observacao = "Desligamento para trabalhadores Estatutarios"
                     ' Mes is padded to two digits, so Mes "3" produces perApur Ano & "-03".
@@ -169,15 +169,11 @@ Partial Public Class S1200Business
 
                                             For Each irp In listaDeInfoPerApurItensRemun
                                                 ' Items are matched to the worker by IDTrabalhador
-                                                ' only. Every item of the worker in the period is
-                                                ' therefore considered under each of the worker's
-                                                ' remuneration entries.
-                                                If rpap.IDTrabalhador = irp.IDTrabalhador AndAlso rpap.cpf = rpap.cpf Then
-                                                    ' The count runs over the items of all workers, not
-                                                    ' just this one. For example, if two workers each
-                                                    ' have item code X, the count is 2 and neither goes
-                                                    ' through the single-item branch.
-                                                    Dim quantRubr = listaDeInfoPerApurItensRemun.Where(Function(x) x.ideTabRubr = irp.ideTabRubr).Count
+                                                ' and to the payslip by ideDmDev.
+                                                If rpap.IDTrabalhador = irp.IDTrabalhador AndAlso rpap.ideDmDev = irp.ideDmDev Then
+                                                    ' The count runs over the items of this worker's
+                                                    ' payslip only.
+                                                    Dim quantRubr = listaDeInfoPerApurItensRemun.Where(Function(x) x.ideTabRubr = irp.ideTabRubr AndAlso x.IDTrabalhador = irp.IDTrabalhador AndAlso x.ideDmDev = irp.ideDmDev).Count
                                                     If quantRubr = 1 Then
                                                         Dim inforem As New S1200InfoPerApurItensRemun
                                                         inforem.IDTrabalhador = irp.IDTrabalhador
@@ -193,16 +189,15 @@ Partial Public Class S1200Business
                                                         ' Filtering by irp.categoria leaves a single
                                                         ' distinct value, so tipCateg is irp.categoria as an
                                                         ' Integer.
-                                                        Dim listaEventos = listaDeInfoPerApurItensRemun.Where(Function(x) x.categoria = irp.categoria).ToList
+                                                        Dim listaEventos = listaDeInfoPerApurItensRemun.Where(Function(x) x.categoria = irp.categoria AndAlso x.IDTrabalhador = irp.IDTrabalhador AndAlso x.ideDmDev = irp.ideDmDev).ToList
                                                         Dim tipCateg As Integer = listaEventos.Select(Function(x) x.categoria).Distinct.SingleOrDefault
                                                         ' For these categories, one entry is kept per
                                                         ' codRubr.
                                                         If tipCateg = 20 Or tipCateg = 12 Or tipCateg = 19 Or tipCateg = 2 Or tipCateg = 21 Then
                                                             ' irp itself matches, so this is never Nothing.
-                                                            ' However, two items with the same codRubr in this
-                                                            ' category, from any worker, make SingleOrDefault
-                                                            ' throw, and the Catch empties the result.
-                                                            Dim eventoPriioritario = listaEventos.Where(Function(x) x.codRubr = irp.codRubr).SingleOrDefault
+                                                            ' When the payslip has the same codRubr more than
+                                                            ' once, the first item is taken.
+                                                            Dim eventoPriioritario = listaEventos.Where(Function(x) x.codRubr = irp.codRubr).FirstOrDefault
                                                             ' This check stops the same codRubr from being added
                                                             ' twice to this remuneration.
                                                             Dim contador = listainfoRemun.Where(Function(x) x.codRubr = irp.codRubr).Count
@@ -219,18 +214,16 @@ Partial Public Class S1200Business
                                                                 listainfoRemun.Add(inforem)
                                                             End If
                                                         Else
-                                                            ' For other categories, the item kept is the only
-                                                            ' one in the category with CodIncFGTS = 0. Two such
-                                                            ' items throw. If there are none, reading
-                                                            ' eventoPriioritario below throws once contador is
-                                                            ' 0.
-                                                            Dim eventoPriioritario = listaEventos.Where(Function(x) x.CodIncFGTS = 0).SingleOrDefault
+                                                            ' For other categories, the item kept is the first
+                                                            ' one in the category with CodIncFGTS = 0. If there
+                                                            ' are none, nothing is added.
+                                                            Dim eventoPriioritario = listaEventos.Where(Function(x) x.CodIncFGTS = 0).FirstOrDefault
                                                             ' Every item carries indApurIR 0 from the query, so
                                                             ' this count is zero only while listainfoRemun is
                                                             ' empty. After any item is added, this branch adds
                                                             ' nothing more.
                                                             Dim contador = listainfoRemun.Where(Function(x) x.indApurIR = 0).Count
-                                                            If contador = 0 Then
+                                                            If contador = 0 AndAlso eventoPriioritario IsNot Nothing Then
                                                                 Dim inforem As New S1200InfoPerApurItensRemun
                                                                 inforem.IDTrabalhador = eventoPriioritario.IDTrabalhador
                                                                 inforem.ideDmDev = eventoPriioritario.ideDmDev
@@ -247,12 +240,10 @@ Partial Public Class S1200Business
                                                 End If
                                             Next
                                             remun.listaInfoPerApurItensRemun = listainfoRemun
-                                            ' At most one exposure row may exist per worker. A
-                                            ' worker with two payslips in the period has two rows
-                                            ' here, SingleOrDefault throws, and the Catch empties
-                                            ' the result. With no row, DefaultIfEmpty supplies a
+                                            ' At most one exposure row may exist per worker and
+                                            ' payslip. With no row, DefaultIfEmpty supplies a
                                             ' blank record, so grauExp keeps its default.
-                                            remun.grauExp = listaRemunPerApurComCategEExposicaoMapeada.Where(Function(x) x.IDTrabalhador = rpap.IDTrabalhador).DefaultIfEmpty(New S1200RemunPerApur).SingleOrDefault.grauExp
+                                            remun.grauExp = listaRemunPerApurComCategEExposicaoMapeada.Where(Function(x) x.IDTrabalhador = rpap.IDTrabalhador AndAlso x.ideDmDev = rpap.ideDmDev).DefaultIfEmpty(New S1200RemunPerApur).SingleOrDefault.grauExp
                                             ' A remuneration entry is kept only if it has at least
                                             ' one item. The workplace and payslip above it are
                                             ' still added when this leaves their lists empty.
