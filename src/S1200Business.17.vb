@@ -246,13 +246,14 @@ Partial Public Class S1200Business
                                                             ' SingleOrDefault expects at most one "9101" item
                                                             ' per worker and statement. A second one throws
                                                             ' InvalidOperationException. If there is none, item1
-                                                            ' is Nothing and the property reads below throw.
-                                                            ' Either way the outer Catch ends the whole run with
+                                                            ' is Nothing and no summary item is added. A throw
+                                                            ' makes the outer Catch end the whole run with
                                                             ' an empty list.
                                                             Dim item1 = itensInfoPerApur.Where(Function(x) (x.cpf = itemInfoPerApur.cpf) And (x.IDTrabalhador = itemInfoPerApur.IDTrabalhador) And (x.ideDmDev = itemInfoPerApur.ideDmDev) And (x.codRubr = "9101")).SingleOrDefault
-                                                            Dim itemJaAdicionado = infoPerApurItemRemun2.Where(Function(x) (x.cpf = itemInfoPerApur.cpf) And (x.IDTrabalhador = itemInfoPerApur.IDTrabalhador) And (x.ideDmDev = itemInfoPerApur.ideDmDev) And (x.codRubr = "9090")).Count()
-                                                            If itemJaAdicionado = 0 Then
+                                                            Dim itemJaAdicionado = infoPerApurItemRemun2.Where(Function(x) (x.cpf = itemInfoPerApur.cpf) And (x.IDTrabalhador = itemInfoPerApur.IDTrabalhador) And (x.ideDmDev = itemInfoPerApur.ideDmDev) And (x.codRubr = "9101")).Count()
+                                                            If itemJaAdicionado = 0 AndAlso item1 IsNot Nothing Then
                                                                 Dim novoItemInfoPerApurIten As New S1200InfoPerApurItensRemun
+                                                                novoItemInfoPerApurIten.cpf = item1.cpf
                                                                 novoItemInfoPerApurIten.IDTrabalhador = item1.IDTrabalhador
                                                                 novoItemInfoPerApurIten.ideDmDev = item1.ideDmDev
                                                                 novoItemInfoPerApurIten.codRubr = item1.codRubr
@@ -278,8 +279,9 @@ Partial Public Class S1200Business
                                                             ' This count of an existing "9104" entry is what
                                                             ' keeps that rubric from being added once per visit.
                                                             Dim itemJaAdicionado = infoPerApurItemRemun2.Where(Function(x) (x.cpf = itemInfoPerApur.cpf) And (x.IDTrabalhador = itemInfoPerApur.IDTrabalhador) And (x.ideDmDev = itemInfoPerApur.ideDmDev) And (x.codRubr = "9104")).Count()
-                                                            If itemJaAdicionado = 0 Then
+                                                            If itemJaAdicionado = 0 AndAlso item1 IsNot Nothing Then
                                                                 Dim novoItemInfoPerApurIten As New S1200InfoPerApurItensRemun
+                                                                novoItemInfoPerApurIten.cpf = item1.cpf
                                                                 novoItemInfoPerApurIten.IDTrabalhador = item1.IDTrabalhador
                                                                 novoItemInfoPerApurIten.ideDmDev = item1.ideDmDev
                                                                 novoItemInfoPerApurIten.codRubr = item1.codRubr
@@ -311,7 +313,7 @@ Partial Public Class S1200Business
                                             ' throw, which aborts the whole run through the outer
                                             ' Catch.
                                             novoitemRemunPerApur.grauExp = (From x In listaRemunPerApurTipo15
-                                                                            Where (x.cpf = itmRemunPerApur.cpf) And (x.ideDmDev = itmRemunPerApur.ideDmDev)
+                                                                            Where (x.IDTrabalhador = itmRemunPerApur.IDTrabalhador) And (x.ideDmDev = itmRemunPerApur.ideDmDev)
                                                                             Select x).DefaultIfEmpty(New S1200RemunPerApur).SingleOrDefault.grauExp
                                             ' A remuneration entry with no items is dropped.
                                             If infoPerApurItemRemun2.Count > 0 Then
