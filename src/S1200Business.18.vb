@@ -15,14 +15,14 @@ Partial Public Class S1200Business
             Using eReinf As SqlClient.SqlConnection = New Connection().bancoESocial
                 Dim deparaMatriculaAnterior As String = "Select idMatriculaAnterior from deparaMatriculas where idMatriculaBW = @IDTrabalhador"
                 ' No row gives Nothing; more than one mapping row for the worker throws, which
-                ' lands in the Catch and also returns Nothing.
+                ' the Catch passes on to the caller.
                 Dim MatriculaAnterior As String = eReinf.Query(Of String)(deparaMatriculaAnterior, New With {.IDTrabalhador = IDTrabalhador}).SingleOrDefault
                 Return MatriculaAnterior
             End Using
 
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return Nothing
+            Throw
         End Try
     End Function
 
@@ -36,9 +36,9 @@ Partial Public Class S1200Business
 
         Catch ex As Exception
             MsgBox(ex.ToString)
-            ' In an Integer function Nothing is 0, so a failed query looks the same as a worker
-            ' with no mappings.
-            Return Nothing
+            ' A failed query is passed on to the caller rather than returned as 0, so it is not
+            ' mistaken for a worker with no mappings.
+            Throw
         End Try
     End Function
 
@@ -53,8 +53,8 @@ Partial Public Class S1200Business
                 Dim sSQLbusc As String
                 If pagamnto.Count > 1 Then
                     sSQLbusc = "SELECT Pagamento FROM Movimento where id = @id"
-                    ' A missing row yields Date's default value (Date.MinValue), not Nothing, the
-                    ' same value the Catch returns.
+                    ' A missing row yields Date's default value (Date.MinValue), not Nothing; the
+                    ' Catch passes errors on to the caller.
                     Dim Pagamento As Date? = Eve.Query(Of Date)(sSQLbusc, New With {.id = pagamnto(0).ToString()}).SingleOrDefault
                     Return Pagamento
                 Else
@@ -66,7 +66,7 @@ Partial Public Class S1200Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return Nothing
+            Throw
         End Try
     End Function
 End Class
