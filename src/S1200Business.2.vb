@@ -6,7 +6,7 @@ Partial Public Class S1200Business
     ''' <summary>
     ''' Returns the newest non-deleted record for each cpf, indApuracao and perApur of the current
     ''' environment and period, with all its child rows loaded. Any failure shows a message box and
-    ''' returns an empty list, so a caller cannot tell an error from a period with no records.
+    ''' returns Nothing, so a caller cannot mistake it for a period with no records.
     ''' </summary>
     Public Function ListESocial() As List(Of S1200Mapping)
 
@@ -20,8 +20,8 @@ Partial Public Class S1200Business
 
                 Dim S1200s As New List(Of S1200Mapping)
 
-                ' CDbl throws if Mes is not numeric. The Catch below then turns that into an empty
-                ' result.
+                ' CDbl throws if Mes is not numeric. The Catch below then shows it and returns
+                ' Nothing.
                 If CDbl([Shared].Mes) = 12 Then
 
                     ' The month is padded to two digits, so Mes "5" gives Ano + "-05".
@@ -140,10 +140,10 @@ Partial Public Class S1200Business
 
                         Dim infoPerApurIdeEstabLotList As New List(Of S1200InfoPerApurIdeEstabLot)
 
-                        ' Rows are not matched on ideDmDev here. Every establishment row of the
-                        ' record goes under each pay statement. Likewise, every RemunPerApur row
-                        ' and every item row go under each parent below, and each copy keeps its
-                        ' own ideDmDev.
+                        ' S1200InfoPerApurIdeEstabLot stores no ideDmDev, so every establishment
+                        ' row of the record goes under each pay statement. RemunPerApur rows go
+                        ' only under the statement with the same ideDmDev, and item rows only
+                        ' under the RemunPerApur with the same ideDmDev and IDTrabalhador.
                         For Each itemInfoPerApurIdeEstabLot As S1200InfoPerApurIdeEstabLot In resultInfoPerApurIdeEstabLot
 
                             Dim infoPerApurIdeEstabLot As New S1200InfoPerApurIdeEstabLot
@@ -158,6 +158,8 @@ Partial Public Class S1200Business
 
                             For Each resultRemunPerApurItem As S1200RemunPerApur In resultRemunPerApur
 
+                                If resultRemunPerApurItem.ideDmDev IsNot Nothing AndAlso resultRemunPerApurItem.ideDmDev <> itemIdeDmDev.ideDmDev Then Continue For
+
                                 Dim remunPerApur As New S1200RemunPerApur
 
                                 remunPerApur.IDTrabalhador = resultRemunPerApurItem.IDTrabalhador
@@ -168,6 +170,8 @@ Partial Public Class S1200Business
                                 Dim infoPerApurItensRemunList As New List(Of S1200InfoPerApurItensRemun)
 
                                 For Each resultItensRemunItem As S1200InfoPerApurItensRemun In resultItensRemun
+
+                                    If resultItensRemunItem.ideDmDev <> resultRemunPerApurItem.ideDmDev OrElse resultItensRemunItem.IDTrabalhador <> resultRemunPerApurItem.IDTrabalhador Then Continue For
 
                                     Dim itensRemun As New S1200InfoPerApurItensRemun
 
@@ -215,7 +219,7 @@ Partial Public Class S1200Business
         Catch ex As Exception
             MsgBox(ex.ToString)
 
-            Return New List(Of S1200Mapping)
+            Return Nothing
 
         End Try
 
