@@ -317,13 +317,13 @@ Partial Public Class S1200Business
 
                             Dim getESocial As New S1200Mapping
                             If itemFolha.indApuracao = 1 Then
-                                ' SingleOrDefault throws when more than one recorded submission
-                                ' shares this cpf and period, and the Catch then returns Nothing
-                                ' for the whole run. The count above was at least one, so for
-                                ' indApuracao 1 or 2 a match is always found.
-                                getESocial = listaESocial.Where(Function(t) t.cpf = itemFolha.cpf And t.perApur = itemFolha.perApur).SingleOrDefault
+                                ' When more than one recorded submission shares this cpf and
+                                ' period, one that is neither rejected nor excluded is preferred.
+                                ' The count above was at least one, so for indApuracao 1 or 2 a
+                                ' match is always found.
+                                getESocial = listaESocial.Where(Function(t) t.cpf = itemFolha.cpf And t.perApur = itemFolha.perApur).OrderBy(Function(t) (t.idTipoRetorno = 2) Or (t.excluido = True)).FirstOrDefault
                             ElseIf itemFolha.indApuracao = 2 Then
-                                getESocial = listaESocial.Where(Function(t) t.cpf = itemFolha.cpf And t.perApur = IntegerToString(Ano)).SingleOrDefault
+                                getESocial = listaESocial.Where(Function(t) t.cpf = itemFolha.cpf And t.perApur = IntegerToString(Ano)).OrderBy(Function(t) (t.idTipoRetorno = 2) Or (t.excluido = True)).FirstOrDefault
                             End If
 
                             ' A record with idTipoRetorno 2, or one flagged excluido, counts as
@@ -463,9 +463,9 @@ Partial Public Class S1200Business
 
                 With PrincipalForm
                     ' The bar is reset here so a previous run's value does not carry over. Its
-                    ' maximum is the number of selected receipts.
+                    ' maximum is the number of payroll workers.
                     .BarraCarregamento.EditValue = 0
-                    .BarraCarregamento.Properties.Maximum = listaNumeroRecibo.Count
+                    .BarraCarregamento.Properties.Maximum = listaFolha.Count
                     .statusLabel.Text = "Analisando Itens de Retificação ..."
                 End With
 
