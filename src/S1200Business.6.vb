@@ -1365,7 +1365,7 @@ Partial Public Class S1200Business
                     WHERE AFPAI07.ANO = " & Ano & "
                         AND AFPAI07.MES = " & Mes & "
                         AND AFPAI07.TIPOPREV = 1
-                        AND( Movimento.IDTipoCalculo IN (10, 11, 12, 40))
+                        AND ( Movimento.IDTipoCalculo IN (20,21,22))
                         AND AFPAI07.TIPMOVTO IN (1, 2, 8, 13, 20, 22)
                         AND BasesItemIR.DescontoSimp > 0
                         AND AFPAI07.NaoGerarEsocial = 0
@@ -1661,13 +1661,13 @@ Partial Public Class S1200Business
 
                                                                     If it.natRubr = "9253" Then
                                                                         Dim existeFolha = listaConsignado.Where(Function(x)
-                                                                                                                    Return x.IDTrabalhador = it.IDTrabalhador
+                                                                                                                    Return x.IDTrabalhador = it.IDTrabalhador AndAlso x.ideTabRubr = it.ideTabRubr
                                                                                                                 End Function).Count
 
                                                                         If existeFolha > 0 Then
 
                                                                             Dim existeFolha2 = listaConsignado.Where(Function(x)
-                                                                                                                         Return x.IDTrabalhador = it.IDTrabalhador
+                                                                                                                         Return x.IDTrabalhador = it.IDTrabalhador AndAlso x.ideTabRubr = it.ideTabRubr
                                                                                                                      End Function).FirstOrDefault
 
                                                                             objInfoPerApurItensRemun.descFolha = New S1200InfoPerApurItensRemunDescFolha()
@@ -1701,12 +1701,12 @@ Partial Public Class S1200Business
 
                                                                         objInfoPerApurItensRemun =
                                                                         itemRubrica.Where(Function(x) x.cpf = itemLista.cpf And x.ideDmDev = objDmDev.ideDmDev And
-                                                                                                      x.codRubr = "5001").SingleOrDefault
+                                                                                                      x.codRubr = "5001").FirstOrDefault
 
-                                                                        Dim existe = listaInfoPerApurItensRemunFiltro.Where(Function(x) x.cpf = itemLista.cpf And x.ideDmDev = it.ideDmDev And
-                                                                                                                 x.codRubr = "7431").Count
+                                                                        Dim existe = listaInfoPerApurItensRemunFiltro.Where(Function(x) x.ideDmDev = it.ideDmDev And
+                                                                                                                 x.codRubr = "5001").Count
 
-                                                                        If existe = 0 Then
+                                                                        If existe = 0 AndAlso objInfoPerApurItensRemun IsNot Nothing Then
                                                                             Dim objInfoPerApurItensRemun1 As New S1200InfoPerApurItensRemun
                                                                             objInfoPerApurItensRemun1.IDTrabalhador = objInfoPerApurItensRemun.IDTrabalhador
                                                                             objInfoPerApurItensRemun1.ideDmDev = objInfoPerApurItensRemun.ideDmDev
@@ -1745,13 +1745,12 @@ Partial Public Class S1200Business
 
                                                                         objInfoPerApurItensRemun =
                                                                         itemRubrica.Where(Function(x) x.cpf = itemLista.cpf And
-                                                                                                      x.codRubr = "5002").SingleOrDefault
+                                                                                                      x.codRubr = "5002").FirstOrDefault
 
-                                                                        Dim existeObj = listaInfoPerApurItensRemunFiltro.Where(Function(x) x.cpf = itemLista.cpf And
-                                                                                                                    it.ideDmDev = x.ideDmDev And
-                                                                                                                    x.codRubr = "7432").Count
+                                                                        Dim existeObj = listaInfoPerApurItensRemunFiltro.Where(Function(x) it.ideDmDev = x.ideDmDev And
+                                                                                                                    x.codRubr = "5002").Count
 
-                                                                        If existeObj = 0 Then
+                                                                        If existeObj = 0 AndAlso objInfoPerApurItensRemun IsNot Nothing Then
 
 
                                                                             Dim objInfoPerApurItensRemun1 As New S1200InfoPerApurItensRemun
