@@ -812,8 +812,8 @@ Partial Public Class S1200Business
 
                                                             ' Exactly one item with CodIncFGTS 11 is expected
                                                             ' here. Two of them make SingleOrDefault throw. None
-                                                            ' leaves Nothing, which throws below as soon as a
-                                                            ' new item has to be built from it.
+                                                            ' leaves Nothing, and then no item is built from
+                                                            ' it.
                                                             Dim ContadorInfoRemunDescontosItensRemunRPPS As S1200InfoPerApurItensRemun = ContadorInfoRemunDescontosRPPS.Where(Function(x) x.CodIncFGTS = 11).SingleOrDefault()
                                                             ' This counts what was already added for the worker
                                                             ' under this remunPerApur, so the branch adds at
@@ -821,7 +821,7 @@ Partial Public Class S1200Business
                                                             ' rows follow.
                                                             Dim ContadorInfoRemunItensRemun As Integer = infoPerApurItensRemunLista.Where(Function(x) x.IDTrabalhador = itensRemun.IDTrabalhador).Count()
 
-                                                            If ContadorInfoRemunItensRemun = 0 Then
+                                                            If ContadorInfoRemunItensRemun = 0 AndAlso ContadorInfoRemunDescontosItensRemunRPPS IsNot Nothing Then
 
                                                                 Dim infoPerApurItensRemunDTO As New S1200InfoPerApurItensRemun
                                                                 infoPerApurItensRemunDTO.IDTrabalhador = ContadorInfoRemunDescontosItensRemunRPPS.IDTrabalhador
@@ -853,7 +853,7 @@ Partial Public Class S1200Business
 
                                                             ' The same rule as the RPPS branch applies, with
                                                             ' CodIncFGTS 13: two matches throw, and none leaves
-                                                            ' Nothing that fails when dereferenced below.
+                                                            ' Nothing, and then no item is added below.
                                                             Dim ContadorInfoRemunDescontosItensRemunRGPS_CAGED As S1200InfoPerApurItensRemun = ContadorInfoRemunDescontosRPPS.Where(Function(x) x.CodIncFGTS = 13).SingleOrDefault()
                                                             ' Items whose qtdRubr is 8, the literal set by the
                                                             ' RGPS items query, are left out of this count. Only
@@ -861,7 +861,7 @@ Partial Public Class S1200Business
                                                             ' the worker stops one more from being added.
                                                             Dim ContadorInfoRemunItensRemunRGPS_CAGED As Integer = infoPerApurItensRemunLista.Where(Function(x) x.IDTrabalhador = itensRemun.IDTrabalhador AndAlso x.qtdRubr <> 8).Count()
 
-                                                            If ContadorInfoRemunItensRemunRGPS_CAGED = 0 Then
+                                                            If ContadorInfoRemunItensRemunRGPS_CAGED = 0 AndAlso ContadorInfoRemunDescontosItensRemunRGPS_CAGED IsNot Nothing Then
 
                                                                 Dim infoPerApurItensRemunDTO As New S1200InfoPerApurItensRemun
                                                                 infoPerApurItensRemunDTO.IDTrabalhador = ContadorInfoRemunDescontosItensRemunRGPS_CAGED.IDTrabalhador
@@ -887,12 +887,12 @@ Partial Public Class S1200Business
 
                                             remunPerApurDTO.listaInfoPerApurItensRemun = infoPerApurItensRemunLista
 
-                                            ' The grauExp row is found by ideDmDev alone. No match
-                                            ' gives the default grauExp of a new
+                                            ' The grauExp row is found by ideDmDev and worker id. No
+                                            ' match gives the default grauExp of a new
                                             ' S1200RemunPerApur. More than one row with the same
-                                            ' ideDmDev makes SingleOrDefault throw and ends the
-                                            ' run in the Catch.
-                                            remunPerApurDTO.grauExp = (From x In grauExpList Where x.ideDmDev = remunPerApur.ideDmDev Select x).DefaultIfEmpty(New S1200RemunPerApur).SingleOrDefault.grauExp
+                                            ' ideDmDev and worker id makes SingleOrDefault throw and
+                                            ' ends the run in the Catch.
+                                            remunPerApurDTO.grauExp = (From x In grauExpList Where x.ideDmDev = remunPerApur.ideDmDev AndAlso x.IDTrabalhador = remunPerApur.IDTrabalhador Select x).DefaultIfEmpty(New S1200RemunPerApur).SingleOrDefault.grauExp
 
                                             ' A remunPerApur without items is dropped. That in
                                             ' turn can leave the establishment, the demonstrativo
