@@ -196,12 +196,14 @@ Partial Public Class S1200Business
 
     ''' <summary>
     ''' Writes the report row and then its child rows, all keyed by the report's IdESocial. The
-    ''' statements run without a transaction, so an exception partway leaves the rows already
-    ''' inserted in place.
+    ''' statements run in one transaction, so an exception partway rolls back the rows already
+    ''' inserted.
     ''' </summary>
     Public Function Insert(s1200 As S1200Mapping, IDTipoRetorno As Integer) As Boolean
         Try
             Using banco As SqlConnection = (New Connection).bancoESocial
+                If banco.State = ConnectionState.Closed Then banco.Open()
+                Using tran = banco.BeginTransaction()
 
 
                 ' IDTipoRetorno is concatenated into the text as an Integer. excluido always
@@ -262,7 +264,7 @@ Partial Public Class S1200Business
 
 
                 ' Dapper binds each @name to the property of s1200 with the same name.
-                Dim resp As Boolean = banco.Execute(sql, s1200) <> 0
+                Dim resp As Boolean = banco.Execute(sql, s1200, tran) <> 0
 
                 ' listaRemunOutrEmpr may be Nothing and is then skipped. The lists below have no
                 ' such check.
@@ -277,7 +279,7 @@ Partial Public Class S1200Business
                         resp = banco.Execute(sql, New With {.tpInsc = item.tpInsc,
                                                             .nrInsc = item.nrInsc,
                                                             .codCateg = item.codCateg,
-                                                            .vlrRemunOE = item.vlrRemunOE}) <> 0
+                                                            .vlrRemunOE = item.vlrRemunOE}, tran) <> 0
 
                     Next
                 End If
@@ -291,13 +293,13 @@ Partial Public Class S1200Business
                         '" & Replace(s1200.IdESocial, "'", "''") & "', @ideDmDev, @codCateg, @codCBO, @natAtividade, @qtdDiasTrab, @cpf, @dtPgto)"
                     ' Parameters come from the child object's own properties, so @cpf and @dtPgto
                     ' read the Dmdev's values, not the report's.
-                    resp = banco.Execute(sql, item) <> 0
+                    resp = banco.Execute(sql, item, tran) <> 0
 
                     For Each subItem In item.listaInfoPerApurIdeEstabLot
                         sql = "INSERT INTO S1200InfoPerApurIdeEstabLot(
                             idesocial, tpInsc, nrInsc, codLotacao, qtdDiasAv, cpf) VALUES (
                             '" & Replace(s1200.IdESocial, "'", "''") & "', @tpInsc, @nrInsc, @codLotacao, @qtdDiasAv, @cpf)"
-                        resp = banco.Execute(sql, subItem) <> 0
+                        resp = banco.Execute(sql, subItem, tran) <> 0
 
                         For Each subSubItem In subItem.listaRemunPerApur
                             sql = "INSERT INTO S1200RemunPerApur(
@@ -305,12 +307,12 @@ Partial Public Class S1200Business
                             '" & Replace(s1200.IdESocial, "'", "''") & "', @matricula, @indSimples, @grauExp, @IDTrabalhador, @ideDmDev)"
                             ' IDTrabalhador and ideDmDev are read from each remuneration entry
                             ' itself. They are not copied from the enclosing Dmdev.
-                            resp = banco.Execute(sql, subSubItem) <> 0
+                            resp = banco.Execute(sql, subSubItem, tran) <> 0
 
                             For Each subSubSubItem In subSubItem.listaInfoPerApurItensRemun
                                 sql = "INSERT INTO S1200InfoPerApurItensRemun(
                                 idesocial, codRubr, ideTabRubr, qtdRubr, fatorRubr, vrRubr, indApurIR, IDTrabalhador, ideDmDev) VALUES ('" & Replace(s1200.IdESocial, "'", "''") & "', @codRubr, @ideTabRubr, @qtdRubr, @fatorRubr, @vrRubr, @indApurIR, @IDTrabalhador, @ideDmDev)"
-                                resp = banco.Execute(sql, subSubSubItem) <> 0
+                                resp = banco.Execute(sql, subSubSubItem, tran) <> 0
                             Next
 
                         Next
@@ -319,7 +321,9 @@ Partial Public Class S1200Business
 
                 Next
 
+                tran.Commit()
                 Return True
+                End Using
             End Using
         Catch ex As Exception
             ' Any failure is shown to the user in full, including the exception text, before False
@@ -354,7 +358,9 @@ Partial Public Class S1200Business
                             ' The replaced row is marked excluded before this row's status is
                             ' updated. Both changes commit separately.
                             Dim sqlAux3 As String = "update S1200 set excluido = 1 where idEsocial = @idAux"
-                            Dim respcex3 As Boolean = banco.Execute(sqlAux3, New With {.idAux = s12002.IdESocial}) <> 0
+                            If Not IsNothing(s12002) Then
+                                Dim respcex3 As Boolean = banco.Execute(sqlAux3, New With {.idAux = s12002.IdESocial}) <> 0
+                            End If
                         End If
                     End If
 
