@@ -31,12 +31,13 @@ Public Class S1202
     ''' <summary>
     ''' Returns the mappings whose envelope succeeded, in input order. Returns Nothing if signing
     ''' fails or any exception is raised. eventoList belongs to the caller and keeps the events
-    ''' added before such a failure.
+    ''' added before a signing failure; an exception removes the events this call added.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento), Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S1202Mapping)
         ' Starts at 0 on each call and grows only for items that get a new Id, so the suffix is
         ' unique within one run only.
         Dim contadorXml As Integer
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim listaXmlGerado = New List(Of S1202Mapping)
             Dim retPesquisaXml As List(Of S1202Mapping) = New S1202Business().RETORNA_DADOS(listaNumeroRecibo)
@@ -85,6 +86,8 @@ Public Class S1202
                         If msgResult = Windows.Forms.DialogResult.Yes Then
                             evento.Id = itemXml.IdESocial
                             retificar = True
+                        Else
+                            Continue For
                         End If
                     End If
 
@@ -304,6 +307,7 @@ Public Class S1202
             Return listaXmlGerado
         Catch ex As Exception
             ' Any error is shown in full in a message box, and Nothing is returned.
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
 
             Return Nothing
