@@ -34,6 +34,7 @@ Partial Public Class S1202Business
             Using dbConn As SqlConnection = New Connection().bancoESocial
                 Dim sql = "select * from s1202 where idEsocial = @idEsocial;"
                 Dim result = dbConn.Query(Of S1202Mapping)(sql, New With {.idEsocial = idEsocial}).SingleOrDefault
+                If result Is Nothing Then Return 0
 
                 Dim strSql = "select count(nrRecibo) from S1202 where nrRecibo = @numeroRecibo and IDTipoRetorno = 3"
                 Dim count = dbConn.Query(Of Integer)(strSql, New With {.numeroRecibo = result.numeroRecibo}).SingleOrDefault
@@ -61,11 +62,11 @@ Partial Public Class S1202Business
                 Dim m_Result = dbConn.Query(Of S1202Mapping)(sql, New With {.perApur = "%" + [Shared].Ano + "%"}).ToList()
 
                 ' In December the rows whose period equals the year exactly are queried again and
-                ' appended.
+                ' those not already listed are appended.
                 If [Shared].Mes = 12.0 Then
                     Dim strSql = "SELECT s.idESocial, S.cpf, s.perApur FROM S1202 S WHERE S.idTipoRetorno = 1 and s.excluido <> 1 and s.perApur = @perApur and s.tpAmb = " & [Shared].TipoAmbiente & " ORDER BY S.dataHora"
                     Dim anual = dbConn.Query(Of S1202Mapping)(strSql, New With {.perApur = [Shared].Ano}).ToList()
-                    m_Result.AddRange(anual)
+                    m_Result.AddRange(anual.Where(Function(a) Not m_Result.Any(Function(r) r.IdESocial = a.IdESocial)).ToList())
                 End If
 
                 Return m_Result
@@ -150,9 +151,11 @@ Partial Public Class S1202Business
             Next
 
             Dim tableRecibo = dsRecibo.Tables("recibo")
-            For Each dr As DataRow In tableRecibo.Rows
-                m_evento.numeroRecibo = dr("nrRecibo").ToString()
-            Next
+            If Not IsNothing(tableRecibo) Then
+                For Each dr As DataRow In tableRecibo.Rows
+                    m_evento.numeroRecibo = dr("nrRecibo").ToString()
+                Next
+            End If
 
             ' A receipt number marks the event as accepted (1). Without one it is stored as type
             ' 2.
@@ -232,7 +235,7 @@ Partial Public Class S1202Business
 
                     If IsNothing(tableIdeEstab) <> True Then
                         'recuperando tipo e Inscrição
-                        For Each dr1 As DataRow In tableIdeEstab.Rows
+                        For Each dr1 As DataRow In FilhosDe(dr, "infoPerApur").SelectMany(Function(p) FilhosDe(p, "ideEstab"))
                             Dim IdeEstabPerApur As New S1202InfoPerApurIdeEstab
                             IdeEstabPerApur.idEsocial = m_evento.IdESocial
                             IdeEstabPerApur.tpInsc = dr1("tpInsc").ToString
@@ -244,7 +247,7 @@ Partial Public Class S1202Business
                             Dim tableremunPerApur = dsEvento.Tables("remunPerApur")
 
                             If IsNothing(tableremunPerApur) <> True Then
-                                For Each dr2 In tableremunPerApur.Rows
+                                For Each dr2 As DataRow In FilhosDe(dr1, "remunPerApur")
                                     Dim remunPerApur As New S1202InfoPerApurRenumPerApur
                                     remunPerApur.idEsocial = m_evento.IdESocial
                                     ' ReadXml only creates a column for an element that appears
@@ -260,7 +263,7 @@ Partial Public Class S1202Business
 
 
                                     If IsNothing(ItensRemun) <> True Then
-                                        For Each dr3 In ItensRemun.Rows
+                                        For Each dr3 As DataRow In FilhosDe(dr2, "itensRemun")
                                             Dim itensRemuns As New S1202InfoPerApurItensRemun
                                             itensRemuns.idEsocial = m_evento.IdESocial
                                             itensRemuns.IDTrabalhador = remunPerApur.IDTrabalhador
@@ -308,9 +311,10 @@ Partial Public Class S1202Business
             If IsNothing(m_evento) <> True Then
                 Dim ExisteEvento As Integer = VerificaRegitroS1202(m_evento.IdESocial)
                 If ExisteEvento = 0 Then
-                    Insert(m_evento, m_evento.idTipoRetorno)
-                    ' s is the event XML and mresult is the receipt XML.
-                    Dim log = Utils.InsertLog(m_evento.IdESocial.ToString, "S1202", s, mresult, m_evento.dataHora, m_evento.Protocolo)
+                    If Insert(m_evento, m_evento.idTipoRetorno) Then
+                        ' s is the event XML and mresult is the receipt XML.
+                        Dim log = Utils.InsertLog(m_evento.IdESocial.ToString, "S1202", s, mresult, m_evento.dataHora, m_evento.Protocolo)
+                    End If
                 End If
             End If
 
@@ -341,6 +345,15 @@ Partial Public Class S1202Business
         Next
         Return Nothing
 
+    End Function
+
+    Private Function FilhosDe(pai As DataRow, tabelaFilha As String) As DataRow()
+        For Each rel As DataRelation In pai.Table.ChildRelations
+            If rel.ChildTable.TableName = tabelaFilha Then
+                Return pai.GetChildRows(rel)
+            End If
+        Next
+        Return New DataRow() {}
     End Function
 
     ''' <summary>
@@ -385,8 +398,8 @@ Partial Public Class S1202Business
     End Function
 
     ''' <summary>
-    ''' Returns 0 both when no row exists and when the query fails, so a failed check lets the
-    ''' caller insert.
+    ''' Returns 0 when no row exists and -1 when the query fails, so a failed check does not
+    ''' let the caller insert.
     ''' </summary>
     Public Function VerificaRegitroS1202(idEsocial As String) As Integer
         Try
@@ -399,7 +412,7 @@ Partial Public Class S1202Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return 0
+            Return -1
         End Try
     End Function
 
@@ -413,12 +426,12 @@ Partial Public Class S1202Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return Nothing
+            Throw
         End Try
     End Function
 
     ''' <summary>
-    ''' On failure Nothing becomes 0 for an Integer.
+    ''' A failure is shown and passed on to the caller, not returned as 0.
     ''' </summary>
     Public Function ContarMatriculaAnterior(IDTrabalhador As Integer) As Integer
         Try
@@ -430,12 +443,12 @@ Partial Public Class S1202Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return Nothing
+            Throw
         End Try
     End Function
 
     ''' <summary>
-    ''' No matching row, and a failure, both give DateTime's default value.
+    ''' No matching row gives DateTime's default value; a failure is shown and passed on.
     ''' </summary>
     Public Function BuscaMovimento(IDMovimento As String) As DateTime
         Try
@@ -447,7 +460,7 @@ Partial Public Class S1202Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return Nothing
+            Throw
         End Try
     End Function
 
