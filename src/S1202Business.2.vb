@@ -69,7 +69,7 @@ Partial Public Class S1202Business
                                 infoPerApurIdeEstab.cpf = itemInfoPerApurIdeEstab.cpf
                                 infoPerApurIdeEstab.tpInsc = itemInfoPerApurIdeEstab.tpInsc
                                 infoPerApurIdeEstab.nrInsc = itemInfoPerApurIdeEstab.nrInsc
-                                infoPerApurIdeEstab.ideDmDev = itemInfoPerApurIdeEstab.ideDmDev
+                                infoPerApurIdeEstab.ideDmDev = dmdev.ideDmDev
 
                                 Dim infoPerApurRemunPerApur As New List(Of S1202InfoPerApurRenumPerApur)
                                 For Each itemInfoPerApurRemunPerApur In itemInfoPerApurIdeEstab.listaInfoPerApurRemunPerApur
@@ -188,7 +188,7 @@ Partial Public Class S1202Business
                                     infoPerApurIdeEstab.cpf = itemInfoPerApurIdeEstab.cpf
                                     infoPerApurIdeEstab.tpInsc = itemInfoPerApurIdeEstab.tpInsc
                                     infoPerApurIdeEstab.nrInsc = itemInfoPerApurIdeEstab.nrInsc
-                                    infoPerApurIdeEstab.ideDmDev = itemInfoPerApurIdeEstab.ideDmDev
+                                    infoPerApurIdeEstab.ideDmDev = dmdev.ideDmDev
 
                                     Dim infoPerApurRemunPerApur As New List(Of S1202InfoPerApurRenumPerApur)
                                     For Each itemInfoPerApurRemunPerApur In itemInfoPerApurIdeEstab.listaInfoPerApurRemunPerApur
@@ -249,20 +249,17 @@ Partial Public Class S1202Business
                             Dim evento As S1202Mapping = New S1202Mapping
                             If itemPeriodoBanco.indApuracao = 1 Then
 
-                                ' SingleOrDefault throws if two sent events share indApuracao, cpf
-                                ' and perApur. The Catch below then shows the error and the whole
-                                ' call returns Nothing, so a duplicate for one worker stops every
-                                ' worker's events.
+                                ' When two sent events share indApuracao, cpf and perApur, one that
+                                ' is neither rejected nor excluded is preferred.
                                 evento = (From i In listaESocial Where i.indApuracao = 1 AndAlso
                                          i.cpf = id_da_look_linq.cpf AndAlso
-                                         i.perApur = retornaPerapur).SingleOrDefault
+                                         i.perApur = retornaPerapur).OrderBy(Function(t) (t.idTipoRetorno = 2) Or (t.excluido = True)).FirstOrDefault
                             ElseIf itemPeriodoBanco.indApuracao = 2 Then
 
-                                ' Same rule as the monthly query: more than one sent annual event
-                                ' for this cpf and year throws and aborts the whole run.
+                                ' Same rule as the monthly query.
                                 evento = (From i In listaESocial Where i.indApuracao = 2 AndAlso
                                          i.cpf = id_da_look_linq.cpf AndAlso
-                                         i.perApur = ExtendedMethods.IntegerToString(CInt([Shared].Ano))).SingleOrDefault
+                                         i.perApur = ExtendedMethods.IntegerToString(CInt([Shared].Ano))).OrderBy(Function(t) (t.idTipoRetorno = 2) Or (t.excluido = True)).FirstOrDefault
                             End If
 
                             ' A sent event whose idTipoRetorno is 2, or which is flagged excluido,
@@ -377,7 +374,7 @@ Partial Public Class S1202Business
             ' Progress is shown on the main window, so this path must run on the UI thread.
             If Not IsNothing(listaNumeroRecibo) Then
                 PrincipalForm.BarraCarregamento.EditValue = 0
-                PrincipalForm.BarraCarregamento.Properties.Maximum = listaNumeroRecibo.Count
+                PrincipalForm.BarraCarregamento.Properties.Maximum = listafolha.Count
                 PrincipalForm.statusLabel.Text = "Analisando Itens de Retificação ..."
 
 
