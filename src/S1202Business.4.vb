@@ -71,6 +71,7 @@ Partial Public Class S1202Business
                                     newInfoPerApur.ideDmDev = dev.ideDmDev
                                     newInfoPerApur.tpInsc = infPerApur.tpInsc
                                     newInfoPerApur.nrInsc = infPerApur.nrInsc
+                                    newInfoPerApur.codLotacao = infPerApur.codLotacao
 
 
                                     Dim listRemunPerApurLocal As New List(Of S1202InfoPerApurRenumPerApur)
@@ -89,11 +90,10 @@ Partial Public Class S1202Business
                                                 ' ID. The checks below then decide, by rubric code,
                                                 ' how each one is emitted.
                                                 If itensRemun.IDTrabalhador = remunpera.IDTrabalhador And itensRemun.ideDmDev = remunpera.ideDmDev Then
-                                                    ' This counts rows with the same codRubr across the
-                                                    ' whole item list for every worker, not just the
-                                                    ' current one. Count 1 emits the row directly; more
-                                                    ' than 1 takes the merge branch.
-                                                    Dim equalCodRubrCount = listInfoPerApurItensRemun.Where(Function(xx) xx.codRubr = itensRemun.codRubr).Count
+                                                    ' This counts rows with the same codRubr for the
+                                                    ' current worker and demonstrative. Count 1 emits
+                                                    ' the row directly; more than 1 takes the merge branch.
+                                                    Dim equalCodRubrCount = listInfoPerApurItensRemun.Where(Function(xx) xx.IDTrabalhador = itensRemun.IDTrabalhador And xx.ideDmDev = itensRemun.ideDmDev And xx.codRubr = itensRemun.codRubr).Count
                                                     If equalCodRubrCount = 1 Then
                                                         ' For categories 20, 12, 19 and 2, an item is
                                                         ' included only when CodIncFGTS is "00". Other
@@ -144,10 +144,10 @@ Partial Public Class S1202Business
                                                             End If
                                                         End If
                                                     ElseIf equalCodRubrCount > 1 Then
-                                                        ' This filters by demonstrative and rubric code
-                                                        ' only, not by worker. The category and nature
-                                                        ' lookups below run over that set.
-                                                        Dim itensRemunLocalX = listInfoPerApurItensRemun.Where(Function(xx) xx.ideDmDev = itensRemun.ideDmDev And
+                                                        ' This filters by worker, demonstrative and rubric
+                                                        ' code. The category and nature lookups below run
+                                                        ' over that set.
+                                                        Dim itensRemunLocalX = listInfoPerApurItensRemun.Where(Function(xx) xx.IDTrabalhador = itensRemun.IDTrabalhador And xx.ideDmDev = itensRemun.ideDmDev And
                                                                            xx.codRubr = itensRemun.codRubr).ToList
                                                         ' SingleOrDefault throws if the matching rows carry
                                                         ' more than one distinct category. The Catch below
