@@ -91,10 +91,9 @@ Partial Public Class S1202Business
                     Dim listaDmDev As New List(Of S1202DmDev)
 
                     For Each loop2_DmDev In resultadoDmDev
-                        ' listaDmDev is new for each CPF, so only the first statement row for that
-                        ' CPF is kept. buscaDmDev has no ORDER BY, so which ideDmDev is kept
-                        ' follows the row order the database returns.
-                        Dim verificaCPFDmDev = (From x In listaDmDev Where x.cpf = loop2_DmDev.cpf).ToList.Count
+                        ' listaDmDev is new for each CPF, so only the first row of each statement
+                        ' of that CPF is kept.
+                        Dim verificaCPFDmDev = (From x In listaDmDev Where x.cpf = loop2_DmDev.cpf And x.ideDmDev = loop2_DmDev.ideDmDev).ToList.Count
 
                         If loop2_DmDev.cpf = loop1_s1200CPF.cpf And verificaCPFDmDev = 0 Then
 
@@ -205,13 +204,13 @@ Partial Public Class S1202Business
                                                                 End If
                                                             End If
                                                         Case Is > 1
-                                                            Dim varitens = (From x In resultadoItensRemum Where x.IDTrabalhador = loop4_S1200.IDTrabalhador And x.codRubr = loop4_S1200.codRubr).ToList
+                                                            Dim varitens = (From x In resultadoItensRemum Where x.IDTrabalhador = loop4_S1200.IDTrabalhador And x.ideDmDev = loop4_S1200.ideDmDev And x.codRubr = loop4_S1200.codRubr).ToList
                                                             ' If one worker's rows for this item carry more than
                                                             ' one category, SingleOrDefault throws. The Catch
                                                             ' below then ends the whole method with Nothing.
                                                             Dim categoria As Integer = (From x In varitens Select cat = x.categoria).Distinct.SingleOrDefault
                                                             If categoria = 20 Or categoria = 12 Or categoria = 19 Or categoria = 2 Then
-                                                                Dim varItensCat = (From x In varitens Where x.IDTrabalhador = loop4_S1200.IDTrabalhador And x.IDTrabalhador = loop4_S1200.IDTrabalhador).SingleOrDefault
+                                                                Dim varItensCat = (From x In varitens Where x.IDTrabalhador = loop4_S1200.IDTrabalhador And x.IDTrabalhador = loop4_S1200.IDTrabalhador).FirstOrDefault
                                                                 Dim verificaListaItens = (From x In listaInfoIten Where x.IDTrabalhador = loop4_S1200.IDTrabalhador And x.codRubr = loop4_S1200.codRubr).ToList.Count
 
                                                                 If verificaListaItens = 0 Then
@@ -234,7 +233,7 @@ Partial Public Class S1202Business
                                                                     listaInfoIten.Add(adicionaItensRemum)
                                                                 End If
                                                             Else
-                                                                Dim varItensSemCat = (From x In varitens Where x.IDTrabalhador = loop4_S1200.IDTrabalhador And x.categoria = categoria).SingleOrDefault
+                                                                Dim varItensSemCat = (From x In varitens Where x.IDTrabalhador = loop4_S1200.IDTrabalhador And x.categoria = categoria).FirstOrDefault
                                                                 Dim verificaListaItens_SemCat = (From x In listaInfoIten Where x.IDTrabalhador = loop4_S1200.IDTrabalhador And x.codRubr = loop4_S1200.codRubr).ToList.Count
 
                                                                 If verificaListaItens_SemCat = 0 Then
