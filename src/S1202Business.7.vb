@@ -126,13 +126,12 @@ Partial Public Class S1202Business
                     For Each d In DM
 
                         ' This count is taken for every DM row, before the CPF test.
-                        Dim recuperaza = (From c In Diag Where c.cpf = d.cpf Select c).Count
+                        Dim recuperaza = (From c In Diag Where c.cpf = d.cpf And c.ideDmDev = d.ideDmDev Select c).Count
 
                         Dim listaIdEstab = New List(Of S1202InfoPerApurIdeEstab)
 
-                        ' Only the first DM row for a CPF is used, because recuperaza counts what
-                        ' Diag already holds for that CPF. Each worker therefore gets at most one
-                        ' statement, taken in DM order: AFPAI12 rows, then AFPAI16, then AFPAI20.
+                        ' Only the first DM row of each statement of a CPF is used, because
+                        ' recuperaza counts what Diag already holds for that CPF and statement.
                         If item.cpf = d.cpf And recuperaza = 0 Then
                             Dim instance = New S1202DmDev()
 
@@ -182,12 +181,11 @@ Partial Public Class S1202Business
                                                 ' Items are matched by worker ID rather than CPF,
                                                 ' together with statement id and category.
                                                 If rubrica.IDTrabalhador = r.IDTrabalhador And rubrica.ideDmDev = r.ideDmDev And rubrica.categoriaEsocial = r.codCateg Then
-                                                    ' This count covers the whole combined list for the
-                                                    ' statement id, including rows of every worker and
-                                                    ' category, not just the current worker's. Exactly
+                                                    ' This count covers the current worker's rows for the
+                                                    ' statement id, category and item code. Exactly
                                                     ' one row takes the direct path below; more than one
                                                     ' takes the grouped path.
-                                                    Dim recuperaRubricas = (From c In rub64_By_65_By_66 Where c.ideDmDev = r.ideDmDev).Count
+                                                    Dim recuperaRubricas = (From c In rub64_By_65_By_66 Where c.ideDmDev = r.ideDmDev And c.IDTrabalhador = r.IDTrabalhador And c.categoriaEsocial = r.codCateg And c.codRubr = rubrica.codRubr).Count
 
                                                     If recuperaRubricas = 1 Then
 
@@ -250,22 +248,20 @@ Partial Public Class S1202Business
                                                         End If
                                                     ElseIf recuperaRubricas > 1 Then
 
-                                                        ' Distinct.SingleOrDefault throws when the rows with
+                                                        ' Distinct.SingleOrDefault throws when the worker's rows with
                                                         ' this statement id carry more than one category.
                                                         ' That exception is outside the inner Try, so it
                                                         ' reaches the outer Catch and the whole run returns
                                                         ' an empty list.
-                                                        Dim valorCategoria As Integer = (From c In rub64_By_65_By_66 Where c.ideDmDev = rubrica.ideDmDev Select c.categoria).Distinct.SingleOrDefault()
+                                                        Dim valorCategoria As Integer = (From c In rub64_By_65_By_66 Where c.ideDmDev = rubrica.ideDmDev And c.IDTrabalhador = rubrica.IDTrabalhador And c.categoriaEsocial = rubrica.categoriaEsocial Select c.categoria).Distinct.SingleOrDefault()
 
                                                         If valorCategoria = 20 Or valorCategoria = 12 Or valorCategoria = 19 Or valorCategoria = 2 Then
 
-                                                            ' Only a category 20 row of the statement is taken
-                                                            ' here. SingleOrDefault throws when there is more
-                                                            ' than one, and that exception reaches the outer
-                                                            ' Catch.
-                                                            Dim outR = (From c In rub64_By_65_By_66 Where c.ideDmDev = r.ideDmDev And c.categoria = 20 Select c).SingleOrDefault
+                                                            ' The worker's row for this item code is taken
+                                                            ' here; when it repeats, the first one is used.
+                                                            Dim outR = (From c In rub64_By_65_By_66 Where c.ideDmDev = r.ideDmDev And c.IDTrabalhador = rubrica.IDTrabalhador And c.codRubr = rubrica.codRubr And c.categoria = valorCategoria Select c).FirstOrDefault
 
-                                                            Dim recuperaEmInfoPerApurItensRemun = (From c In lstItens Where c.ideDmDev = r.ideDmDev And c.codRubr = 650 And c.indApurIR = 0).Count
+                                                            Dim recuperaEmInfoPerApurItensRemun = (From c In lstItens Where c.ideDmDev = r.ideDmDev And c.codRubr = rubrica.codRubr And c.indApurIR = 0).Count
                                                             If recuperaEmInfoPerApurItensRemun = 0 Then
                                                                 Dim outItem2 = New S1202InfoPerApurItensRemun
                                                                 outItem2.IDTrabalhador = outR.IDTrabalhador
@@ -277,7 +273,7 @@ Partial Public Class S1202Business
                                                                 outItem2.vrRubr = outR.vrRubr.FormatDecimalPlaces(2)
                                                                 outItem2.indApurIR = outR.indApurIR
 
-                                                                If rubrica.natRubr = "9253" Then
+                                                                If outR.natRubr = "9253" Then
                                                                     outItem2.descFolha = New S1202InfoPerApurItensRemunDescFolha
                                                                     outItem2.descFolha.tpDesc = 1
                                                                     outItem2.descFolha.instFinanc = ""
@@ -292,8 +288,8 @@ Partial Public Class S1202Business
                                                             ' on.
                                                             Try
                                                                 ' Rubrica pulada
-                                                                Dim outR As S1202InfoPerApurItensRemun = (From c In rub64_By_65_By_66 Where c.ideDmDev = r.ideDmDev And c.categoria = valorCategoria And c.indApurIR = 1 Select c).SingleOrDefault
-                                                                Dim recuperaEmInfoPerApurItensRemun = (From c In lstItens Where c.ideDmDev = r.ideDmDev And c.codRubr = 651 And c.indApurIR = 0).Count
+                                                                Dim outR As S1202InfoPerApurItensRemun = (From c In rub64_By_65_By_66 Where c.ideDmDev = r.ideDmDev And c.categoria = valorCategoria And c.IDTrabalhador = rubrica.IDTrabalhador And c.codRubr = rubrica.codRubr Select c).FirstOrDefault
+                                                                Dim recuperaEmInfoPerApurItensRemun = (From c In lstItens Where c.ideDmDev = r.ideDmDev And c.codRubr = rubrica.codRubr And c.indApurIR = 0).Count
                                                                 If recuperaEmInfoPerApurItensRemun = 0 Then
                                                                     Dim outItem1 = New S1202InfoPerApurItensRemun
                                                                     outItem1.IDTrabalhador = outR.IDTrabalhador
