@@ -46,10 +46,9 @@ Partial Public Class S1202Business
                     perApurItem.perApur = [Shared].Ano
                     Dim dmDevItem As New List(Of S1202DmDev)
                     For Each itemElement In dmDevList
-                        ' The second condition keeps at most one payment statement per CPF. Later
-                        ' rows for the same CPF are skipped, even if they have another ideDmDev or
-                        ' category.
-                        If itemElement.cpf = headerElement.cpf And dmDevItem.Where(Function(c) c.cpf = itemElement.cpf).Count = 0 Then
+                        ' The second condition keeps one entry per payment statement of the CPF.
+                        ' Later rows of the same statement are skipped, even with another category.
+                        If itemElement.cpf = headerElement.cpf And dmDevItem.Where(Function(c) c.cpf = itemElement.cpf And c.ideDmDev = itemElement.ideDmDev).Count = 0 Then
                             Dim item As New S1202DmDev
                             item.cpf = headerElement.cpf
                             item.ideDmDev = itemElement.ideDmDev
@@ -83,11 +82,10 @@ Partial Public Class S1202Business
                                                 ' this statement goes under the group.
                                                 If infoPerApurItensRemunElement.IDTrabalhador = infoPerApurRemunPerApurElement.IDTrabalhador And infoPerApurItensRemunElement.ideDmDev = infoPerApurRemunPerApurElement.ideDmDev Then
                                                     ' This count runs over the whole month's item list
-                                                    ' and keys on statement and rubric code only, not on
-                                                    ' worker. A code that appears for several workers
-                                                    ' under the same statement therefore counts more
-                                                    ' than once.
-                                                    Dim rubricasCount = perApurItensRemunList.Where(Function(c) c.ideDmDev = infoPerApurItensRemunElement.ideDmDev And c.CodRubr = infoPerApurItensRemunElement.CodRubr).Count
+                                                    ' and keys on worker, statement and rubric code. A
+                                                    ' code that appears for several workers under the
+                                                    ' same statement is counted per worker.
+                                                    Dim rubricasCount = perApurItensRemunList.Where(Function(c) c.IDTrabalhador = infoPerApurItensRemunElement.IDTrabalhador And c.ideDmDev = infoPerApurItensRemunElement.ideDmDev And c.CodRubr = infoPerApurItensRemunElement.CodRubr).Count
                                                     If rubricasCount = 1 Then
                                                         ' For categories 20, 12, 19 and 2, an item that
                                                         ' appears once is sent only when CodIncFGTS is "00".
@@ -144,10 +142,10 @@ Partial Public Class S1202Business
                                                         ' across all workers and statements in the month,
                                                         ' not just the current worker's rows.
                                                         Dim rubricaPrincipalList As List(Of S1202InfoPerApurItensRemun) = perApurItensRemunList.Where(Function(c) c.CodRubr = infoPerApurItensRemunElement.CodRubr).ToList
-                                                        Dim categoria As Integer = rubricaPrincipalList.Select(Function(x) x.categoria).Distinct().SingleOrDefault
+                                                        Dim categoria As Integer = infoPerApurItensRemunElement.categoria
                                                         If categoria = 20 Or categoria = 12 Or categoria = 19 Or categoria = 2 Then
-                                                            Dim infoPerApurItensRemunElementRubricaAjuste = rubricaPrincipalList.Where(Function(c) infoPerApurItensRemunElement.CodRubr = c.CodRubr).SingleOrDefault
-                                                            If infoPerApurItensRemunList.Where(Function(c) infoPerApurItensRemunElement.CodRubr = "31010").Count = 0 Then
+                                                            Dim infoPerApurItensRemunElementRubricaAjuste = rubricaPrincipalList.Where(Function(c) infoPerApurItensRemunElement.CodRubr = c.CodRubr And c.IDTrabalhador = infoPerApurItensRemunElement.IDTrabalhador And c.ideDmDev = infoPerApurItensRemunElement.ideDmDev).FirstOrDefault
+                                                            If infoPerApurItensRemunList.Where(Function(c) c.codRubr = infoPerApurItensRemunElement.CodRubr).Count = 0 Then
                                                                 Dim item99 As New S1202InfoPerApurItensRemun
                                                                 item99.IDTrabalhador = infoPerApurItensRemunElementRubricaAjuste.IDTrabalhador
                                                                 item99.ideDmDev = infoPerApurItensRemunElementRubricaAjuste.ideDmDev
@@ -167,8 +165,8 @@ Partial Public Class S1202Business
                                                                 infoPerApurItensRemunList.Add(item99)
                                                             End If
                                                         Else
-                                                            Dim infoPerApurItensRemunElementRubricaAjuste = rubricaPrincipalList.Where(Function(c) infoPerApurItensRemunElement.CodRubr = c.CodRubr And c.categoria = categoria).SingleOrDefault
-                                                            If infoPerApurItensRemunList.Where(Function(c) infoPerApurItensRemunElement.CodRubr = "31010").Count = 0 Then
+                                                            Dim infoPerApurItensRemunElementRubricaAjuste = rubricaPrincipalList.Where(Function(c) infoPerApurItensRemunElement.CodRubr = c.CodRubr And c.categoria = categoria And c.IDTrabalhador = infoPerApurItensRemunElement.IDTrabalhador And c.ideDmDev = infoPerApurItensRemunElement.ideDmDev).FirstOrDefault
+                                                            If infoPerApurItensRemunList.Where(Function(c) c.codRubr = infoPerApurItensRemunElement.CodRubr).Count = 0 Then
                                                                 Dim item99 As New S1202InfoPerApurItensRemun
                                                                 item99.IDTrabalhador = infoPerApurItensRemunElementRubricaAjuste.IDTrabalhador
                                                                 item99.ideDmDev = infoPerApurItensRemunElementRubricaAjuste.ideDmDev
