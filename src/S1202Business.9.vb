@@ -248,14 +248,14 @@ Partial Public Class S1202Business
 
                                                         If Categoria = 20 Or Categoria = 12 Or Categoria = 19 Or Categoria = 2 Then
                                                             ' informar o proprio, pois é unica parcela
-                                                            Dim ItemSobreposto = ListaItensSobrepostos.Where(Function(e) e.ideDmDev = Itens.ideDmDev).SingleOrDefault()
+                                                            Dim ItemSobreposto = ListaItensSobrepostos.Where(Function(e) e.codRubr = Itens.codRubr).FirstOrDefault()
 
                                                             ' jaInformado checks what has already been added for
-                                                            ' this ideDmDev. However many overlapping items the
-                                                            ' loop visits, at most one is emitted. Unlike the
+                                                            ' this item code, so each code is emitted once, from
+                                                            ' its first row. Unlike the
                                                             ' single-item branch, this path does not test
                                                             ' CodIncFGTS for categories 20, 12, 19 and 2.
-                                                            Dim jaInformado As Integer = listaItensRemun.Where(Function(e) e.ideDmDev = Itens.ideDmDev).Count()
+                                                            Dim jaInformado As Integer = listaItensRemun.Where(Function(e) e.codRubr = Itens.codRubr).Count()
 
                                                             If jaInformado = 0 Then
                                                                 Dim AddItens As New S1202InfoPerApurItensRemun
@@ -284,9 +284,9 @@ Partial Public Class S1202Business
                                                             End If
                                                         Else
 
-                                                            Dim ItemSobreposto = ListaItensSobrepostos.Where(Function(e) e.ideDmDev = Itens.ideDmDev).SingleOrDefault()
+                                                            Dim ItemSobreposto = ListaItensSobrepostos.Where(Function(e) e.codRubr = Itens.codRubr).FirstOrDefault()
 
-                                                            Dim jaInformado As Integer = listaItensRemun.Where(Function(e) e.ideDmDev = Itens.ideDmDev).Count()
+                                                            Dim jaInformado As Integer = listaItensRemun.Where(Function(e) e.codRubr = Itens.codRubr).Count()
 
                                                             If jaInformado = 0 Then
                                                                 Dim AddItens As New S1202InfoPerApurItensRemun
