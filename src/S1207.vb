@@ -26,13 +26,14 @@ Public Class S1207
     End Function
 
     ''' <summary>
-    ''' Returns the enveloped mappings, or Nothing. Unlike S1202, an exception here is swallowed
-    ''' without a message, so callers see only Nothing. eventoList keeps the events added before a
-    ''' failure.
+    ''' Returns the enveloped mappings, or Nothing. An exception shows an error message and removes
+    ''' the events this call added to eventoList. eventoList keeps the events added before a
+    ''' signing failure.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento), Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S1207Mapping)
         ' Resets on each call and grows only when a new Id is made.
         Dim contadorXml As Integer
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim listaXmlGerado = New List(Of S1207Mapping)
             Dim retPesquisaXml As List(Of S1207Mapping) = New S1207Business().RETORNA_DADOS(listaNumeroRecibo)
@@ -73,6 +74,8 @@ Public Class S1207
                         If msgResult = Windows.Forms.DialogResult.Yes Then
                             evento.Id = itemXml.IdESocial
                             retificar = True
+                        Else
+                            Continue For
                         End If
                     End If
 
@@ -238,6 +241,8 @@ Public Class S1207
 
             Return listaXmlGerado
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S1207!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
     End Function
