@@ -150,10 +150,9 @@ Partial Public Class S1207Business
 
                     For Each ItemDmDev In ListaDetalheDmDevCompleta
 
-                        ' Only the first detail row per cpf becomes a statement, so each
-                        ' beneficiary gets at most one dmDev. The detail query has no ORDER BY, so
-                        ' which ideDmDev wins depends on the row order the database returns.
-                        Dim countDmDev As Integer = listaDmDev.Where(Function(x) If(x.cpf = ItemDmDev.cpf, True, False)).Count
+                        ' Only the first detail row per cpf and ideDmDev becomes a statement, so
+                        ' each calculation statement of the beneficiary is emitted once.
+                        Dim countDmDev As Integer = listaDmDev.Where(Function(x) If(x.cpf = ItemDmDev.cpf And x.ideDmDev = ItemDmDev.ideDmDev, True, False)).Count
                         If mapping.Cpf = ItemDmDev.cpf And countDmDev = 0 Then
 
                             '/// Monta um objeto dmDev com seu cpf
@@ -171,34 +170,32 @@ Partial Public Class S1207Business
                             For Each ItemInfoPerApur_IdeEstab In ListaInfoPerApur_IdeEstab_Aux
 
                                 ' Likewise, only one establishment per cpf is kept inside a
-                                ' statement: the first row whose ideDmDev matches.
+                                ' statement: the first row whose ideDmDev and worker ID match.
                                 Dim countInfoPerApur_IdeEstab As Integer = ListaInfoPerApur_IdeEstab.Where(Function(x) If(x.cpf = ItemInfoPerApur_IdeEstab.cpf, True, False)).Count
-                                If ItemInfoPerApur_IdeEstab.cpf = mapping.Cpf And ItemDmDev.ideDmDev = ItemInfoPerApur_IdeEstab.ideDmDev And countInfoPerApur_IdeEstab = 0 Then
+                                If ItemInfoPerApur_IdeEstab.cpf = mapping.Cpf And ItemDmDev.ideDmDev = ItemInfoPerApur_IdeEstab.ideDmDev And ItemDmDev.IDTrabalhador = ItemInfoPerApur_IdeEstab.IDTrabalhador And countInfoPerApur_IdeEstab = 0 Then
 
                                     Dim S1207InfoPerApur_IdeEstab As New S1207InfoPerApur_IdeEstab
 
                                     S1207InfoPerApur_IdeEstab.IDTrabalhador = ItemInfoPerApur_IdeEstab.IDTrabalhador
+                                    S1207InfoPerApur_IdeEstab.cpf = ItemInfoPerApur_IdeEstab.cpf
 
                                     S1207InfoPerApur_IdeEstab.ideDmDev = ItemDmDev.ideDmDev
                                     S1207InfoPerApur_IdeEstab.tpInsc = ItemInfoPerApur_IdeEstab.tpInsc
                                     S1207InfoPerApur_IdeEstab.nrInsc = ItemInfoPerApur_IdeEstab.nrInsc
                                     Dim ListaInfoPerApur_ItensRemun As New List(Of S1207InfoPerApur_ItensRemun)
 
-                                    ' When the worker IDs differ, the establishment is still added
-                                    ' below, but its item list is never assigned.
+                                    ' The establishment was chosen by worker ID, so this test holds
+                                    ' and its item list is assigned.
                                     If ItemDmDev.IDTrabalhador = ItemInfoPerApur_IdeEstab.IDTrabalhador And mapping.Cpf = ItemInfoPerApur_IdeEstab.cpf Then
 
                                         For Each ItemInfoPerApur_ItensRemun In ListaInfoPerApur_ItensRemunCompleta
 
                                             If ItemInfoPerApur_ItensRemun.IDTrabalhador = ItemDmDev.IDTrabalhador And ItemInfoPerApur_ItensRemun.ideDmDev = ItemDmDev.ideDmDev Then
 
-                                                ' This counts the worker's rows across the whole
-                                                ' year list, not just this statement. Example: a
-                                                ' worker with 3 item rows anywhere gives 3 and takes
-                                                ' the Case Is > 1 path, even if only one of those
-                                                ' rows belongs here. Zero cannot occur, since the
+                                                ' This counts the worker's rows of this item code in
+                                                ' this statement only. Zero cannot occur, since the
                                                 ' current row already matches.
-                                                Dim countInfoPerApur_ItensRemun As Integer = ListaInfoPerApur_ItensRemunCompleta.Where(Function(x) If(x.IDTrabalhador = ItemDmDev.IDTrabalhador, True, False)).Count
+                                                Dim countInfoPerApur_ItensRemun As Integer = ListaInfoPerApur_ItensRemunCompleta.Where(Function(x) If(x.IDTrabalhador = ItemDmDev.IDTrabalhador And x.ideDmDev = ItemDmDev.ideDmDev And x.codRubr = ItemInfoPerApur_ItensRemun.codRubr, True, False)).Count
                                                 Select Case CInt(countInfoPerApur_ItensRemun)
                                                     Case Is = 1
 
@@ -260,12 +257,10 @@ Partial Public Class S1207Business
                                                         If categoria = 20 Or categoria = 12 Or categoria = 19 Or categoria = 2 Then
 
 
-                                                            ' SingleOrDefault throws when more than one row of
-                                                            ' ListaCategoria shares this codRubr. ListaCategoria
-                                                            ' spans every worker of the year, so two workers
-                                                            ' with the same category and item end the whole run
-                                                            ' in the Catch, and Nothing is returned.
-                                                            Dim S1207InfoPerApur_ItensRemun As S1207InfoPerApur_ItensRemun = ListaCategoria.Where(Function(x) If(ItemInfoPerApur_ItensRemun.codRubr = x.codRubr, True, False)).SingleOrDefault
+                                                            ' FirstOrDefault takes the first row of ListaCategoria
+                                                            ' sharing this codRubr. ListaCategoria spans every
+                                                            ' worker of the year.
+                                                            Dim S1207InfoPerApur_ItensRemun As S1207InfoPerApur_ItensRemun = ListaCategoria.Where(Function(x) If(ItemInfoPerApur_ItensRemun.codRubr = x.codRubr, True, False)).FirstOrDefault
 
                                                             ' The duplicate key here is codRubr plus statement
                                                             ' plus worker, checked only against items already
@@ -290,10 +285,10 @@ Partial Public Class S1207Business
                                                             End If
                                                         Else
 
-                                                            ' The same throw on a shared codRubr applies as in
+                                                            ' The same lookup on a shared codRubr applies as in
                                                             ' the branch above. The categoria test repeats the
                                                             ' filter that built ListaCategoria.
-                                                            Dim S1207InfoPerApur_ItensRemun As S1207InfoPerApur_ItensRemun = ListaCategoria.Where(Function(x) If(ItemInfoPerApur_ItensRemun.codRubr = x.codRubr And x.categoria = categoria, True, False)).SingleOrDefault
+                                                            Dim S1207InfoPerApur_ItensRemun As S1207InfoPerApur_ItensRemun = ListaCategoria.Where(Function(x) If(ItemInfoPerApur_ItensRemun.codRubr = x.codRubr And x.categoria = categoria, True, False)).FirstOrDefault
 
                                                             ' Duplicates are judged by codRubr alone. The first
                                                             ' row with a given code is kept and later ones are
