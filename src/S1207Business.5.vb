@@ -62,15 +62,15 @@ Partial Public Class S1207Business
                 For Each fl In listFolha
 
                     Dim id As Integer
-                    ' For indApuracao 1, sent records are matched on indApuracao alone. For
-                    ' indApuracao 2 they are matched on idTipoRetorno. Any other indApuracao
+                    ' For indApuracao 1 and 2, sent records are matched on cpf, indApuracao and
+                    ' perApur. Any other indApuracao
                     ' leaves id at 0, so the record is listed as awaiting send.
                     If fl.indApuracao = 1 Then
                         id = (From x In listESocial
-                              Where x.indApuracao = fl.indApuracao).Count
+                              Where x.Cpf = fl.Cpf AndAlso x.indApuracao = fl.indApuracao AndAlso x.perApur = fl.perApur).Count
                     ElseIf fl.indApuracao = 2 Then
                         id = (From x In listESocial
-                              Where x.idTipoRetorno = fl.idTipoRetorno).Count
+                              Where x.Cpf = fl.Cpf AndAlso x.indApuracao = fl.indApuracao AndAlso x.perApur = fl.perApur).Count
                     End If
 
                     If id = 0 Then
@@ -103,12 +103,12 @@ Partial Public Class S1207Business
                             ' Catch turns that into a message and an empty list, so the match
                             ' condition must single out one record.
                             e = (From x In listESocial
-                                 Where x.indApuracao = fl.indApuracao).SingleOrDefault
+                                 Where x.Cpf = fl.Cpf AndAlso x.indApuracao = fl.indApuracao AndAlso x.perApur = fl.perApur).SingleOrDefault
 
                         ElseIf fl.indApuracao = 2 Then
 
                             e = (From x In listESocial
-                                 Where x.idTipoRetorno = fl.idTipoRetorno).SingleOrDefault
+                                 Where x.Cpf = fl.Cpf AndAlso x.indApuracao = fl.indApuracao AndAlso x.perApur = fl.perApur).SingleOrDefault
 
                         End If
 
@@ -215,12 +215,12 @@ Partial Public Class S1207Business
                     Dim id As Integer
                     If fl.indApuracao = 1 Then
                         id = (From x In listFolha
-                              Where x.indApuracao = fl.indApuracao).Count
+                              Where x.Cpf = fl.Cpf AndAlso x.indApuracao = fl.indApuracao AndAlso x.perApur = fl.perApur).Count
                     ElseIf fl.indApuracao = 2 Then
-                        ' For indApuracao 2 this pass matches payroll records by perApur, not by
-                        ' idTipoRetorno as the first pass does.
+                        ' For indApuracao 2 this pass matches payroll records by cpf, indApuracao
+                        ' and perApur, as the first pass does.
                         id = (From x In listFolha
-                              Where x.perApur = fl.perApur).Count
+                              Where x.Cpf = fl.Cpf AndAlso x.indApuracao = fl.indApuracao AndAlso x.perApur = fl.perApur).Count
                     End If
 
                     If id = 0 Then
