@@ -240,9 +240,9 @@ Partial Public Class S1207Business
                             End If
 
                             'Apenas para esclarecer: o IdTipoRetorno = 2 é exclusivo para identificar exclusão. Já o campo: excluido, também é utilizado para verificar outras situações.
-                            If vLocalizaEventoAlterar.idTipoRetorno = 2 Or vLocalizaEventoAlterar.excluido = True Then
-                                ' The earlier event was excluded, so the worker is reported again
-                                ' as a new event without a receipt.
+                            If IsNothing(vLocalizaEventoAlterar) OrElse (vLocalizaEventoAlterar.idTipoRetorno = 2 Or vLocalizaEventoAlterar.excluido = True) Then
+                                ' The earlier event was excluded, or none exists for this indApuracao,
+                                ' so the worker is reported as a new event without a receipt.
                                 Dim i As New S1207Mapping
                                 i.indRetif = 1
                                 i.nrRecibo = Nothing
@@ -293,6 +293,7 @@ Partial Public Class S1207Business
                                         ide.ideDmDev = x.ideDmDev
 
                                         Dim listaInfoPerApur_ItensRemun As New List(Of S1207InfoPerApur_ItensRemun)
+                                        If Not IsNothing(l.listaInfoPerApur_ItensRemun) Then
                                         For Each p In l.listaInfoPerApur_ItensRemun
                                             Dim item As New S1207InfoPerApur_ItensRemun
                                             item.IDTrabalhador = p.IDTrabalhador
@@ -305,6 +306,7 @@ Partial Public Class S1207Business
                                             item.indApurIR = p.indApurIR
                                             listaInfoPerApur_ItensRemun.Add(item)
                                         Next
+                                        End If
 
                                         ide.listaInfoPerApur_ItensRemun = listaInfoPerApur_ItensRemun
 
@@ -330,8 +332,8 @@ Partial Public Class S1207Business
             ' Correction mode. Only receipts passed in by the caller are considered.
             If Not IsNothing(listaNumeroRecibo) Then
                 PrincipalForm.BarraCarregamento.EditValue = 0
-                ' The bar maximum is the receipt count.
-                PrincipalForm.BarraCarregamento.Properties.Maximum = listaNumeroRecibo.Count
+                ' The bar maximum is the payroll worker count.
+                PrincipalForm.BarraCarregamento.Properties.Maximum = ListaFolha.Count
                 PrincipalForm.statusLabel.Text = "Analisando Itens de Retificação ..."
 
                 'Utilizada para retificações.
@@ -408,8 +410,9 @@ Partial Public Class S1207Business
                                             ide.ideDmDev = x.ideDmDev
 
                                             Dim listaInfoPerApur_ItensRemun As New List(Of S1207InfoPerApur_ItensRemun)
-                                            ' Here the item list is iterated without a Nothing
-                                            ' check, unlike the first two branches.
+                                            ' Here the item list is iterated only when it is not
+                                            ' Nothing, as in the first two branches.
+                                            If Not IsNothing(l.listaInfoPerApur_ItensRemun) Then
                                             For Each p In l.listaInfoPerApur_ItensRemun
                                                 Dim item As New S1207InfoPerApur_ItensRemun
                                                 item.IDTrabalhador = p.IDTrabalhador
@@ -422,6 +425,7 @@ Partial Public Class S1207Business
                                                 item.indApurIR = p.indApurIR
                                                 listaInfoPerApur_ItensRemun.Add(item)
                                             Next
+                                            End If
 
                                             ide.listaInfoPerApur_ItensRemun = listaInfoPerApur_ItensRemun
 
