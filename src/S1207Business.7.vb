@@ -92,6 +92,7 @@ Partial Public Class S1207Business
         Try
             Using con As SqlClient.SqlConnection = New Connection().bancoESocial
                 Dim Idesoc = con.Query(Of S1207Mapping)("select * from s1207 where idEsocial = @idEsocial;", New With {idEsocial}, buffered:=True).SingleOrDefault
+                If Idesoc Is Nothing Then Return 0
                 Dim numeroReciboS1207 = con.Query(Of Integer)("select count(nrRecibo) from s1207 where nrRecibo = @numeroRecibo and IDTipoRetorno = 1", New With {Idesoc.numeroRecibo}, buffered:=True).SingleOrDefault
                 Return numeroReciboS1207
             End Using
@@ -105,7 +106,7 @@ Partial Public Class S1207Business
         Try
             Using con As SqlClient.SqlConnection = New Connection().bancoESocial
                 Dim periodo = [Shared].Ano & "-" & [Shared].Mes.PadLeft(2, "0")
-                Dim sqlMesAnt As String = "SELECT  s.idesocial, s.perApur, s.cpf  FROM S1207 S INNER JOIN S1207DmDev f on s.idESocial = f.idesocial WHERE S.idTipoRetorno = 1 and s.excluido <> 1 and s.tpAmb = @tpAmb" &
+                Dim sqlMesAnt As String = "SELECT  s.idesocial, s.perApur, s.cpf  FROM S1207 S WHERE EXISTS (SELECT 1 FROM S1207DmDev f WHERE s.idESocial = f.idesocial) and S.idTipoRetorno = 1 and s.excluido <> 1 and s.tpAmb = @tpAmb" &
                                             " ORDER BY S.dataHora"
                 Dim mesAnterior = con.Query(Of S1207Mapping)(sqlMesAnt, New With {.tpAmb = [Shared].TipoAmbiente}, buffered:=True).ToList
                 ' In December, the yearly rows come back with all columns, while the monthly rows
@@ -149,7 +150,7 @@ Partial Public Class S1207Business
         Try
             Using con As SqlClient.SqlConnection = New Connection().banco
                 Dim nome = con.Query(Of Nullable(Of Date))("SELECT Pagamento FROM Movimento where id = @IDMovimento", New With {IDMovimento}, buffered:=True).SingleOrDefault
-                Return nome
+                Return nome.GetValueOrDefault()
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -203,10 +204,12 @@ Partial Public Class S1207Business
             Next
 
             Dim nrRecibo = dataRecibo.Tables("recibo")
-            For Each row As DataRow In nrRecibo.Rows
-                Dim recibos = row.Item("nrRecibo").ToString
-                s1207.numeroRecibo = recibos
-            Next
+            If Not IsNothing(nrRecibo) Then
+                For Each row As DataRow In nrRecibo.Rows
+                    Dim recibos = row.Item("nrRecibo").ToString
+                    s1207.numeroRecibo = recibos
+                Next
+            End If
 
             ' idTipoRetorno 1 marks a receipt that carries nrRecibo, and only those rows are
             ' listed by ListESocialSucesso.
@@ -258,9 +261,9 @@ Partial Public Class S1207Business
             Dim listDmDev As New List(Of S1207DmDev)
             Dim ideDmDevTable = dataEvento.Tables("dmDev")
             If Not IsNothing(ideDmDevTable) Then
-                ' The ideEstab and itensRemun tables are read whole for each dmDev row, not per
-                ' parent row, so every dmDev gets every ideEstab and every ideEstab gets every
-                ' item row.
+                ' The ideEstab and itensRemun rows are read per parent row through the nested
+                ' relations, so each dmDev gets its own ideEstab rows and each ideEstab its own
+                ' item rows.
                 For Each row As DataRow In ideDmDevTable.Rows
                     Dim ideDmDev As New S1207DmDev
                     ideDmDev.idEsocial = s1207.IdESocial
@@ -270,7 +273,7 @@ Partial Public Class S1207Business
                     Dim ideEstabTable = dataEvento.Tables("ideEstab")
                     Dim listInfoPerApur_IdeEstab As New List(Of S1207InfoPerApur_IdeEstab)
                     If Not IsNothing(ideEstabTable) Then
-                        For Each row1 As DataRow In ideEstabTable.Rows
+                        For Each row1 As DataRow In LinhasDescendentes(row, "ideEstab")
                             Dim ideEstab As New S1207InfoPerApur_IdeEstab
                             ideEstab.idEsocial = s1207.IdESocial
 
@@ -280,7 +283,7 @@ Partial Public Class S1207Business
                             Dim itensRemunTable = dataEvento.Tables("itensRemun")
                             Dim listErroInfoPerApur_ItensRemun As New List(Of S1207InfoPerApur_ItensRemun)
                             If Not IsNothing(itensRemunTable) Then
-                                For Each itemErro In itensRemunTable.Rows
+                                For Each itemErro In LinhasDescendentes(row1, "itensRemun")
                                     Dim itensRemunItensRemun As New S1207InfoPerApur_ItensRemun
                                     itensRemunItensRemun.idEsocial = s1207.IdESocial
                                     itensRemunItensRemun.nrBeneficio = ideDmDev.nrBeneficio
@@ -319,11 +322,12 @@ Partial Public Class S1207Business
             If Not IsNothing(s1207) Then
                 ' The event and its log are written only when no row with this IdESocial exists,
                 ' so reprocessing the same receipt returns the mapping without storing it again. A
-                ' failed check returns Nothing, which is 0 for Integer, so it reads as not stored.
+                ' failed check returns -1, so nothing is stored.
                 Dim card As Integer = VerificaRegitroS1207(s1207.IdESocial)
                 If card = 0 Then
-                    Me.Insert(s1207, s1207.idTipoRetorno)
-                    Dim logInserido As Boolean = Utils.InsertLog(s1207.IdESocial.ToString, "S1207", evento_strXML, strXMLrecibo, s1207.dataHora, s1207.Protocolo)
+                    If Me.Insert(s1207, s1207.idTipoRetorno) Then
+                        Dim logInserido As Boolean = Utils.InsertLog(s1207.IdESocial.ToString, "S1207", evento_strXML, strXMLrecibo, s1207.dataHora, s1207.Protocolo)
+                    End If
                 End If
             End If
             Return s1207
@@ -348,6 +352,20 @@ Partial Public Class S1207Business
         ' Callers call ToString on the result, so a missing element ends in their catch.
         Return Nothing
     End Function
+
+    Private Function LinhasDescendentes(ByVal pai As DataRow, ByVal nomeTabela As String) As List(Of DataRow)
+        Dim lista As New List(Of DataRow)
+        For Each rel As DataRelation In pai.Table.ChildRelations
+            For Each filho As DataRow In pai.GetChildRows(rel)
+                If rel.ChildTable.TableName = nomeTabela Then
+                    lista.Add(filho)
+                Else
+                    lista.AddRange(LinhasDescendentes(filho, nomeTabela))
+                End If
+            Next
+        Next
+        Return lista
+    End Function
     Public Function VerificaRegitroS1207(ByVal idEsocial As String) As Integer
         Try
             Using con As SqlClient.SqlConnection = New Connection().bancoESocial
@@ -357,8 +375,8 @@ Partial Public Class S1207Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            ' Nothing here is 0, the same as no row found.
-            Return Nothing
+            ' -1 here is kept apart from 0, which means no row found.
+            Return -1
         End Try
     End Function
 
