@@ -114,10 +114,12 @@ Partial Public Class S1207Business
     ''' Importa o mapping de S-1207 na lista de S1207 para o banco de dados
     ''' </summary>
     Public Function Insert(s1207 As S1207Mapping, IDTipoRetorno As Integer) As Boolean
-        ' Each Execute runs on its own. An exception partway through leaves the rows already
-        ' written and returns False.
+        ' All Executes run in one transaction. An exception partway through rolls back the rows
+        ' already written and returns False.
         Try
             Using banco = New Connection().bancoESocial
+                If banco.State = ConnectionState.Closed Then banco.Open()
+                Using tran = banco.BeginTransaction()
 
                 ' The event is always stored with excluido = 0. Only UpdateEventoProcessado sets
                 ' it to 1.
@@ -127,7 +129,7 @@ Partial Public Class S1207Business
 
                 ' The affected-row counts here and below are not checked. True means only that no
                 ' exception was raised.
-                Dim returnSqlAuxiliar = Execute(banco, sql, s1207) > 0
+                Dim returnSqlAuxiliar = Execute(banco, sql, s1207, tran) > 0
                 ''--------------------------------------------------------------------------------
                 For Each dmDev In s1207.listaDmDev
 
@@ -139,7 +141,7 @@ Partial Public Class S1207Business
 
                     ' IDTrabalhador, ideDmDev and the other parameters come from the child object,
                     ' not from s1207. Each child must carry its own values.
-                    Dim returnSqlDmDev = Execute(banco, sqlDmDev, dmDev) > 0
+                    Dim returnSqlDmDev = Execute(banco, sqlDmDev, dmDev, tran) > 0
 
                     '-----------------------------------------------------------------
 
@@ -150,7 +152,7 @@ Partial Public Class S1207Business
                         "INSERT INTO S1207InfoPerApurIdeEstab( idEsocial, IDTrabalhador, tpInsc, nrInsc, ideDmDev)" &
                         " VALUES ('" & Replace(s1207.IdESocial, "'", "''") & "', @IDTrabalhador, @tpInsc, @nrInsc, @ideDmDev)"
 
-                            Dim returnSqlInfoPerApurIdeEstab = Execute(banco, sqlInfoPerApurIdeEstab, iPerApurIdeEstab) > 0
+                            Dim returnSqlInfoPerApurIdeEstab = Execute(banco, sqlInfoPerApurIdeEstab, iPerApurIdeEstab, tran) > 0
 
                             ' Only listaInfoPerApur_IdeEstab is checked for Nothing. A Nothing
                             ' item list here throws.
@@ -159,13 +161,15 @@ Partial Public Class S1207Business
                                     "INSERT INTO S1207InfoPerApurItensRemun( idEsocial, ideDmDev, IDTrabalhador, codRubr, ideTabRubr, qtdRubr, fatorRubr, vrRubr, indApurIR)" &
                                     " VALUES ( '" & Replace(s1207.IdESocial, "'", "''") & "', @ideDmDev, @IDTrabalhador, @codRubr, @ideTabRubr, @qtdRubr, @fatorRubr, @vrRubr, @indApurIR );"
 
-                                Dim returnSqlInfoPerApurItensRemun = Execute(banco, sqlInfoPerApurItensRemun, iPerApurItensRemun) > 0
+                                Dim returnSqlInfoPerApurItensRemun = Execute(banco, sqlInfoPerApurItensRemun, iPerApurItensRemun, tran) > 0
                             Next
                         Next
                     End If
                 Next
 
+                tran.Commit()
                 Return True
+                End Using
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
