@@ -23,10 +23,12 @@ Public Class S1210
 
     ''' <summary>
     ''' Returns only the records whose event was enveloped. Returns Nothing if signing fails or
-    ''' anything throws, while eventoList keeps the events added before that point.
+    ''' anything throws. After a signing failure eventoList keeps the events added before that
+    ''' point; an exception shows a message and removes the events this call added.
     ''' </summary>
     Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S1210Mapping)
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim retorno As New List(Of S1210Mapping)
 
@@ -70,6 +72,9 @@ Public Class S1210
                         If (Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S1210 já enviado", vbYesNo) = DialogResult.Yes) Then
                             evento.Id = item.IdESocial
                             alterado = True
+                        Else
+                            PrincipalForm.BarraCarregamento.EditValue += 1
+                            Continue For
                         End If
                     End If
                     ' Must run before the Id attribute is written below, so the attribute,
@@ -131,6 +136,7 @@ Public Class S1210
                             ' empty.
                             If item.infoIRComplem.infoIRCR.Count > 0 Then
                                 writer.WriteStartElement("infoIRComplem")
+                                Dim primeiroIRCR As Boolean = True
                                 For Each info In item.infoIRComplem.infoIRCR
                                     writer.WriteStartElement("infoIRCR")
                                     writer.WriteElementString("tpCR", info.tpCR.StringOrNothing)
@@ -145,7 +151,7 @@ Public Class S1210
                                             Next
                                         End If
                                     End If
-                                    If Not IsNothing(item.infoIRComplem.penAlim) Then
+                                    If Not IsNothing(item.infoIRComplem.penAlim) AndAlso primeiroIRCR Then
                                         If item.infoIRComplem.penAlim.Count > 0 Then
                                             For Each penAlim In item.infoIRComplem.penAlim
                                                 writer.WriteStartElement("penAlim")
@@ -157,6 +163,7 @@ Public Class S1210
                                         End If
                                     End If
                                     writer.WriteEndElement()
+                                    primeiroIRCR = False
                                 Next
                                 If Not IsNothing(item.infoIRComplem.planSaude) Then
                                     If item.infoIRComplem.planSaude.Count > 0 Then
@@ -222,6 +229,8 @@ Public Class S1210
             Return retorno
 
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S1210!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
     End Function
