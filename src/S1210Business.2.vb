@@ -4,6 +4,8 @@ Imports Dapper
 Imports MySql.Data.MySqlClient
 Partial Public Class S1210Business
 
+    Private falhaListESocial As Boolean
+
     ''' <summary>
     ''' Builds the report list for the period in Shared.Ano and Shared.Mes. With no list it builds
     ''' first reports (indRetif 1); with a list it builds only corrections (indRetif 2) and skips
@@ -20,7 +22,9 @@ Partial Public Class S1210Business
 
             ' ListESocial returns at most the latest stored, non-excluded event per CPF for this
             ' period and environment. An empty result makes every payroll worker a first report.
-            Dim dadosESocial As List(Of S1210Mapping) = New S1210Business().ListESocial()
+            Dim negocioESocial As New S1210Business()
+            Dim dadosESocial As List(Of S1210Mapping) = negocioESocial.ListESocial()
+            If negocioESocial.falhaListESocial Then Return Nothing
             Dim dadosFolha As List(Of S1210Mapping) = New S1210Business().ListFolha
 
             If IsNothing(listaNumeroRecibo) Then
@@ -321,6 +325,7 @@ Partial Public Class S1210Business
                 Dim cpfFolhaSelectTRB2 = banco.Query(Of S1210Mapping)(sqlTRB2).ToList()
 
                 For Each folha In cpfFolhaSelectTRB1
+                    If IsNothing(folha.Cpf) Then Continue For
 
                     ' Both sides are compared trimmed, so a CPF already listed from AFPAI09 is not
                     ' added twice.
@@ -381,6 +386,7 @@ Partial Public Class S1210Business
 
         Catch ex As Exception
             MsgBox(ex.ToString)
+            falhaListESocial = True
             Return New List(Of S1210Mapping)
         End Try
 
