@@ -117,7 +117,7 @@ Partial Public Class S1210Business
                                     ' The duplicate test includes tpPgto. Payments from different
                                     ' event types never suppress each other, even when they have
                                     ' the same ideDmDev and value.
-                                    Dim qtd = infoPgto.Where(Function(z) z.cpf = iP.cpf And CDate(z.dtPgto).Year = CInt([Shared].Ano) And CDate(z.dtPgto).Month <> CInt([Shared].Mes) And z.ideDmDev = iP.ideDmDev And z.vrLiq = iP.vrLiq And z.tpPgto = iP.tpPgto).Count
+                                    Dim qtd = infoPgto.Where(Function(z) z.cpf = iP.cpf And CDate(z.dtPgto).Year = CInt([Shared].Ano) And CDate(z.dtPgto).Month = CInt([Shared].Mes) And z.ideDmDev = iP.ideDmDev And z.vrLiq = iP.vrLiq And z.tpPgto = iP.tpPgto).Count
                                     ' A negative net value is not listed for S1200 payments. The
                                     ' other event types have no such test.
                                     If qtd = 0 And iP.vrLiq >= 0 Then
@@ -276,8 +276,8 @@ Partial Public Class S1210Business
                                 For w = 0 To registros - 1
                                     Dim iP As New S1210InfoPgto
                                     iP.cpf = itens.Cpf
-                                    ' No index is passed here, unlike BuscaIdeDmDev below.
-                                    iP.dtPgto = BuscaDtPgto(linha.IdESocial, "S1207", movimentoComPrd)
+                                    ' w selects the w-th date, as in BuscaIdeDmDev below.
+                                    iP.dtPgto = BuscaDtPgto(linha.IdESocial, "S1207", movimentoComPrd, w)
 
                                     Dim perApurDt As Date = CDate(perApur.ToString & "-01")
                                     If IsNothing(iP.dtPgto) Or (iP.dtPgto <= dtImportacao) Then
@@ -327,10 +327,10 @@ Partial Public Class S1210Business
                                 Dim ideDmDev = arrideDmDevI(0).ToString
 
                                 ' The payment's ideDmDev is cut at the first "-" before the
-                                ' lookup, so "123-2" looks up "123". SingleOrDefault throws when
-                                ' more than one movimentoComPrd row has that prefix, and the Catch
-                                ' below then returns an empty list for the whole period.
-                                Dim idTistoPgto As Integer = (From z In movimentoComPrd Where z.ideDmDev = ideDmDev).SingleOrDefault.idTipoCalculo
+                                ' lookup, so "123-2" looks up "123". The first movimentoComPrd row
+                                ' with that prefix is used; with none, idTistoPgto is 0.
+                                Dim movPgto = (From z In movimentoComPrd Where z.ideDmDev = ideDmDev).FirstOrDefault
+                                Dim idTistoPgto As Integer = If(movPgto Is Nothing, 0, movPgto.idTipoCalculo)
 
                                 ' tpPgto 1 and 4 fall to Case Else, 2 is terminations, 3 adds
                                 ' nothing, and 5 is handled first.
@@ -598,8 +598,8 @@ Partial Public Class S1210Business
 
                                             ' validaMais counts every alimony row for this
                                             ' employee and dependant, whatever the idTipoCalculo.
-                                            ' With one row, its own value is used. With more, all
-                                            ' rows are summed.
+                                            ' With one row, its own value is used. With more, the
+                                            ' rows with the same tpRend are summed.
                                             Dim validaMais = (From z In tbAux Where z.cpf = itens.Cpf And z.cpfDependente = tbItens.cpfDependente).Count
 
                                             If validaMais = 1 Then
@@ -625,10 +625,10 @@ Partial Public Class S1210Business
                                                 '//*****  Abaixo  *****//
                                                 'CALCULA O VALOR ALIMENTO
                                                 '//*****  ------  *****//
-                                                Dim lista_s1210InfoIRComplempenAlimVLR = (From z In tbAux Where z.cpf = itens.Cpf And z.cpfDependente = tbItens.cpfDependente).Sum(Function(dados) dados.valor)
+                                                Dim lista_s1210InfoIRComplempenAlimVLR = (From z In tbAux Where z.cpf = itens.Cpf And z.cpfDependente = tbItens.cpfDependente And TipoRendPensao(z.idTipoCalculo) = TipoRendPensao(tbItens.idTipoCalculo)).Sum(Function(dados) dados.valor)
 
-                                                ' The sum covers every row for this dependant, even
-                                                ' rows with a different idTipoCalculo.
+                                                ' The sum covers the rows for this dependant whose
+                                                ' idTipoCalculo gives the same tpRend.
                                                 Dim vlrAlimento As Decimal = lista_s1210InfoIRComplempenAlimVLR
                                                 '//*****  ------  *****//
                                                 '//*****  Abaixo  *****//
@@ -749,6 +749,15 @@ Partial Public Class S1210Business
             Return lista1
         End Try
 
+    End Function
+
+    Private Function TipoRendPensao(idTipoCalculo As Integer) As Integer
+        If idTipoCalculo = 40 Then
+            Return 13
+        ElseIf idTipoCalculo = 20 Or idTipoCalculo = 21 Or idTipoCalculo = 22 Then
+            Return 12
+        End If
+        Return 11
     End Function
 
 End Class
