@@ -218,10 +218,12 @@ Partial Public Class S1210Business
 
 
             Dim Tabelarecibo2 As DataTable = dsRecibo.Tables("recibo")
-            For Each LinhaRecibo2 As DataRow In Tabelarecibo2.Rows
-                Dim numeroRecibo = LinhaRecibo2.Item("nrRecibo").ToString
-                mapping.numeroRecibo = numeroRecibo
-            Next
+            If Not IsNothing(Tabelarecibo2) Then
+                For Each LinhaRecibo2 As DataRow In Tabelarecibo2.Rows
+                    Dim numeroRecibo = LinhaRecibo2.Item("nrRecibo").ToString
+                    mapping.numeroRecibo = numeroRecibo
+                Next
+            End If
 
             ' A receipt number marks the event as accepted (1), and only then is the receipt XML
             ' kept. Otherwise it is stored as type 2.
@@ -291,8 +293,7 @@ Partial Public Class S1210Business
                 ' A second import of the same event id inserts nothing and writes no log. The log
                 ' is written only together with the insert.
                 Dim S1210Inserido As Integer = VerificaRegitroS1210(mapping.IdESocial)
-                If S1210Inserido = 0 Then
-                    Insert(mapping, mapping.idTipoRetorno.Value)
+                If S1210Inserido = 0 AndAlso Insert(mapping, mapping.idTipoRetorno.Value) <> 0 Then
                     Dim Resultadora As Boolean = Utils.InsertLog(mapping.IdESocial.ToString, "S1210", respostaYmlEventoSemNameSpace, xmlRecibo, mapping.dataHora, mapping.Protocolo)
                 End If
             End If
@@ -325,7 +326,7 @@ Partial Public Class S1210Business
     End Function
 
     ''' <summary>
-    ''' Returns 0 both when no row exists and when the query fails.
+    ''' Returns 0 when no row exists and -1 when the query fails.
     ''' </summary>
     Public Function VerificaRegitroS1210(ByVal idEsocial As String) As Integer
         Try
@@ -337,7 +338,7 @@ Partial Public Class S1210Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return 0
+            Return -1
         End Try
     End Function
 
