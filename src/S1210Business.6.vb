@@ -33,7 +33,7 @@ Partial Public Class S1210Business
                         ' SingleOrDefault throw, and the catch returns an empty string.
                         categTrabalhador = cn.Query(Of Integer)(sql, New With {idEsocial, ideDmDev}).SingleOrDefault
                         ' A category in neither list leaves the Select without a Return, so the
-                        ' function yields Nothing rather than an empty string. A missing row reads
+                        ' function returns an empty string after the Select. A missing row reads
                         ' as 0 and ends the same way.
                         If categTrabalhador = 201 Or categTrabalhador = 202 Or categTrabalhador = 304 Or
                             categTrabalhador = 305 Or categTrabalhador = 308 Or categTrabalhador = 401 Or
@@ -87,6 +87,7 @@ Partial Public Class S1210Business
         Catch ex As Exception
             Return ""
         End Try
+        Return ""
 
     End Function
 
@@ -100,11 +101,11 @@ Partial Public Class S1210Business
             Dim ideDmDevMes = mes(0).ToString()
 
             ' Any of these makes this line throw: no entry for the month, two entries, or a null
-            ' idTipoCalculo. Each case lands in the catch and returns an empty list, never a
-            ' partial one.
+            ' idTipoCalculo. Each case lands in the catch and is passed on to the caller, never
+            ' a partial list.
             Dim idTipoCalculo As Integer = listaMovimento.Where(Function(l) l.Mes = ideDmDevMes).SingleOrDefault.idTipoCalculo.Value
 
-            For Each dependete As S1210Dependente In listaDependente.Where(Function(x) x.Cpf = cpf).ToList
+            For Each dependete As S1210Dependente In listaDependente.Where(Function(x) x.Cpf = cpf).GroupBy(Function(x) x.cpfDep).Select(Function(g) g.First()).ToList
                 Dim dedDep As New S1210DedDepen
                 dedDep.cpfDep = dependete.cpfDep
                 dedDep.vlrDedDep = dependete.VlrDeducao
@@ -125,7 +126,7 @@ Partial Public Class S1210Business
             Return listaReturn
 
         Catch ex As Exception
-            Return New List(Of S1210DedDepen)
+            Throw
         End Try
     End Function
 
@@ -150,7 +151,7 @@ Partial Public Class S1210Business
                 Return cn.Query(Of S1210Dependente)(sql, New With {.ano = [Shared].Ano, .mes = [Shared].Mes}).ToList
             End Using
         Catch ex As Exception
-            Return New List(Of S1210Dependente)
+            Throw
         End Try
     End Function
     Public Function BuscaValorDescontoDependentes() As Decimal
@@ -160,11 +161,11 @@ Partial Public Class S1210Business
                 sql = "SELECT DEDIRDEP as valor FROM AFPAI01 WHERE ano = @ano and mes = @mes"
 
                 ' No row gives 0. More than one row for the year and month throws, and the catch
-                ' also returns 0, so 0 cannot tell a missing setting from a failure.
+                ' passes the failure on to the caller.
                 Return cn.Query(Of Decimal)(sql, New With {.ano = [Shared].Ano, .mes = [Shared].Mes}).SingleOrDefault
             End Using
         Catch ex As Exception
-            Return 0
+            Throw
         End Try
     End Function
 
@@ -182,8 +183,8 @@ Partial Public Class S1210Business
                 ' The INNER JOIN to Movimento on AFPAI12 columns and the CodigoDependente filter
                 ' drop rows the LEFT JOINs would keep. Movimento must match both AFPAI12.Movto and
                 ' AFWAI07.Movto, so the value and the dependant link come from the same movement.
-                ' DISTINCT merges entries equal in worker, dependant, calculation type and value.
-                sql = "SELECT DISTINCT AFPAI09.CPF AS cpfFuncionario, AFPAI08.cpf AS cpfDependente, Movimento.idTipocalculo, CAST(AFPAI12.VALVENDES as DECIMAL(18,2)) as valor " &
+                ' Entries equal in worker, dependant, calculation type and value are all kept.
+                sql = "SELECT AFPAI09.CPF AS cpfFuncionario, AFPAI08.cpf AS cpfDependente, Movimento.idTipocalculo, CAST(AFPAI12.VALVENDES as DECIMAL(18,2)) as valor " &
                 "FROM AFPAI07 LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA LEFT JOIN AFPAI08 ON AFPAI07.CODEMP = AFPAI08.CODEMP " &
                 "AND AFPAI07.CODFIRMA = AFPAI08.CODFIRMA AND AFPAI07.ANO = AFPAI08.ANO AND AFPAI07.MES = AFPAI08.MES AND AFPAI07.CHAPA = AFPAI08.CHAPA INNER JOIN AFWAI07 ON AFPAI07.CODEMP = AFWAI07.CODEMP " &
                 "AND AFPAI07.CODFIRMA = AFWAI07.CODFIRMA AND AFPAI07.ANO = AFWAI07.ANO AND AFPAI07.MES = AFWAI07.MES AND AFPAI07.CHAPA = AFWAI07.CHAPA AND AFPAI08.CODIGO = AFWAI07.CodigoDependente LEFT JOIN AFPAI12 " &
@@ -193,7 +194,7 @@ Partial Public Class S1210Business
                 Dim aux1 = cn.Query(Of S1210PensaoAlimenticiaValores)(sql, parametros).ToList
                 lista.AddRange(aux1)
 
-                sql = "SELECT DISTINCT AFPAI09.CPF AS cpfFuncionario, AFPAI08.cpf AS cpfDependente, Movimento.idTipocalculo, CAST(AFPAI16.VALVENDES as DECIMAL(18,2)) as valor " &
+                sql = "SELECT AFPAI09.CPF AS cpfFuncionario, AFPAI08.cpf AS cpfDependente, Movimento.idTipocalculo, CAST(AFPAI16.VALVENDES as DECIMAL(18,2)) as valor " &
                 "FROM AFPAI07 LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA LEFT JOIN AFPAI08 ON AFPAI07.CODEMP = AFPAI08.CODEMP " &
                 "AND AFPAI07.CODFIRMA = AFPAI08.CODFIRMA AND AFPAI07.ANO = AFPAI08.ANO AND AFPAI07.MES = AFPAI08.MES AND AFPAI07.CHAPA = AFPAI08.CHAPA INNER JOIN AFWAI07 ON AFPAI07.CODEMP = AFWAI07.CODEMP " &
                 "AND AFPAI07.CODFIRMA = AFWAI07.CODFIRMA AND AFPAI07.ANO = AFWAI07.ANO AND AFPAI07.MES = AFWAI07.MES AND AFPAI07.CHAPA = AFWAI07.CHAPA AND AFPAI08.CODIGO = AFWAI07.CodigoDependente LEFT JOIN AFPAI16 " &
@@ -203,7 +204,7 @@ Partial Public Class S1210Business
                 Dim aux2 = cn.Query(Of S1210PensaoAlimenticiaValores)(sql, parametros).ToList
                 lista.AddRange(aux2)
 
-                sql = "SELECT DISTINCT AFPAI09.CPF AS cpfFuncionario, AFPAI08.cpf AS cpfDependente, Movimento.idTipocalculo, CAST(AFPAI20.VALVENDES as DECIMAL(18,2)) as valor " &
+                sql = "SELECT AFPAI09.CPF AS cpfFuncionario, AFPAI08.cpf AS cpfDependente, Movimento.idTipocalculo, CAST(AFPAI20.VALVENDES as DECIMAL(18,2)) as valor " &
                 "FROM AFPAI07 LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA LEFT JOIN AFPAI08 ON AFPAI07.CODEMP = AFPAI08.CODEMP " &
                 "AND AFPAI07.CODFIRMA = AFPAI08.CODFIRMA AND AFPAI07.ANO = AFPAI08.ANO AND AFPAI07.MES = AFPAI08.MES AND AFPAI07.CHAPA = AFPAI08.CHAPA INNER JOIN AFWAI07 ON AFPAI07.CODEMP = AFWAI07.CODEMP " &
                 "AND AFPAI07.CODFIRMA = AFWAI07.CODFIRMA AND AFPAI07.ANO = AFWAI07.ANO AND AFPAI07.MES = AFWAI07.MES AND AFPAI07.CHAPA = AFWAI07.CHAPA AND AFPAI08.CODIGO = AFWAI07.CodigoDependente LEFT JOIN AFPAI20 " &
@@ -231,10 +232,10 @@ Partial Public Class S1210Business
                 ' At most one of the three ISNULL terms is non-zero per row, because the
                 ' IdTipoCalculo groups are disjoint. For 120.50 in AFPAI12 and nothing in AFPAI16
                 ' or AFPAI20, vlrSaudeTit is 120.50. The WHERE drops rows with no positive value.
-                ' DISTINCT merges equal amounts from different movements for the same CPF and
-                ' operator.
+                ' Equal amounts from different movements for the same CPF and operator stay
+                ' separate rows.
                 sql =
-                "SELECT DISTINCT AFPAI09.CPF, TbDirfPlanoSaude.CNPJ AS cnpjOper, TbDirfPlanoSaude.RegistroANS as regANS, " &
+                "SELECT AFPAI09.CPF, TbDirfPlanoSaude.CNPJ AS cnpjOper, TbDirfPlanoSaude.RegistroANS as regANS, " &
                 "CAST(ISNULL(AFPAI12.VALVENDES, 0) + ISNULL(AFPAI16.VALVENDES, 0) + ISNULL(AFPAI20.VALVENDES, 0) as DECIMAL(14,2)) AS vlrSaudeTit " &
                 "FROM AFPAI09 LEFT JOIN AFPAI07 ON AFPAI09.CODEMP = AFPAI07.CODEMP AND AFPAI09.CODFIRMA = AFPAI07.CODFIRMA AND AFPAI09.CHAPA = AFPAI07.CHAPA " &
                 "LEFT JOIN Movimento ON AFPAI07.CodEmp = Movimento.CodEmp AND AFPAI07.CODFIRMA = Movimento.CODFIRMA AND AFPAI07.ANO = Movimento.ANO AND AFPAI07.MES = Movimento.Mes " &
