@@ -43,20 +43,22 @@ Partial Public Class S1210Business
     End Function
 
     ''' <summary>
-    ''' Saves one event and its child rows on a single connection, with no transaction. Returns -1
+    ''' Saves one event and its child rows on a single connection, in one transaction. Returns -1
     ''' when the code reaches the end and 0 after showing the error. Rows written before a failure
-    ''' stay in the table.
+    ''' are rolled back.
     ''' </summary>
     Function Insert(ByVal s1210 As S1210Mapping, ByVal IDTipoRetorno As Integer) As Integer
         Try
             Using conn = New Connection().bancoESocial
+                If conn.State = ConnectionState.Closed Then conn.Open()
+                Using tran = conn.BeginTransaction()
                 Dim sql As String = "INSERT INTO S1210( idESocial, protocolo, retornoProcessamento, mensagemProcessamento, dataHora, usuario, maquina, IDTipoRetorno, IDOperacao, numeroRecibo, indRetif, nrRecibo, perApur, Cpf, tpAmb, nome, excluido) VALUES ( @idESocial, @protocolo, @retornoProcessamento, @mensagemProcessamento, @dataHora, @usuario, @maquina, @IDTipoRetornoEvento, @IDOperacao, @numeroRecibo, @indRetif, @nrRecibo, @perApur, @Cpf, @tpAmb, @nome,0);"
                 Dim parametros As New DynamicParameters(s1210)
                 parametros.Add("IDTipoRetornoEvento", IDTipoRetorno)
                 ' IDTipoRetorno is bound through its own parameter name, so the argument takes
                 ' precedence over any value on the mapping. Every new event starts with excluido =
                 ' 0.
-                Dim retorno As Boolean = conn.Execute(sql, parametros) <> 0
+                Dim retorno As Boolean = conn.Execute(sql, parametros, tran) <> 0
                 'CAMPO FILHO
                 For Each itemInfoPagto In s1210.listaInfoPgto
 
@@ -66,7 +68,7 @@ Partial Public Class S1210Business
                     ' set before Insert. The key is not generated or read back from the S1210
                     ' insert.
                     parametrosInfoPagto.Add("idESocialEvento", s1210.IdESocial)
-                    Dim retornoInfoPagto As Boolean = conn.Execute(sqlInfoPagto, parametrosInfoPagto) <> 0
+                    Dim retornoInfoPagto As Boolean = conn.Execute(sqlInfoPagto, parametrosInfoPagto, tran) <> 0
 
                 Next
 
@@ -77,7 +79,7 @@ Partial Public Class S1210Business
                                 Dim sqlInfoIRCR As String = "INSERT INTO S1210InfoIRCR(idESocial, tpCR) VALUES (@idESocialEvento, @tpCR)"
                                 Dim parametrosInfoIRCR As New DynamicParameters(itemInfoIRCR)
                                 parametrosInfoIRCR.Add("idESocialEvento", s1210.IdESocial)
-                                Dim returnoInfoIRCR As Boolean = conn.Execute(sqlInfoIRCR, parametrosInfoIRCR) <> 0
+                                Dim returnoInfoIRCR As Boolean = conn.Execute(sqlInfoIRCR, parametrosInfoIRCR, tran) <> 0
 
                                 ' Each tpCR entry may carry its own dependant deductions. They are
                                 ' saved under the same event id, with no link to the tpCR row.
@@ -87,7 +89,7 @@ Partial Public Class S1210Business
                                             Dim sqlDdduneu As String = "INSERT INTO S1210DedDepen(idESocial, tpRend, cpfDep, vlrDedDep) VALUES (@idESocialEvento, @tpRend, @cpfDep, @vlrDedDep);"
                                             Dim parametrosDedDepen As New DynamicParameters(itemdeddepen)
                                             parametrosDedDepen.Add("idESocialEvento", s1210.IdESocial)
-                                            Dim retornodeddepen As Boolean = conn.Execute(sqlDdduneu, parametrosDedDepen) <> 0
+                                            Dim retornodeddepen As Boolean = conn.Execute(sqlDdduneu, parametrosDedDepen, tran) <> 0
                                         Next
                                     End If
                                 End If
@@ -102,7 +104,7 @@ Partial Public Class S1210Business
                                         Dim sqlPensao As String = "INSERT INTO S1210PenAlim (idEsocial,tpRend,cpfDep,vlrDedPenAlim) VALUES (@idESocialEvento,@tpRend,@cpfDep,@vlrDedPenAlim)"
                                         Dim parametrosPensao As New DynamicParameters(itempenalim)
                                         parametrosPensao.Add("idESocialEvento", s1210.IdESocial)
-                                        Dim retornoPensao As Boolean = conn.Execute(sqlPensao, parametrosPensao) <> 0
+                                        Dim retornoPensao As Boolean = conn.Execute(sqlPensao, parametrosPensao, tran) <> 0
                                     Next
                                 End If
                             End If
@@ -112,7 +114,7 @@ Partial Public Class S1210Business
                                         Dim sqlPlaSaude As String = "INSERT INTO S1210PlanSaude (idEsocial,cnpjOper,regANS,vlrSaudeTit) VALUES (@idESocialEvento,@cnpjOper,@regANS,@vlrSaudeTit)"
                                         Dim parametrosPlaSaude As New DynamicParameters(itemPlaSaude)
                                         parametrosPlaSaude.Add("idESocialEvento", s1210.IdESocial)
-                                        Dim retornoPlaSaude As Boolean = conn.Execute(sqlPlaSaude, parametrosPlaSaude) <> 0
+                                        Dim retornoPlaSaude As Boolean = conn.Execute(sqlPlaSaude, parametrosPlaSaude, tran) <> 0
                                     Next
                                 End If
                             End If
@@ -123,7 +125,9 @@ Partial Public Class S1210Business
                 End If
 
 
+                tran.Commit()
                 Return -1
+                End Using
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -154,13 +158,15 @@ Partial Public Class S1210Business
                         ' column.
                         If Not String.IsNullOrEmpty(eventoS1210.nrRecibo) Then
                             sql = "Select * from S1210 where numeroRecibo = @numRec"
-                            ' SingleOrDefault expects exactly one stored event with that receipt.
-                            ' With none, idAux is Nothing and the next line throws. With several,
-                            ' SingleOrDefault throws. In both cases the catch returns False and
+                            ' SingleOrDefault expects at most one stored event with that receipt.
+                            ' With none, idAux is Nothing and no earlier event is marked. With several,
+                            ' SingleOrDefault throws. In that case the catch returns False and
                             ' the status UPDATE below never runs.
                             Dim idAux = conn.Query(Of S1210Mapping)(sql, New With {.numRec = eventoS1210.nrRecibo}).SingleOrDefault()
-                            Dim updateAnterior As String = "update S1210 set excluido = 1 where idEsocial = @idAux"
-                            Dim retornoToUpdate As Boolean = conn.Execute(updateAnterior, New With {.idAux = idAux.IdESocial}) <> 0
+                            If Not IsNothing(idAux) Then
+                                Dim updateAnterior As String = "update S1210 set excluido = 1 where idEsocial = @idAux"
+                                Dim retornoToUpdate As Boolean = conn.Execute(updateAnterior, New With {.idAux = idAux.IdESocial}) <> 0
+                            End If
                         End If
 
                     End If
