@@ -20,10 +20,12 @@ Public Class S1260
 
     ''' <summary>
     ''' Returns the enveloped records, or Nothing when signing fails or anything throws. eventoList
-    ''' keeps the events added before that.
+    ''' keeps the events added before a signing failure; an exception shows a message and removes
+    ''' the events this call added.
     ''' </summary>
     Function Gera(eventoList As List(Of Evento)) As List(Of S1260Mapping)
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim retorno As New List(Of S1260Mapping)
 
@@ -61,6 +63,8 @@ Public Class S1260
                         If (Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S1260 já enviado", vbYesNo) = DialogResult.Yes) Then
                             evento.Id = item.IdESocial
                             alterado = True
+                        Else
+                            Continue For
                         End If
                     End If
                     ' Must precede the Id attribute so that it matches evento.Id.
@@ -188,6 +192,8 @@ Public Class S1260
             Return retorno
 
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S1260!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
     End Function
