@@ -19,10 +19,12 @@ Public Class S1280
 
     ''' <summary>
     ''' Returns the enveloped records, or Nothing when signing fails or anything throws. eventoList
-    ''' keeps the earlier events.
+    ''' keeps the earlier events after a signing failure; an exception shows a message and removes
+    ''' the events this call added.
     ''' </summary>
     Function Gera(eventoList As List(Of Evento)) As List(Of S1280Mapping)
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim retorno As New List(Of S1280Mapping)
 
@@ -57,6 +59,8 @@ Public Class S1280
                         If (Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S1280 já enviado", vbYesNo) = DialogResult.Yes) Then
                             evento.Id = item.IdESocial
                             alterado = True
+                        Else
+                            Continue For
                         End If
                     End If
                     ' Must precede the Id attribute so that it matches evento.Id.
@@ -147,6 +151,8 @@ Public Class S1280
             Return retorno
 
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S1280!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
     End Function
