@@ -31,10 +31,11 @@ Public Class S1295
     ''' <summary>
     ''' Builds, signs and packages one S1295 per record. Returns only records whose packaging
     ''' succeeded. Returns Nothing if any signing fails or any exception occurs, so callers must
-    ''' tell Nothing apart from an empty list; events already added to eventoList stay there in that
-    ''' case.
+    ''' tell Nothing apart from an empty list; events already added to eventoList stay there after a
+    ''' signing failure, while an exception shows a message and removes them.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento)) As List(Of S1295Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
 
             Dim result As New List(Of S1295Mapping)
@@ -71,6 +72,8 @@ Public Class S1295
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S1295 já enviado", MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             eventoAtual.Id = entity.IdESocial
                             AlterandoEvento = True
+                        Else
+                            Continue For
                         End If
                     End If
                     ' Written back before the XML, so the Id attribute and the returned record
@@ -138,6 +141,8 @@ Public Class S1295
             Return result
 
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S1295!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
     End Function
