@@ -24,9 +24,10 @@ Public Class S1298
     ''' <summary>
     ''' Builds, signs and packages one S1298 per record and returns the records that were packaged.
     ''' Returns Nothing on a signing failure or any exception; events already added to eventoList
-    ''' remain there.
+    ''' remain there after a signing failure, while an exception shows a message and removes them.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento)) As List(Of S1298Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim result As New List(Of S1298Mapping)
             Dim mappingList As List(Of S1298Mapping) = (New S1298Business).RETORNA_DADOS()
@@ -62,6 +63,8 @@ Public Class S1298
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S1298 já enviado", MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             eventoAtual.Id = entity.IdESocial
                             alterandoEvento = True
+                        Else
+                            Continue For
                         End If
                     End If
                     ' Set before writing, so the Id attribute and the returned record match.
@@ -114,6 +117,8 @@ Public Class S1298
             Return result
 
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S1298!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
     End Function
