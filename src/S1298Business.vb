@@ -783,16 +783,18 @@ Public Class S1298Business
             Next
 
             For Each row As DataRow In ds2.Tables("recepcao").Rows
-                If row.Table.Columns.Contains("") Then
+                If row.Table.Columns.Contains("protocoloEnvioLote") Then
                     Dim protocolo As String = row("protocoloEnvioLote").ToString()
                     retorno.Protocolo = protocolo
                 End If
             Next
 
-            For Each row As DataRow In ds2.Tables("recibo").Rows
-                Dim recibo As String = row("nrRecibo").ToString()
-                retorno.numeroRecibo = recibo
-            Next
+            If Not IsNothing(ds2.Tables("recibo")) Then
+                For Each row As DataRow In ds2.Tables("recibo").Rows
+                    Dim recibo As String = row("nrRecibo").ToString()
+                    retorno.numeroRecibo = recibo
+                Next
+            End If
 
             ' A receipt number marks the event accepted (1) and keeps the receipt XML as
             ' mensagemProcessamento. Without one the event is recorded as rejected (2) and the
@@ -839,7 +841,9 @@ Public Class S1298Business
                 Dim ret = VerificaRegitroS1298(retorno.IdESocial)
 
                 If ret = 0 Then
-                    Insert(retorno, retorno.idTipoRetorno)
+                    If Not Insert(retorno, retorno.idTipoRetorno) Then
+                        Return Nothing
+                    End If
                     Dim retornolog = Utils.InsertLog(retorno.IdESocial.ToString, "S1298", Stringevento, informacoesReciboSemCabecalho, retorno.dataHora, retorno.Protocolo)
                 End If
 
@@ -881,7 +885,7 @@ Public Class S1298Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return 0
+            Return -1
         End Try
     End Function
 
