@@ -28,6 +28,7 @@ Public Class S1299
     ''' exception, so callers must tell Nothing apart from an empty list.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento)) As List(Of S1299Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim result As New List(Of S1299Mapping)
             ' The source receives eventoList as it stands before any closing event from this call
@@ -63,6 +64,8 @@ Public Class S1299
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S1299 já enviado", MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             eventoAtual.Id = entity.IdESocial
                             alterandoEvento = True
+                        Else
+                            Continue For
                         End If
                     End If
                     ' Set before writing, so the Id attribute and the returned record agree.
@@ -127,6 +130,8 @@ Public Class S1299
             Next
             Return result
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S1299!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
     End Function
