@@ -987,10 +987,12 @@ Public Class S1299Business
             Next
 
             Dim dtRETRecepcaoRecibo As DataTable = dsRecibo.Tables("recibo")
-            For Each row As DataRow In dtRETRecepcaoRecibo.Rows
-                Dim nrRecibo As String = row("nrRecibo").ToString
-                EstruturaXML.numeroRecibo = nrRecibo
-            Next
+            If Not IsNothing(dtRETRecepcaoRecibo) Then
+                For Each row As DataRow In dtRETRecepcaoRecibo.Rows
+                    Dim nrRecibo As String = row("nrRecibo").ToString
+                    EstruturaXML.numeroRecibo = nrRecibo
+                Next
+            End If
 
             ' Success is decided only by the presence of nrRecibo. A rejection gets idTipoRetorno
             ' 2 and leaves mensagemProcessamento unset.
@@ -1039,15 +1041,15 @@ Public Class S1299Business
 
             If Not IsNothing(EstruturaXML) Then
 
-                ' The count query returns 0 on error too, and this path then attempts the insert.
+                ' The count query returns -1 on error, and this path then skips the insert.
                 Dim ret As Integer = VerificaRegitroS1299(EstruturaXML.IdESocial)
                 If ret = 0 Then
-                    ' Insert's result is not checked, so the log row is written even when the
-                    ' insert failed.
-                    Insert(EstruturaXML, EstruturaXML.idTipoRetorno)
+                    ' The log row is written only when the insert succeeded.
+                    If Insert(EstruturaXML, EstruturaXML.idTipoRetorno) Then
                     Dim logInsert As Boolean
 
                     logInsert = Utils.InsertLog(EstruturaXML.IdESocial.ToString, "S1299", eventoXml, reciboXmlRecibo, EstruturaXML.dataHora, EstruturaXML.Protocolo)
+                    End If
 
                 End If
 
@@ -1097,7 +1099,7 @@ Public Class S1299Business
         Catch ex As Exception
 
             MsgBox(ex.ToString)
-            Return Nothing
+            Return -1
 
         End Try
 
