@@ -28,9 +28,10 @@ Public Class S1300
     ''' <summary>
     ''' Builds, signs and packages one S1300 per record and returns those that were packaged.
     ''' Returns Nothing on a signing failure or any exception; events already added to eventoList
-    ''' stay in it.
+    ''' stay in it after a signing failure, while an exception shows a message and removes them.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento)) As List(Of S1300Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim result As List(Of S1300Mapping) = New List(Of S1300Mapping)()
             Dim mappingList As List(Of S1300Mapping) = (New S1300Business).Get()
@@ -67,6 +68,8 @@ Public Class S1300
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S1300 já enviado", MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             eventoAtual.Id = entity.IdESocial
                             AlterandoEvento = True
+                        Else
+                            Continue For
                         End If
                     End If
 
@@ -135,6 +138,8 @@ Public Class S1300
 
             Return result
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S1300!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
     End Function
