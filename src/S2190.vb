@@ -37,6 +37,7 @@ Public Class S2190
     ''' </summary>
     ''' <param name="eventoList">Lista de Eventos preenchida afora para retorno</param>
     Public Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2190Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             'Objeto lista para retorno
             Dim lista As New List(Of S2190Mapping)
@@ -93,9 +94,9 @@ Public Class S2190
                     writer.WriteEndElement()
                     writer.WriteStartElement("ideEmpregador")
                     writer.WriteElementString("tpInsc", item.tpInsc.Value)
-                    ' Only the first 8 characters of nrInsc are sent. A shorter value is passed
-                    ' through whole.
-                    writer.WriteElementString("nrInsc", Mid(item.nrInsc, 1, 8))
+                    ' For a CNPJ only the first 8 characters of nrInsc are sent. A shorter value,
+                    ' or a CPF, is passed through whole.
+                    writer.WriteElementString("nrInsc", If(CInt(item.tpInsc.Value) = TipoInscricao.CNPJ, Mid(item.nrInsc, 1, 8), item.nrInsc))
                     writer.WriteEndElement() '-------------------------------------------------------> ideEmpregador
                     writer.WriteStartElement("infoRegPrelim")
                     writer.WriteElementString("cpfTrab", item.Cpf)
@@ -151,6 +152,7 @@ Public Class S2190
         Catch ex As Exception
             ' Any error is shown to the user and Nothing is returned, so callers must handle a
             ' Nothing result.
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
             Return Nothing
         End Try
