@@ -294,19 +294,18 @@ Public Class S2190Business
                     s2190.codCateg = trabalhador.codCateg
                     s2190.natAtividade = trabalhador.natAtividade
                     ' A worker with no row in listaInicioValidade gets the values of a blank
-                    ' S2190Mapping. A worker with several rows makes SingleOrDefault throw, and
-                    ' the catch then returns Nothing for the whole list. The same filter runs five
-                    ' times per worker.
+                    ' S2190Mapping. A worker with several rows takes the values of the first
+                    ' one. The same filter runs five times per worker.
                     s2190.CBOCargo = (From c In listaInicioValidade
-                                     Where c.IDTrabalhador = trabalhador.IDTrabalhador Select c).DefaultIfEmpty(New S2190Mapping).SingleOrDefault().CBOCargo
+                                     Where c.IDTrabalhador = trabalhador.IDTrabalhador Select c).DefaultIfEmpty(New S2190Mapping).FirstOrDefault().CBOCargo
                     s2190.vrSalFx = (From c In listaInicioValidade
-                                     Where c.IDTrabalhador = trabalhador.IDTrabalhador Select c).DefaultIfEmpty(New S2190Mapping).SingleOrDefault().vrSalFx
+                                     Where c.IDTrabalhador = trabalhador.IDTrabalhador Select c).DefaultIfEmpty(New S2190Mapping).FirstOrDefault().vrSalFx
                     s2190.undSalFixo = (From c In listaInicioValidade
-                                     Where c.IDTrabalhador = trabalhador.IDTrabalhador Select c).DefaultIfEmpty(New S2190Mapping).SingleOrDefault().undSalFixo
+                                     Where c.IDTrabalhador = trabalhador.IDTrabalhador Select c).DefaultIfEmpty(New S2190Mapping).FirstOrDefault().undSalFixo
                     s2190.tpContr = (From c In listaInicioValidade
-                                     Where c.IDTrabalhador = trabalhador.IDTrabalhador Select c).DefaultIfEmpty(New S2190Mapping).SingleOrDefault().tpContr
+                                     Where c.IDTrabalhador = trabalhador.IDTrabalhador Select c).DefaultIfEmpty(New S2190Mapping).FirstOrDefault().tpContr
                     s2190.dtTerm = (From c In listaInicioValidade
-                                     Where c.IDTrabalhador = trabalhador.IDTrabalhador Select c).DefaultIfEmpty(New S2190Mapping).SingleOrDefault().dtTerm
+                                     Where c.IDTrabalhador = trabalhador.IDTrabalhador Select c).DefaultIfEmpty(New S2190Mapping).FirstOrDefault().dtTerm
 
                     lista.Add(s2190)
                 Next
