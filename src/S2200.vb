@@ -33,6 +33,7 @@ Public Class S2200
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento),
                          Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2200Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim listaS2200Mapping As New List(Of S2200Mapping)
             ' The records to send come from RETORNA_DADOS with the optional receipt list. The
@@ -512,7 +513,7 @@ Public Class S2200
                     If Not IsNothing(item.listaObservacoes) Then
                         For Each it In item.listaObservacoes
                             writer.WriteStartElement("observacoes")
-                            writer.WriteElementString("observacao", item.observacao)
+                            writer.WriteElementString("observacao", it.observacao)
                             writer.WriteEndElement()
                         Next
                     End If
@@ -643,6 +644,7 @@ Public Class S2200
 
             Return listaS2200Mapping
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString())
             Return Nothing
         End Try
