@@ -241,8 +241,8 @@ Partial Public Class S2200Business
                              (objFolha.cadIni = "N" And
                              ExtendedMethods.IntegerToString(objFolha.tpProv) = "5")) Then
 
-                                If (ExtendedMethods.IntegerToString(objFolha.tpProv) = "8" And
-                             ExtendedMethods.IntegerToString(objFolha.tpProv) = "10") Then
+                                If (ExtendedMethods.IntegerToString(objFolha.tpProv) <> "8" And
+                             ExtendedMethods.IntegerToString(objFolha.tpProv) <> "10") Then
 
                                     trabalhador.dtIngrCargo = objFolha.dtIngrCargo
 
@@ -536,8 +536,8 @@ Partial Public Class S2200Business
                               (objFolha.cadIni = "N" And
                               ExtendedMethods.IntegerToString(objFolha.tpProv) = "5")) Then
 
-                                    If (ExtendedMethods.IntegerToString(objFolha.tpProv) = "8" And
-                                ExtendedMethods.IntegerToString(objFolha.tpProv) = "10") Then
+                                    If (ExtendedMethods.IntegerToString(objFolha.tpProv) <> "8" And
+                                ExtendedMethods.IntegerToString(objFolha.tpProv) <> "10") Then
 
                                         trabalhador.dtIngrCargo = objFolha.dtIngrCargo
 
@@ -633,13 +633,12 @@ Partial Public Class S2200Business
                         Else
 
                             ' The count check above guarantees at least one match, so this is
-                            ' never Nothing. Two eSocial rows with the same CPF make
-                            ' SingleOrDefault throw. The Catch then shows the exception and the
-                            ' whole method returns Nothing, dropping every record built so far.
+                            ' never Nothing. Of several eSocial rows with the same CPF the most
+                            ' recent one by dataHora is used, as in mostraGridS2200.
                             Dim trabalhador As S2200Mapping =
                                     listadbESO.
                                     Where(Function(c) c.Cpf = objFolha.Cpf).
-                                    SingleOrDefault
+                                    OrderByDescending(Function(c) c.dataHora).FirstOrDefault
 
                             ' Only a CPF whose eSocial record came back rejected (idTipoRetorno 2)
                             ' or is flagged as excluded is sent again. A CPF already in eSocial
@@ -834,8 +833,8 @@ Partial Public Class S2200Business
                               (objFolha.cadIni = "N" And
                               ExtendedMethods.IntegerToString(objFolha.tpProv) = "5")) Then
 
-                                        If (ExtendedMethods.IntegerToString(objFolha.tpProv) = "8" And
-                                ExtendedMethods.IntegerToString(objFolha.tpProv) = "10") Then
+                                        If (ExtendedMethods.IntegerToString(objFolha.tpProv) <> "8" And
+                                ExtendedMethods.IntegerToString(objFolha.tpProv) <> "10") Then
 
                                             excluir.dtIngrCargo = objFolha.dtIngrCargo
 
@@ -1134,8 +1133,8 @@ Partial Public Class S2200Business
                           (funcionario.cadIni = "N" And
                           ExtendedMethods.IntegerToString(funcionario.tpProv) = "5")) Then
 
-                                If (ExtendedMethods.IntegerToString(funcionario.tpProv) = "8" And
-                            ExtendedMethods.IntegerToString(funcionario.tpProv) = "10") Then
+                                If (ExtendedMethods.IntegerToString(funcionario.tpProv) <> "8" And
+                            ExtendedMethods.IntegerToString(funcionario.tpProv) <> "10") Then
 
                                     trabalhador2.dtIngrCargo = funcionario.dtIngrCargo
 
