@@ -156,8 +156,8 @@ Partial Public Class S2200Business
                 ' TpAdmissao, IndicativoAdmissao, TpRegJorn and NatAtividade values of zero or
                 ' below become NULL. Because DELETADO IS NULL sits in the WHERE clause, a worker
                 ' with no TrabalhadorSindicato row still passes: the LEFT JOIN gives NULL there. A
-                ' worker with two undeleted union rows yields two rows, and the single-row lookup
-                ' then throws.
+                ' worker with two undeleted union rows yields two rows, and the lookup below takes
+                ' the first.
                 Dim conContr = "SELECT Distinct AFPAI09.ID AS IDTrabalhador, AFPAI07.DTAADMISSAO AS dtAdm, CASE WHEN TrabalhadorAdmissao.TpAdmissao <= 0 THEN " &
                                "NULL ELSE TrabalhadorAdmissao.TpAdmissao END AS tpAdmissao, CASE WHEN TrabalhadorAdmissao.IndicativoAdmissao <= 0 THEN NULL ELSE TrabalhadorAdmissao.IndicativoAdmissao END AS indAdmissao, " &
                                "CASE WHEN TrabalhadorAdmissao.TpRegJorn <= 0 THEN NULL ELSE TrabalhadorAdmissao.TpRegJorn END AS tpRegJor, " &
@@ -392,7 +392,7 @@ Partial Public Class S2200Business
                                         "afpai02.TpLogradouro AS tpLograd_LocalTempDom, " &
                                         "afpai02.ENDER AS dscLograd_LocalTempDom, " &
                                         "afpai02.Numero AS nrLograd_LocalTempDom, " &
-                                        "afpai02.Complemento AS complemento, " &
+                                        "afpai02.Complemento AS complemento_LocalTempDom, " &
                                         "afpai02.bairro AS bairro_LocalTempDom, " &
                                         "afpai02.CEP AS cep_LocalTempDom, " &
                                         "afpai02.CodigoCidadeIBGE AS codMunic_LocalTempDom, " &
@@ -523,14 +523,14 @@ Partial Public Class S2200Business
                     ' tpRegTrab comes from AFPAI06.Regime through a LEFT JOIN. A worker with no
                     ' matching function row keeps the default value and goes to the Else branch.
                     If s2200.tpRegTrab = 1 Then
-                        s2200.dtAdm = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).SingleOrDefault.dtAdm
-                        s2200.tpAdmissao = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).SingleOrDefault.tpAdmissao
-                        s2200.indAdmissao = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).SingleOrDefault.indAdmissao
-                        s2200.nrProcTrab = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).SingleOrDefault.nrProcTrab
-                        s2200.tpRegJor = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).SingleOrDefault.tpRegJor
-                        s2200.natAtividade = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).SingleOrDefault.natAtividade
-                        s2200.dtBase = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).SingleOrDefault.dtBase
-                        s2200.cnpjSindCategProf = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).SingleOrDefault.cnpjSindCategProf
+                        s2200.dtAdm = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).FirstOrDefault.dtAdm
+                        s2200.tpAdmissao = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).FirstOrDefault.tpAdmissao
+                        s2200.indAdmissao = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).FirstOrDefault.indAdmissao
+                        s2200.nrProcTrab = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).FirstOrDefault.nrProcTrab
+                        s2200.tpRegJor = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).FirstOrDefault.tpRegJor
+                        s2200.natAtividade = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).FirstOrDefault.natAtividade
+                        s2200.dtBase = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).FirstOrDefault.dtBase
+                        s2200.cnpjSindCategProf = scontr.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2200Mapping).FirstOrDefault.cnpjSindCategProf
 
                         ' Counting first leaves dtOpcFGTS at its default when the worker has no
                         ' row in the date query, that is, when the admission date is not before
@@ -674,7 +674,7 @@ Partial Public Class S2200Business
                         s2200.nmFuncao = scongFuncao2.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).FirstOrDefault.nmFuncao
                         s2200.CBOFuncao = scongFuncao2.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).FirstOrDefault.CBOFuncao
                     Else
-                        If String.IsNullOrEmpty(s2200.nmFuncao) And String.IsNullOrEmpty(s2200.CBOCargo) Then
+                        If String.IsNullOrEmpty(s2200.nmFuncao) And String.IsNullOrEmpty(s2200.CBOFuncao) Then
                             Dim conFuncao = sconFuncao.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).Count
                             If conFuncao > 0 Then
                                 s2200.nmFuncao = sconFuncao.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).FirstOrDefault.nmFuncao
@@ -729,9 +729,8 @@ Partial Public Class S2200Business
                         s2200.tpInsc_localTrabGeral = 1
                         s2200.nrInsc_localTrabGeral = [Shared].CNPJEmpregador
                         ' Only the first row of the company/firm address query is read. If that
-                        ' query returned no rows, the index throws and the Catch returns an empty
-                        ' list for the whole month.
-                        s2200.descComp = sconenderT(0).dscLograd_LocalTempDom
+                        ' query returned no rows, descComp is left empty.
+                        s2200.descComp = sconenderT.DefaultIfEmpty(New S2200Mapping).First.dscLograd_LocalTempDom
                     End If
 
 
