@@ -12,6 +12,9 @@ Partial Public Class S2200Business
 
             Using con As SqlConnection = New Connection().bancoESocial
 
+                If con.State <> ConnectionState.Open Then con.Open()
+                Dim tran As SqlTransaction = con.BeginTransaction()
+
                 ' excluido is always written as 0, so a new event can appear in ListESocialSucesso
                 ' once it is marked with return type 1.
                 Dim sql As String = "INSERT INTO S2200( IdESocial, Protocolo, retornoProcessamento, mensagemProcessamento, idTipoRetorno, numeroRecibo, IDOperacao, dataHora, Usuario, Maquina, IDTrabalhador, indRetif, procEmi, tpInsc, nrInsc, Cpf, nmTrab, sexo, racaCor, estCiv, grauInstr, nmSoc, dtNascto_Trab, paisNascto_Trab, paisNac_Trab, tpLograd_brasil, dscLograd_brasil, nrLograd_brasil, complemento_brasil, bairro_brasil, cep_brasil, codMunic_brasil, uf_brasil, defFisica, defVisual, defAuditiva, defMental, defIntelectual, reabReadap, infoCota, observacao, fonePrinc, emailPrinc, matricula, tpRegTrab, tpRegPrev, cadIni, dtAdm, tpAdmissao, indAdmissao, nrProcTrab, tpRegJor, natAtividade, dtBase, cnpjSindCategProf, dtOpcFGTS, hipLeg, justContr, tpInsc_ideEstabVinc, nrInsc_ideEstabVinc, tpInsc_aprend, nrInsc_aprend, tpProv, dtExercicio, tpPlanRP, indTetoRGPS, indAbonoPerm, dtIniAbono, nmCargo, CBOCargo, dtIngrCargo, nmFuncao, CBOFuncao, acumCargo, codCateg, vrSalFx, undSalFixo, dscSalVar, tpContr, dtTerm, clauAssec, objDet, tpInsc_localTrabGeral, nrInsc_localTrabGeral, descComp, tpLograd_LocalTempDom, dscLograd_LocalTempDom, nrLograd_LocalTempDom, complemento_LocalTempDom, bairro_LocalTempDom, cep_LocalTempDom, codMunic_LocalTempDom, uf_LocalTempDom, qtdHrsSem, tpJornada, tmpParc, horNoturno, dscJorn, nrProcJud, tpInsc_sucessaoVinc, nrInsc_sucessaoVinc, matricAnt_sucessaoVinc, dtTransf_sucessaoVinc, observacao_sucessaoVinc, cpfSubstituido_TransfDom, matricAnt_TransfDom, dtTransf_TransfDom, cpfAnt_mudancaCPF, matricAnt_mudancaCPF, dtAltCPF_mudancaCPF, observacao_mudancaCPF, dtIniAfast_afastamento, codMotAfast_afastamento, dtDeslig, dtIniCessao, tpAmb, verProc, versaoEsocial, excluido, nrRecibo) VALUES ( @IdESocial, @Protocolo, @retornoProcessamento, @mensagemProcessamento, @idTipoRetornoEvento, @numeroRecibo, @IDOperacao, @dataHora, @Usuario, @Maquina, @IDTrabalhador, @indRetif, @procEmi, @tpInsc, @nrInsc, @Cpf, @nmTrab, @sexo, @racaCor, @estCiv, @grauInstr, @nmSoc, @dtNascto_Trab, @paisNascto_Trab, @paisNac_Trab, @tpLograd_brasil, @dscLograd_brasil, @nrLograd_brasil, @complemento_brasil, @bairro_brasil, @cep_brasil, @codMunic_brasil, @uf_brasil, @defFisica, @defVisual, @defAuditiva, @defMental, @defIntelectual, @reabReadap, @infoCota, @observacao, @fonePrinc, @emailPrinc, @matricula, @tpRegTrab, @tpRegPrev, @cadIni, @dtAdm, @tpAdmissao, @indAdmissao, @nrProcTrab, @tpRegJor, @natAtividade, @dtBase, @cnpjSindCategProf, @dtOpcFGTS, @hipLeg, @justContr, @tpInsc_ideEstabVinc, @nrInsc_ideEstabVinc, @tpInsc_aprend, @nrInsc_aprend, @tpProv, @dtExercicio, @tpPlanRP, @indTetoRGPS, @indAbonoPerm, @dtIniAbono, @nmCargo, @CBOCargo, @dtIngrCargo, @nmFuncao, @CBOFuncao, @acumCargo, @codCateg, @vrSalFx, @undSalFixo, @dscSalVar, @tpContr, @dtTerm, @clauAssec, @objDet, @tpInsc_localTrabGeral, @nrInsc_localTrabGeral, @descComp, @tpLograd_LocalTempDom, @dscLograd_LocalTempDom, @nrLograd_LocalTempDom, @complemento_LocalTempDom, @bairro_LocalTempDom, @cep_LocalTempDom, @codMunic_LocalTempDom, @uf_LocalTempDom, @qtdHrsSem, @tpJornada, @tmpParc, @horNoturno, @dscJorn, @nrProcJud, @tpInsc_sucessaoVinc, @nrInsc_sucessaoVinc, @matricAnt_sucessaoVinc, @dtTransf_sucessaoVinc, @observacao_sucessaoVinc, @cpfSubstituido_TransfDom, @matricAnt_TransfDom, @dtTransf_TransfDom, @cpfAnt_mudancaCPF, @matricAnt_mudancaCPF, @dtAltCPF_mudancaCPF, @observacao_mudancaCPF, @dtIniAfast_afastamento, @codMotAfast_afastamento, @dtDeslig, @dtIniCessao, @tpAmb, @verProc, @versaoEsocial, 0, @nrRecibo)"
@@ -23,7 +26,7 @@ Partial Public Class S2200Business
 
                 ' True when at least one row was inserted. The child inserts below do not change
                 ' this value.
-                Dim retorno = con.Execute(sql, parametros) <> 0
+                Dim retorno = con.Execute(sql, parametros, tran) <> 0
 
                 ' A list that is Nothing is skipped, and an empty list inserts no rows.
                 If Not IsNothing(s2200.listaDependente) Then
@@ -37,7 +40,7 @@ Partial Public Class S2200Business
                         ' its own name so it cannot clash with an idEsocial property on the item.
                         parametrosItem.Add("idEsocialEvento", s2200.IdESocial)
 
-                        Dim ret = con.Execute(ins, parametrosItem) <> 0
+                        Dim ret = con.Execute(ins, parametrosItem, tran) <> 0
 
                     Next
 
@@ -52,7 +55,7 @@ Partial Public Class S2200Business
                         Dim parametrosItem As New DynamicParameters(item)
                         parametrosItem.Add("idEsocialEvento", s2200.IdESocial)
 
-                        Dim ret = con.Execute(ins, parametrosItem) <> 0
+                        Dim ret = con.Execute(ins, parametrosItem, tran) <> 0
 
                     Next
 
@@ -67,7 +70,7 @@ Partial Public Class S2200Business
                         Dim parametrosItem As New DynamicParameters(item)
                         parametrosItem.Add("idEsocialEvento", s2200.IdESocial)
 
-                        Dim ret = con.Execute(ins, parametrosItem) <> 0
+                        Dim ret = con.Execute(ins, parametrosItem, tran) <> 0
 
                     Next
 
@@ -82,11 +85,13 @@ Partial Public Class S2200Business
                         Dim parametrosItem As New DynamicParameters(item)
                         parametrosItem.Add("idEsocialEvento", s2200.IdESocial)
 
-                        Dim ret = con.Execute(ins, parametrosItem) <> 0
+                        Dim ret = con.Execute(ins, parametrosItem, tran) <> 0
 
                     Next
 
                 End If
+
+                tran.Commit()
 
                 Return retorno
 
