@@ -65,10 +65,9 @@ Partial Public Class S2200Business
                         listEventos.Add(evento)
                     Else
 
-                        ' cont > 0 here, so this never yields Nothing. If two reported records
-                        ' share one IDTrabalhador, SingleOrDefault throws, the Catch runs, and the
-                        ' whole grid comes back empty.
-                        Dim esocial As S2200Mapping = listESocial.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).SingleOrDefault
+                        ' cont > 0 here, so this never yields Nothing. If several reported records
+                        ' share one IDTrabalhador, the most recent one by dataHora is used.
+                        Dim esocial As S2200Mapping = listESocial.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).OrderByDescending(Function(x) x.dataHora).FirstOrDefault
                         ' This overwrites the mapped IDOperacao with a database lookup, one query
                         ' per matched worker. It becomes 0 when the lookup finds no row or fails.
                         esocial.IDOperacao = New S2200Business().RetornaIDOperacao(esocial.IDTrabalhador, esocial.dataHora)
@@ -81,10 +80,10 @@ Partial Public Class S2200Business
                         If (uf AndAlso uf2) Then
                             Dim evento As New Evento
                             evento.Nome = "S2200"
-                            evento.Descricao = "Informações do Empregador / Contribuinte / Orgão Público"
+                            evento.Descricao = "Cadastramento Inicial do Vínculo e Admissão/Ingresso de Trabalhador"
                             evento.IniValid = ""
                             evento.Grupo = New Utils().GetGrupo(evento.Nome)
-                            evento.Schema = "http://www.esocial.gov.br/schema/evt/evtInfoEmpregador/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
+                            evento.Schema = "http://www.esocial.gov.br/schema/evt/evtAdmissao/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
                             evento.XSD = Utils.eventoXml(evento.Nome)
                             evento.Protocolo = ""
                             evento.XmlRetorno = ""
