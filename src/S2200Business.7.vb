@@ -90,10 +90,12 @@ Partial Public Class S2200Business
 
             Dim tabelaRecibo As DataTable = dsResultanteRecibo.Tables("recibo")
 
-            For Each dr As DataRow In tabelaRecibo.Rows
-                Dim nrRecibo As String = dr("nrRecibo").ToString()
-                S2200Mapping.numeroRecibo = nrRecibo
-            Next
+            If Not IsNothing(tabelaRecibo) Then
+                For Each dr As DataRow In tabelaRecibo.Rows
+                    Dim nrRecibo As String = dr("nrRecibo").ToString()
+                    S2200Mapping.numeroRecibo = nrRecibo
+                Next
+            End If
 
             'agora sim podemos setar a variavel e fazer o restante dos dados
 
@@ -724,10 +726,11 @@ Partial Public Class S2200Business
                 Dim resultado As Integer = VerificaRegitroS2200(S2200Mapping.IdESocial)
 
                 If resultado = 0 Then
-                    Insert(S2200Mapping, S2200Mapping.idTipoRetorno)
-                    ' The log gets the whole evento element and the receipt's eSocial element as
-                    ' text, along with the normalised reception time and the protocol.
-                    Utils.InsertLog(S2200Mapping.IdESocial.ToString(), "S2200", xmlstr, xmlstrFile2Recibo, S2200Mapping.dataHora, S2200Mapping.Protocolo)
+                    If Insert(S2200Mapping, S2200Mapping.idTipoRetorno) Then
+                        ' The log gets the whole evento element and the receipt's eSocial element as
+                        ' text, along with the normalised reception time and the protocol.
+                        Utils.InsertLog(S2200Mapping.IdESocial.ToString(), "S2200", xmlstr, xmlstrFile2Recibo, S2200Mapping.dataHora, S2200Mapping.Protocolo)
+                    End If
                 End If
 
 
