@@ -65,13 +65,15 @@ Public Class S2205
     End Function
     ''' <summary>
     ''' Returns the mappings whose event was signed and enveloped, and appends each matching Evento
-    ''' to eventoList in the same order. Returns Nothing when signing fails or any exception occurs,
-    ''' and events already appended stay in eventoList.
+    ''' to eventoList in the same order. Returns Nothing when signing fails or any exception occurs.
+    ''' Events already appended stay in eventoList after a signing failure; an exception removes
+    ''' them.
     ''' </summary>
     Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2205Mapping)
         ' Counts only records that receive a new Id, and starts at 0 on every call.
         Dim sequencial As Integer
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
 
             Dim s2205list As New List(Of S2205Mapping)
@@ -111,6 +113,8 @@ Public Class S2205
                         If MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S2205 já enviado", MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             eventoEnvio.Id = mapeamento.IdESocial
                             alterarInformacoes = True
+                        Else
+                            Continue For
                         End If
                     End If
                     ' The chosen Id is written back to the mapping. It feeds the Id attribute and
@@ -175,9 +179,9 @@ Public Class S2205
                     xmlWrite.WriteElementString("uf", mapeamento.uf_brasil)
                     xmlWrite.WriteEndElement() 'brasil
                     xmlWrite.WriteEndElement() 'endereco
-                    ' trabImig is written only when tmpResid or condIng has a value. Inside it,
-                    ' tmpResid is optional.
-                    If Not String.IsNullOrEmpty(ExtendedMethods.IntegerToString(mapeamento.tmpResid)) Or Not String.IsNullOrEmpty(ExtendedMethods.IntegerToString(mapeamento.condIng)) Then
+                    ' trabImig is written only when condIng, its required child, has a value.
+                    ' Inside it, tmpResid is optional.
+                    If Not String.IsNullOrEmpty(ExtendedMethods.IntegerToString(mapeamento.condIng)) Then
                         xmlWrite.WriteStartElement("trabImig")
                         If Not String.IsNullOrEmpty(ExtendedMethods.IntegerToString(mapeamento.tmpResid)) Then
                             xmlWrite.WriteElementString("tmpResid", mapeamento.tmpResid.Value)
@@ -278,6 +282,7 @@ Public Class S2205
 
         Catch Exception As System.Exception
             ' Shows the full exception text, then returns Nothing.
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(Exception.ToString)
             Return Nothing
         End Try
