@@ -35,10 +35,9 @@ Partial Public Class S2205Business
             ' empty one, skips both passes and returns an empty list.
             If IsNothing(listaNumeroRecibo) Then
                 For Each item In allS2200ProcFolha
-                    ' SingleOrDefault throws when two records share a Cpf. The Catch then ends the
-                    ' whole build with Nothing instead of skipping just this worker.
-                    Dim matchAllS2200Retorno = allS2200Retornos.Where(Function(x) x.Cpf = item.Cpf).SingleOrDefault
-                    Dim match = allS2205.Where(Function(x) x.Cpf = item.Cpf).SingleOrDefault
+                    ' When two records share a Cpf, the most recent one by dataHora is used.
+                    Dim matchAllS2200Retorno = allS2200Retornos.Where(Function(x) x.Cpf = item.Cpf).OrderByDescending(Function(x) x.dataHora).FirstOrDefault
+                    Dim match = allS2205.Where(Function(x) x.Cpf = item.Cpf).OrderByDescending(Function(x) x.dataHora).FirstOrDefault
                     ' The explicit "= 0" resets the flag for every worker. In VB a Dim inside a
                     ' loop without an initializer keeps the value from the previous pass, which
                     ' would carry a send decision over to the next worker.
@@ -87,7 +86,7 @@ Partial Public Class S2205Business
                             ' This count check is the only place that sees a dependant present on
                             ' one side only. The pairing loop below compares dependants whose ids
                             ' match and ignores the rest.
-                            If item.listaDependente.Count <> matchAllS2200Retorno.listaDependente.Count Then
+                            If item.listaDependente.Count <> matchAllS2200Retorno.listaDependente.Count Or item.listaDependente.Any(Function(d) Not matchAllS2200Retorno.listaDependente.Any(Function(r) r.IDTrabalhador = d.IDTrabalhador And r.IDDependente = d.IDDependente)) Then
                                 precisaEnviar = 1
                             End If
 
@@ -229,7 +228,7 @@ Partial Public Class S2205Business
 
                                 ' Same dependant count rule as in the first case, against the
                                 ' S2205 dependants.
-                                If item.listaDependente.Count <> match.listaDependente.Count Then
+                                If item.listaDependente.Count <> match.listaDependente.Count Or item.listaDependente.Any(Function(d) Not match.listaDependente.Any(Function(r) r.IDTrabalhador = d.IDTrabalhador And r.IDDependente = d.IDDependente)) Then
                                     precisaEnviar = 1
                                 End If
 
@@ -353,7 +352,7 @@ Partial Public Class S2205Business
 
                                 ' Dependant count against the rejected S2205, as in the other
                                 ' cases.
-                                If item.listaDependente.Count <> match.listaDependente.Count Then
+                                If item.listaDependente.Count <> match.listaDependente.Count Or item.listaDependente.Any(Function(d) Not match.listaDependente.Any(Function(r) r.IDTrabalhador = d.IDTrabalhador And r.IDDependente = d.IDDependente)) Then
                                     precisaEnviar = 1
                                 End If
 
@@ -384,7 +383,7 @@ Partial Public Class S2205Business
                                 ' handled by the second pass, which does no comparison.
                                 If precisaEnviar = 1 Then
                                     'Vai reenviar o que foi apagado indevidamente
-                                    If match.mensagemProcessamento.Contains("Foi localizado no sistema um evento em duplicidade com o evento a ser enviado, " &
+                                    If String.IsNullOrEmpty(match.mensagemProcessamento) = False AndAlso match.mensagemProcessamento.Contains("Foi localizado no sistema um evento em duplicidade com o evento a ser enviado, " &
                                                                                 "mesmo Tipo de Inscrição, Número de Inscrição, CPF, Data de Alteração") = True Then
                                         ' The event is built as in the first case, so it carries
                                         ' this run's dtAlteracao rather than the date of the
@@ -497,7 +496,7 @@ Partial Public Class S2205Business
 
 
                                         ' Dependant count against that latest record.
-                                        If item.listaDependente.Count <> aux.listaDependente.Count Then
+                                        If item.listaDependente.Count <> aux.listaDependente.Count Or item.listaDependente.Any(Function(d) Not aux.listaDependente.Any(Function(r) r.IDTrabalhador = d.IDTrabalhador And r.IDDependente = d.IDDependente)) Then
                                             precisaEnviar = 1
                                         End If
 
@@ -623,7 +622,7 @@ Partial Public Class S2205Business
 
                                         ' Dependant count against the S2200 return, as in the
                                         ' first case.
-                                        If item.listaDependente.Count <> matchAllS2200Retorno.listaDependente.Count Then
+                                        If item.listaDependente.Count <> matchAllS2200Retorno.listaDependente.Count Or item.listaDependente.Any(Function(d) Not matchAllS2200Retorno.listaDependente.Any(Function(r) r.IDTrabalhador = d.IDTrabalhador And r.IDDependente = d.IDDependente)) Then
                                             precisaEnviar = 1
                                         End If
 
@@ -731,7 +730,7 @@ Partial Public Class S2205Business
                     ' once overall, because the first loop needs no S2205, an accepted one, or a
                     ' rejection carrying the duplicate notice, which this pass excludes. Events
                     ' from this pass come after those of the first loop.
-                    Dim match = allS2205.Where(Function(x) x.Cpf = item.Cpf).SingleOrDefault
+                    Dim match = allS2205.Where(Function(x) x.Cpf = item.Cpf).OrderByDescending(Function(x) x.dataHora).FirstOrDefault
                     If IsNothing(match) = False Then
                         ' The worker stays in this pass on every run for as long as its record in
                         ' allS2205 is rejected.
