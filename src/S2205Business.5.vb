@@ -11,11 +11,10 @@ Partial Public Class S2205Business
         Try
             Dim listEvent As New List(Of Evento)
             For Each item As S2200Mapping In listFolha
-                ' SingleOrDefault throws if a CPF appears more than once in a list. The Catch
-                ' below then turns that into an empty result for the whole batch, not just for
-                ' this worker.
-                Dim ESocialPrimario As S2200Mapping = listESocialPrimario.Where(Function(f) f.CPF = item.Cpf).SingleOrDefault
-                Dim ESocial As S2205Mapping = listESocial.Where(Function(f) f.CPF = item.Cpf).SingleOrDefault
+                ' When a CPF appears more than once in a list, the most recent record by dataHora
+                ' is used.
+                Dim ESocialPrimario As S2200Mapping = listESocialPrimario.Where(Function(f) f.CPF = item.Cpf).OrderByDescending(Function(f) f.dataHora).FirstOrDefault
+                Dim ESocial As S2205Mapping = listESocial.Where(Function(f) f.CPF = item.Cpf).OrderByDescending(Function(f) f.dataHora).FirstOrDefault
                 ' Acts as a 0/1 flag that any single difference sets to 1. It is declared inside
                 ' the loop, so it starts at 0 for every worker.
                 Dim alterarDep As Integer = 0
@@ -44,7 +43,7 @@ Partial Public Class S2205Business
                         ' A different count catches dependents that were added or removed. The
                         ' pairwise loop below cannot see those, because it only compares
                         ' dependents found on both sides.
-                        If (item.listaDependente.Count) <> ESocialPrimario.listaDependente.Count Then
+                        If (item.listaDependente.Count) <> ESocialPrimario.listaDependente.Count Or item.listaDependente.Any(Function(d) Not ESocialPrimario.listaDependente.Any(Function(r) r.IDTrabalhador = d.IDTrabalhador And r.IDDependente = d.IDDependente)) Then
                             alterarDep = 1
                         End If
                         ' If either side has no dependents this loop is skipped. The count check
@@ -110,7 +109,7 @@ Partial Public Class S2205Business
                             Or StringOrNothing(item.fonePrinc) <> StringOrNothing(ESocial.fonePrinc) Or StringOrNothing(item.emailPrinc) <> StringOrNothing(ESocial.emailPrinc) Then
                                 alterarDep = 1
                             End If
-                            If (item.listaDependente.Count) <> ESocial.listaDependente.Count Then
+                            If (item.listaDependente.Count) <> ESocial.listaDependente.Count Or item.listaDependente.Any(Function(d) Not ESocial.listaDependente.Any(Function(r) r.IDTrabalhador = d.IDTrabalhador And r.IDDependente = d.IDDependente)) Then
                                 alterarDep = 1
                             End If
                             If item.listaDependente.Count > 0 And ESocial.listaDependente.Count > 0 Then
@@ -162,7 +161,7 @@ Partial Public Class S2205Business
                                 Or StringOrNothing(item.fonePrinc) <> StringOrNothing(ESocial.fonePrinc) Or StringOrNothing(item.emailPrinc) <> StringOrNothing(ESocial.emailPrinc) Then
                                     alterarDep = 1
                                 End If
-                                If (item.listaDependente.Count) <> ESocial.listaDependente.Count Then
+                                If (item.listaDependente.Count) <> ESocial.listaDependente.Count Or item.listaDependente.Any(Function(d) Not ESocial.listaDependente.Any(Function(r) r.IDTrabalhador = d.IDTrabalhador And r.IDDependente = d.IDDependente)) Then
                                     alterarDep = 1
                                 End If
                                 If item.listaDependente.Count > 0 And ESocial.listaDependente.Count > 0 Then
@@ -183,7 +182,7 @@ Partial Public Class S2205Business
                                     ' Mudança". Other rejections are listed as "Rejeitado" by the
                                     ' second pass. A duplicate rejection with no data change is
                                     ' listed nowhere.
-                                    If ESocial.mensagemProcessamento.Contains("Foi localizado no sistema um evento em duplicidade com o evento a ser enviado, mesmo Tipo de Inscrição, Número de Inscrição, CPF, Data de Alteração") Then
+                                    If Not String.IsNullOrEmpty(ESocial.mensagemProcessamento) AndAlso ESocial.mensagemProcessamento.Contains("Foi localizado no sistema um evento em duplicidade com o evento a ser enviado, mesmo Tipo de Inscrição, Número de Inscrição, CPF, Data de Alteração") Then
                                         Dim ev = New Evento With {
                               .Nome = "S2205",
                               .Descricao = "Alteração de Dados Cadastrais do Trabalhador",
@@ -227,7 +226,7 @@ Partial Public Class S2205Business
                                             Or StringOrNothing(item.fonePrinc) <> StringOrNothing(ultimoRegistro.fonePrinc) Or StringOrNothing(item.emailPrinc) <> StringOrNothing(ultimoRegistro.emailPrinc) Then
                                                 alterarDep = 1
                                             End If
-                                            If (item.listaDependente.Count) <> ultimoRegistro.listaDependente.Count Then
+                                            If (item.listaDependente.Count) <> ultimoRegistro.listaDependente.Count Or item.listaDependente.Any(Function(d) Not ultimoRegistro.listaDependente.Any(Function(r) r.IDTrabalhador = d.IDTrabalhador And r.IDDependente = d.IDDependente)) Then
                                                 alterarDep = 1
                                             End If
                                             If item.listaDependente.Count > 0 And ultimoRegistro.listaDependente.Count > 0 Then
@@ -282,7 +281,7 @@ Partial Public Class S2205Business
                                             Or StringOrNothing(item.fonePrinc) <> StringOrNothing(ESocialPrimario.fonePrinc) Or StringOrNothing(item.emailPrinc) <> StringOrNothing(ESocialPrimario.emailPrinc) Then
                                                 alterarDep = 1
                                             End If
-                                            If (item.listaDependente.Count) <> ESocialPrimario.listaDependente.Count Then
+                                            If (item.listaDependente.Count) <> ESocialPrimario.listaDependente.Count Or item.listaDependente.Any(Function(d) Not ESocialPrimario.listaDependente.Any(Function(r) r.IDTrabalhador = d.IDTrabalhador And r.IDDependente = d.IDDependente)) Then
                                                 alterarDep = 1
                                             End If
                                             If item.listaDependente.Count > 0 And ESocialPrimario.listaDependente.Count > 0 Then
@@ -328,9 +327,8 @@ Partial Public Class S2205Business
             ' The second pass does not look at the S2200 record or at dataHora. Every S2205 in
             ' state 2 or 3 for a payroll CPF is listed from its stored status alone.
             For Each item As S2200Mapping In listFolha
-                ' This uses the same single-match rule by CPF as the first pass, so a duplicate
-                ' CPF throws here too.
-                Dim ESocial As S2205Mapping = listESocial.Where(Function(f) f.CPF = item.Cpf).SingleOrDefault
+                ' This uses the same rule by CPF as the first pass: the most recent record wins.
+                Dim ESocial As S2205Mapping = listESocial.Where(Function(f) f.CPF = item.Cpf).OrderByDescending(Function(f) f.dataHora).FirstOrDefault
                 If Not IsNothing(ESocial) Then
                     If ESocial.idTipoRetorno = 2 Then
                         ' Duplicate-event rejections are deliberately left out here, because the
