@@ -77,14 +77,16 @@ Partial Public Class S2205Business
     Function Insert(s2205 As S2205Mapping, idTipoRetono As Integer)
         Try
             Using db = New Connection().bancoESocial
+                If db.State = ConnectionState.Closed Then db.Open()
+                Using tran = db.BeginTransaction()
                 Dim SQL As String
                 ' idTipoRetono is placed into the SQL text rather than passed as a parameter. New
                 ' rows always start with excluido = 0.
                 SQL = "INSERT INTO S2205( idesocial, protocolo, retornoProcessamento, mensagemProcessamento, dataHora, usuario, maquina, IDTipoRetorno, IDOperacao, numeroRecibo, indRetif, procEmi, tpInsc, nrInsc, Cpf, dtAlteracao, nmTrab, sexo, racaCor, estCiv, grauInstr, nmSoc, paisNac, tpLograd_brasil, dscLograd_brasil, nrLograd_brasil, complemento_brasil, bairro_brasil, cep_brasil, codMunic_brasil, uf_brasil, tmpResid, condIng, defFisica, defVisual, defAuditiva, defMental, defIntelectual, reabReadap, infoCota, observacao, fonePrinc, emailPrinc, tpAmb, verProc, versaoEsocial, IDTrabalhador, excluido, nrRecibo) VALUES ( @idesocial, @protocolo, @retornoProcessamento, @mensagemProcessamento, @dataHora, @usuario, @maquina, " & idTipoRetono & ", @IDOperacao, @numeroRecibo, @indRetif, @procEmi, @tpInsc, @nrInsc, @Cpf, @dtAlteracao, @nmTrab, @sexo, @racaCor, @estCiv, @grauInstr, @nmSoc, @paisNac, @tpLograd_brasil, @dscLograd_brasil, @nrLograd_brasil, @complemento_brasil, @bairro_brasil, @cep_brasil, @codMunic_brasil, @uf_brasil, @tmpResid, @condIng, @defFisica, @defVisual, @defAuditiva, @defMental, @defIntelectual, @reabReadap, @infoCota, @observacao, @fonePrinc, @emailPrinc, @tpAmb, @verProc, @versaoEsocial, @IDTrabalhador, 0, @nrRecibo );"
-                Dim retornoEvento As Boolean = db.Execute(SQL, s2205) ' Gravo o evento S2205
+                Dim retornoEvento As Boolean = db.Execute(SQL, s2205, tran) ' Gravo o evento S2205
 
-                ' The event and each dependant are separate statements with no transaction. A
-                ' failure part way leaves the rows already written in place.
+                ' The event and each dependant are written in one transaction. A failure part
+                ' way rolls back the rows already written.
                 If IsNothing(s2205.listaDependente) = False Then
                     SQL = "INSERT INTO S2205Dependentes ( idESocial, tpDep, nmDep, dtNascto, cpfDep, sexoDep, depIRRF, depSf, incTrab, IDTrabalhador, IDDependente) VALUES ( @idESocialEvento, @tpDep, @nmDep, @dtNascto, @cpfDep, @sexoDep, @depIRRF, @depSf, @incTrab, @IDTrabalhador, @IDDependente)"
                     Dim retornoProcessamento As Boolean = False
@@ -94,11 +96,13 @@ Partial Public Class S2205Business
                         ' ListESocial uses to read them back. A null idESocial is stored as an
                         ' empty string.
                         parametros.Add("idESocialEvento", If(s2205.idESocial, ""))
-                        retornoProcessamento = db.Execute(SQL, parametros)
+                        retornoProcessamento = db.Execute(SQL, parametros, tran)
                     Next
                 End If
 
-
+                tran.Commit()
+                Return True
+                End Using
             End Using
         Catch ex As Exception
             ' Errors are shown to the user and swallowed, so the caller gets Nothing back.
