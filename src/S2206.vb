@@ -56,6 +56,7 @@ Public Class S2206
     ''' </summary>
     Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2206Mapping)
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
 
             Dim s2206List As New List(Of S2206Mapping)
@@ -93,6 +94,10 @@ Public Class S2206
                         If MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S2206 já enviado", MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             eventoEnvio.Id = mapeamento.IdESocial
                             alterarInformacoes = True
+                        Else
+                            Application.DoEvents()
+                            My.Forms.PrincipalForm.BarraCarregamento.EditValue += 1
+                            Continue For
                         End If
 
                     End If
@@ -348,8 +353,10 @@ Public Class S2206
             Return s2206List
 
         Catch Exception As System.Exception
-            ' Any exception returns Nothing without a message. Events appended before the failure
-            ' stay in eventoList.
+            ' Any exception shows an error message, removes the events this call appended to
+            ' eventoList and returns Nothing.
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call MsgBox10("Erro ao gerar arquivo XML do evento S2206!", Exception.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
 
