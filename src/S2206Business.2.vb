@@ -7,8 +7,7 @@ Partial Public Class S2206Business
     ''' <summary>
     ''' Builds one record per row of the first query for the month in Ano and Mes, then fills the
     ''' rest from lookup lists read up front. Any exception discards all work and returns an empty
-    ''' list after the message box. That includes a lookup finding two rows for one worker, or no
-    ''' AFPAI02 row for the company.
+    ''' list after the message box. That includes a lookup finding two rows for one worker.
     ''' </summary>
     Function ListFolha() As List(Of S2206Mapping)
         Try
@@ -69,9 +68,10 @@ Partial Public Class S2206Business
                 Dim sLstVinc = dbConn.Query(Of S2206Mapping)("SELECT AFPAI09.ID AS IDTrabalhador, AFPAI07.CHAPA, TrabalhadorAdmissao.TipoContrato AS tpContr, TrabalhadorAdmissao.DataPrazoDeterminado AS dtTerm, CASE WHEN TrabalhadorAdmissao.ClausulaAssecuratoria = 0 THEN 'N' WHEN TrabalhadorAdmissao.ClausulaAssecuratoria = 1 THEN 'S' ELSE NULL END AS clauAssec, TrabalhadorAdmissao.DescricaoFato AS objDet FROM AFPAI07 LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA LEFT JOIN TrabalhadorAdmissao ON TrabalhadorAdmissao.CODEMP = AFPAI07.CODEMP AND TrabalhadorAdmissao.CODFIRMA = AFPAI07.CODFIRMA AND TrabalhadorAdmissao.CHAPA = AFPAI09.CHAPA LEFT JOIN AFPAI06 on AFPAI07.CODEMP = AFPAI06.CODEMP and AFPAI07.CODFIRMA = AFPAI06.CODFIRMA and AFPAI07.ANO = AFPAI06.ANO and AFPAI07.MES = AFPAI06.MES and AFPAI07.CGFUNCAO = AFPAI06.CODFUN WHERE AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes and afpai09.ID is not null ORDER BY AFPAI09.id", parametros).ToList()
 
                 ' This is one row set for the whole company, firm and month, not per worker, and
-                ' it is read through index 0 further down. If it is empty, indexing throws and the
-                ' Catch returns an empty list.
-                Dim sLstLocalTrab = dbConn.Query(Of S2206Mapping)("SELECT afpai02.TpLogradouro as tpLograd_LocalTempDom, afpai02.ENDER as dscLograd_LocalTempDom, afpai02.Numero as nrLograd_LocalTempDom, afpai02.Complemento as complemento, afpai02.bairro as bairro_LocalTempDom, afpai02.CEP AS cep_LocalTempDom, afpai02.CodigoCidadeIBGE as codMunic_LocalTempDom, afpai02.uf as uf_LocalTempDom FROM afpai02 WHERE codemp = @Empresa AND codfirma = @Firma AND ano = @Ano AND mes = @Mes", parametros).ToList()
+                ' it is read through index 0 further down. If it is empty, a blank mapping is
+                ' added so the address fields stay empty.
+                Dim sLstLocalTrab = dbConn.Query(Of S2206Mapping)("SELECT afpai02.TpLogradouro as tpLograd_LocalTempDom, afpai02.ENDER as dscLograd_LocalTempDom, afpai02.Numero as nrLograd_LocalTempDom, afpai02.Complemento as complemento_LocalTempDom, afpai02.bairro as bairro_LocalTempDom, afpai02.CEP AS cep_LocalTempDom, afpai02.CodigoCidadeIBGE as codMunic_LocalTempDom, afpai02.uf as uf_LocalTempDom FROM afpai02 WHERE codemp = @Empresa AND codfirma = @Firma AND ano = @Ano AND mes = @Mes", parametros).ToList()
+                If sLstLocalTrab.Count = 0 Then sLstLocalTrab.Add(New S2206Mapping)
                 ' The INNER JOINs drop workers with no TrabalhadorJornada row for the month, or
                 ' whose IDJORNADA has no JORNADA row. horNoturno 0 or NULL becomes 'N', and any
                 ' other value becomes 'S'.
@@ -98,14 +98,15 @@ Partial Public Class S2206Business
                     ' fills the fields from sLstLotacao.
                     If s2206.tpRegTrab = 1 Then
 
-                        s2206.tpRegJor = sLstInfoContato.Where(Function(a) a.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2206Mapping).SingleOrDefault.tpRegJor
-                        s2206.natAtividade = sLstInfoContato.Where(Function(a) a.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2206Mapping).SingleOrDefault.natAtividade
-                        s2206.dtBase = sLstInfoContato.Where(Function(a) a.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2206Mapping).SingleOrDefault.dtBase
-                        s2206.cnpjSindCategProf = sLstInfoContato.Where(Function(a) a.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2206Mapping).SingleOrDefault.cnpjSindCategProf
+                        s2206.tpRegJor = sLstInfoContato.Where(Function(a) a.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2206Mapping).FirstOrDefault.tpRegJor
+                        s2206.natAtividade = sLstInfoContato.Where(Function(a) a.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2206Mapping).FirstOrDefault.natAtividade
+                        s2206.dtBase = sLstInfoContato.Where(Function(a) a.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2206Mapping).FirstOrDefault.dtBase
+                        s2206.cnpjSindCategProf = sLstInfoContato.Where(Function(a) a.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2206Mapping).FirstOrDefault.cnpjSindCategProf
 
-                        ' The Count guard leaves justProrr unset for workers without a legal
-                        ' hypothesis. Two rows for the same worker still throw.
+                        ' The Count guard leaves hipLeg and justProrr unset for workers without a
+                        ' legal hypothesis. Two rows for the same worker still throw.
                         If sLstHipLeg.Where(Function(a) a.IDTrabalhador = item.IDTrabalhador).Count > 0 Then
+                            s2206.hipLeg = sLstHipLeg.Where(Function(a) a.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2206Mapping).SingleOrDefault.hipLeg
                             s2206.justProrr = sLstHipLeg.Where(Function(a) a.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2206Mapping).SingleOrDefault.justProrr
                         End If
 
