@@ -57,10 +57,9 @@ Partial Public Class S2206Business
                         ' record. Workers with no S2200 row get no event, and neither do those
                         ' whose row is not idTipoRetorno 1 or is excluido.
                         If listaEsocial.Count = 0 Then
-                            ' SingleOrDefault throws when a worker has more than one row. Each of
-                            ' the three lists must therefore hold at most one row per
-                            ' IDTrabalhador; otherwise the whole call returns an empty list.
-                            Dim itemCargoEsocial = listaCargoESocial.Where(Function(x) x.IDTrabalhador = funcionarioFolha.IDTrabalhador).SingleOrDefault()
+                            ' When a worker has more than one row in these lists, the last one
+                            ' is used.
+                            Dim itemCargoEsocial = listaCargoESocial.Where(Function(x) x.IDTrabalhador = funcionarioFolha.IDTrabalhador).LastOrDefault()
                             If Not IsNothing(itemCargoEsocial) Then
 
                                 If itemCargoEsocial.idTipoRetorno = 1 And Not itemCargoEsocial.excluido Then
@@ -281,7 +280,7 @@ Partial Public Class S2206Business
                             ' S2200 record is the baseline. When listaCargoESocial is empty the
                             ' worker is skipped.
                             If (listaEsocial.Where(Function(x) x.IDTrabalhador = funcionarioFolha.IDTrabalhador).Count = 0) And (listaCargoESocial.Count > 0) Then
-                                Dim itemCargoEsocial = listaCargoESocial.Where(Function(x) x.IDTrabalhador = funcionarioFolha.IDTrabalhador).SingleOrDefault()
+                                Dim itemCargoEsocial = listaCargoESocial.Where(Function(x) x.IDTrabalhador = funcionarioFolha.IDTrabalhador).LastOrDefault()
                                 If Not IsNothing(itemCargoEsocial) Then
 
                                     If itemCargoEsocial.idTipoRetorno = 1 And Not itemCargoEsocial.excluido Then
@@ -294,7 +293,7 @@ Partial Public Class S2206Business
 
                                         If funcionarioFolha.tpRegJor <> itemCargoEsocial.tpRegJor Or funcionarioFolha.natAtividade <> itemCargoEsocial.natAtividade Or
                                             funcionarioFolha.dtBase <> itemCargoEsocial.dtBase Or funcionarioFolha.cnpjSindCategProf <> itemCargoEsocial.cnpjSindCategProf Or
-                                            funcionarioFolha.tpInsc_aprend <> itemCargoEsocial.tpInsc_aprend Or
+                                            funcionarioFolha.justProrr <> itemCargoEsocial.justContr Or funcionarioFolha.tpInsc_aprend <> itemCargoEsocial.tpInsc_aprend Or
                                             (itemCargoEsocial.tpRegTrab = 1 And funcionarioFolha.nrInsc_aprend <> itemCargoEsocial.nrInsc_aprend) Then
                                             haAlteracao = 1
                                         End If
@@ -445,7 +444,7 @@ Partial Public Class S2206Business
                                 ' IDTipoRetorno 1 record that is not excluido is compared here. An
                                 ' excluido one falls back to the S2200 record below. Any other
                                 ' IDTipoRetorno is left to the second pass.
-                                Dim itemCargoEsocial = listaEsocial.Where(Function(x) x.IDTrabalhador = funcionarioFolha.IDTrabalhador).SingleOrDefault()
+                                Dim itemCargoEsocial = listaEsocial.Where(Function(x) x.IDTrabalhador = funcionarioFolha.IDTrabalhador).LastOrDefault()
                                 If Not IsNothing(itemCargoEsocial) Then
 
                                     If itemCargoEsocial.IDTipoRetorno = 1 And Not itemCargoEsocial.excluido Then
@@ -616,7 +615,7 @@ Partial Public Class S2206Business
                                         ' worker is compared against the S2200 record instead, as
                                         ' if no S2206 existed.
                                         If itemCargoEsocial.IDTipoRetorno = 1 And itemCargoEsocial.excluido Then
-                                            Dim itemEsocialRetorno = listaCargoESocial.Where(Function(x) x.IDTrabalhador = funcionarioFolha.IDTrabalhador).SingleOrDefault()
+                                            Dim itemEsocialRetorno = listaCargoESocial.Where(Function(x) x.IDTrabalhador = funcionarioFolha.IDTrabalhador).LastOrDefault()
 
                                             If Not IsNothing(itemEsocialRetorno) Then
 
@@ -790,9 +789,9 @@ Partial Public Class S2206Business
                     ' after all first-pass events in the result.
                     For Each funcionarioFolha As S2206Mapping In listaFolha
 
-                        ' As in the first pass, more than one S2206 row for a worker makes
-                        ' SingleOrDefault throw, and the call returns an empty list.
-                        Dim itemCargoEsocial = listaEsocial.Where(Function(x) x.IDTrabalhador = funcionarioFolha.IDTrabalhador).SingleOrDefault()
+                        ' As in the first pass, of several S2206 rows for a worker the last one
+                        ' is used.
+                        Dim itemCargoEsocial = listaEsocial.Where(Function(x) x.IDTrabalhador = funcionarioFolha.IDTrabalhador).LastOrDefault()
 
                         If Not IsNothing(itemCargoEsocial) Then
 
