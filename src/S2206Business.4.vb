@@ -26,9 +26,9 @@ Partial Public Class S2206Business
                 If listESocial.Count = 0 Then
 
                     ' With no S2206 records at all, the baseline is the accepted, non-excluded
-                    ' S2200 of this worker. Two such records for one worker make SingleOrDefault
-                    ' throw, and the catch returns an empty list for everyone.
-                    Dim tbESocial = listESocialPrimario.SingleOrDefault(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO _
+                    ' S2200 of this worker. Of two such records for one worker the last in the
+                    ' list is used.
+                    Dim tbESocial = listESocialPrimario.LastOrDefault(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO _
                                                                             AndAlso Not x.excluido _
                                                                             AndAlso x.IDTrabalhador = folha.IDTrabalhador)
 
@@ -146,10 +146,12 @@ Partial Public Class S2206Business
                 ElseIf listESocial.Where(Function(x) x.IDTrabalhador = folha.IDTrabalhador).Count = 0 And listESocialPrimario.Count > 0 Then
 
                     ' Reached when listESocial holds records but none for this worker, and S2200
-                    ' records exist. The lookup is not filtered by status or exclusion, so a
-                    ' second S2200 for the same worker in any state throws and empties the result.
-                    ' The status and exclusion checks come only after the lookup.
-                    Dim tbESocialS2200 = listESocialPrimario.SingleOrDefault(Function(x) x.IDTrabalhador = folha.IDTrabalhador)
+                    ' records exist. The lookup takes only the accepted, non-excluded S2200 of
+                    ' this worker, so rejected or excluded submissions are skipped.
+                    ' The status and exclusion checks after the lookup repeat that filter.
+                    Dim tbESocialS2200 = listESocialPrimario.LastOrDefault(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO _
+                                                                                AndAlso Not x.excluido _
+                                                                                AndAlso x.IDTrabalhador = folha.IDTrabalhador)
 
                     If Not IsNothing(tbESocialS2200) Then
 
@@ -239,10 +241,9 @@ Partial Public Class S2206Business
                 Else
 
                     ' Once the worker has any S2206 record, the latest accepted one is the
-                    ' baseline. SingleOrDefault throws if the worker has more than one S2206
-                    ' record in listESocial, whatever their status. The catch below then discards
-                    ' every event already built for all workers.
-                    Dim tbESocial = listESocial.SingleOrDefault(Function(x) x.IDTrabalhador = folha.IDTrabalhador)
+                    ' baseline. When the worker has several accepted S2206 records in
+                    ' listESocial, the last one in the list is used.
+                    Dim tbESocial = listESocial.LastOrDefault(Function(x) x.IDTrabalhador = folha.IDTrabalhador AndAlso x.IDTipoRetorno = 1)
 
                     If Not (IsNothing(tbESocial)) Then
 
@@ -342,7 +343,7 @@ Partial Public Class S2206Business
                             ' The latest S2206 is accepted but excluded, so the comparison falls
                             ' back to the accepted S2200 baseline. The event is still raised as an
                             ' alteration.
-                            Dim tbESocialS2200 = listESocialPrimario.SingleOrDefault(Function(x) x.IDTrabalhador = folha.IDTrabalhador)
+                            Dim tbESocialS2200 = listESocialPrimario.LastOrDefault(Function(x) x.idTipoRetorno = 1 AndAlso Not x.excluido AndAlso x.IDTrabalhador = folha.IDTrabalhador)
 
                             If Not (IsNothing(tbESocialS2200)) Then
 
@@ -434,10 +435,10 @@ Partial Public Class S2206Business
             For Each folha In listFolha
 
                 ' This second pass matches S2206 records by matricula, Cpf and dtBase, not by
-                ' IDTrabalhador. More than one record with the same three values makes
-                ' SingleOrDefault throw, and the whole result comes back empty. A worker can
+                ' IDTrabalhador. When several records share the same three values, the last
+                ' one in the list is used. A worker can
                 ' appear here and also in the first pass, so the grid may list them twice.
-                Dim tbESocialStatus As S2206Mapping = listESocial.SingleOrDefault(Function(x) x.matricula = folha.matricula AndAlso
+                Dim tbESocialStatus As S2206Mapping = listESocial.LastOrDefault(Function(x) x.matricula = folha.matricula AndAlso
                                                                                 x.Cpf = folha.Cpf AndAlso
                                                                                 x.dtBase = folha.dtBase)
                 If Not IsNothing(tbESocialStatus) Then
