@@ -28,9 +28,10 @@ Public Class S2210
     ''' <summary>
     ''' Returns the records whose envelope succeeded, in step with the events appended to
     ''' eventoList. Returns Nothing when signing fails or any exception is raised. Events appended
-    ''' before that point stay in eventoList.
+    ''' before a signing failure stay in eventoList; an exception removes them.
     ''' </summary>
     Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2210Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim toEnvList As New List(Of S2210Mapping)
             Dim S2210List As New List(Of S2210Mapping)
@@ -74,6 +75,9 @@ Public Class S2210
                         Dim retificarEvento = MsgBox10($"Deseja enviar as informações atuais com validade a partir de: {Ano}-{Mes}?", "Evento S2210 já enviado", MsgBoxStyle.YesNo)
                         If retificarEvento = Windows.Forms.DialogResult.Yes Then
                             i.Id = m.IdESocial
+                        Else
+                            PrincipalForm.BarraCarregamento.EditValue += 1
+                            Continue For
                         End If
                     End If
                     ' The Id attribute of evtCAT is read from m.IdESocial, so it must be assigned
@@ -276,6 +280,7 @@ Public Class S2210
             Return toEnvList
         Catch ex As Exception
             ' Shows the full exception text, including the stack trace.
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
 
             Return Nothing
