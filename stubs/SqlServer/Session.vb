@@ -1,5 +1,5 @@
 ' Stands in for one SQL Server connection: reads the TDS messages System.Data.SqlClient sends (PRELOGIN,
-' LOGIN7, SQL batch, RPC sp_executesql), runs each statement on its PostgreSQL session, and answers with
+' LOGIN7, SQL batch, RPC sp_executesql, transaction begin/commit/rollback), runs each statement on its PostgreSQL session, and answers with
 ' the tokens SQL Server sends (COLMETADATA, ROW, DONE with row counts, ERROR).
 Friend Class Session
     Private ReadOnly io As Stream
@@ -9,6 +9,7 @@ Friend Class Session
     Private pg As Npgsql.NpgsqlConnection
     Private database As String
     Private rowCount As Long
+    Private resetting As Boolean
     Public ReadOnly Errors As New List(Of String)
 
     Private Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
@@ -25,6 +26,8 @@ Friend Class Session
             Do
                 Dim type As Byte, msg = Receive(type)
                 If msg Is Nothing Then Exit Do
+                ' A pooled connection taken again is reset: what its last user left open is rolled back.
+                If resetting Then Run("ROLLBACK") : resetting = False
                 Select Case type
                     Case &H12 : Prelogin()
                     Case &H10
@@ -34,6 +37,7 @@ Friend Class Session
                         Execute(Encoding.Unicode.GetString(msg, skip, msg.Length - skip), Nothing, False)
                     Case &H3 : Rpc(msg)
                     Case &H6 : Done(&HFD, &H20, 0, 0)
+                    Case &HE : Transaction(msg)
                     Case Else
                         ErrorToken(50000, "Unsupported TDS message type " & type & ".")
                         Done(&HFD, 2, 0, 0)
@@ -56,6 +60,7 @@ Friend Class Session
         Do
             If Not ReadFull(hdr) Then Return Nothing
             type = hdr(0)
+            resetting = resetting OrElse (hdr(1) And &H8) <> 0
             Dim buf((CInt(hdr(2)) << 8 Or hdr(3)) - 9) As Byte
             If Not ReadFull(buf) Then Return Nothing
             body.Write(buf, 0, buf.Length)
@@ -170,6 +175,19 @@ Friend Class Session
             Return
         End If
         Execute(If(values(0), "").ToString(), args, True)
+    End Sub
+
+    ''' <summary>A transaction manager request: BEGIN, COMMIT or ROLLBACK on the PostgreSQL session, answered with
+    ''' the ENVCHANGE that carries the transaction's descriptor.</summary>
+    Private Sub Transaction(p As Byte())
+        Dim descriptor = New Byte() {8}.Concat(BitConverter.GetBytes(1L)).ToArray()
+        Select Case BitConverter.ToUInt16(p, BitConverter.ToInt32(p, 0))
+            Case 5 : Run("BEGIN") : EnvChange(8, descriptor, {0})
+            Case 7 : Run("COMMIT") : EnvChange(9, {0}, descriptor)
+            Case 8 : Run("ROLLBACK") : EnvChange(10, {0}, descriptor)
+            Case Else : ErrorToken(50000, "Unsupported transaction request.")
+        End Select
+        Done(&HFD, 0, 0, 0)
     End Sub
 
     ' --- statements
