@@ -66,6 +66,8 @@ Public Class S2221
                         If retificarEvento = Windows.Forms.DialogResult.Yes Then
                             i.Id = m.IdESocial
                             atualizarApenasInfoComplementar = True
+                        Else
+                            Continue For
                         End If
                     End If
                     m.IdESocial = i.Id

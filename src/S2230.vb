@@ -117,6 +117,9 @@ Public Class S2230
                                 MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             s2230.Id = item.idESocial
                             sobrescreveu = True
+                        Else
+                            PrincipalForm.BarraCarregamento.EditValue += 1
+                            Continue For
                         End If
                     End If
                     ' Must come before the Id attribute is written, because that attribute reads

@@ -64,6 +64,8 @@ Public Class S2231
                                 MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             s2231.Id = item.IdESocial
                             sobrescreveu = True
+                        Else
+                            Continue For
                         End If
                     End If
                     ' Must precede the Id attribute below, which reads item.IdESocial.

@@ -63,6 +63,8 @@ Public Class S2250
                         If retorno = DialogResult.Yes Then
                             evento.Id = item.IdESocial
                             confirmaModificacao = True
+                        Else
+                            Continue For
                         End If
                     End If
                     item.IdESocial = evento.Id

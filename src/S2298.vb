@@ -62,6 +62,8 @@ Public Class S2298
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & Ano & "-" & Mes & "?", "Evento S2206 já enviado", MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             Evento.Id = itemS2298Mapping.IdESocial
                             isAlteracao = True
+                        Else
+                            Continue For
                         End If
 
                     End If

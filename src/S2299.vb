@@ -75,6 +75,9 @@ Public Class S2299
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " + [Shared].Ano & "-" & [Shared].Mes + "?", "Evento S2299 já enviado", MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             ev.Id = item.IdESocial
                             earlier = True
+                        Else
+                            PrincipalForm.BarraCarregamento.EditValue += 1
+                            Continue For
                         End If
                     End If
                     ' Copies the chosen Id back to the mapping, so the returned item carries the

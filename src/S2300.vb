@@ -87,6 +87,8 @@ Public Class S2300
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & Ano & "-" & Mes & "?", "Evento S2300 já enviado", MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             evt.Id = item.IdESocial
                             criaNovo = True
+                        Else
+                            Continue For
                         End If
                     End If
                     ' Written back so that the Id attribute below and the returned mapping carry

@@ -64,6 +64,8 @@ Public Class S2306
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S2306 já enviado", MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             evento.Id = item.IdESocial
                             substituir = True
+                        Else
+                            Continue For
                         End If
                     End If
                     item.IdESocial = evento.Id

@@ -95,6 +95,8 @@ Public Class S2399
                         If res = Windows.Forms.DialogResult.Yes Then
                             evento.Id = item.IdESocial
                             isRetificacao = True
+                        Else
+                            Continue For
                         End If
                     End If
 

@@ -87,6 +87,9 @@ Public Class S2400
                         If res = Windows.Forms.DialogResult.Yes Then
                             evento.Id = item.IdESocial
                             isRetificacao = True
+                        Else
+                            PrincipalForm.BarraCarregamento.EditValue += 1
+                            Continue For
                         End If
                     End If
 

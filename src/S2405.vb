@@ -76,6 +76,9 @@ Public Class S2405
                         If escolha = DialogResult.Yes Then
                             evento.Id = file.IdESocial
                             verificarAlterar = True
+                        Else
+                            PrincipalForm.BarraCarregamento.EditValue += 1
+                            Continue For
                         End If
                     End If
 

@@ -69,6 +69,8 @@ Public Class S2416
                         If escolha = DialogResult.Yes Then
                             evento.Id = file.IdESocial
                             verificarAlterar = True
+                        Else
+                            Continue For
                         End If
                     End If
 

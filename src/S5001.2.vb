@@ -74,6 +74,8 @@ Public Class S5001
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S5001 já enviado", vbYesNo) = Windows.Forms.DialogResult.Yes Then
                             evt.Id = s5001.IdESocial
                             retificacao = True
+                        Else
+                            Continue For
                         End If
                     End If
 

@@ -65,6 +65,8 @@ Public Class S5002
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S5002 já enviado", vbYesNo) = Windows.Forms.DialogResult.Yes Then
                             evt.Id = s5002.IdESocial
                             retificacao = True
+                        Else
+                            Continue For
                         End If
                     End If
 

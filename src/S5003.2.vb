@@ -85,6 +85,8 @@ Public Class S5003
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & [Shared].Ano & "-" & [Shared].Mes & "?", "Evento S2206 já enviado", MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             evento.Id = item.IdESocial
                             isRetificacao = True
+                        Else
+                            Continue For
                         End If
 
                     End If

@@ -71,6 +71,8 @@ Public Class S5013
                         If Utils.MsgBox10("Deseja enviar as informações atuais com validade a partir de: " & Ano & "-" & Mes & "?", "Evento S5012 já enviado", MsgBoxStyle.YesNo) = DialogResult.Yes Then
                             baseEvento.Id = s5013Bind.IdESocial
                             JaTransmitido = True
+                        Else
+                            Continue For
                         End If
 
                     End If
