@@ -196,7 +196,7 @@ Public Class S2231Business
                     evento.Descricao = "Cessão/Exercício em Outro Órgão"
                     evento.IniValid = ""
                     evento.Grupo = New Utils().GetGrupo(evento.Nome)
-                    evento.Schema = "http://www.esocial.gov.br/schema/evt/evtAfastTemp/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
+                    evento.Schema = "http://www.esocial.gov.br/schema/evt/evtCessao/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = ""
                     evento.XmlRetorno = ""
@@ -221,7 +221,7 @@ Public Class S2231Business
                         evento.Descricao = "Cessão/Exercício em outro Órgão"
                         evento.IniValid = ""
                         evento.Grupo = New Utils().GetGrupo(evento.Nome)
-                        evento.Schema = "http://www.esocial.gov.br/schema/evt/evtAfastTemp/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
+                        evento.Schema = "http://www.esocial.gov.br/schema/evt/evtCessao/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
                         evento.XSD = Utils.eventoXml(evento.Nome)
                         evento.Protocolo = ""
                         evento.XmlRetorno = ""
@@ -256,7 +256,7 @@ Public Class S2231Business
                             evento.Descricao = "Cessão/Exercício em outro Órgão"
                             evento.IniValid = ""
                             evento.Grupo = New Utils().GetGrupo(evento.Nome)
-                            evento.Schema = "http://www.esocial.gov.br/schema/evt/evtAfastTemp/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
+                            evento.Schema = "http://www.esocial.gov.br/schema/evt/evtCessao/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
                             evento.XSD = Utils.eventoXml(evento.Nome)
                             evento.Protocolo = ""
                             evento.XmlRetorno = ""
@@ -276,7 +276,7 @@ Public Class S2231Business
                                 evento.Nome = "S2231"
                                 evento.Descricao = "Cessão/Exercício em outro Órgão"
                                 evento.Grupo = New Utils().GetGrupo(evento.Nome)
-                                evento.Schema = "http://www.esocial.gov.br/schema/evt/evtAfastTemp/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
+                                evento.Schema = "http://www.esocial.gov.br/schema/evt/evtCessao/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
                                 evento.XSD = Utils.eventoXml(evento.Nome)
                                 evento.Protocolo = itemESocial.Protocolo
                                 evento.XmlRetorno = itemESocial.mensagemProcessamento
@@ -294,7 +294,7 @@ Public Class S2231Business
                                 evento.Nome = "S2231"
                                 evento.Descricao = "Cessão/Exercício em outro Órgão"
                                 evento.Grupo = New Utils().GetGrupo(evento.Nome)
-                                evento.Schema = "http://www.esocial.gov.br/schema/evt/evtAfastTemp/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
+                                evento.Schema = "http://www.esocial.gov.br/schema/evt/evtCessao/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
                                 evento.XSD = Utils.eventoXml(evento.Nome)
                                 evento.Protocolo = itemESocial.Protocolo
                                 evento.XmlRetorno = itemESocial.mensagemProcessamento
@@ -312,7 +312,7 @@ Public Class S2231Business
                                 evento.Nome = "S2231"
                                 evento.Descricao = "Cessão/Exercício em outro Órgão"
                                 evento.Grupo = New Utils().GetGrupo(evento.Nome)
-                                evento.Schema = "http://www.esocial.gov.br/schema/evt/evtAfastTemp/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
+                                evento.Schema = "http://www.esocial.gov.br/schema/evt/evtCessao/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
                                 evento.XSD = Utils.eventoXml(evento.Nome)
                                 evento.Protocolo = itemESocial.Protocolo
                                 evento.XmlRetorno = itemESocial.mensagemProcessamento
@@ -347,7 +347,7 @@ Public Class S2231Business
                             evento.Nome = "S2231"
                             evento.Descricao = "Cessão/Exercício em outro Órgão"
                             evento.Grupo = New Utils().GetGrupo(evento.Nome)
-                            evento.Schema = "http://www.esocial.gov.br/schema/evt/evtAfastTemp/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
+                            evento.Schema = "http://www.esocial.gov.br/schema/evt/evtCessao/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
                             evento.XSD = Utils.eventoXml(evento.Nome)
                             evento.Protocolo = item.Protocolo
                             evento.XmlRetorno = item.mensagemProcessamento

@@ -148,7 +148,7 @@ Partial Public Class S2299Business
                                     ev.Descricao = "Desligamento"
                                     ev.IniValid = ""
                                     ev.Grupo = New Utils().GetGrupo(ev.Nome)
-                                    ev.Schema = "http://www.esocial.gov.br/schema/evt/evtAltContratual/" & Utils.RetornaVersaoXSD(Utils.eventoXml(ev.Nome), [Shared].VersaoEsocial)
+                                    ev.Schema = "http://www.esocial.gov.br/schema/evt/evtDeslig/" & Utils.RetornaVersaoXSD(Utils.eventoXml(ev.Nome), [Shared].VersaoEsocial)
                                     ev.XSD = Utils.eventoXml(ev.Nome)
                                     ev.Protocolo = ""
                                     ev.XmlRetorno = ""
@@ -221,7 +221,7 @@ Partial Public Class S2299Business
                                     ev.Descricao = "Desligamento"
                                     ev.IniValid = ""
                                     ev.Grupo = New Utils().GetGrupo(ev.Nome)
-                                    ev.Schema = "http://www.esocial.gov.br/schema/evt/evtAltContratual/" & Utils.RetornaVersaoXSD(Utils.eventoXml(ev.Nome), [Shared].VersaoEsocial)
+                                    ev.Schema = "http://www.esocial.gov.br/schema/evt/evtDeslig/" & Utils.RetornaVersaoXSD(Utils.eventoXml(ev.Nome), [Shared].VersaoEsocial)
                                     ev.XSD = Utils.eventoXml(ev.Nome)
                                     ev.Protocolo = ""
                                     ev.XmlRetorno = ""
@@ -282,7 +282,7 @@ Partial Public Class S2299Business
                                                 ev.Descricao = "Desligamento"
                                                 ev.IniValid = ""
                                                 ev.Grupo = New Utils().GetGrupo(ev.Nome)
-                                                ev.Schema = "http://www.esocial.gov.br/schema/evt/evtAltContratual/" & Utils.RetornaVersaoXSD(Utils.eventoXml(ev.Nome), [Shared].VersaoEsocial)
+                                                ev.Schema = "http://www.esocial.gov.br/schema/evt/evtDeslig/" & Utils.RetornaVersaoXSD(Utils.eventoXml(ev.Nome), [Shared].VersaoEsocial)
                                                 ev.XSD = Utils.eventoXml(ev.Nome)
                                                 ev.Protocolo = ""
                                                 ev.XmlRetorno = ""
@@ -333,7 +333,7 @@ Partial Public Class S2299Business
                         gridList.Nome = "S2299"
                         gridList.Descricao = "Desligamento"
                         gridList.Grupo = New Utils().GetGrupo(gridList.Nome)
-                        gridList.Schema = "http://www.esocial.gov.br/schema/evt/evtAltContratual/" & Utils.RetornaVersaoXSD(Utils.eventoXml(gridList.Nome), [Shared].VersaoEsocial)
+                        gridList.Schema = "http://www.esocial.gov.br/schema/evt/evtDeslig/" & Utils.RetornaVersaoXSD(Utils.eventoXml(gridList.Nome), [Shared].VersaoEsocial)
                         gridList.XSD = Utils.eventoXml(gridList.Nome)
                         ' Protocol, return message, operation and receipt are copied from the
                         ' stored record, so a rejected row shows the real processing message.
@@ -354,7 +354,7 @@ Partial Public Class S2299Business
                         gridList.Nome = "S2299"
                         gridList.Descricao = "Desligamento"
                         gridList.Grupo = New Utils().GetGrupo(gridList.Nome)
-                        gridList.Schema = "http://www.esocial.gov.br/schema/evt/evtAltContratual/" & Utils.RetornaVersaoXSD(Utils.eventoXml(gridList.Nome), [Shared].VersaoEsocial)
+                        gridList.Schema = "http://www.esocial.gov.br/schema/evt/evtDeslig/" & Utils.RetornaVersaoXSD(Utils.eventoXml(gridList.Nome), [Shared].VersaoEsocial)
                         gridList.XSD = Utils.eventoXml(gridList.Nome)
                         gridList.Protocolo = existeESocial.Protocolo
                         gridList.XmlRetorno = existeESocial.mensagemProcessamento

@@ -69,7 +69,7 @@ Partial Public Class S2300Business
                         ev.Descricao = "Trabalhador Sem Vínculo de Emprego/Estatutário - Início"
                         ev.IniValid = ""
                         ev.Grupo = New Utils().GetGrupo(ev.Nome)
-                        ev.Schema = "http://www.esocial.gov.br/schema/evt/evtAdmissao/" & Utils.RetornaVersaoXSD(Utils.eventoXml(ev.Nome), [Shared].VersaoEsocial)
+                        ev.Schema = "http://www.esocial.gov.br/schema/evt/evtTSVInicio/" & Utils.RetornaVersaoXSD(Utils.eventoXml(ev.Nome), [Shared].VersaoEsocial)
                         ev.XSD = Utils.eventoXml(ev.Nome)
                         ev.Protocolo = ""
                         ev.XmlRetorno = ""
@@ -115,7 +115,7 @@ Partial Public Class S2300Business
                             ev.Descricao = "Trabalhador Sem Vínculo de Emprego/Estatutário - Início"
                             ev.IniValid = ""
                             ev.Grupo = New Utils().GetGrupo(ev.Nome)
-                            ev.Schema = "http://www.esocial.gov.br/schema/evt/evtInfoEmpregador/" & Utils.RetornaVersaoXSD(Utils.eventoXml(ev.Nome), [Shared].VersaoEsocial)
+                            ev.Schema = "http://www.esocial.gov.br/schema/evt/evtTSVInicio/" & Utils.RetornaVersaoXSD(Utils.eventoXml(ev.Nome), [Shared].VersaoEsocial)
                             ev.XSD = Utils.eventoXml(ev.Nome)
                             ev.Protocolo = ""
                             ev.XmlRetorno = ""
@@ -136,7 +136,7 @@ Partial Public Class S2300Business
                                 cConcluido.Nome = "S2300"
                                 cConcluido.Descricao = "Trabalhador Sem Vínculo de Emprego/Estatutário - Início"
                                 cConcluido.Grupo = New Utils().GetGrupo(cConcluido.Nome)
-                                cConcluido.Schema = "http://www.esocial.gov.br/schema/evt/evtAdmissao/" & Utils.RetornaVersaoXSD(Utils.eventoXml(cConcluido.Nome), [Shared].VersaoEsocial)
+                                cConcluido.Schema = "http://www.esocial.gov.br/schema/evt/evtTSVInicio/" & Utils.RetornaVersaoXSD(Utils.eventoXml(cConcluido.Nome), [Shared].VersaoEsocial)
                                 cConcluido.XSD = Utils.eventoXml(cConcluido.Nome)
                                 cConcluido.Protocolo = dadosESocial.Protocolo
                                 cConcluido.XmlRetorno = dadosESocial.mensagemProcessamento
@@ -158,7 +158,7 @@ Partial Public Class S2300Business
                                     cErroEnvio.Nome = "S2300"
                                     cErroEnvio.Descricao = "Trabalhador Sem Vínculo de Emprego/Estatutário - Início"
                                     cErroEnvio.Grupo = New Utils().GetGrupo(cErroEnvio.Nome)
-                                    cErroEnvio.Schema = "http://www.esocial.gov.br/schema/evt/evtAdmissao/" & Utils.RetornaVersaoXSD(Utils.eventoXml(cErroEnvio.Nome), [Shared].VersaoEsocial)
+                                    cErroEnvio.Schema = "http://www.esocial.gov.br/schema/evt/evtTSVInicio/" & Utils.RetornaVersaoXSD(Utils.eventoXml(cErroEnvio.Nome), [Shared].VersaoEsocial)
                                     cErroEnvio.XSD = Utils.eventoXml(cErroEnvio.Nome)
                                     cErroEnvio.Protocolo = dadosESocial.Protocolo
                                     cErroEnvio.XmlRetorno = dadosESocial.mensagemProcessamento
@@ -178,7 +178,7 @@ Partial Public Class S2300Business
                                         cAguardandoProcessamento.Nome = "S2300"
                                         cAguardandoProcessamento.Descricao = "Trabalhador Sem Vínculo de Emprego/Estatutário - Início"
                                         cAguardandoProcessamento.Grupo = New Utils().GetGrupo(cAguardandoProcessamento.Nome)
-                                        cAguardandoProcessamento.Schema = "http://www.esocial.gov.br/schema/evt/evtAdmissao/" & Utils.RetornaVersaoXSD(Utils.eventoXml(cAguardandoProcessamento.Nome), [Shared].VersaoEsocial)
+                                        cAguardandoProcessamento.Schema = "http://www.esocial.gov.br/schema/evt/evtTSVInicio/" & Utils.RetornaVersaoXSD(Utils.eventoXml(cAguardandoProcessamento.Nome), [Shared].VersaoEsocial)
                                         cAguardandoProcessamento.XSD = Utils.eventoXml(cAguardandoProcessamento.Nome)
                                         cAguardandoProcessamento.Protocolo = dadosESocial.Protocolo
                                         cAguardandoProcessamento.XmlRetorno = dadosESocial.mensagemProcessamento
@@ -231,7 +231,7 @@ Partial Public Class S2300Business
                             cAguardandoProcessamento.Nome = "S2300"
                             cAguardandoProcessamento.Descricao = "Trabalhador Sem Vínculo de Emprego/Estatutário - Início"
                             cAguardandoProcessamento.Grupo = New Utils().GetGrupo(cAguardandoProcessamento.Nome)
-                            cAguardandoProcessamento.Schema = "http://www.esocial.gov.br/schema/evt/evtAdmissao/" & Utils.RetornaVersaoXSD(Utils.eventoXml(cAguardandoProcessamento.Nome), [Shared].VersaoEsocial)
+                            cAguardandoProcessamento.Schema = "http://www.esocial.gov.br/schema/evt/evtTSVInicio/" & Utils.RetornaVersaoXSD(Utils.eventoXml(cAguardandoProcessamento.Nome), [Shared].VersaoEsocial)
                             cAguardandoProcessamento.XSD = Utils.eventoXml(cAguardandoProcessamento.Nome)
                             cAguardandoProcessamento.Protocolo = dado.Protocolo
                             cAguardandoProcessamento.XmlRetorno = dado.mensagemProcessamento

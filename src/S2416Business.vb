@@ -710,7 +710,7 @@ Public Class S2416Business
                                     value.Descricao = "Cadastro de Beneficiário - Entes Públicos - Alteração"
                                     value.IniValid = ""
                                     value.Grupo = New Utils().GetGrupo(value.Nome)
-                                    value.Schema = "http://www.esocial.gov.br/schema/evt/evtCdBenefAlt/" & Utils.RetornaVersaoXSD(Utils.eventoXml(value.Nome), versaoEsocial)
+                                    value.Schema = "http://www.esocial.gov.br/schema/evt/evtCdBenAlt/" & Utils.RetornaVersaoXSD(Utils.eventoXml(value.Nome), versaoEsocial)
                                     value.XSD = Utils.eventoXml(value.Nome)
                                     value.Protocolo = ""
                                     value.XmlRetorno = ""
@@ -747,7 +747,7 @@ Public Class S2416Business
                                                 value.Descricao = "Cadastro de Beneficiário - Entes Públicos - Alteração"
                                                 value.IniValid = ""
                                                 value.Grupo = New Utils().GetGrupo(value.Nome)
-                                                value.Schema = "http://www.esocial.gov.br/schema/evt/evtCdBenefAlt/" & Utils.RetornaVersaoXSD(Utils.eventoXml(value.Nome), versaoEsocial)
+                                                value.Schema = "http://www.esocial.gov.br/schema/evt/evtCdBenAlt/" & Utils.RetornaVersaoXSD(Utils.eventoXml(value.Nome), versaoEsocial)
                                                 value.XSD = Utils.eventoXml(value.Nome)
                                                 value.Protocolo = ""
                                                 value.XmlRetorno = ""
@@ -780,7 +780,7 @@ Public Class S2416Business
                         value.Descricao = "Cadastro de Beneficiário - Entes Públicos - Alteração"
                         value.IniValid = ""
                         value.Grupo = New Utils().GetGrupo(value.Nome)
-                        value.Schema = "http://www.esocial.gov.br/schema/evt/evtCdBenefAlt/" & Utils.RetornaVersaoXSD(Utils.eventoXml(value.Nome), versaoEsocial)
+                        value.Schema = "http://www.esocial.gov.br/schema/evt/evtCdBenAlt/" & Utils.RetornaVersaoXSD(Utils.eventoXml(value.Nome), versaoEsocial)
                         value.XSD = Utils.eventoXml(value.Nome)
                         value.Protocolo = esoc.Protocolo
                         value.XmlRetorno = esoc.mensagemProcessamento
@@ -799,7 +799,7 @@ Public Class S2416Business
                         value.Descricao = "Cadastro de Beneficiário - Entes Públicos - Alteração"
                         value.IniValid = ""
                         value.Grupo = New Utils().GetGrupo(value.Nome)
-                        value.Schema = "http://www.esocial.gov.br/schema/evt/evtCdBenefAlt/" & Utils.RetornaVersaoXSD(Utils.eventoXml(value.Nome), versaoEsocial)
+                        value.Schema = "http://www.esocial.gov.br/schema/evt/evtCdBenAlt/" & Utils.RetornaVersaoXSD(Utils.eventoXml(value.Nome), versaoEsocial)
                         value.XSD = Utils.eventoXml(value.Nome)
                         value.Protocolo = esoc.Protocolo
                         value.XmlRetorno = esoc.mensagemProcessamento
