@@ -1368,10 +1368,12 @@ Public Class S2230Business
                 End If
             Next
 
-            For Each row As DataRow In lerQ2.Tables("recibo").Rows
-                Dim numeroRec As String = row("nrRecibo").ToString
-                s2230.numeroRecibo = numeroRec
-            Next
+            If Not IsNothing(lerQ2.Tables("recibo")) Then
+                For Each row As DataRow In lerQ2.Tables("recibo").Rows
+                    Dim numeroRec As String = row("nrRecibo").ToString
+                    s2230.numeroRecibo = numeroRec
+                Next
+            End If
 
             ' A non-empty receipt number means accepted (1), and only then is the receipt XML kept
             ' in mensagemProcessamento. Without one the event is stored as rejected (2) and

@@ -99,10 +99,12 @@ Partial Public Class S2299Business
                 End If
             Next
 
-            For Each dr As DataRow In dsrecibo.Tables("recibo").Rows
-                Dim numeroRecibo As String = dr("nrRecibo").ToString
-                mapping.numeroRecibo = numeroRecibo
-            Next
+            If Not IsNothing(dsrecibo.Tables("recibo")) Then
+                For Each dr As DataRow In dsrecibo.Tables("recibo").Rows
+                    Dim numeroRecibo As String = dr("nrRecibo").ToString
+                    mapping.numeroRecibo = numeroRecibo
+                Next
+            End If
 
             ' A receipt number marks the event as accepted (1), and only then is the receipt XML
             ' kept as the processing message. Without a receipt number the return type is 2.

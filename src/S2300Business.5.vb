@@ -63,10 +63,12 @@ Partial Public Class S2300Business
             Next
 
             tb_recepcao = ds2.Tables("recibo")
-            For Each rowPai As DataRow In tb_recepcao.Rows
-                Dim numeroRecibo = rowPai("nrRecibo").ToString
-                _mapping.numeroRecibo = numeroRecibo
-            Next
+            If Not IsNothing(tb_recepcao) Then
+                For Each rowPai As DataRow In tb_recepcao.Rows
+                    Dim numeroRecibo = rowPai("nrRecibo").ToString
+                    _mapping.numeroRecibo = numeroRecibo
+                Next
+            End If
 
             ' Type 1 marks a reply carrying a receipt number; only then is the receipt XML kept as
             ' the processing message. Any other reply is type 2.

@@ -897,9 +897,11 @@ Public Class S2399Business
                 End If
             Next
 
-            For Each dr1 As DataRow In ds4.Tables("recibo").Rows
-                s2399.numeroRecibo = dr1("nrRecibo").ToString
-            Next
+            If Not IsNothing(ds4.Tables("recibo")) Then
+                For Each dr1 As DataRow In ds4.Tables("recibo").Rows
+                    s2399.numeroRecibo = dr1("nrRecibo").ToString
+                Next
+            End If
 
             ' A receipt number marks the event accepted (1). Without one it is stored as rejected
             ' (2), and mensagemProcessamento stays empty.

@@ -1072,10 +1072,12 @@ Public Class S2400Business
             Next
 
             Dim tb_Recibo_Recibo = ws_RetornoRECIBO.Tables("recibo")
-            For Each row As DataRow In tb_Recibo_Recibo.Rows
-                Dim numeroRecibo = row("nrRecibo").ToString
-                item.numeroRecibo = numeroRecibo
-            Next
+            If Not IsNothing(tb_Recibo_Recibo) Then
+                For Each row As DataRow In tb_Recibo_Recibo.Rows
+                    Dim numeroRecibo = row("nrRecibo").ToString
+                    item.numeroRecibo = numeroRecibo
+                Next
+            End If
 
             ' A receipt number marks the event as processed (1) and stores the receipt XML.
             ' Without one the type is 2 and no message is kept.
