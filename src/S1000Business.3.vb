@@ -165,7 +165,7 @@ Partial Public Class S1000Business
         Or item.email <> objseraAlterado.email Or item.foneFixo <> objseraAlterado.foneFixo Or item.foneCel <> objseraAlterado.foneCel Or item.nrSiafi <> objseraAlterado.nrSiafi Or item.ideEFR <> objseraAlterado.ideEFR _
         Or item.cnpjEFR <> objseraAlterado.cnpjEFR Or item.nmEnte <> objseraAlterado.nmEnte Or item.uf <> objseraAlterado.uf Or item.codMunic <> objseraAlterado.codMunic Or item.indRPPS <> objseraAlterado.indRPPS _
         Or item.subteto <> objseraAlterado.subteto Or item.vrSubteto <> objseraAlterado.vrSubteto Or (item.indSitPJ <> objseraAlterado.indSitPJ)) _
-        And (objseraAlterado.IDOperacao = "1" Or objseraAlterado.IDOperacao = "2") Then
+        And (objseraAlterado.IDOperacao = "1" Or objseraAlterado.IDOperacao = "2") And objseraAlterado.idTipoRetorno = 1 Then
                             Dim obj As New S1000Mapping
                             obj.CNPJ = item.CNPJ
                             ' An update keeps the stored IniValid, idESocial, Protocolo, return

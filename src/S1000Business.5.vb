@@ -153,7 +153,7 @@ Partial Public Class S1000Business
                 ' A change (operation 2) is offered only when the last operation is 1 or 2. A
                 ' record whose last operation was 4 falls through to the status rows even if its
                 ' fields differ.
-                If compare = True AndAlso (isAlteracao = True OrElse isInclusao = True) Then
+                If compare = True AndAlso (isAlteracao = True OrElse isInclusao = True) AndAlso itemESocial.idTipoRetorno = 1 Then
 
                     Dim evento As New Evento
 
