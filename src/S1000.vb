@@ -10,6 +10,7 @@ Public Class S1000
     ''' eventoList. Nothing when the version is not recognised, signing fails or anything throws.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento)) As List(Of S1000Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim mapping As List(Of S1000Mapping)
 
@@ -56,6 +57,7 @@ Public Class S1000
             Return listaGeral
 
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
             Return Nothing
         End Try

@@ -17,6 +17,7 @@ Public Class S1010
     ''' eventoList stay there.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento)) As List(Of S1010Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
 
             Dim mapping As New List(Of S1010Mapping)
@@ -177,6 +178,7 @@ Public Class S1010
             Next
             Return mapping
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
             Return Nothing
         End Try
