@@ -135,7 +135,7 @@ Public Class S1005Business
                 ' table makes SingleOrDefault return 0, so the first value is 1. If those
                 ' characters are not digits, CONVERT fails and the catch returns 0, because
                 ' Nothing as Integer is 0.
-                Dim selectStringfIDeSocial As String = "Select top 1 ISNULL(CONVERT(Integer, SUBSTRING(IdeSocial,32 ,5)), 0) As IdESocial FROM S1005"
+                Dim selectStringfIDeSocial As String = "Select ISNULL(MAX(CONVERT(Integer, SUBSTRING(IdeSocial,32 ,5))), 0) As IdESocial FROM S1005"
                 Dim sqlReturnfIdEsocial As Integer
                 sqlReturnfIdEsocial = bancoESocial.Query(Of Integer)(selectStringfIDeSocial).SingleOrDefault()
                 Dim result As Integer = sqlReturnfIdEsocial + 1
@@ -486,7 +486,7 @@ Public Class S1005Business
                     If count = 0 Then
                         Dim evento As New Evento()
                         evento.Nome = "S1005"
-                        evento.Descricao = "Informações do Empregador / Contribuinte / Orgão Público"
+                        evento.Descricao = "Tabela de Estabelecimentos, Obras ou Unidades de Orgãos Públicos"
                         evento.IniValid = ""
                         evento.Grupo = New Utils().GetGrupo(evento.Nome)
                         evento.Schema = "http://www.esocial.gov.br/schema/evt/evtTabEstab/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
@@ -508,7 +508,7 @@ Public Class S1005Business
                         If linha.idTipoRetorno = 1 And linha.IDOperacao = 4 Then
                             Dim evento As New Evento()
                             evento.Nome = "S1005"
-                            evento.Descricao = "Informações do Empregador / Contribuinte / Orgão Público"
+                            evento.Descricao = "Tabela de Estabelecimentos, Obras ou Unidades de Orgãos Públicos"
                             evento.IniValid = ""
                             evento.Grupo = New Utils().GetGrupo(evento.Nome)
                             evento.Schema = "http://www.esocial.gov.br/schema/evt/evtTabEstab/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
@@ -525,7 +525,7 @@ Public Class S1005Business
                         ElseIf (linhaFolha.AliqRat <> linha.AliqRat Or linhaFolha.CNPJ <> linha.CNPJ Or linhaFolha.CnaePrep <> linha.CnaePrep Or linhaFolha.Fap <> linha.Fap) And (linha.IDOperacao = "1" Or linha.IDOperacao = "2") And linha.idTipoRetorno = 1 Then
                             Dim evento As New Evento()
                             evento.Nome = "S1005"
-                            evento.Descricao = "Informações do Empregador / Contribuinte / Orgão Público"
+                            evento.Descricao = "Tabela de Estabelecimentos, Obras ou Unidades de Orgãos Públicos"
                             evento.IniValid = linha.IniValid
                             evento.Grupo = New Utils().GetGrupo(evento.Nome)
                             evento.Schema = "http://www.esocial.gov.br/schema/evt/evtTabEstab/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
@@ -542,7 +542,7 @@ Public Class S1005Business
                         ElseIf linha.idTipoRetorno = 1 Then
                             Dim evento As New Evento()
                             evento.Nome = "S1005"
-                            evento.Descricao = "Informações do Empregador / Contribuinte / Orgão Público"
+                            evento.Descricao = "Tabela de Estabelecimentos, Obras ou Unidades de Orgãos Públicos"
                             evento.IniValid = linha.IniValid
                             evento.Grupo = New Utils().GetGrupo(evento.Nome)
                             evento.Schema = "http://www.esocial.gov.br/schema/evt/evtTabEstab/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
@@ -559,7 +559,7 @@ Public Class S1005Business
                         ElseIf linha.idTipoRetorno = 2 Then
                             Dim evento As New Evento()
                             evento.Nome = "S1005"
-                            evento.Descricao = "Tabela de Ambientes de Trabalho"
+                            evento.Descricao = "Tabela de Estabelecimentos, Obras ou Unidades de Orgãos Públicos"
                             evento.IniValid = linha.IniValid
                             evento.Grupo = New Utils().GetGrupo(evento.Nome)
                             evento.Schema = "http://www.esocial.gov.br/schema/evt/evtTabEstab/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
@@ -576,7 +576,7 @@ Public Class S1005Business
                         ElseIf linha.idTipoRetorno = 3 Then
                             Dim evento As New Evento()
                             evento.Nome = "S1005"
-                            evento.Descricao = "Informações do Empregador / Contribuinte / Orgão Público"
+                            evento.Descricao = "Tabela de Estabelecimentos, Obras ou Unidades de Orgãos Públicos"
                             evento.IniValid = linha.IniValid
                             evento.Grupo = New Utils().GetGrupo(evento.Nome)
                             evento.Schema = "http://www.esocial.gov.br/schema/evt/evtTabEstab/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
@@ -602,7 +602,7 @@ Public Class S1005Business
                         If linha.idTipoRetorno = 1 And Not linha.IDOperacao = 4 Then
                             Dim evento As New Evento()
                             evento.Nome = "S1005"
-                            evento.Descricao = "Informações do Empregador / Contribuinte / Orgão Público"
+                            evento.Descricao = "Tabela de Estabelecimentos, Obras ou Unidades de Orgãos Públicos"
                             evento.IniValid = linha.IniValid
                             evento.Grupo = New Utils().GetGrupo(evento.Nome)
                             evento.Schema = "http://www.esocial.gov.br/schema/evt/evtTabEstab/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
@@ -619,7 +619,7 @@ Public Class S1005Business
                         ElseIf linha.idTipoRetorno = 3 Then
                             Dim evento As New Evento()
                             evento.Nome = "S1005"
-                            evento.Descricao = "Tabela de Ambientes de Trabalho"
+                            evento.Descricao = "Tabela de Estabelecimentos, Obras ou Unidades de Orgãos Públicos"
                             evento.IniValid = linha.IniValid
                             evento.Grupo = New Utils().GetGrupo(evento.Nome)
                             evento.Schema = "http://www.esocial.gov.br/schema/evt/evtTabEstab/" & Utils.RetornaVersaoXSD(Utils.eventoXml(evento.Nome), [Shared].VersaoEsocial)
@@ -1078,8 +1078,9 @@ Public Class S1005Business
                 ' comes back as 0 and reads as not stored.
                 Dim countLogTable As Integer = VerificaRegitroS1005(obj.IdESocial)
                 If countLogTable = 0 Then
-                    Insert(obj, obj.idTipoRetorno)
-                    Dim retornoLog = Utils.InsertLog(obj.IdESocial.ToString, "S1005", xmlString, xmlReciboString, obj.dataHora, obj.Protocolo)
+                    If Insert(obj, obj.idTipoRetorno) Then
+                        Dim retornoLog = Utils.InsertLog(obj.IdESocial.ToString, "S1005", xmlString, xmlReciboString, obj.dataHora, obj.Protocolo)
+                    End If
                 End If
             End If
 

@@ -21,7 +21,7 @@ Public Class S1010Business
         Try
             Using banco As SqlClient.SqlConnection = New Connection().bancoESocial
 
-                Const sscript = "SELECT ISNULL(CONVERT(INTEGER, SUBSTRING(IdeSocial,32 ,5)), 0) AS IdESocial FROM S1010"
+                Const sscript = "SELECT ISNULL(MAX(CONVERT(INTEGER, SUBSTRING(IdeSocial,32 ,5))), 0) AS IdESocial FROM S1010"
 
 
                 Dim IdESocial = banco.Query(Of Integer)(sscript).SingleOrDefault()
@@ -1257,10 +1257,9 @@ Public Class S1010Business
                     ' also returns 0 and leads to an insert attempt.
                     Dim vereficaRegistro = VerificaRegitroS1010(eventoS1010.IdESocial)
                     If vereficaRegistro = 0 Then
-                        Insert(eventoS1010, eventoS1010.idTipoRetorno)
                         ' The log keeps the raw event package and receipt XML under the event id,
-                        ' with the reception time and protocol.
-                        Utils.InsertLog(eventoS1010.IdESocial.ToString(), "S1010", wsPacote, stringWs1, eventoS1010.dataHora, eventoS1010.Protocolo)
+                        ' with the reception time and protocol, once the row is stored.
+                        If Insert(eventoS1010, eventoS1010.idTipoRetorno) Then Utils.InsertLog(eventoS1010.IdESocial.ToString(), "S1010", wsPacote, stringWs1, eventoS1010.dataHora, eventoS1010.Protocolo)
                     End If
                 End If
 
