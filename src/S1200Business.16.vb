@@ -298,12 +298,8 @@ Partial Public Class S1200Business
                                             ' new S1200RemunPerApur. More than one match makes
                                             ' SingleOrDefault throw into the outer Catch.
                                             ideremunPerApur.grauExp = (From g In listCalculoAnualAdi
-                                                                       Where g.cpf = remunPerApur.cpf _
-                                                                And g.ideDmDev = remunPerApur.ideDmDev _
-                                                                And g.categoria = remunPerApur.categoria _
-                                                                And g.IDTrabalhador = remunPerApur.IDTrabalhador _
-                                                                And g.nrInsc = remunPerApur.nrInsc _
-                                                                And g.matricula = remunPerApur.matricula).DefaultIfEmpty(New S1200RemunPerApur).SingleOrDefault.grauExp
+                                                                       Where g.IDTrabalhador = remunPerApur.IDTrabalhador _
+                                                                And g.ideDmDev = remunPerApur.ideDmDev).DefaultIfEmpty(New S1200RemunPerApur).SingleOrDefault.grauExp
 
                                             ' A period with no items is dropped. The same rule at
                                             ' the establishment, demonstrativo and worker levels
