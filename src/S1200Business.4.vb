@@ -70,11 +70,11 @@ Partial Public Class S1200Business
                     Else
                         Dim s1200 As New S1200Mapping()
                         If v.indApuracao = 1 Then
-                            ' SingleOrDefault throws when two eSocial records share the same key.
-                            ' The catch below then returns an empty grid.
-                            s1200 = listESocial.Where(Function(x) x.cpf = v.cpf AndAlso x.indApuracao = v.indApuracao AndAlso x.perApur = v.perApur).SingleOrDefault()
+                            ' When two eSocial records share the same key, one that is neither
+                            ' rejected nor excluded is preferred.
+                            s1200 = listESocial.Where(Function(x) x.cpf = v.cpf AndAlso x.indApuracao = v.indApuracao AndAlso x.perApur = v.perApur).OrderBy(Function(x) (x.idTipoRetorno = 2) Or (x.excluido = True)).FirstOrDefault()
                         ElseIf v.indApuracao = 2 Then
-                            s1200 = listESocial.Where(Function(x) x.cpf = v.cpf AndAlso x.indApuracao = v.indApuracao AndAlso x.perApur = v.perApur).SingleOrDefault()
+                            s1200 = listESocial.Where(Function(x) x.cpf = v.cpf AndAlso x.indApuracao = v.indApuracao AndAlso x.perApur = v.perApur).OrderBy(Function(x) (x.idTipoRetorno = 2) Or (x.excluido = True)).FirstOrDefault()
                         End If
                         ' The operation id is read again from the database and also filtered on
                         ' dataHora, so the value in listESocial is replaced. The lookup returns 0

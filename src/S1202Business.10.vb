@@ -94,11 +94,11 @@ Partial Public Class S1202Business
                     Else
                         Dim itemESocial = New S1202Mapping
                         If item.indApuracao = 1 Then
-                            ' SingleOrDefault throws if two rows share the key. In that case the
-                            ' outer Catch shows the error and returns an empty grid.
-                            itemESocial = listESocial.Where(Function(x) x.cpf = item.cpf AndAlso x.perApur = item.perApur AndAlso x.indApuracao = 1).SingleOrDefault()
+                            ' When two rows share the key, one that is neither rejected nor
+                            ' excluded is preferred.
+                            itemESocial = listESocial.Where(Function(x) x.cpf = item.cpf AndAlso x.perApur = item.perApur AndAlso x.indApuracao = 1).OrderBy(Function(x) (x.idTipoRetorno = 2) Or (x.excluido = True)).FirstOrDefault()
                         ElseIf item.indApuracao = 2 Then
-                            itemESocial = listESocial.Where(Function(x) x.cpf = item.cpf AndAlso x.perApur = item.perApur AndAlso x.indApuracao = 2).SingleOrDefault()
+                            itemESocial = listESocial.Where(Function(x) x.cpf = item.cpf AndAlso x.perApur = item.perApur AndAlso x.indApuracao = 2).OrderBy(Function(x) (x.idTipoRetorno = 2) Or (x.excluido = True)).FirstOrDefault()
                         End If
 
                         ' This makes a separate database query for every payroll item that already
