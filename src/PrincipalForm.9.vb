@@ -299,6 +299,7 @@ Partial Public Class PrincipalForm
                     Dim msg = MessageBox.Show("Favor Verifique o Certificado Digital", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Dim certificadoForm = New CertificadoForm()
                     certificadoForm.ShowDialog()
+                    certificadoForm.Dispose()
                     Exit Sub
                 End If
 
@@ -321,6 +322,7 @@ Partial Public Class PrincipalForm
                 novoGrupo = New Utils().GetGrupo(NomeEventoSelecionado)
                 Dim novoEnvelope As New Envelope
                 If Not novoEnvelope.Gera(novoGrupo, eventoList) Then
+                    Me.Enabled = True
                     Exit Sub
                 End If
                 statusLabel.Text = "Status: Gerando Arquivo Xml ...."
