@@ -247,6 +247,16 @@ Public Class PrincipalFormTests
             Assert.Matches("^1\.2\.\d{19}$", enviado.numeroRecibo)
         Next
         Assert.Equal("S1000", Assert.Single(Linhas(Of EnviadosGrid)(form, "enviadosGridControl")).Evento)
+
+        ' One indicator changed in the payroll: the accepted employer gets a change, and no exclusion beside it.
+        Using banco = New Connection().banco
+            banco.Execute("UPDATE InformacaoEmpregador SET Desoneracao = '1'")
+            Try
+                Assert.Equal({2}, New S1000Business().RETORNA_DADOSvs1_2().Select(Function(e) CInt(e.IDOperacao)))
+            Finally
+                banco.Execute("UPDATE InformacaoEmpregador SET Desoneracao = '0'")
+            End Try
+        End Using
     End Sub
 
     ''' <summary>On the "Estrutura XML / Mensagem" tab, each event name shows that type's events of the last batch, unsigned.</summary>
@@ -376,6 +386,10 @@ Public Class PrincipalFormTests
                 CType(Campo(valores, "dataImportacaoTextBox"), TextBox).Text = "01/05/2026"
                 Respondendo(DialogResult.OK, Sub() ClicarBotao(valores, "salvarBarButtonItem"))
             End Using
+            ' A self-employed row with no registration of its own does not empty the month.
+            Using banco = New Connection().banco
+                banco.Execute("INSERT INTO AFPAI07A (CODEMP, CODFIRMA, ANO, MES, CHAPA) VALUES (17, 1, 2026, 5, 99)")
+            End Using
             Respondendo(DialogResult.OK, Sub() Clicar(form, "s1210Element"))
             Assert.Equal(2, Linhas(Of SituacaoGrid)(form, "situacaoGridControl").Count)
             Transmitir(form)
@@ -400,7 +414,7 @@ Public Class PrincipalFormTests
             Assert.InRange(irrf.vrCRMen.Value, 169.12D, Decimal.MaxValue)
         Finally
             Using banco = New Connection().banco
-                banco.Execute("DELETE FROM AFPAI03 WHERE CODVENDES IN (600, 700); DELETE FROM ItemESocial WHERE CodVendes IN (600, 700); DELETE FROM AFPAI08; DELETE FROM AFWAI07")
+                banco.Execute("DELETE FROM AFPAI03 WHERE CODVENDES IN (600, 700); DELETE FROM ItemESocial WHERE CodVendes IN (600, 700); DELETE FROM AFPAI08; DELETE FROM AFWAI07; DELETE FROM AFPAI07A")
             End Using
         End Try
     End Sub
