@@ -24,14 +24,14 @@ Partial Public Class S2200Business
         Try
             Using dbEsocial = New Connection().bancoESocial
                 Dim Sql As String = "select count(*) from s2200 where idEsocial = @idEsocial"
-                ' count(*) always yields one row; 0 also comes back after an error, once the
+                ' count(*) always yields one row; -1 comes back after an error, once the
                 ' message is shown.
                 Dim retorno = dbEsocial.Query(Of Integer)(Sql, New With {idEsocial}).SingleOrDefault()
                 Return retorno
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return 0
+            Return -1
         End Try
     End Function
 
