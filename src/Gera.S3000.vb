@@ -35,6 +35,7 @@ Public Class S3000
     ''' those whose envelope failed.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento), s3000ListAux As List(Of S3000Mapping)) As List(Of S3000Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
 
             Dim s3000List As List(Of S3000Mapping) = s3000ListAux
@@ -129,6 +130,8 @@ Public Class S3000
             Next
             Return s3000List
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S3000!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
     End Function

@@ -26,9 +26,11 @@ Public Class S2220
 
     ''' <summary>
     ''' Returns the records whose envelope succeeded. Returns Nothing on a signing failure or an
-    ''' exception, and events already added stay in eventoList.
+    ''' exception. Events already added stay in eventoList after a signing failure; an exception
+    ''' removes them.
     ''' </summary>
     Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2220Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim toEnvList As New List(Of S2220Mapping)
             Dim S2220List As New List(Of S2220Mapping)
@@ -170,6 +172,7 @@ Public Class S2220
             Next
             Return toEnvList
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
             Return Nothing
         End Try

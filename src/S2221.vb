@@ -23,10 +23,11 @@ Public Class S2221
     End Function
 
     ''' <summary>
-    ''' Returns the records whose envelope succeeded. Any exception returns Nothing without showing
-    ''' a message.
+    ''' Returns the records whose envelope succeeded. Any exception shows an error message, removes
+    ''' the events this call added to eventoList and returns Nothing.
     ''' </summary>
     Function Gera(eventoList As List(Of Evento)) As List(Of S2221Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim toEnvList As New List(Of S2221Mapping)
             Dim S2221List As New List(Of S2221Mapping)
@@ -153,6 +154,8 @@ Public Class S2221
             Next
             Return toEnvList
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call MsgBox10("Erro ao gerar arquivo XML do evento S2221!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
     End Function

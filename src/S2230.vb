@@ -27,6 +27,7 @@ Public Class S2230
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing, Optional listaSelecionadoEnviar As List(Of S2230Mapping) = Nothing) As List(Of S2230Mapping)
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
 
             Dim _listaS2230 As New List(Of S2230Mapping)
@@ -292,6 +293,7 @@ Public Class S2230
 
         Catch ex As Exception
             ' Callers must handle a Nothing result after the error is shown.
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString())
             Return Nothing
         End Try

@@ -23,13 +23,14 @@ Public Class S2231
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2231Mapping)
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim _listaS2231 As New List(Of S2231Mapping)
 
             Dim listaFiltrada = New S2231Business().RETORNA_DADOS(listaNumeroRecibo)
 
-            ' Unlike S2230, an exception here is swallowed without a message and the caller just
-            ' receives Nothing.
+            ' An exception here shows an error message, removes the events this call added to
+            ' eventoList, and the caller receives Nothing.
             Dim s2231 As New Evento
             Dim erro As Integer
 
@@ -172,6 +173,8 @@ Public Class S2231
             Return _listaS2231
 
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S2231!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
 

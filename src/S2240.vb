@@ -31,9 +31,10 @@ Public Class S2240
     ''' <summary>
     ''' Returns the records that were signed and wrapped, in source order, and appends their events
     ''' to eventoList. Returns Nothing when signing fails or any exception occurs; events already
-    ''' added to eventoList by then stay in it.
+    ''' added to eventoList stay in it after a signing failure, while an exception removes them.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2240Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim dadosLista As New List(Of S2240Mapping)
             Dim dados = New S2240Business().RETORNA_DADOS(listaNumeroRecibo)
@@ -275,6 +276,7 @@ Public Class S2240
             Return dadosLista
         Catch ex As Exception
             ' The full exception text is shown to the user before Nothing is returned.
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString())
             Return Nothing
         End Try

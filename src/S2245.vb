@@ -22,6 +22,7 @@ Public Class S2245
     End Function
 
     Public Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2245Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim dadosLista As New List(Of S2245Mapping)
             Dim dados = New S2245Business().Get()
@@ -164,7 +165,10 @@ Public Class S2245
 
             Return dadosLista
         Catch ex As Exception
-            ' Unlike S2240, errors return Nothing without showing any message.
+            ' Errors show a message, remove the events this call added to eventoList and return
+            ' Nothing.
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S2245!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
     End Function

@@ -32,6 +32,7 @@ Public Class S2250
     ''' Unlike the other Gera methods, this one takes no receipt list.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento)) As List(Of S2250Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim dadosLista As New List(Of S2250Mapping)
             Dim dados = New S2250Business().Get()
@@ -148,8 +149,10 @@ Public Class S2250
 
             Return dadosLista
         Catch ex As Exception
-            ' Errors return Nothing without a message, and events already appended to eventoList
-            ' remain there.
+            ' Errors show a message, remove the events this call appended to eventoList and
+            ' return Nothing.
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S2250!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
     End Function

@@ -29,10 +29,11 @@ Public Class S2260
     ''' <summary>
     ''' Returns the mappings whose event was signed and enveloped. Returns Nothing if signing fails
     ''' or any exception is raised, so Nothing means failure, not an empty batch. eventoList may
-    ''' already hold the events added before the failure.
+    ''' already hold the events added before a signing failure; an exception removes them.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento)) As List(Of S2260Mapping)
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim EventosEnviados As New List(Of S2260Mapping)
             Dim S2260MappingItems As List(Of S2260Mapping) = New S2260Business().Get()
@@ -186,6 +187,8 @@ Public Class S2260
 
             Return EventosEnviados
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S2260!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
 

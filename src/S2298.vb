@@ -24,10 +24,12 @@ Public Class S2298
 
     ''' <summary>
     ''' listaNumeroRecibo is passed unchanged to RETORNA_DADOS. Returns Nothing on a signing failure
-    ''' or any exception, and eventoList may already hold the events enveloped before that.
+    ''' or any exception. After a signing failure eventoList may already hold the events enveloped
+    ''' before that; an exception removes them.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2298Mapping)
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim EventosEnviados As New List(Of S2298Mapping)
             Dim S2298MappingItems As List(Of S2298Mapping) = New S2298Business().RETORNA_DADOS(listaNumeroRecibo)
@@ -137,6 +139,8 @@ Public Class S2298
 
             Return EventosEnviados
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S2298!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
 

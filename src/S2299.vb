@@ -28,12 +28,13 @@ Public Class S2299
     ''' <summary>
     ''' Appends each successfully wrapped event to eventoList in place and returns the matching
     ''' mappings. Returns Nothing if signing fails or any exception occurs. Events added to
-    ''' eventoList before that point stay in it.
+    ''' eventoList before a signing failure stay in it; an exception removes them.
     ''' </summary>
     Function Gera(ByVal eventoList As List(Of Evento), Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2299Mapping)
         ' Counter for new Ids. It starts at 0 on every call and advances only when an Id is
         ' generated, so new events in one batch get suffixes 00000, 00001, and so on.
         Dim numero As Int32
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
 
             Dim listaS1299Mapping As New List(Of S2299Mapping)
@@ -345,6 +346,7 @@ Public Class S2299
         Catch ex As Exception
             ' Shows the full exception text, then returns Nothing so the caller treats the batch
             ' as failed.
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
             Return Nothing
         End Try

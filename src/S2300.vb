@@ -34,7 +34,8 @@ Public Class S2300
     ''' <summary>
     ''' Returns the mappings that were signed and enveloped, or Nothing when signing fails or any
     ''' exception occurs. eventoList belongs to the caller and grows as each record succeeds, so
-    ''' after a Nothing return it can still hold events from earlier records.
+    ''' after a signing failure it can still hold events from earlier records; an exception
+    ''' removes them.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2300Mapping)
 
@@ -42,6 +43,7 @@ Public Class S2300
         ' built, not once per record.
         Dim i As Integer
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim listaRetorno As New List(Of S2300Mapping)
             Dim lista As List(Of S2300Mapping) = New S2300Business().RETORNA_DADOS(listaNumeroRecibo)
@@ -446,6 +448,7 @@ Public Class S2300
         Catch ex As Exception
             ' Every error is shown to the user and turned into Nothing, so callers must check for
             ' Nothing.
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
             Return Nothing
         End Try

@@ -22,10 +22,12 @@ Public Class S2306
 
     ''' <summary>
     ''' Returns only the records whose event was signed and enveloped. It returns Nothing if signing
-    ''' fails or anything throws, and events already added to eventoList stay there.
+    ''' fails or anything throws. Events already added to eventoList stay there after a signing
+    ''' failure; an exception shows a message and removes them.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento),
                          Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2306Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim resultado As New List(Of S2306Mapping)
             Dim lista = New S2306Business().RETORNA_DADOS(listaNumeroRecibo)
@@ -233,6 +235,8 @@ Public Class S2306
             Next
             Return resultado
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S2306!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
         End Try
     End Function

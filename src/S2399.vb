@@ -34,11 +34,12 @@ Public Class S2399
     ''' <summary>
     ''' For each record from RETORNA_DADOS, writes evento.xml, signs it into eventoSigned.xml and
     ''' envelopes it. Only enveloped records reach eventoList and the returned list, so both grow in
-    ''' step. Returns Nothing if signing fails or anything throws, and eventoList keeps the events
-    ''' added before that.
+    ''' step. Returns Nothing if signing fails or anything throws. eventoList keeps the events
+    ''' added before a signing failure; an exception removes them.
     ''' </summary>
     Function Gera(ByVal eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2399Mapping)
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
 
             Dim resultList As List(Of S2399Mapping) = New List(Of S2399Mapping)
@@ -295,6 +296,7 @@ Public Class S2399
             Return resultList
         Catch ex As Exception
             ' Every error ends up here, so callers must handle a Nothing result.
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
             Return Nothing
         End Try

@@ -30,10 +30,12 @@ Public Class S2400
     ''' <summary>
     ''' For each record, writes evento.xml, signs it into eventoSigned.xml and envelopes it. Only
     ''' enveloped records reach eventoList and the returned list. Returns Nothing if signing fails
-    ''' or anything throws, and eventoList keeps the events added earlier.
+    ''' or anything throws. eventoList keeps the events added earlier after a signing failure; an
+    ''' exception removes them.
     ''' </summary>
     Function Gera(ByVal eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2400Mapping)
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim resultList As List(Of S2400Mapping) = New List(Of S2400Mapping)
 
@@ -203,6 +205,7 @@ Public Class S2400
             Return resultList
         Catch ex As Exception
             ' Callers must handle a Nothing result.
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
             Return Nothing
         End Try

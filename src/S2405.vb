@@ -29,10 +29,11 @@ Public Class S2405
     End Function
     ''' <summary>
     ''' Each accepted event is added to eventoList as soon as it is built. If signing fails or an
-    ''' exception is caught, the caller gets Nothing, but eventoList still holds the events added
-    ''' before that point.
+    ''' exception is caught, the caller gets Nothing. After a signing failure eventoList still holds
+    ''' the events added before that point; a caught exception removes them.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento), Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2405Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim S2405List As New List(Of S2405Mapping)
 
@@ -192,6 +193,7 @@ Public Class S2405
             Return S2405List
 
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
             Return Nothing
         End Try

@@ -27,9 +27,11 @@ Public Class S2410
     End Function
     ''' <summary>
     ''' Events go into eventoList as they are accepted. A signing failure or a caught exception
-    ''' returns Nothing, but eventoList keeps what was already added.
+    ''' returns Nothing. After a signing failure eventoList keeps what was already added; a caught
+    ''' exception removes it.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento), Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2410Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim S2410List As New List(Of S2410Mapping)
 
@@ -199,6 +201,7 @@ Public Class S2410
             Return S2410List
 
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
             Return Nothing
         End Try

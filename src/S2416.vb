@@ -27,12 +27,13 @@ Public Class S2416
     End Function
 
     ''' <summary>
-    ''' Unlike S2405 and S2410, this method does not touch the progress bar, and a caught exception
-    ''' returns Nothing with no message. As in those methods, eventoList keeps the events added
-    ''' before a failure.
+    ''' Unlike S2405 and S2410, this method does not touch the progress bar. A caught exception
+    ''' shows a message and returns Nothing. As in those methods, eventoList keeps the events added
+    ''' before a signing failure, and a caught exception removes them.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento), Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2416Mapping)
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
 
             Dim S2416List As New List(Of S2416Mapping)
@@ -164,6 +165,8 @@ Public Class S2416
             Return S2416List
         Catch ex As Exception
 
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S2416!", ex.Message, MsgBoxStyle.OkCancel)
             Return Nothing
 
         End Try

@@ -29,9 +29,11 @@ Public Class S5002
 
     ''' <summary>
     ''' Returns the enveloped rows, or Nothing if signing fails or any exception occurs. Events
-    ''' already appended to eventoList remain there.
+    ''' already appended to eventoList remain there after a signing failure; an exception removes
+    ''' them.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento)) As List(Of S5002Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
             Dim mapping As New List(Of S5002Mapping)
 
@@ -137,6 +139,7 @@ Public Class S5002
 
             Return mapping
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
             Return Nothing
         End Try

@@ -35,6 +35,7 @@ Public Class S5003
         ' when a record has no Id yet.
         Dim i As Integer
 
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
 
             Dim lista As New List(Of S5003Mapping)
@@ -299,6 +300,7 @@ Public Class S5003
             Return lista
 
         Catch ex As Exception
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
             MsgBox(ex.ToString)
             Return Nothing
         End Try

@@ -29,6 +29,7 @@ Public Class S5013
     ''' same evento.xml, so each pass overwrites the file left by the previous one.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento)) As List(Of S5013Mapping)
+        Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
         Try
 
             Dim s5013List As New List(Of S5013Mapping)
@@ -200,6 +201,8 @@ Public Class S5013
 
         Catch ex As Exception
 
+            If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+            Call Utils.MsgBox10("Erro ao gerar arquivo XML do evento S5013!", ex.Message, MsgBoxStyle.OkCancel)
         End Try
 
         ' Any exception caught above also ends here, so callers cannot tell it apart from a
