@@ -940,10 +940,12 @@ Public Class S1005Business
 
             Dim dtRecibo As DataTable = dsRecibo.Tables("recibo")
             Dim nrRecibo As String
-            For Each row As DataRow In dtRecibo.Rows
-                nrRecibo = row.Item("nrRecibo").ToString
-                obj.numeroRecibo = nrRecibo
-            Next
+            If Not IsNothing(dtRecibo) Then
+                For Each row As DataRow In dtRecibo.Rows
+                    nrRecibo = row.Item("nrRecibo").ToString
+                    obj.numeroRecibo = nrRecibo
+                Next
+            End If
             ' A receipt number marks the event as accepted (1) and keeps the receipt XML as the
             ' message. Without a receipt the event gets 2 and the message stays empty.
             If Not String.IsNullOrEmpty(obj.numeroRecibo) Then
@@ -1075,7 +1077,7 @@ Public Class S1005Business
             If Not IsNothing(obj) Then
                 ' Storing only an IdESocial that is not yet known means reprocessing the same
                 ' return writes nothing new, and the object is still returned. A failed count
-                ' comes back as 0 and reads as not stored.
+                ' comes back as -1 and nothing is stored.
                 Dim countLogTable As Integer = VerificaRegitroS1005(obj.IdESocial)
                 If countLogTable = 0 Then
                     If Insert(obj, obj.idTipoRetorno) Then
@@ -1109,7 +1111,7 @@ Public Class S1005Business
     End Function
 
     ''' <summary>
-    ''' Count of S1005 rows with this id. The result is also 0 after an error.
+    ''' Count of S1005 rows with this id. The result is -1 after an error.
     ''' </summary>
     Public Function VerificaRegitroS1005(idEsocial As String) As Integer
         Try
@@ -1125,7 +1127,7 @@ Public Class S1005Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return Nothing
+            Return -1
         End Try
     End Function
 

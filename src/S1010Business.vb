@@ -1123,10 +1123,12 @@ Public Class S1010Business
             Next
 
             Dim recibo As DataTable = dataSetWs1.Tables("recibo")
-            For Each row As DataRow In recibo.Rows
-                Dim numeroRecibo As String = row("nrRecibo").ToString()
-                eventoS1010.numeroRecibo = numeroRecibo
-            Next
+            If Not IsNothing(recibo) Then
+                For Each row As DataRow In recibo.Rows
+                    Dim numeroRecibo As String = row("nrRecibo").ToString()
+                    eventoS1010.numeroRecibo = numeroRecibo
+                Next
+            End If
             ' A non-empty receipt number marks the send accepted (1), and the receipt XML is kept
             ' as the message. Without a receipt the send is marked rejected (2) and the message is
             ' left empty.
@@ -1254,7 +1256,7 @@ Public Class S1010Business
                 If Not IsNothing(eventoS1010) Then
                     ' The row and its log entry are written only when no row with this event id
                     ' exists yet, so reading the same result twice stores it once. A failed count
-                    ' also returns 0 and leads to an insert attempt.
+                    ' returns -1 and leads to no insert.
                     Dim vereficaRegistro = VerificaRegitroS1010(eventoS1010.IdESocial)
                     If vereficaRegistro = 0 Then
                         ' The log keeps the raw event package and receipt XML under the event id,
@@ -1289,7 +1291,7 @@ Public Class S1010Business
     End Function
 
     ''' <summary>
-    ''' Number of stored rows with this event id. Errors return 0.
+    ''' Number of stored rows with this event id. Errors return -1.
     ''' </summary>
     Public Function VerificaRegitroS1010(idEsocial As String) As Integer
         Try
@@ -1302,7 +1304,7 @@ Public Class S1010Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString())
-            Return 0
+            Return -1
         End Try
     End Function
 

@@ -1546,17 +1546,18 @@ Public Class S2230Business
             If Not IsNothing(s2230) Then
 
                 ' The idESocial count guards against storing the same returned event twice.
-                ' VerificaRegitroS2230 also returns 0 on error, in which case the insert is
-                ' attempted anyway.
+                ' VerificaRegitroS2230 returns -1 on error, in which case the insert is
+                ' skipped.
                 Dim VerificaRegitro = VerificaRegitroS2230(s2230.idESocial)
 
                 If VerificaRegitro = 0 Then
 
-                    ' Insert's result is ignored, and the log entry is written whether or not the
-                    ' insert succeeded. The stored idTipoRetorno is the 1 or 2 decided above.
-                    Insert(s2230, s2230.idTipoRetorno)
+                    ' The log entry is written only when the insert succeeded. The stored
+                    ' idTipoRetorno is the 1 or 2 decided above.
+                    If Insert(s2230, s2230.idTipoRetorno) Then
 
-                    Dim Inseriu = Utils.InsertLog(s2230.idESocial.ToString, "S2230", stringEvento, stringReciboQ2, s2230.dataHora, s2230.Protocolo)
+                        Dim Inseriu = Utils.InsertLog(s2230.idESocial.ToString, "S2230", stringEvento, stringReciboQ2, s2230.dataHora, s2230.Protocolo)
+                    End If
 
                 End If
 
@@ -1590,7 +1591,7 @@ Public Class S2230Business
     End Function
 
     ''' <summary>
-    ''' Counts S2230 rows with this idEsocial. It returns 0 both when none exist and when the query
+    ''' Counts S2230 rows with this idEsocial. It returns 0 when none exist and -1 when the query
     ''' fails.
     ''' </summary>
     Function VerificaRegitroS2230(idEsocial As String) As Integer
@@ -1609,7 +1610,7 @@ Public Class S2230Business
 
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return 0
+            Return -1
         End Try
     End Function
 

@@ -327,16 +327,18 @@ Partial Public Class S2299Business
 
             If Not IsNothing(mapping) Then
                 ' Saving is keyed on IdESocial, so a record and its log entry are written only the
-                ' first time an event id is seen. A failed count returns 0 and is treated as not
-                ' yet saved.
+                ' first time an event id is seen. A failed count returns -1 and nothing is
+                ' saved.
                 Dim cont = VerificaRegitroS2299(mapping.IdESocial)
                 If cont = 0 Then
-                    Insert(mapping, mapping.idTipoRetorno.Value)
+                    If Insert(mapping, mapping.idTipoRetorno.Value) Then
 
-                    ' The log stores the raw event XML alongside the receipt's eSocial XML.
-                    Dim logxml As Boolean = Utils.InsertLog(mapping.IdESocial.ToString, "S2299", xmlString1, xmlString4, mapping.dataHora, mapping.Protocolo)
+                        ' The log stores the raw event XML alongside the receipt's eSocial XML.
+                        Dim logxml As Boolean = Utils.InsertLog(mapping.IdESocial.ToString, "S2299", xmlString1, xmlString4, mapping.dataHora, mapping.Protocolo)
+                    End If
                 End If
             End If
+            Return mapping
         Catch ex As Exception
             MsgBox(ex.ToString)
             Return Nothing
@@ -382,7 +384,7 @@ Partial Public Class S2299Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return 0
+            Return -1
         End Try
     End Function
 

@@ -326,8 +326,8 @@ Partial Public Class S2300Business
                 End If
             Next
 
-            ' VerificaRegitroS2300 also returns 0 when its query fails, so a failed check leads to
-            ' an insert attempt here.
+            ' VerificaRegitroS2300 returns -1 when its query fails, so a failed check leads to
+            ' no insert here.
             If Not IsNothing(_mapping) Then
                 Dim S2300 = VerificaRegitroS2300(_mapping.IdESocial)
 
@@ -335,10 +335,11 @@ Partial Public Class S2300Business
                 ' written.
                 If S2300 = 0 Then
                     ' Value is safe here because IDTipoRetorno is always set to 1 or 2 above.
-                    Insert(_mapping, _mapping.IDTipoRetorno.Value)
-                    ' The log keeps the event XML and the receipt XML side by side, with the
-                    ' reception time and batch protocol.
-                    Dim Logs = Utils.InsertLog(_mapping.IdESocial.ToString, "S2300", outerXml, outerXml4, _mapping.dataHora, _mapping.Protocolo)
+                    If Insert(_mapping, _mapping.IDTipoRetorno.Value) Then
+                        ' The log keeps the event XML and the receipt XML side by side, with the
+                        ' reception time and batch protocol.
+                        Dim Logs = Utils.InsertLog(_mapping.IdESocial.ToString, "S2300", outerXml, outerXml4, _mapping.dataHora, _mapping.Protocolo)
+                    End If
                 End If
             End If
 
@@ -372,7 +373,7 @@ Partial Public Class S2300Business
     End Function
 
     ''' <summary>
-    ''' Returns how many s2300 rows carry this event id. 0 means not stored yet, but it is also
+    ''' Returns how many s2300 rows carry this event id. 0 means not stored yet, and -1 is
     ''' returned after any database error.
     ''' </summary>
     Public Function VerificaRegitroS2300(idEsocial As String) As Integer
@@ -390,7 +391,7 @@ Partial Public Class S2300Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return 0
+            Return -1
         End Try
     End Function
 

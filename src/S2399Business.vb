@@ -845,10 +845,9 @@ Public Class S2399Business
 
     ''' <summary>
     ''' Reads a government receipt XML for one S2399 event and stores it when its id is not yet in
-    ''' S2399. The evento block fills ds and the recibo block fills ds4. There is no Return on the
-    ''' success path, so every path gives the caller Nothing; the parsed event is only written to
-    ''' the database. A table read below without a check (recepcao, recibo, ideEvento,
-    ''' ideEmpregador) throws when it is missing, and the call then also gives Nothing.
+    ''' S2399. The evento block fills ds and the recibo block fills ds4. On success the parsed
+    ''' event is returned. A table read below without a check (recepcao, ideEvento,
+    ''' ideEmpregador) throws when it is missing, and the call then gives Nothing.
     ''' </summary>
     Public Function DeserializeXML(xml As String) As S2399Mapping
         Try
@@ -978,17 +977,19 @@ Public Class S2399Business
 
             If Not IsNothing(s2399) Then
                 ' Stores only when no row has this IdESocial yet, so reading the same receipt
-                ' twice adds nothing. A failing count returns 0 and leads to an insert.
+                ' twice adds nothing. A failing count returns -1 and leads to no insert.
                 Dim registro As Integer = VerificaRegitroS2399(s2399.IdESocial)
                 If registro = 0 Then
-                    Insert(s2399, s2399.IDTipoRetorno)
+                    If Insert(s2399, s2399.IDTipoRetorno) Then
 
-                    ' The log is written whatever Insert returned.
-                    Dim error_ As Boolean = Utils.InsertLog(s2399.IdESocial.ToString(), "S2399", xml1, xml5, s2399.dataHora, s2399.Protocolo)
+                        ' The log is written only when Insert succeeded.
+                        Dim error_ As Boolean = Utils.InsertLog(s2399.IdESocial.ToString(), "S2399", xml1, xml5, s2399.dataHora, s2399.Protocolo)
+                    End If
                 End If
 
             End If
 
+            Return s2399
         Catch ex As Exception
             MsgBox(ex.ToString())
             Return Nothing
@@ -1028,7 +1029,7 @@ Public Class S2399Business
     End Function
 
     ''' <summary>
-    ''' Any error returns 0, which DeserializeXML reads as not yet stored.
+    ''' Any error returns -1, which DeserializeXML does not read as not yet stored.
     ''' </summary>
     Public Function VerificaRegitroS2399(idEsocial As String) As Integer
         Try
@@ -1039,7 +1040,7 @@ Public Class S2399Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString())
-            Return 0
+            Return -1
         End Try
     End Function
 End Class

@@ -1221,15 +1221,16 @@ Public Class S2400Business
 
             If Not IsNothing(item) Then
 
-                ' A failed check returns 0, which is read here as "not stored yet".
+                ' A failed check returns -1, which is not read here as "not stored yet".
                 Dim cont = VerificaRegitroS2400(item.IdESocial)
 
                 If cont = 0 Then
 
-                    Insert(item, item.IDTipoRetorno)
+                    If Insert(item, item.IDTipoRetorno) Then
 
-                    ' The log keeps the raw event and receipt XML keyed by IdESocial.
-                    Utils.InsertLog(item.IdESocial.ToString, "S2400", contentXmlString, eSocialContentStringRECIBO, item.DataHora, item.Protocolo)
+                        ' The log keeps the raw event and receipt XML keyed by IdESocial.
+                        Utils.InsertLog(item.IdESocial.ToString, "S2400", contentXmlString, eSocialContentStringRECIBO, item.DataHora, item.Protocolo)
+                    End If
                 End If
 
 
@@ -1359,7 +1360,7 @@ Public Class S2400Business
 
             MsgBox(ex.ToString)
 
-            Return Nothing
+            Return -1
         End Try
     End Function
 

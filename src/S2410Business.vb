@@ -1073,10 +1073,12 @@ Public Class S2410Business
             Next
 
             Dim tabelaNumeroRecibo = dsEsocialRecibo.Tables("recibo")
-            For Each r As DataRow In tabelaNumeroRecibo.Rows
-                Dim numeroRecibo As String = r.Item("nrRecibo").ToString()
-                S2410.numeroRecibo = numeroRecibo
-            Next
+            If Not IsNothing(tabelaNumeroRecibo) Then
+                For Each r As DataRow In tabelaNumeroRecibo.Rows
+                    Dim numeroRecibo As String = r.Item("nrRecibo").ToString()
+                    S2410.numeroRecibo = numeroRecibo
+                Next
+            End If
 
             ' A receipt number means accepted (1), and the return XML is kept as the message.
             ' Without one the event is stored as rejected (2) with no message.
@@ -1272,12 +1274,13 @@ Public Class S2410Business
 
             If Not IsNothing(S2410) Then
                 ' Reimporting the same event id is skipped, but the parsed mapping is still
-                ' returned. If the count query fails it yields 0, so the insert is attempted
-                ' anyway.
+                ' returned. If the count query fails it yields -1, so the insert is not
+                ' attempted.
                 Dim reg = VerificaRegitroS2410(S2410.IdESocial)
                 If reg = 0 Then
-                    Insert(S2410, S2410.idTipoRetorno)
-                    Dim success As Boolean = Utils.InsertLog(S2410.IdESocial.ToString, "S2410", xmlEvento, xmlEsocialRecibo, S2410.dataHora, S2410.Protocolo)
+                    If Insert(S2410, S2410.idTipoRetorno) Then
+                        Dim success As Boolean = Utils.InsertLog(S2410.IdESocial.ToString, "S2410", xmlEvento, xmlEsocialRecibo, S2410.dataHora, S2410.Protocolo)
+                    End If
                 End If
             End If
 
@@ -1303,7 +1306,7 @@ Public Class S2410Business
         Return Nothing
     End Function
     ''' <summary>
-    ''' Counts S2410 rows with this event id. On error it shows the message and returns 0.
+    ''' Counts S2410 rows with this event id. On error it shows the message and returns -1.
     ''' </summary>
     Public Function VerificaRegitroS2410(idEsocial As String) As Integer
         Try
@@ -1313,7 +1316,7 @@ Public Class S2410Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return Nothing
+            Return -1
         End Try
     End Function
     ''' <summary>

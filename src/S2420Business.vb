@@ -930,10 +930,12 @@ Public Class S2420Business
 
 
             Dim R1 = ds1.Tables("recibo")
-            For Each dr As DataRow In R1.Rows
-                Dim numeroRecibo = dr("nrRecibo").ToString
-                item.numeroRecibo = numeroRecibo
-            Next
+            If Not IsNothing(R1) Then
+                For Each dr As DataRow In R1.Rows
+                    Dim numeroRecibo = dr("nrRecibo").ToString
+                    item.numeroRecibo = numeroRecibo
+                Next
+            End If
 
             ' A receipt number marks the event as accepted (1). Without it the event is stored as
             ' waiting (2) and no message is kept.
@@ -1018,15 +1020,16 @@ Public Class S2420Business
             If Not IsNothing(item) Then
 
                 ' The count guard makes a second import of the same receipt add nothing: neither
-                ' the S2420 row nor the log is written again. VerificaRegitroS2420 returns 0 on
-                ' error, and that reads here as not stored.
+                ' the S2420 row nor the log is written again. VerificaRegitroS2420 returns -1 on
+                ' error, and that does not read here as not stored.
                 Dim s2420Check = VerificaRegitroS2420(item.IdESocial)
 
                 If s2420Check = 0 Then
-                    Insert(item, item.idTipoRetorno)
-                    ' The log uses the same IdESocial, reception time and protocol as the stored
-                    ' row.
-                    Dim bll = Utils.InsertLog(item.IdESocial.ToString, "S2420", xmlEvento, ReceiptXML, item.dataHora, item.Protocolo)
+                    If Insert(item, item.idTipoRetorno) Then
+                        ' The log uses the same IdESocial, reception time and protocol as the stored
+                        ' row.
+                        Dim bll = Utils.InsertLog(item.IdESocial.ToString, "S2420", xmlEvento, ReceiptXML, item.dataHora, item.Protocolo)
+                    End If
                 End If
             End If
 
@@ -1040,8 +1043,8 @@ Public Class S2420Business
     End Function
 
     ''' <summary>
-    ''' Returns how many S2420 rows share idEsocial. On error it shows the message and returns 0,
-    ''' which callers read as not stored.
+    ''' Returns how many S2420 rows share idEsocial. On error it shows the message and returns -1,
+    ''' which callers do not read as not stored.
     ''' </summary>
     Public Function VerificaRegitroS2420(idEsocial As String) As Integer
         Try
@@ -1052,8 +1055,7 @@ Public Class S2420Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Dim totalNull = 0
-            Return totalNull
+            Return -1
         End Try
     End Function
 
