@@ -37,13 +37,15 @@ Public Class S1010Business
     ''' <summary>
     ''' Stores one send result and its CP, IRRF and FGTS process lists. User, machine, return type,
     ''' application version, environment and schema version come from shared settings, not from the
-    ''' object. The inserts share one connection with no transaction, so a failure part-way leaves
-    ''' the rows already written. The error is shown and False is returned.
+    ''' object. The inserts share one connection in one transaction, so a failure part-way rolls
+    ''' back the rows already written. The error is shown and False is returned.
     ''' </summary>
     Public Function Insert(S1010 As S1010Mapping, idTipoRetorno As Integer) As Boolean
         Try
 
             Using banco As SqlClient.SqlConnection = New Connection().bancoESocial
+                If banco.State = ConnectionState.Closed Then banco.Open()
+                Using tran = banco.BeginTransaction()
 
                 Dim script As String =
                     "INSERT INTO S1010 (codRubr, iniValid, ideTabRubr, dscRubr, natRubr, tpRubr, codIncCP, codIncIRRF, codIncFGTS, codIncPisPasep, observacao, dataHora, usuario, maquina, idTipoRetorno, idOperacao, tetoRemun, idEsocial, verProc, tpAmb, versaoEsocial, protocolo, codIncCPRP, numeroRecibo, mensagemProcessamento, retornoProcessamento) VALUES (@codRubr, @iniValid, @ideTabRubr, @dscRubr, @natRubr, @tpRubr, @codIncCP, @codIncIRRF, @codIncFGTS, @codIncPisPasep, @observacao, @dataHora, '" +
@@ -52,7 +54,7 @@ Public Class S1010Business
                     VersaoAplicativoEsocial & "', " & TipoAmbiente & ",'" & VersaoEsocial &
                     "',@protocolo, @codIncCPRP, @numeroRecibo,@mensagemProcessamento,@retornoProcessamento)"
 
-                banco.Execute(script, S1010)
+                banco.Execute(script, S1010, tran)
 
                 ' Each child row takes the parent's IdESocial before insertion. That id is the
                 ' only link between the tables, and ListESocial and LimpaBase rely on it. A
@@ -62,7 +64,7 @@ Public Class S1010Business
                         processo.IDEsocial = S1010.IdESocial
                         banco.Execute(
                             "INSERT INTO S1010ideProcessoCp (IDesocial,tpProc,nrProc, extDecisao,CodSusp) values (@IDesocial,@tpProc,@nrProc,@extDecisao,@CodSusp)",
-                            processo)
+                            processo, tran)
                     Next
                 End If
                 If Not IsNothing(S1010.listaideProcessoIRRF) Then
@@ -70,7 +72,7 @@ Public Class S1010Business
                     For Each processo In S1010.listaideProcessoIRRF
                         processo.IDEsocial = S1010.IdESocial
                         banco.Execute("INSERT INTO S1010ideProcessoIRRF (IDesocial,nrProc,CodSusp) values (@IDesocial,@nrProc,@CodSusp)",
-                                      processo)
+                                      processo, tran)
                     Next
 
                 End If
@@ -79,11 +81,13 @@ Public Class S1010Business
                     For Each processo In S1010.listaideProcessoFGTS
                         processo.IDEsocial = S1010.IdESocial
                         banco.Execute("INSERT INTO S1010ideProcessoFGTS (IDesocial,nrProc) values (@IDesocial,@nrProc)",
-                                      processo)
+                                      processo, tran)
                     Next
 
                 End If
 
+                tran.Commit()
+                End Using
             End Using
 
             Return True

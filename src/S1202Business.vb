@@ -138,13 +138,15 @@ Partial Public Class S1202Business
 
 #Region "INSERT"
 	''' <summary>
-	''' Saves the event and its nested rows on one connection, header first. There is no
-	''' transaction, so an error partway leaves the rows already inserted. The return value reflects
+	''' Saves the event and its nested rows on one connection, header first, in one transaction,
+	''' so an error partway rolls back the rows already inserted. The return value reflects
 	''' only the header insert. Child insert results are ignored.
 	''' </summary>
 	Public Function Insert(s1202 As S1202Mapping, IDTipoRetorno As Integer) As Boolean
         Try
             Using contexto As SqlConnection = New Connection().bancoESocial
+                If contexto.State = ConnectionState.Closed Then contexto.Open()
+                Using tran = contexto.BeginTransaction()
 
                 ' excluido always starts at 0. Only UpdateEventoProcessado sets it.
                 Dim sSQL As String = "INSERT INTO S1202( idESocial, protocolo, retornoProcessamento, mensagemProcessamento, dataHora, usuario, maquina, IDTipoRetorno, IDOperacao, numeroRecibo, indRetif, nrRecibo, indApuracao, perApur, cpf, nmTrab, dtNascto, cnpjOrgaoAnt, matricAnt, dtExercicio, observacao, tpAmb, procEmi, verProc, excluido, nome, tpInsc, nrInsc) " & _
@@ -157,7 +159,7 @@ Partial Public Class S1202Business
                 ' The IDTipoRetorno column takes the method argument through its own parameter
                 ' name, not any same-named property of the mapping.
                 parametrosS1202.Add("IDTipoRetornoEvento", IDTipoRetorno)
-                Dim x As Boolean = contexto.Execute(sSQL, parametrosS1202) > 0
+                Dim x As Boolean = contexto.Execute(sSQL, parametrosS1202, tran) > 0
 
                 ' Only listaDmDev and its listaInfoPerApur branch are written here.
                 For Each objDmDev As S1202DmDev In s1202.listaDmDev
@@ -169,7 +171,7 @@ Partial Public Class S1202Business
                     ' Nothing, children are written with an empty string and cannot be told apart
                     ' from other such events.
                     parametrosDmDev.Add("idESocialEvento", If(s1202.IdESocial, ""))
-                    Dim f As Boolean = contexto.Execute(sSQL3, parametrosDmDev) > 0
+                    Dim f As Boolean = contexto.Execute(sSQL3, parametrosDmDev, tran) > 0
 
                     If Not IsNothing(objDmDev) Then
 
@@ -180,7 +182,7 @@ Partial Public Class S1202Business
 
                             Dim parametrosIdeEstab As New DynamicParameters(infoPerApuIdeEstab)
                             parametrosIdeEstab.Add("idESocialEvento", If(s1202.IdESocial, ""))
-                            Dim fSQL1202InfoPerIdeEstab As Boolean = contexto.Execute(sSQL1202InfoPerIdeEstab, parametrosIdeEstab) > 0
+                            Dim fSQL1202InfoPerIdeEstab As Boolean = contexto.Execute(sSQL1202InfoPerIdeEstab, parametrosIdeEstab, tran) > 0
 
                             ' An establishment with no pay-statement list is saved without
                             ' children rather than failing.
@@ -190,7 +192,7 @@ Partial Public Class S1202Business
                                         "VALUES (@idESocialEvento, @matricula, @IDTrabalhador, @ideDmDev); "
                                     Dim parametrosRemunPerApur As New DynamicParameters(infoRemunPerApur)
                                     parametrosRemunPerApur.Add("idESocialEvento", If(s1202.IdESocial, ""))
-                                    Dim f4 As Boolean = contexto.Execute(sSQL4, parametrosRemunPerApur) > 0
+                                    Dim f4 As Boolean = contexto.Execute(sSQL4, parametrosRemunPerApur, tran) > 0
 
                                     If Not IsNothing(infoRemunPerApur) Then
                                         For Each infoItensRemun As S1202InfoPerApurItensRemun In infoRemunPerApur.listaInfoPerApurItensRemun
@@ -199,7 +201,7 @@ Partial Public Class S1202Business
                                                 "VALUES ( @idESocialEvento, @codRubr, @ideTabRubr, @qtdRubr, @fatorRubr, @vrRubr, @indApurIR, @ideDmDev) "
                                             Dim parametrosItensRemun As New DynamicParameters(infoItensRemun)
                                             parametrosItensRemun.Add("idESocialEvento", If(s1202.IdESocial, ""))
-                                            Dim f5 As Boolean = contexto.Execute(sSQL5, parametrosItensRemun) > 0
+                                            Dim f5 As Boolean = contexto.Execute(sSQL5, parametrosItensRemun, tran) > 0
 
                                         Next
                                     End If
@@ -213,8 +215,10 @@ Partial Public Class S1202Business
 
                 Next
 
+                tran.Commit()
                 Return x
 
+                End Using
             End Using
         Catch ex As Exception
             ' The caller sees False. The details go only to the message box.

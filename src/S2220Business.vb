@@ -72,11 +72,13 @@ Public Class S2220Business
     ''' <returns></returns>
     Public Function Insert(s2220 As S2220Mapping, idTipoRetorno As Integer) As Boolean
         ' Writes the event row, then one S2220Exame row per exam, each as its own statement
-        ' without a transaction. An error after the first statement leaves the rows already
+        ' in one transaction. An error after the first statement rolls back the rows already
         ' written, shows the message and returns False. True is returned whenever no exception
         ' occurs, whatever the affected-row counts.
         Try
             Using ux = New Connection().bancoESocial
+                If ux.State = ConnectionState.Closed Then ux.Open()
+                Using tran = ux.BeginTransaction()
 
                 ' idTipoRetorno goes into the SQL text as an Integer literal, and excluido is
                 ' always 0 for new rows. The other @ names are bound by Dapper from the properties
@@ -154,7 +156,7 @@ Public Class S2220Business
             & "@ufCRM_respMonit" _
             & " ) ; "
 
-                Dim ok As Boolean = ux.Execute(sqlST, s2220) <> 0
+                Dim ok As Boolean = ux.Execute(sqlST, s2220, tran) <> 0
 
                 ' When listaExame is Nothing, only the event row is written.
                 If Not IsNothing(s2220.listaExame) Then
@@ -187,13 +189,15 @@ Public Class S2220Business
                         Dim parametrosExame As New DynamicParameters(item)
                         parametrosExame.Add("IdESocialEvento", If(s2220.IdESocial, ""))
 
-                        Dim ok1 As Boolean = ux.Execute(sqlST1, parametrosExame) <> 0
+                        Dim ok1 As Boolean = ux.Execute(sqlST1, parametrosExame, tran) <> 0
 
                     Next
 
                 End If
 
+                tran.Commit()
                 Return True
+                End Using
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)

@@ -102,6 +102,8 @@ Partial Public Class S2240Business
         Try
             Dim conn = New Connection()
             Using conexao = conn.bancoESocial
+                If conexao.State = ConnectionState.Closed Then conexao.Open()
+                Using tran = conexao.BeginTransaction()
                 ' idTipoRetorno is written into the SQL text instead of being bound; as an Integer
                 ' it renders as a plain number. excluido is always 0 for a new row.
                 Dim query = $"INSERT INTO S2240(
@@ -172,9 +174,9 @@ Partial Public Class S2240Business
                                         @obsCompl);"
 
                 ' Dapper binds each @name to the like-named property of s2240. This statement and
-                ' the ones below run one by one with no shared transaction, so a failure partway
-                ' keeps the rows already written.
-                Dim resultado = conexao.Execute(query, s2240) > 0
+                ' the ones below run one by one in one transaction, so a failure partway
+                ' rolls back the rows already written.
+                Dim resultado = conexao.Execute(query, s2240, tran) > 0
 
                 'INSERT S2240AgNoc
                 'INSERT S2240EpcEpi
@@ -230,7 +232,7 @@ Partial Public Class S2240Business
                         ' comes from the parent, which ties the child row to its S2240 row.
                         Dim parametrosAgNoc = New DynamicParameters(agNoc)
                         parametrosAgNoc.Add("IdEsocial", s2240.IdESocial)
-                        Dim resultadoAgNoc = conexao.Execute(queryAgNoc, parametrosAgNoc) > 0
+                        Dim resultadoAgNoc = conexao.Execute(queryAgNoc, parametrosAgNoc, tran) > 0
                         If Not IsNothing(agNoc.listaEpcEpi) Then
                             For Each epcEpi In agNoc.listaEpcEpi
                                 Dim queryEpcEpi = "INSERT INTO S2240EpcEpi(
@@ -255,7 +257,7 @@ Partial Public Class S2240Business
                                 ' agent and parent record.
                                 Dim parametrosEpcEpi = New DynamicParameters(epcEpi)
                                 parametrosEpcEpi.Add("IdEsocial", s2240.IdESocial)
-                                Dim resultadoEpcEpi = conexao.Execute(queryEpcEpi, parametrosEpcEpi) > 0
+                                Dim resultadoEpcEpi = conexao.Execute(queryEpcEpi, parametrosEpcEpi, tran) > 0
                             Next
                         End If
                     Next
@@ -287,10 +289,13 @@ Partial Public Class S2240Business
                         ' IDRisco; only IdEsocial is taken from the parent.
                         Dim parametrosRespReg = New DynamicParameters(respReg)
                         parametrosRespReg.Add("IdEsocial", s2240.IdESocial)
-                        Dim resultadoRespReg = conexao.Execute(queryRespReg, parametrosRespReg) > 0
+                        Dim resultadoRespReg = conexao.Execute(queryRespReg, parametrosRespReg, tran) > 0
 
                     Next
                 End If
+                tran.Commit()
+                Return True
+                End Using
             End Using
         Catch ex As Exception
             ' Success and failure both leave Nothing as the result; a failure also shows the full

@@ -150,13 +150,15 @@ Partial Public Class S2299Business
     End Function
 
     ''' <summary>
-    ''' Writes the event row first and then its child rows, each with its own statement. No
-    ''' transaction wraps them, so each insert stands alone. If a later insert throws, the rows
-    ''' already written stay and the method returns False.
+    ''' Writes the event row first and then its child rows, each with its own statement. One
+    ''' transaction wraps them. If a later insert throws, the rows already written are rolled
+    ''' back and the method returns False.
     ''' </summary>
     Public Function Insert(s2299 As S2299Mapping, IDTipoRetorno As Integer) As Boolean
         Try
             Using e = New Connection().bancoESocial
+                If e.State = ConnectionState.Closed Then e.Open()
+                Using tran = e.BeginTransaction()
                 Dim retorno As Boolean
 
                 'Insere a parte principal do S2299
@@ -178,7 +180,7 @@ Partial Public Class S2299Business
                 ' IDTipoRetorno goes into the SQL text as a number, and any IDTipoRetorno on the
                 ' mapping is not used. excluido is always stored as 0. The affected-row count
                 ' converts to True when at least one row was inserted.
-                retorno = e.Execute(querySTR, s2299)
+                retorno = e.Execute(querySTR, s2299, tran)
 
                 If Not IsNothing(s2299.listaDmDev) Then
                     For Each itemDmDev As S2299DmDev In s2299.listaDmDev
@@ -191,7 +193,7 @@ Partial Public Class S2299Business
                         ' not through anything the item carries.
                         Dim parametrosDmDev As New DynamicParameters(itemDmDev)
                         parametrosDmDev.Add("idESocial", s2299.IdESocial)
-                        Dim retornoDmDev As Boolean = e.Execute(querySTRDmDev, parametrosDmDev)
+                        Dim retornoDmDev As Boolean = e.Execute(querySTRDmDev, parametrosDmDev, tran)
 
                         ' A Nothing list is skipped. An empty list simply inserts no rows.
                         If Not IsNothing(itemDmDev.listaInfoPerApur_IdeEstabLot) Then
@@ -203,7 +205,7 @@ Partial Public Class S2299Business
                                 ' item. Only idESocial is taken from the parent.
                                 Dim parametrosIdeEstabLot As New DynamicParameters(itemIdeEstabLot)
                                 parametrosIdeEstabLot.Add("idESocial", s2299.IdESocial)
-                                Dim retornoIdeEstabLot As Boolean = e.Execute(querySTR_IdeEstabLot, parametrosIdeEstabLot)
+                                Dim retornoIdeEstabLot As Boolean = e.Execute(querySTR_IdeEstabLot, parametrosIdeEstabLot, tran)
 
                                 If Not IsNothing(itemIdeEstabLot.listaDetVerbas) Then
                                     For Each itemDetVerbas As S2299InfoPerApur_DetVerbas In itemIdeEstabLot.listaDetVerbas
@@ -216,7 +218,7 @@ Partial Public Class S2299Business
                                         ' DmDev for the rows to line up.
                                         Dim parametrosDetVerbas As New DynamicParameters(itemDetVerbas)
                                         parametrosDetVerbas.Add("idESocial", s2299.IdESocial)
-                                        Dim retornoDetVerbas As Boolean = e.Execute(querySTR_DetVerbas, parametrosDetVerbas)
+                                        Dim retornoDetVerbas As Boolean = e.Execute(querySTR_DetVerbas, parametrosDetVerbas, tran)
 
                                     Next
                                 End If
@@ -238,14 +240,16 @@ Partial Public Class S2299Business
                                 "VALUES (@idESocial, @IDTrabalhador, @tpInsc, @nrInsc, @codCateg, @vlrRemunOE)"
                         Dim parametrosRemunOE As New DynamicParameters(item)
                         parametrosRemunOE.Add("idESocial", s2299.IdESocial)
-                        Dim retornoRemunOE As Boolean = e.Execute(querySTR_remunOE, parametrosRemunOE)
+                        Dim retornoRemunOE As Boolean = e.Execute(querySTR_remunOE, parametrosRemunOE, tran)
 
                     Next
                 End If
 
 
+                tran.Commit()
                 ' Reflects only the main S2299 insert. Child insert results are not checked.
                 Return retorno
+                End Using
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)

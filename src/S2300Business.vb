@@ -116,14 +116,16 @@ Partial Public Class S2300Business
     End Function
 
     ''' <summary>
-    ''' Writes one S2300 row plus one S2300Dependentes row per dependent. Each insert runs on its
-    ''' own, so if a dependent insert throws, the S2300 row stays and the method returns False.
+    ''' Writes one S2300 row plus one S2300Dependentes row per dependent, in one transaction, so
+    ''' if a dependent insert throws, the S2300 row is rolled back and the method returns False.
     ''' </summary>
     Public Function Insert(ByVal s2300 As S2300Mapping, ByVal idTipoRetono As Integer) As Boolean
 
 
         Try
             Using banco = New Connection().bancoESocial
+                If banco.State = ConnectionState.Closed Then banco.Open()
+                Using tran = banco.BeginTransaction()
 
                 Dim sql As String
                 ' idTipoRetono is an Integer, so only digits are joined into the SQL text; every
@@ -132,7 +134,7 @@ Partial Public Class S2300Business
                     "VALUES " &
                     "( @idESocial, @protocolo, @retornoProcessamento, @mensagemProcessamento, @dataHora, @usuario, @maquina, " & idTipoRetono & ", @IDOperacao, @numeroRecibo, @Cpf, @nmTrab, @sexo, @racaCor, @estCiv, @grauInstr, @nmSoc, @dtNascto, @paisNascto, @paisNac, @tpLograd_brasil, @dscLograd_brasil, @nrLograd_brasil, @complemento_brasil, @bairro_brasil, @cep_brasil, @codMunic_brasil, @uf_brasil, @tmpResid, @condIng, @defFisica, @defVisual, @defAuditiva, @defMental, @defIntelectual, @reabReadap, @observacao, @fonePrinc, @emailPrinc, @cadIni, @matricula, @codCateg, @dtInicio, @nrProcTrab, @natAtividade, @nmCargo, @CBOCargo, @nmFuncao, @CBOFuncao, @vrSalFx, @undSalFixo, @dscSalVar, @dtOpcFGTS, @categOrig_infoDirigenteSindical, @tpInsc_infoDirigenteSindical, @nrInsc_infoDirigenteSindical, @dtAdmOrig_infoDirigenteSindical, @matricOrig_infoDirigenteSindical, @tpRegTrab_infoDirigenteSindical, @tpRegPrev_infoDirigenteSindical, @categOrig_infoTrabCedido, @cnpjCednt_infoTrabCedido, @matricCed_infoTrabCedido, @dtAdmCed_infoTrabCedido, @tpRegTrab_infoTrabCedido, @tpRegPrev_infoTrabCedido, @indRemunCargo_infoMandElet, @tpRegTrab_infoMandElet, @tpRegPrev_infoMandElet, @natEstagio, @nivEstagio, @areaAtuacao, @nrApol, @dtPrevTerm, @cnpjInstEnsino_instEnsino, @nmRazao_instEnsino, @dscLograd_instEnsino, @nrLograd_instEnsino, @bairro_instEnsino, @cep_instEnsino, @codMunic_instEnsino, @uf_instEnsino, @cnpjAgntInteg_ageIntegracao, @cpfSupervisor, @cpfAnt, @matricAnt, @dtAltCPF, @observacao_mudancaCPF, @dtIniAfast, @codMotAfast, @dtTerm, @tpAmb, @verProc, @versaoEsocial, 0, @IDTrabalhador, @nrRecibo, @tpInsc, @nrInsc, @indRetif, @procEmi, @IDAutonomo, @localTrabGeral_tpInsc, @localTrabGeral_nrInsc)"
 
-                Dim result = banco.Execute(sql, s2300) <> 0
+                Dim result = banco.Execute(sql, s2300, tran) <> 0
 
 
                 ' A Nothing list inserts no dependents; an empty list does the same.
@@ -157,15 +159,17 @@ Partial Public Class S2300Business
                         ' A parent without IdESocial stores its dependents under an empty string,
                         ' not NULL.
                         parametros.Add("idESocialTrabalhador", If(s2300.IdESocial, ""))
-                        Dim resultDependente = banco.Execute(sql, parametros) <> 0
+                        Dim resultDependente = banco.Execute(sql, parametros, tran) <> 0
 
 
                     Next
                 End If
+                tran.Commit()
                 ' Only the S2300 insert decides the result; the dependent insert counts are not
                 ' checked.
                 Return result
 
+                End Using
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)

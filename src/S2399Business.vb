@@ -96,19 +96,21 @@ Public Class S2399Business
     End Function
 
     ''' <summary>
-    ''' Writes the event header, then its DmDev and verba rows. There is no transaction: if a child
-    ''' insert fails, the header and earlier children stay written and False is returned. A True
+    ''' Writes the event header, then its DmDev and verba rows, in one transaction: if a child
+    ''' insert fails, the header and earlier children are rolled back and False is returned. A True
     ''' result reflects only the header insert.
     ''' </summary>
     Public Function Insert(s2399 As S2399Mapping, idTipoRetorno As Integer) As Boolean
         Try
             Using banco As SqlConnection = New Connection().bancoESocial
+                If banco.State = ConnectionState.Closed Then banco.Open()
+                Using tran = banco.BeginTransaction()
                 ' idTipoRetorno is placed into the SQL text as a number, and the IDTipoRetorno
                 ' property of s2399 is not used. excluido always starts at 0.
                 Dim consultaInsert As String = "INSERT INTO S2399( idESocial, protocolo, retornoProcessamento, mensagemProcessamento, dataHora, usuario, maquina, IDTipoRetorno, IDOperacao, numeroRecibo, Cpf, matricula, codCateg, dtTerm, mtvDesligTSV, pensAlim, percAliment, vrAlim, nrProcTrab, novoCPF, indMV, dtFimQuar, tpAmb, verProc, versaoEsocial, excluido, IDTrabalhador, nmTrab, nrRecibo, tpInsc, nrInsc, indRetif, procEmi) " & _
                     "VALUES ( @idESocial, @protocolo, @retornoProcessamento, @mensagemProcessamento, @dataHora, @usuario, @maquina, " & idTipoRetorno & ", @IDOperacao, @numeroRecibo, @Cpf, @matricula, @codCateg, @dtTerm, @mtvDesligTSV, @pensAlim, @percAliment, @vrAlim, @nrProcTrab, @novoCPF, @indMV, @dtFimQuar, @tpAmb, @verProc, @versaoEsocial, 0, @IDTrabalhador, @nmTrab, @nrRecibo, @tpInsc, @nrInsc, @indRetif, @procEmi)"
 
-                Dim x As Boolean = banco.Execute(consultaInsert, s2399) <> 0
+                Dim x As Boolean = banco.Execute(consultaInsert, s2399, tran) <> 0
 
                 If Not IsNothing(s2399.listaDmDev) Then
                     If s2399.listaDmDev.Count > 0 Then
@@ -120,7 +122,7 @@ Public Class S2399Business
                             ' taken from item.
                             parametrosDmDev.Add("idESocialEvento", s2399.IdESocial)
 
-                            Dim y As Integer = banco.Execute(consultaInsert2, parametrosDmDev)
+                            Dim y As Integer = banco.Execute(consultaInsert2, parametrosDmDev, tran)
 
                             If Not IsNothing(item.listaIdeEstabLot) Then
                                 If item.listaIdeEstabLot.Count > 0 Then
@@ -138,7 +140,7 @@ Public Class S2399Business
                                                                                     "VALUES ( @idESocialEvento, @codRubr, @ideTabRubr, @qtdRubr, @fatorRubr, @vrRubr, @indApurIR )"
                                                     Dim parametrosDetVerbas As New DynamicParameters(item3)
                                                     parametrosDetVerbas.Add("idESocialEvento", s2399.IdESocial)
-                                                    Dim z As Integer = banco.Execute(consultaInsert3, parametrosDetVerbas)
+                                                    Dim z As Integer = banco.Execute(consultaInsert3, parametrosDetVerbas, tran)
                                                 Next
 
                                             End If
@@ -151,7 +153,9 @@ Public Class S2399Business
 
                     End If
                 End If
+                tran.Commit()
                 Return x
+                End Using
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString())

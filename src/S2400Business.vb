@@ -91,6 +91,8 @@ Public Class S2400Business
         Try
 
             Using banco = New Connection().bancoESocial
+                If banco.State = ConnectionState.Closed Then banco.Open()
+                Using tran = banco.BeginTransaction()
 
 
                 Dim sql As String
@@ -175,10 +177,10 @@ Public Class S2400Business
                                         ")"
 
 
-                ' The header and the dependants are separate statements with no transaction. If a
-                ' dependant insert fails, the header row stays stored and the method still returns
+                ' The header and the dependants are separate statements in one transaction. If a
+                ' dependant insert fails, the header row is rolled back and the method returns
                 ' False.
-                Dim ret = banco.Execute(sql, s2400) <> 0
+                Dim ret = banco.Execute(sql, s2400, tran) <> 0
 
                 For Each d In s2400.listaDependentes
                     ' Stamps each dependant with the header's idESocial, the only link ListESocial
@@ -190,12 +192,14 @@ Public Class S2400Business
 
                     sqlD = "INSERT INTO S2400Dependentes (idEsocial, tpDep, nmDep, dtNascto, cpfDep, sexoDep, depIRRF, incFisMen, IDTrabalhador, IDDependente, cpf) VALUES ( @idEsocial, @tpDep, @nmDep, @dtNascto, @cpfDep, @sexoDep, @depIRRF, @incFisMen, @IDTrabalhador, @IDDependente, @cpf)"
 
-                    Dim retD = banco.Execute(sqlD, d) <> 0
+                    Dim retD = banco.Execute(sqlD, d, tran) <> 0
                 Next
 
 
+                tran.Commit()
                 ' Reflects only the header insert; the dependant counts do not change the result.
                 Return ret
+                End Using
             End Using
 
 

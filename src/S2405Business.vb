@@ -74,6 +74,8 @@ Public Class S2405Business
         Try
 
             Using con As SqlConnection = New Connection().bancoESocial
+                If con.State = ConnectionState.Closed Then con.Open()
+                Using tran = con.BeginTransaction()
                 Dim sql As String
 
                 sql = "INSERT INTO S2405" &
@@ -84,11 +86,11 @@ Public Class S2405Business
 
                 ' Execute returns the affected row count. Converted to Boolean, 1 becomes True and
                 ' 0 becomes False. Only this parent insert decides the return value.
-                Dim retorno As Boolean = con.Execute(sql, s2405)
+                Dim retorno As Boolean = con.Execute(sql, s2405, tran)
 
-                ' listaDependentes must not be Nothing. Each dependant insert runs on its own,
-                ' without a transaction, so if one throws, the parent row and earlier dependants
-                ' stay written and False is returned.
+                ' listaDependentes must not be Nothing. Each dependant insert runs in the same
+                ' transaction, so if one throws, the parent row and earlier dependants
+                ' are rolled back and False is returned.
                 For Each dependente As S2405Dependente In s2405.listaDependentes
                     ' Dependants are linked to the parent only through idEsocial. ListESocial and
                     ' BuscaUltimoRegistro load them back by that key.
@@ -98,10 +100,12 @@ Public Class S2405Business
                               " (idEsocial, tpDep, nmDep, dtNascto, cpfDep, sexoDep, depIRRF, incFisMen, IDTrabalhador, IDDependente, cpf)" &
                               " VALUES ( @idEsocial, @tpDep, @nmDep, @dtNascto, @cpfDep, @sexoDep, @depIRRF, @incFisMen, @IDTrabalhador, @IDDependente, @cpf)"
 
-                    Dim retornoDependente As Boolean = con.Execute(sqlDependente, dependente)
+                    Dim retornoDependente As Boolean = con.Execute(sqlDependente, dependente, tran)
                 Next
 
+                tran.Commit()
                 Return retorno
+                End Using
             End Using
 
         Catch ex As Exception

@@ -133,43 +133,45 @@ Partial Public Class S5001Business
     ''' nothing.
     ''' </summary>
     Public Function Insert(s5001 As S5001Mapping) As Boolean
-        ' No transaction wraps these statements. If one fails, the rows already inserted stay in
-        ' the database and the method returns False.
+        ' One transaction wraps these statements. If one fails, the rows already inserted are
+        ' rolled back and the method returns False.
         Try
             Using cn = New Connection().bancoESocial
+                If cn.State = ConnectionState.Closed Then cn.Open()
+                Using tran = cn.BeginTransaction()
                 Dim sql As String = "INSERT INTO S5001( idESocial, IDEvento, nome, nrRecArqBase, indApuracao, perApur, tpInsc, nrInsc, Cpf, tpInsc_sucessaoVinc, nrInsc_sucessaoVinc, matricAnt, dtAdm, Protocolo, retornoProcessamento, mensagemProcessamento, idTipoRetorno, numeroRecibo, IDOperacao, dataHora, Usuario, Maquina, excluido, versaoEsocial, IDEsocialEvento, tpAmb, verProc) VALUES ( @idESocial, @IDEvento, @nome, @nrRecArqBase, @indApuracao, @perApur, @tpInsc, @nrInsc, @Cpf, @tpInsc_sucessaoVinc, @nrInsc_sucessaoVinc, @matricAnt, @dtAdm, @Protocolo, @retornoProcessamento, @mensagemProcessamento, @idTipoRetorno, @numeroRecibo, @IDOperacao, @dataHora, @Usuario, @Maquina, @excluido, @versaoEsocial, @IDEsocialEvento, @tpAmb, @verProc)"
-                Dim retorno = cn.Execute(sql, s5001) <> 0
+                Dim retorno = cn.Execute(sql, s5001, tran) <> 0
                 ' Every child insert takes its parameters from the child object, not from s5001.
                 ' So each child must already hold the parent's IDEsocial, and matricula where the
                 ' statement uses it. Otherwise its rows will not link to this parent.
                 If Not IsNothing(s5001.listainfoInterm) Then
                     For Each e In s5001.listainfoInterm
                         sql = "INSERT INTO S5001InfoInterm( IDEsocial, dia) VALUES (@IDEsocial, @dia)"
-                        retorno = cn.Execute(sql, e) <> 0
+                        retorno = cn.Execute(sql, e, tran) <> 0
                     Next
                 End If
                 If Not IsNothing(s5001.listaInfoComplCont) Then
                     For Each InfoComplCont In s5001.listaInfoComplCont
                         sql = "INSERT INTO S5001InfoComplCont(IDEsocial, codCBO, natAtividade, qtdDiasTrab) VALUES (@IDEsocial, @codCBO, @natAtividade, @qtdDiasTrab)"
-                        retorno = cn.Execute(sql, InfoComplCont) <> 0
+                        retorno = cn.Execute(sql, InfoComplCont, tran) <> 0
                     Next
                 End If
                 If Not IsNothing(s5001.listaProcJudTrab) Then
                     For Each ProcJudTrab In s5001.listaProcJudTrab
                         sql = "INSERT INTO S5001ProcJudTrab (IDEsocial, nrProcJud, codSusp) VALUES ( @IDEsocial, @nrProcJud, @codSusp)"
-                        retorno = cn.Execute(sql, ProcJudTrab) <> 0
+                        retorno = cn.Execute(sql, ProcJudTrab, tran) <> 0
                     Next
                 End If
                 If Not IsNothing(s5001.listaInfoCpCalc) Then
                     For Each InfoCpCalc In s5001.listaInfoCpCalc
                         sql = "INSERT INTO S5001InfoCpCalc( IDEsocial, tpCR, vrCpSeg, vrDescSeg) VALUES ( @IDEsocial, @tpCR, @vrCpSeg, @vrDescSeg)"
-                        retorno = cn.Execute(sql, InfoCpCalc) <> 0
+                        retorno = cn.Execute(sql, InfoCpCalc, tran) <> 0
                     Next
                 End If
                 If Not IsNothing(s5001.listaIdeEstabLot) Then
                     For Each IdeEstabLot In s5001.listaIdeEstabLot
                         sql = "INSERT INTO S5001IdeEstabLot( IDEsocial, tpInsc, nrInsc, codLotacao) VALUES ( @IDEsocial, @tpInsc, @nrInsc, @codLotacao );"
-                        retorno = cn.Execute(sql, IdeEstabLot) <> 0
+                        retorno = cn.Execute(sql, IdeEstabLot, tran) <> 0
 
                         If Not IsNothing(IdeEstabLot.listaInfoCategIncid) Then
                             For Each IdeEstabLot1 In IdeEstabLot.listaInfoCategIncid
@@ -177,26 +179,26 @@ Partial Public Class S5001Business
                                 ' IDEsocial, so the child objects must have a matricula member for
                                 ' these statements to bind.
                                 sql = "INSERT INTO S5001InfoCategIncid ( IDEsocial, matricula, codCateg, indSimples) VALUES (@IDEsocial, @matricula, @codCateg, @indSimples);"
-                                retorno = cn.Execute(sql, IdeEstabLot1) <> 0
+                                retorno = cn.Execute(sql, IdeEstabLot1, tran) <> 0
 
 
                                 If Not IsNothing(IdeEstabLot1.listaInfoBaseCS) Then
                                     For Each InfoBaseCS In IdeEstabLot1.listaInfoBaseCS
                                         sql = "INSERT INTO S5001InfoBaseCS (IDEsocial, matricula, ind13, tpValor, valor) VALUES ( @IDEsocial, @matricula, @ind13, @tpValor, @valor)"
-                                        retorno = cn.Execute(sql, InfoBaseCS) <> 0
+                                        retorno = cn.Execute(sql, InfoBaseCS, tran) <> 0
                                     Next
                                 End If
                                 If Not IsNothing(IdeEstabLot1.listaCalcTerc) Then
                                     For Each CalcTerc In IdeEstabLot1.listaCalcTerc
                                         sql = "INSERT INTO S5001CalcTerc( IDEsocial, tpCR, vrCsSegTerc, vrDescTerc) VALUES ( @IDEsocial, @tpCR, @vrCsSegTerc, @vrDescTerc)"
-                                        retorno = cn.Execute(sql, CalcTerc) <> 0
+                                        retorno = cn.Execute(sql, CalcTerc, tran) <> 0
                                     Next
                                 End If
 
                                 If Not IsNothing(IdeEstabLot1.listaInfoPerRef) Then
                                     For Each InfoPerRef In IdeEstabLot1.listaInfoPerRef
                                         sql = "INSERT INTO S5001InfoPerRef (IDEsocial, matricula, perRef) VALUES (@IDEsocial, @matricula, @perRef )"
-                                        retorno = cn.Execute(sql, InfoPerRef) <> 0
+                                        retorno = cn.Execute(sql, InfoPerRef, tran) <> 0
 
                                         If Not IsNothing(InfoPerRef.listaIdeADC) Then
                                             For Each IdeADC In InfoPerRef.listaIdeADC
@@ -204,13 +206,13 @@ Partial Public Class S5001Business
                                                 ' this row has no matricula, so IdeADC entries are
                                                 ' tied only to IDEsocial.
                                                 sql = "INSERT INTO S5001IdeADC (IDEsocial, dtAcConv, tpAcConv, dsc, remunSuc) VALUES ( @IDEsocial, @dtAcConv, @tpAcConv, @dsc, @remunSuc);"
-                                                retorno = cn.Execute(sql, IdeADC) <> 0
+                                                retorno = cn.Execute(sql, IdeADC, tran) <> 0
                                             Next
                                         End If
                                         If Not IsNothing(InfoPerRef.listaDetInfoPerRef) Then
                                             For Each DetInfoPerRef In InfoPerRef.listaDetInfoPerRef
                                                 sql = "INSERT INTO S5001DetInfoPerRef( IDEsocial, matricula, ind13, tpVrPerRef, vrPerRef) VALUES ( @IDEsocial, @matricula, @ind13, @tpVrPerRef, @vrPerRef );"
-                                                retorno = cn.Execute(sql, DetInfoPerRef) <> 0
+                                                retorno = cn.Execute(sql, DetInfoPerRef, tran) <> 0
                                             Next
                                         End If
                                     Next
@@ -220,9 +222,11 @@ Partial Public Class S5001Business
                     Next
                 End If
 
+                tran.Commit()
                 ' True only means no exception occurred. Each statement overwrites the count in
                 ' retorno, and none of those counts is checked.
                 Return True
+                End Using
             End Using
         Catch ex As Exception
             ' Errors are shown to the user here and not rethrown. Callers see only False.

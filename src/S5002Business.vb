@@ -54,10 +54,12 @@ Public Class S5002Business
     Function Insert(s5002 As S5002Mapping) As Boolean
         Try
             Using Connection As SqlClient.SqlConnection = New Connection().bancoESocial
+                If Connection.State = ConnectionState.Closed Then Connection.Open()
+                Using tran = Connection.BeginTransaction()
 
                 Dim sqlIsertS5002 = "INSERT INTO S5002( idESocial, IDEvento, nome, nrRecArqBase, perApur, tpInsc, nrInsc, Cpf, Protocolo, retornoProcessamento, mensagemProcessamento, idTipoRetorno, numeroRecibo, IDOperacao, dataHora, Usuario, Maquina, excluido, versaoEsocial, IDEsocialEvento, tpAmb, verProc) VALUES ( @idESocial, @IDEvento, @nome, @nrRecArqBase, @perApur, @tpInsc, @nrInsc, @Cpf, @Protocolo, @retornoProcessamento, @mensagemProcessamento, @idTipoRetorno, @numeroRecibo, @IDOperacao, @dataHora, @Usuario, @Maquina, @excluido, @versaoEsocial, @IDEsocialEvento, @tpAmb, @verProc);"
 
-                Dim inserirs5002 As Boolean = Connection.Execute(sqlIsertS5002, s5002) <> 0
+                Dim inserirs5002 As Boolean = Connection.Execute(sqlIsertS5002, s5002, tran) <> 0
 
                 ' Child objects carry the IDEsocial and ideDmDev values set by FiltraDados.
                 ' ValoresEsocial and RelatorioDadosEsocial later join on exactly these columns.
@@ -67,7 +69,7 @@ Public Class S5002Business
                         Dim insertDmDev As Boolean
 
                         Dim sqlInsertDmDev = "INSERT INTO S5002DmDev( IDEsocial, perRef, ideDmDev, tpPgto, dtPgto, codCateg) VALUES ( @IDEsocial, @perRef, @ideDmDev, @tpPgto, @dtPgto, @codCateg);"
-                        insertDmDev = Connection.Execute(sqlInsertDmDev, dm) <> 0
+                        insertDmDev = Connection.Execute(sqlInsertDmDev, dm, tran) <> 0
 
 
                         If (Not IsNothing(dm.listaInforIR)) Then
@@ -77,7 +79,7 @@ Public Class S5002Business
                                 Dim InsertInforIR As Boolean
 
                                 sqlInsertInforIR = "INSERT INTO S5002InfoIr( IDEsocial, ideDmDev, tpInfoIR, valor) VALUES ( @IDEsocial, @ideDmDev, @tpInfoIR, @valor );"
-                                InsertInforIR = Connection.Execute(sqlInsertInforIR, ir) <> 0
+                                InsertInforIR = Connection.Execute(sqlInsertInforIR, ir, tran) <> 0
 
                             Next
                         End If
@@ -88,7 +90,7 @@ Public Class S5002Business
                             For Each totApurMen As S5002TotApurMen In dm.listaTotApurMen
                                 Dim insertTotApurMen As Boolean
                                 Dim sqlInsertTotApurMen = "INSERT INTO S5002TotApurMen (IDEsocial, cRMen, vlrCRMen, vlrCRMenSusp, ideDmDev) VALUES (@IDEsocial, @cRMen, @vlrCRMen, @vlrCRMenSusp, @ideDmDev);"
-                                insertTotApurMen = Connection.Execute(sqlInsertTotApurMen, totApurMen) <> 0
+                                insertTotApurMen = Connection.Execute(sqlInsertTotApurMen, totApurMen, tran) <> 0
 
                             Next
                         End If
@@ -98,7 +100,7 @@ Public Class S5002Business
                             For Each totApurDia As S5002TotApurDia In dm.listaTotApurDia
                                 Dim insertTotApurDia As Boolean
                                 Dim sqlInsertTotApurDia = "INSERT INTO S5002TotApurDia (idESocial, perApurDia, CRDia, vlrCRDia, vlrCRDiaSusp) VALUES (@idESocial, @perApurDia, @cRDia, @vlrCRDia, @vlrCRDiaSusp);"
-                                insertTotApurDia = Connection.Execute(sqlInsertTotApurDia, totApurDia) <> 0
+                                insertTotApurDia = Connection.Execute(sqlInsertTotApurDia, totApurDia, tran) <> 0
 
                             Next
                         End If
@@ -108,7 +110,7 @@ Public Class S5002Business
                     ' listaDmDev is not Nothing.
                     If Not IsNothing(s5002.infoIRComplem) Then
                         Dim sqlInfoIRComplem = "INSERT INTO [dbo].[S5002InfoIRComplem](idEsocial, dtLaudo) VALUES (@idEsocial, @dtLaudo);"
-                        Dim insertInfoIRComplem As Boolean = Connection.Execute(sqlInfoIRComplem, s5002.infoIRComplem) <> 0
+                        Dim insertInfoIRComplem As Boolean = Connection.Execute(sqlInfoIRComplem, s5002.infoIRComplem, tran) <> 0
 
 
                         If Not IsNothing(s5002.infoIRComplem.ideDep) Then
@@ -119,7 +121,7 @@ Public Class S5002Business
                                 For Each ideDep As S5002IdeDep In s5002.infoIRComplem.ideDep
                                     Dim InsertS5002IdeDep As Boolean
                                     Dim sqlInsertS5002IdeDep = "INSERT INTO [S5002IdeDep](idEsocial, cpfDep, depIRRF, dtNascto, nome, tpDep, descrDep) VALUES (@idEsocial, @cpfDep, @depIRRF, @dtNascto, @nome, @tpDep, @descrDep)"
-                                    InsertS5002IdeDep = Connection.Execute(sqlInsertS5002IdeDep, ideDep) <> 0
+                                    InsertS5002IdeDep = Connection.Execute(sqlInsertS5002IdeDep, ideDep, tran) <> 0
                                 Next
                             End If
 
@@ -128,7 +130,7 @@ Public Class S5002Business
                                 If s5002.infoIRComplem.infoIRCR.Count > 0 Then
                                     For Each infoIRCR As S5002InfoIRCR In s5002.infoIRComplem.infoIRCR
                                         Dim sqlInsertinfoIRCR = "INSERT INTO [dbo].[S5002InfoIRCR](idEsocial, tpCR) VALUES (@idEsocial, @tpCR);"
-                                        Dim insertinfoIrcr As Boolean = Connection.Execute(sqlInsertinfoIRCR, infoIRCR) <> 0
+                                        Dim insertinfoIrcr As Boolean = Connection.Execute(sqlInsertinfoIRCR, infoIRCR, tran) <> 0
 
 
                                         'Insere em [dbo].[S5002DedDepen]
@@ -137,7 +139,7 @@ Public Class S5002Business
                                                 For Each dedDepen As S5002DedDepen In infoIRCR.dedDepen
                                                     Dim inserDeddepen As Boolean
                                                     Dim sqlInsertDeddepen = "INSERT INTO [S5002DedDepen](idEsocial, tpRend, cpfDep, vlrDedDep) VALUES (@idEsocial, @tpRend, @cpfDep, @vlrDedDep);"
-                                                    inserDeddepen = Connection.Execute(sqlInsertDeddepen, dedDepen) <> 0
+                                                    inserDeddepen = Connection.Execute(sqlInsertDeddepen, dedDepen, tran) <> 0
                                                 Next
                                             End If
                                         End If
@@ -150,7 +152,9 @@ Public Class S5002Business
 
                 End If
 
+                tran.Commit()
                 Return True
+                End Using
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString())

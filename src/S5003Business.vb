@@ -175,13 +175,15 @@ Public Class S5003Business
         Try
 
             Using banco = New Connection().bancoESocial
+                If banco.State = ConnectionState.Closed Then banco.Open()
+                Using tran = banco.BeginTransaction()
                 ' excluido is written as a literal 0, so new rows pass the excluido <> 1 filter of
                 ' ListESocial and the excluido = 0 filter of the report.
                 sSQL = "INSERT INTO S5003( idESocial, protocolo, retornoProcessamento, mensagemProcessamento, dataHora, usuario, maquina, IDTipoRetorno, IDOperacao, numeroRecibo, nrRecArqBase, indApuracao, perApur, cpf, dtVenc, nome, IDEvento, IDEsocialEvento, tpAmb, versaoEsocial, excluido, verProc)" &
                            " VALUES ( @idESocial, @protocolo, @retornoProcessamento, @mensagemProcessamento, @dataHora, @usuario, @maquina, @IDTipoRetorno, @IDOperacao, @numeroRecibo, @nrRecArqBase, @indApuracao, @perApur, @cpf, @dtVenc, @nome,  @IDEvento, @IDEsocialEvento, @tpAmb, @versaoEsocial, 0, @verProc)"
                 ' Affected-row counts are captured but never change the result. True means only
                 ' that no statement raised an exception.
-                Dim i As Boolean = banco.Execute(sSQL, s5003) <> 0
+                Dim i As Boolean = banco.Execute(sSQL, s5003, tran) <> 0
 
                 ' A list that is Nothing skips that whole branch, and an empty list writes nothing
                 ' beneath it. Children are written only after their parent.
@@ -193,21 +195,21 @@ Public Class S5003Business
                         ' also match idESocial.
                         Dim sSQL1 = "INSERT INTO S5003IdeEstab( idESocial, tpInsc, nrInsc, ideEstab_id, infoFgts_id)" &
                                 " VALUES ( @idESocial, @tpInsc, @nrInsc, @ideEstab_id, @infoFgts_id);"
-                        Dim i1 As Boolean = banco.Execute(sSQL1, ideEstabLot) <> 0
+                        Dim i1 As Boolean = banco.Execute(sSQL1, ideEstabLot, tran) <> 0
 
                         If Not IsNothing(ideEstabLot.listaIdeLotacao) Then
 
                             For Each ideLotacao In ideEstabLot.listaIdeLotacao
                                 Dim sql2 = "INSERT INTO S5003IdeLotacao( idESocial, codLotacao, tpLotacao, ideEstab_id, ideLotacao_id, tpInsc, nrInsc)" &
                                 " VALUES ( @idESocial, @codLotacao, @tpLotacao, @ideEstab_id, @ideLotacao_id, @tpInsc, @nrInsc);"
-                                Dim i2 As Boolean = banco.Execute(sql2, ideLotacao) <> 0
+                                Dim i2 As Boolean = banco.Execute(sql2, ideLotacao, tran) <> 0
 
                                 If Not IsNothing(ideLotacao.listaInfoTrabFGTS) Then
 
                                     For Each infoTrabFGTS In ideLotacao.listaInfoTrabFGTS
                                         Dim sSqlInfo = "INSERT INTO S5003InfoTrabFGTS( idesocial, matricula, codCateg, categOrig, tpRegTrab, remunSuc, dtDeslig, mtvDeslig, dtTerm, mtvDesligTSV, tpInsc, nrInsc, matricAnt, dtAdm, nrProcJud, infoTrabFGTS_id, ideLotacao_id)" &
                                 " VALUES ( @idesocial, @matricula, @codCateg, @categOrig, @tpRegTrab, @remunSuc, @dtDeslig, @mtvDeslig, @dtTerm, @mtvDesligTSV, @tpInsc, @nrInsc, @matricAnt, @dtAdm, @nrProcJud, @infoTrabFGTS_id, @ideLotacao_id ) ; "
-                                        Dim i3 As Boolean = banco.Execute(sSqlInfo, infoTrabFGTS) <> 0
+                                        Dim i3 As Boolean = banco.Execute(sSqlInfo, infoTrabFGTS, tran) <> 0
 
                                         If Not IsNothing(infoTrabFGTS.listaBasePerApur) Then
 
@@ -218,14 +220,14 @@ Public Class S5003Business
                                                 ' not from infoTrabFGTS_id.
                                                 Dim sSqlPer = "INSERT INTO S5003BasePerApur( idesocial, tpValor, indIncid, remFGTS, dpsFGTS, infoBaseFgts_id)" &
                                 " VALUES ( @idesocial, @tpValor, @indIncid, @remFGTS, @dpsFGTS, @infoBaseFgts_id );"
-                                                Dim i4 As Boolean = banco.Execute(sSqlPer, basePerApur) <> 0
+                                                Dim i4 As Boolean = banco.Execute(sSqlPer, basePerApur, tran) <> 0
 
                                                 If Not IsNothing(basePerApur.listaDetRubrSusp) Then
 
                                                     For Each detRubrSusp In basePerApur.listaDetRubrSusp
                                                         Dim sSqlDetalhe = "INSERT INTO S5003DetRubrSusp( idEsocial, codRubr, ideTabRubr, vrRubr, detRubrSusp_id, basePerApur_Id )" &
                                 " VALUES ( @idEsocial, @codRubr, @ideTabRubr, @vrRubr, @detRubrSusp_id, @basePerApur_Id);"
-                                                        Dim i5 As Boolean = banco.Execute(sSqlDetalhe, detRubrSusp) <> 0
+                                                        Dim i5 As Boolean = banco.Execute(sSqlDetalhe, detRubrSusp, tran) <> 0
                                                     Next
                                                 End If
                                             Next
@@ -237,7 +239,9 @@ Public Class S5003Business
                     Next
 
                 End If
+                tran.Commit()
                 Return True
+                End Using
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)

@@ -168,12 +168,14 @@ Public Class S5011Business
     ''' Writes the header and then its children in nested order. Establishments come first, each
     ''' with its lotações and their remuneration bases, then its commercial bases and its revenue
     ''' codes. The contributor revenue codes come last. A list that is Nothing is skipped. The
-    ''' statements run one by one with no enclosing transaction, so after an exception the rows
-    ''' already written remain and the message is shown.
+    ''' statements run one by one in one enclosing transaction, so after an exception the rows
+    ''' already written are rolled back and the message is shown.
     ''' </summary>
     Public Function Insert(s5011 As S5011Mapping) As Boolean
         Try
             Using esocial As SqlClient.SqlConnection = New Connection().bancoESocial
+                If esocial.State = ConnectionState.Closed Then esocial.Open()
+                Using tran = esocial.BeginTransaction()
                 Dim sqlESocial =
                     "INSERT INTO S5011 ( " &
                     "IdESocial, " &
@@ -243,7 +245,7 @@ Public Class S5011Business
                 ' its own object, which FiltraDados filled with the header's IdESocial. Dapper
                 ' fills each @name from the property of the same name on the object passed as
                 ' param, and Execute returns the number of affected rows.
-                Dim s5011Inserido As Boolean = esocial.Execute(sql:=sqlESocial, param:=s5011) <> 0
+                Dim s5011Inserido As Boolean = esocial.Execute(sql:=sqlESocial, param:=s5011, transaction:=tran) <> 0
 
                 If Not IsNothing(s5011.listaIdeEstab) Then
                     For Each itemIdeEstab In s5011.listaIdeEstab
@@ -266,7 +268,7 @@ Public Class S5011Business
                             "@fap, " &
                             "@aliqRatAjust, " &
                             "@indSubstPatrObra );"
-                        Dim s5011IdeEstabInserido As Boolean = esocial.Execute(sql:=sqlS5011IdeEstab, param:=itemIdeEstab) <> 0
+                        Dim s5011IdeEstabInserido As Boolean = esocial.Execute(sql:=sqlS5011IdeEstab, param:=itemIdeEstab, transaction:=tran) <> 0
 
                         If Not IsNothing(itemIdeEstab.listaIdeLotacao) Then
                             For Each itemIdeLotacao In itemIdeEstab.listaIdeLotacao
@@ -317,7 +319,7 @@ Public Class S5011Business
                                     "@vrBcCp13, " &
                                     "@vrDescCP, " &
                                     "@cnpjOpPortuarioInfoSubstPatrOpPort);"
-                                Dim s5011IdeLotacaoInserido As Boolean = esocial.Execute(sql:=sqlS5011IdeLotacao, param:=itemIdeLotacao) <> 0
+                                Dim s5011IdeLotacaoInserido As Boolean = esocial.Execute(sql:=sqlS5011IdeLotacao, param:=itemIdeLotacao, transaction:=tran) <> 0
 
                                 If Not IsNothing(itemIdeLotacao.listaBasesRemun) Then
                                     For Each itemBasesRemun In itemIdeLotacao.listaBasesRemun
@@ -380,7 +382,7 @@ Public Class S5011Business
                                         "@vrCalcSenat, " &
                                         "@vrSalFam, " &
                                         "@vrSalMat);"
-                                        Dim s5011basesRemunInserido As Boolean = esocial.Execute(sql:=sqlBasesRemun, param:=itemBasesRemun) <> 0
+                                        Dim s5011basesRemunInserido As Boolean = esocial.Execute(sql:=sqlBasesRemun, param:=itemBasesRemun, transaction:=tran) <> 0
                                     Next
                                 End If
                             Next
@@ -405,7 +407,7 @@ Public Class S5011Business
                                     "@vrCPSusp, " &
                                     "@vrRatSusp, " &
                                     "@vrSenarSusp);"
-                                Dim s5011basesComercInserido As Boolean = esocial.Execute(sql:=sqlBasesComerc, param:=itemBasesComerc) <> 0
+                                Dim s5011basesComercInserido As Boolean = esocial.Execute(sql:=sqlBasesComerc, param:=itemBasesComerc, transaction:=tran) <> 0
                             Next
                         End If
 
@@ -424,7 +426,7 @@ Public Class S5011Business
                                     "@tpCR, " &
                                     "@vrCR, " &
                                     "@vrSuspCR);"
-                                Dim s5011infoCREstabInserido As Boolean = esocial.Execute(sql:=sqlInfoCREstab, param:=itemInfoCREstab) <> 0
+                                Dim s5011infoCREstabInserido As Boolean = esocial.Execute(sql:=sqlInfoCREstab, param:=itemInfoCREstab, transaction:=tran) <> 0
                             Next
                         End If
                     Next
@@ -443,9 +445,12 @@ Public Class S5011Business
                             "@tpCR, " &
                             "@vrCR, " &
                             "@vrCRSusp );"
-                        Dim listaInfoCRContribInserido As Boolean = esocial.Execute(sql:=sqlInfoCRContrib, param:=itemInfoCRContrib) <> 0
+                        Dim listaInfoCRContribInserido As Boolean = esocial.Execute(sql:=sqlInfoCRContrib, param:=itemInfoCRContrib, transaction:=tran) <> 0
                     Next
                 End If
+                tran.Commit()
+                Return True
+                End Using
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)

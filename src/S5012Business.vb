@@ -42,15 +42,17 @@ Public Class S5012Business
     Public Function Insert(s5012 As S5012Mapping) As Boolean
         Try
             Using conn = (New Connection().bancoESocial)
+                If conn.State = ConnectionState.Closed Then conn.Open()
+                Using tran = conn.BeginTransaction()
                 Dim stringSQL = "INSERT INTO [dbo].[S5012]( [IdESocial], [Protocolo], [retornoProcessamento], [mensagemProcessamento], [idTipoRetorno], [numeroRecibo], [IDOperacao], [dataHora], [Usuario], [Maquina], [excluido], [versaoEsocial], [IDEsocialEvento], [tpAmb], [IdEvento], [indApuracao], [perApur], [tpInsc], [nrInsc], [nrRecArqBase], [indExistInfo], [verProc]) VALUES ( @IdESocial, @Protocolo, @retornoProcessamento, @mensagemProcessamento, @idTipoRetorno, @numeroRecibo, @IDOperacao, @dataHora, @Usuario, @Maquina, @excluido, @versaoEsocial, @IDEsocialEvento, @tpAmb, @IdEvento, @indApuracao, @perApur, @tpInsc, @nrInsc, @nrRecArqBase, @indExistInfo, @verProc )"
-                Dim verificacao = conn.Execute(stringSQL, s5012) <> 0
+                Dim verificacao = conn.Execute(stringSQL, s5012, tran) <> 0
 
                 'Criar as listas 
                 If Not IsNothing(s5012.listaInfoCRDia) Then
 
                     For Each obj In s5012.listaInfoCRDia
                         Dim stringSQL2 = "INSERT INTO [dbo].[S5012InfoCRDia]( [idEsocial], [perApurDia], [CRDia], [vrCRDia], [vrCRDiaSusp]) VALUES ( @idEsocial, @perApurDia, @CRDia, @vrCRDia, @vrCRDiaSusp )"
-                        Dim verificacao2 = conn.Execute(stringSQL2, obj) <> 0
+                        Dim verificacao2 = conn.Execute(stringSQL2, obj, tran) <> 0
                     Next
                 End If
 
@@ -62,11 +64,14 @@ Public Class S5012Business
                         Dim stringSQL2 = "INSERT INTO [dbo].[S5012InfoCRMen]( [idEsocial], [CRMen], [vrCRMen], [vrCRMenSusp]) VALUES ( @idEsocial, @CRMen, @vrCRMen, @vrCRMenSusp )"
                         ' Only these four values are bound. The anonymous members take the
                         ' property names, so they must stay equal to the placeholders.
-                        Dim verificacao2 = conn.Execute(stringSQL2, New With {obj.idEsocial, obj.CRMen, obj.vrCRMen, obj.vrCRMenSusp}) <> 0
+                        Dim verificacao2 = conn.Execute(stringSQL2, New With {obj.idEsocial, obj.CRMen, obj.vrCRMen, obj.vrCRMenSusp}, tran) <> 0
                     Next
                 End If
 
 
+                tran.Commit()
+                Return True
+                End Using
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)

@@ -91,14 +91,16 @@ Public Class S5013Business
 
     ''' <summary>
     ''' Writes the event row first, then each establishment, lotação and base row, one statement
-    ''' each. There is no transaction: an exception part-way leaves the rows already inserted, shows
+    ''' each, in one transaction: an exception part-way rolls back the rows already inserted, shows
     ''' the error and returns False. Row counts are not checked, so True only means nothing threw.
     ''' </summary>
     Public Function Insert(s5013 As S5013Mapping) As Boolean
         Try
             Using banco As SqlConnection = New Connection().bancoESocial
+                If banco.State = ConnectionState.Closed Then banco.Open()
+                Using tran = banco.BeginTransaction()
                 Dim sql = ("INSERT INTO S5013 (IdESocial, Protocolo, retornoProcessamento, mensagemProcessamento, idTipoRetorno, numeroRecibo, IDOperacao, dataHora, Usuario, Maquina, excluido, versaoEsocial, IDEsocialEvento, tpAmb, IdEvento, indApuracao, perApur, tpInsc, nrInsc, nrRecArqBase, indExistInfo, verProc) VALUES( @IdESocial, @Protocolo, @retornoProcessamento, @mensagemProcessamento, @idTipoRetorno, @numeroRecibo, @IDOperacao, @dataHora, @Usuario, @Maquina, @excluido, @versaoEsocial, @IDEsocialEvento, @tpAmb, @IdEvento, @indApuracao, @perApur, @tpInsc, @nrInsc, @nrRecArqBase, @indExistInfo, @verProc);")
-                Dim retorno = banco.Execute(sql, s5013) <> 0
+                Dim retorno = banco.Execute(sql, s5013, tran) <> 0
                 ' A list that is Nothing, at any level, is skipped; an empty list inserts nothing.
                 If Not IsNothing(s5013.listaIdeEstab) Then
                     For Each ideEstab In s5013.listaIdeEstab
@@ -106,15 +108,15 @@ Public Class S5013Business
                         ' property, which must already hold the parent's id. FiltraDados sets it;
                         ' nothing here copies it from s5013.
                         Dim sql2 = ("INSERT INTO S5013IdeEstab( IDEsocial, tpInsc, nrInsc) VALUES ( @IDEsocial, @tpInsc, @nrInsc);")
-                        Dim retorno2 = banco.Execute(sql2, ideEstab) <> 0
+                        Dim retorno2 = banco.Execute(sql2, ideEstab, tran) <> 0
                         If Not IsNothing(ideEstab.listaIdeLotacao) Then
                             For Each ideLotacao In ideEstab.listaIdeLotacao
                                 Dim sql3 = ("INSERT INTO S5013IdeLotacao( IDEsocial, codLotacao, tpLotacao, tpInsc, nrInsc) VALUES ( @IDEsocial, @codLotacao, @tpLotacao, @tpInsc, @nrInsc);")
-                                Dim retorno3 = banco.Execute(sql3, ideLotacao) <> 0
+                                Dim retorno3 = banco.Execute(sql3, ideLotacao, tran) <> 0
                                 If Not IsNothing(ideLotacao.listaBasePerApur) Then
                                     For Each basePerApur In ideLotacao.listaBasePerApur
                                         Dim sql4 = ("INSERT INTO S5013BasePerApur( IDEsocial, tpValor, indIncid, baseFGTS, vrFGTS) VALUES (@IDEsocial, @tpValor, @indIncid, @baseFGTS, @vrFGTS );")
-                                        Dim retorno4 = banco.Execute(sql4, basePerApur) <> 0
+                                        Dim retorno4 = banco.Execute(sql4, basePerApur, tran) <> 0
                                     Next
                                 End If
                             Next
@@ -122,7 +124,9 @@ Public Class S5013Business
                     Next
                 End If
 
+                tran.Commit()
                 Return True
+                End Using
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
