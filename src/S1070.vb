@@ -338,8 +338,7 @@ Public Class S1070
                                 Next ip
                             Next ix
 
-                            If xProjudPro.listaInfoSusp.Any(Function(s) Not projudPro.listaInfoSusp.Any(Function(p) p.IdESocial = s.IdESocial And p.CodSusp = s.CodSusp)) Or
-                            projudPro.listaInfoSusp.Any(Function(p) Not xProjudPro.listaInfoSusp.Any(Function(s) s.IdESocial = p.IdESocial And s.CodSusp = p.CodSusp)) Then
+                            If S1070Business.TemSuspensaoSemPar(xProjudPro.listaInfoSusp, projudPro.listaInfoSusp) Then
                                 processado = 1
                             End If
 

@@ -2,6 +2,15 @@ Imports Dapper
 
 Public Class S1070Business
 
+    ''' <summary>
+    ''' True when a suspension of either list has no partner of the same IdESocial and code in the
+    ''' other, so one was added, removed or replaced.
+    ''' </summary>
+    Public Shared Function TemSuspensaoSemPar(a As List(Of S1070InfoSusp), b As List(Of S1070InfoSusp)) As Boolean
+        Return a.Any(Function(s) Not b.Any(Function(p) p.IdESocial = s.IdESocial And p.CodSusp = s.CodSusp)) Or
+            b.Any(Function(p) Not a.Any(Function(s) s.IdESocial = p.IdESocial And s.CodSusp = p.CodSusp))
+    End Function
+
     Public Function MaxId() As Integer
         Try
             Using bdESocial = New Connection().bancoESocial
@@ -460,8 +469,7 @@ Public Class S1070Business
                             End If
                         Next
                     Next
-                    If itemFolha.listaInfoSusp.Any(Function(s) Not S1070Esocial.listaInfoSusp.Any(Function(p) p.IdESocial = s.IdESocial And p.CodSusp = s.CodSusp)) Or
-                    S1070Esocial.listaInfoSusp.Any(Function(p) Not itemFolha.listaInfoSusp.Any(Function(s) s.IdESocial = p.IdESocial And s.CodSusp = p.CodSusp)) Then
+                    If TemSuspensaoSemPar(itemFolha.listaInfoSusp, S1070Esocial.listaInfoSusp) Then
                         countdiferente = 1
                     End If
 
