@@ -1046,9 +1046,9 @@ Public Class S1299Business
                 If ret = 0 Then
                     ' The log row is written only when the insert succeeded.
                     If Insert(EstruturaXML, EstruturaXML.idTipoRetorno) Then
-                    Dim logInsert As Boolean
+                        Dim logInsert As Boolean
 
-                    logInsert = Utils.InsertLog(EstruturaXML.IdESocial.ToString, "S1299", eventoXml, reciboXmlRecibo, EstruturaXML.dataHora, EstruturaXML.Protocolo)
+                        logInsert = Utils.InsertLog(EstruturaXML.IdESocial.ToString, "S1299", eventoXml, reciboXmlRecibo, EstruturaXML.dataHora, EstruturaXML.Protocolo)
                     End If
 
                 End If
