@@ -71,8 +71,8 @@ Partial Public Class S2210Business
                                     "INNER JOIN cat ON afpai07.CODEMP = CAT.CODEMP AND afpai07.CODFIRMA = CAT.CODFIRMA AND afpai07.chapa = CAT.Acidentado " +
                                     "WHERE afpai07.ANO = @Ano AND afpai07.MES = @Mes AND afpai07.NaoGerarEsocial = 0"
 
-                ' This query can return several body parts for one accident. Two such rows make
-                ' SingleOrDefault throw for that accident. Rows with a non-null Deletado are left
+                ' This query can return several body parts for one accident. Only the first row
+                ' for that accident is used. Rows with a non-null Deletado are left
                 ' out.
                 Dim selectParte5a = "SELECT afpai09.id as IDTrabalhador, cat.codigo as IDAcidente, " +
                                     "CATPartesCorpo.CodParteAtingida as codParteAting, CATPartesCorpo.Lateralidade as lateralidade " +
@@ -82,8 +82,8 @@ Partial Public Class S2210Business
                                     "INNER JOIN CATPartesCorpo on cat.codigo = CATPartesCorpo.CodigoCAT " +
                                     "WHERE afpai07.ANO = @Ano and afpai07.MES = @Mes and afpai07.NaoGerarEsocial = 0  and CATPartesCorpo.Deletado IS NULL"
 
-                ' This query can return several causing agents for one accident. Two such rows
-                ' make SingleOrDefault throw for that accident.
+                ' This query can return several causing agents for one accident. Only the first
+                ' row for that accident is used.
                 Dim selectParte5b = "SELECT afpai09.id as IDTrabalhador, cat.codigo as IDAcidente, CATAgentesCausadores.CodAgenteCausador as codAgntCausador " +
                                     "FROM afpai07 " +
                                     "LEFT JOIN afpai09 on afpai07.CODEMP = afpai09.CODEMP and afpai07.CODFIRMA = afpai09.CODFIRMA and afpai07.CHAPA = afpai09.CHAPA " +
@@ -179,10 +179,10 @@ Partial Public Class S2210Business
                     mapping.tpInsc_ideLocalAcid = ListLocalCNPJ.Where(Function(x) (x.IDTrabalhador = lista.IDTrabalhador) And (x.IDAcidente = lista.IDAcidente)).DefaultIfEmpty(New S2210Mapping).SingleOrDefault.tpInsc_ideLocalAcid
                     mapping.nrInsc_ideLocalAcid = ListLocalCNPJ.Where(Function(x) (x.IDTrabalhador = lista.IDTrabalhador) And (x.IDAcidente = lista.IDAcidente)).DefaultIfEmpty(New S2210Mapping).SingleOrDefault.nrInsc_ideLocalAcid
 
-                    mapping.codParteAting = ListPartesCorpo.Where(Function(x) (x.IDTrabalhador = lista.IDTrabalhador) And (x.IDAcidente = lista.IDAcidente)).DefaultIfEmpty(New S2210Mapping).SingleOrDefault.codParteAting
-                    mapping.lateralidade = ListPartesCorpo.Where(Function(x) (x.IDTrabalhador = lista.IDTrabalhador) And (x.IDAcidente = lista.IDAcidente)).DefaultIfEmpty(New S2210Mapping).SingleOrDefault.lateralidade
+                    mapping.codParteAting = ListPartesCorpo.Where(Function(x) (x.IDTrabalhador = lista.IDTrabalhador) And (x.IDAcidente = lista.IDAcidente)).DefaultIfEmpty(New S2210Mapping).FirstOrDefault.codParteAting
+                    mapping.lateralidade = ListPartesCorpo.Where(Function(x) (x.IDTrabalhador = lista.IDTrabalhador) And (x.IDAcidente = lista.IDAcidente)).DefaultIfEmpty(New S2210Mapping).FirstOrDefault.lateralidade
 
-                    mapping.codAgntCausador = ListAgentescausadores.Where(Function(x) (x.IDTrabalhador = lista.IDTrabalhador) And (x.IDAcidente = lista.IDAcidente)).DefaultIfEmpty(New S2210Mapping).SingleOrDefault.codAgntCausador
+                    mapping.codAgntCausador = ListAgentescausadores.Where(Function(x) (x.IDTrabalhador = lista.IDTrabalhador) And (x.IDAcidente = lista.IDAcidente)).DefaultIfEmpty(New S2210Mapping).FirstOrDefault.codAgntCausador
 
                     mapping.dtAtendimento = ListAtestado.Where(Function(x) (x.IDTrabalhador = lista.IDTrabalhador) And (x.IDAcidente = lista.IDAcidente)).DefaultIfEmpty(New S2210Mapping).SingleOrDefault.dtAtendimento
                     Dim hrAtendimento As String = ListAtestado.Where(Function(x) (x.IDTrabalhador = lista.IDTrabalhador) And (x.IDAcidente = lista.IDAcidente)).DefaultIfEmpty(New S2210Mapping).SingleOrDefault.hrAtendimento
@@ -207,10 +207,9 @@ Partial Public Class S2210Business
                     ' Counting first skips the lookup when the worker has no row in ListAno.
                     Dim qtd As Integer = ListAno.Where(Function(x) (x.IDTrabalhador = lista.IDTrabalhador)).Count
                     If qtd > 0 Then
-                        ' This match uses only IDTrabalhador. A worker with two accidents in the
-                        ' month has two rows here, so SingleOrDefault throws and the whole month
-                        ' is discarded.
-                        mapping.nrRecCatOrig = ListAno.Where(Function(x) (x.IDTrabalhador = lista.IDTrabalhador)).DefaultIfEmpty(New S2210Mapping).SingleOrDefault.nrRecCatOrig
+                        ' This match uses IDTrabalhador and IDAcidente, so a worker with two
+                        ' accidents in the month gets the row of each accident.
+                        mapping.nrRecCatOrig = ListAno.Where(Function(x) (x.IDTrabalhador = lista.IDTrabalhador) And (x.IDAcidente = lista.IDAcidente)).DefaultIfEmpty(New S2210Mapping).SingleOrDefault.nrRecCatOrig
                     End If
 
                     retorno.Add(mapping)
