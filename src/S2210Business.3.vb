@@ -11,6 +11,7 @@ Partial Public Class S2210Business
                           "WHERE  id = @idESocial"
 
                 Dim Update As Boolean = conn.Execute(sql, S2210) <> 0
+                Return Update
 
             End Using
         Catch myerror As Exception
@@ -57,7 +58,7 @@ Partial Public Class S2210Business
                 For Each S2210 As S2210Mapping In listFolha
                     'realizando analise dos empregados
 
-                    Dim count = Aggregate reg In listESocial Where reg.IDTrabalhador = S2210.IDTrabalhador Into total = Count()
+                    Dim count = Aggregate reg In listESocial Where reg.IDTrabalhador = S2210.IDTrabalhador AndAlso reg.IDAcidente = S2210.IDAcidente Into total = Count()
                     If count = 0 Then
                         Dim eventoRetorno As New Evento
                         eventoRetorno.Nome = "S2210"
@@ -76,10 +77,10 @@ Partial Public Class S2210Business
                         eventoRetorno.Id = ""
                         ListEventos.Add(eventoRetorno)
                     Else
-                        ' SingleOrDefault expects at most one log row per worker. A second match
+                        ' SingleOrDefault expects at most one log row per worker and accident. A second match
                         ' throws, and the catch then returns an empty list for the whole grid.
                         Dim eSocial = (From reg In listESocial
-                                       Where reg.IDTrabalhador = S2210.IDTrabalhador).SingleOrDefault()
+                                       Where reg.IDTrabalhador = S2210.IDTrabalhador AndAlso reg.IDAcidente = S2210.IDAcidente).SingleOrDefault()
 
                         ' Recomputes IDOperacao from the worker, the accident and the log
                         ' timestamp. It overwrites the value on the shared log object, so the rows
