@@ -4,8 +4,8 @@ Partial Public Class S2210Business
     ''' Works in one of two modes. With no receipt list, each payroll accident is compared against
     ''' the eSocial history: unmatched ones are built as new, and matched ones are built again only
     ''' when idTipoRetorno is 2 or the record is flagged excluido. With a receipt list, only the
-    ''' accidents behind those receipts are rebuilt. Any exception is shown in a message box and an
-    ''' empty list is returned, so a caller cannot tell a failure from having nothing to send.
+    ''' accidents behind those receipts are rebuilt. Any exception is passed on to the caller,
+    ''' S2210.Gera, which shows it, so a failure is not mistaken for having nothing to send.
     ''' </summary>
     Public Function RETORNA_DADOS(Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2210Mapping)
 
@@ -358,7 +358,7 @@ Partial Public Class S2210Business
                             ' Reaching here means the count above was at least one, so
                             ' RetornoESocial is never Nothing. Two or more eSocial records sharing
                             ' worker, accident and accident date make SingleOrDefault throw, and
-                            ' the outer Catch then drops the whole list built so far.
+                            ' the outer Catch then passes the error on to the caller.
                             Dim RetornoESocial = (From r In ListESocial
                                 Where
                                     r.IDTrabalhador = Mapping2210DB.IDTrabalhador And
@@ -521,7 +521,7 @@ Partial Public Class S2210Business
                     Dim idesocial2210 = New S2210Business().GetIdesocial(r.IdESocial)
                     ' The Where clause calls GetdtacidByIdAcidente, through a new S2210Business,
                     ' for every payroll row it tests. More than one matching payroll row makes
-                    ' SingleOrDefault throw, and the outer Catch then empties the result.
+                    ' SingleOrDefault throw, and the outer Catch then passes the error on.
                     Dim Mapping2210DB = (From ma As S2210Mapping In ListDataBase
                         Where ma.IDTrabalhador = idesocial2210.IDTrabalhador And
                              ma.IDAcidente = idesocial2210.IDAcidente And
@@ -682,11 +682,9 @@ Partial Public Class S2210Business
 
             Return MappingList2210
         Catch ex As Exception
-            ' The full exception text is shown and everything built so far is dropped. The method
-            ' never throws to its caller.
-            MsgBox(ex.ToString)
-            Dim MappingList2210 As New List(Of S2210Mapping)
-            Return MappingList2210
+            ' The exception is passed on to the caller, S2210.Gera, which shows it and returns
+            ' Nothing.
+            Throw
         End Try
 
     End Function
