@@ -27,7 +27,7 @@ Partial Public Class S2210Business
                 mapping.matricula = ""
                 mapping.codCateg = Nothing
                 mapping.dtAcid = "2012-08-09"
-                mapping.tpAcid = "1.0.01"
+                mapping.tpAcid = 1
                 mapping.hrAcid = "1"
                 mapping.hrsTrabAntesAcid = "0200"
                 mapping.tpCat = 1
