@@ -57,6 +57,8 @@ Public Class S2220
                     If m.IdESocial = "0" OrElse IsNothing(m.IdESocial) Then
                         i.Id = GetID(CNPJEmpregador, 8) & idIni.ToString.PadLeft(5, "0")
                         idIni += 1
+                    Else
+                        i.Id = m.IdESocial
                     End If
                     m.IdESocial = i.Id
 
