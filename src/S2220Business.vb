@@ -60,7 +60,8 @@ Public Class S2220Business
                 Return ag
             End Using
         Catch ex As Exception
-            ' Any error returns Nothing without a message.
+            ' Any error shows the message and returns Nothing.
+            MsgBox(ex.ToString)
             Return Nothing
         End Try
 
@@ -502,9 +503,9 @@ Public Class S2220Business
 
                 For Each dtRJ In listFolha
 
-                    ' This count matches on IDTrabalhador alone, so only a worker with no stored
-                    ' S2220 at all takes this branch.
-                    Dim qtdjaExistente As Integer = (From x In listESocial Where x.IDTrabalhador = dtRJ.IDTrabalhador).Count
+                    ' This count matches on IDTrabalhador and IDExame, so only a pair with no
+                    ' stored S2220 takes this branch.
+                    Dim qtdjaExistente As Integer = (From x In listESocial Where x.IDTrabalhador = dtRJ.IDTrabalhador And x.IDExame = dtRJ.IDExame).Count
 
                     If qtdjaExistente = 0 Then
 
@@ -716,11 +717,12 @@ Public Class S2220Business
                                 Dim espec As New S2220Exame
                                 espec.IDTrabalhador = dtt.IDTrabalhador
                                 espec.IDExame = dtt.IDExame
+                                espec.IDExameComplementar = dtt.IDExameComplementar
                                 espec.dtExm = dtt.dtExm
                                 espec.procRealizado = dtt.procRealizado
-                                ' obsProc is kept only when it equals one of these fourteen codes.
-                                ' Any other text is dropped and the field stays at its default.
-                                If dtt.obsProc = "0583" Or dtt.obsProc = "0998" Or dtt.obsProc = "0999" Or dtt.obsProc = "1128" Or dtt.obsProc = "1230" Or dtt.obsProc = "1992" Or dtt.obsProc = "1993" Or dtt.obsProc = "1994" Or dtt.obsProc = "1995" Or dtt.obsProc = "1996" Or dtt.obsProc = "1997" Or dtt.obsProc = "1998" Or dtt.obsProc = "1999" Or dtt.obsProc = "9999" Then
+                                ' obsProc is kept only when procRealizado equals one of these fourteen
+                                ' codes. For any other procedure the field stays at its default.
+                                If dtt.procRealizado = "0583" Or dtt.procRealizado = "0998" Or dtt.procRealizado = "0999" Or dtt.procRealizado = "1128" Or dtt.procRealizado = "1230" Or dtt.procRealizado = "1992" Or dtt.procRealizado = "1993" Or dtt.procRealizado = "1994" Or dtt.procRealizado = "1995" Or dtt.procRealizado = "1996" Or dtt.procRealizado = "1997" Or dtt.procRealizado = "1998" Or dtt.procRealizado = "1999" Or dtt.procRealizado = "9999" Then
                                     espec.obsProc = dtt.obsProc
                                 End If
                                 ' ordExame is copied only when procRealizado is exactly "0281";
@@ -783,9 +785,10 @@ Public Class S2220Business
                                     Dim espec As New S2220Exame
                                     espec.IDTrabalhador = dtt.IDTrabalhador
                                     espec.IDExame = dtt.IDExame
+                                    espec.IDExameComplementar = dtt.IDExameComplementar
                                     espec.dtExm = dtt.dtExm
                                     espec.procRealizado = dtt.procRealizado
-                                    If dtt.obsProc = "0583" Or dtt.obsProc = "0998" Or dtt.obsProc = "0999" Or dtt.obsProc = "1128" Or dtt.obsProc = "1230" Or dtt.obsProc = "1992" Or dtt.obsProc = "1993" Or dtt.obsProc = "1994" Or dtt.obsProc = "1995" Or dtt.obsProc = "1996" Or dtt.obsProc = "1997" Or dtt.obsProc = "1998" Or dtt.obsProc = "1999" Or dtt.obsProc = "9999" Then
+                                    If dtt.procRealizado = "0583" Or dtt.procRealizado = "0998" Or dtt.procRealizado = "0999" Or dtt.procRealizado = "1128" Or dtt.procRealizado = "1230" Or dtt.procRealizado = "1992" Or dtt.procRealizado = "1993" Or dtt.procRealizado = "1994" Or dtt.procRealizado = "1995" Or dtt.procRealizado = "1996" Or dtt.procRealizado = "1997" Or dtt.procRealizado = "1998" Or dtt.procRealizado = "1999" Or dtt.procRealizado = "9999" Then
                                         espec.obsProc = dtt.obsProc
                                     End If
                                     If dtt.procRealizado = "0281" Then
@@ -847,9 +850,10 @@ Public Class S2220Business
                                         Dim espec As New S2220Exame
                                         espec.IDTrabalhador = dtt.IDTrabalhador
                                         espec.IDExame = dtt.IDExame
+                                        espec.IDExameComplementar = dtt.IDExameComplementar
                                         espec.dtExm = dtt.dtExm
                                         espec.procRealizado = dtt.procRealizado
-                                        If dtt.obsProc = "0583" Or dtt.obsProc = "0998" Or dtt.obsProc = "0999" Or dtt.obsProc = "1128" Or dtt.obsProc = "1230" Or dtt.obsProc = "1992" Or dtt.obsProc = "1993" Or dtt.obsProc = "1994" Or dtt.obsProc = "1995" Or dtt.obsProc = "1996" Or dtt.obsProc = "1997" Or dtt.obsProc = "1998" Or dtt.obsProc = "1999" Or dtt.obsProc = "9999" Then
+                                        If dtt.procRealizado = "0583" Or dtt.procRealizado = "0998" Or dtt.procRealizado = "0999" Or dtt.procRealizado = "1128" Or dtt.procRealizado = "1230" Or dtt.procRealizado = "1992" Or dtt.procRealizado = "1993" Or dtt.procRealizado = "1994" Or dtt.procRealizado = "1995" Or dtt.procRealizado = "1996" Or dtt.procRealizado = "1997" Or dtt.procRealizado = "1998" Or dtt.procRealizado = "1999" Or dtt.procRealizado = "9999" Then
                                             espec.obsProc = dtt.obsProc
                                         End If
                                         If dtt.procRealizado = "0281" Then
@@ -923,9 +927,10 @@ Public Class S2220Business
                                 Dim espec As New S2220Exame
                                 espec.IDTrabalhador = dtex.IDTrabalhador
                                 espec.IDExame = dtex.IDExame
+                                espec.IDExameComplementar = dtex.IDExameComplementar
                                 espec.dtExm = dtex.dtExm
                                 espec.procRealizado = dtex.procRealizado
-                                If dtex.obsProc = "0583" Or dtex.obsProc = "0998" Or dtex.obsProc = "0999" Or dtex.obsProc = "1128" Or dtex.obsProc = "1230" Or dtex.obsProc = "1992" Or dtex.obsProc = "1993" Or dtex.obsProc = "1994" Or dtex.obsProc = "1995" Or dtex.obsProc = "1996" Or dtex.obsProc = "1997" Or dtex.obsProc = "1998" Or dtex.obsProc = "1999" Or dtex.obsProc = "9999" Then
+                                If dtex.procRealizado = "0583" Or dtex.procRealizado = "0998" Or dtex.procRealizado = "0999" Or dtex.procRealizado = "1128" Or dtex.procRealizado = "1230" Or dtex.procRealizado = "1992" Or dtex.procRealizado = "1993" Or dtex.procRealizado = "1994" Or dtex.procRealizado = "1995" Or dtex.procRealizado = "1996" Or dtex.procRealizado = "1997" Or dtex.procRealizado = "1998" Or dtex.procRealizado = "1999" Or dtex.procRealizado = "9999" Then
                                     espec.obsProc = dtex.obsProc
                                 End If
                                 If dtex.procRealizado = "0281" Then
