@@ -70,6 +70,8 @@ Public Class S2240
                         ' counter of 100000 or more adds a sixth digit.
                         evento.Id = Utils.GetID([Shared].CNPJEmpregador, 8) & contador.ToString().PadLeft(5, "0")
                         contador = contador + 1
+                    Else
+                        evento.Id = item.IdESocial
                     End If
                     ' The record takes the event's Id, so the Id attribute written below and the
                     ' returned record carry the same value.
