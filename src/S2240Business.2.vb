@@ -11,7 +11,7 @@ Partial Public Class S2240Business
 
     ''' <summary>
     ''' Lists one event per payroll record, plus sent records still processing whose CPF is no
-    ''' longer in the payroll. Records are matched by CPF alone, not by worker or risk ID.
+    ''' longer in the payroll. Records are matched by CPF, preferring one with the same risk ID.
     ''' </summary>
     Public Function mostraGridS2240(listESocial As List(Of S2240Mapping), listFolha As List(Of S2240Mapping)) As List(Of Evento)
         Try
@@ -67,10 +67,10 @@ Partial Public Class S2240Business
                         ev2.Id = ""
                         eventos.Add(ev2)
                     Else
-                        ' SingleOrDefault throws if two sent records share this CPF, and the Catch
-                        ' below then empties the whole grid. A null result cannot happen here,
+                        ' When several sent records share this CPF, the one with the same risk ID
+                        ' is taken, else the first. A null result cannot happen here,
                         ' because the count above was greater than zero.
-                        Dim folhaLinq As S2240Mapping = listESocial.Where(Function(x) x.cpf = s.cpf).SingleOrDefault
+                        Dim folhaLinq As S2240Mapping = If(listESocial.Where(Function(x) x.cpf = s.cpf).FirstOrDefault(Function(x) [Object].Equals(x.IDRisco, s.IDRisco)), listESocial.Where(Function(x) x.cpf = s.cpf).FirstOrDefault)
                         ' This overwrites IDOperacao on the object held in listESocial itself. The
                         ' rows added below take this fresh value rather than the stored one.
                         folhaLinq.IDOperacao = New S2240Business().RetornaIDOperacao(folhaLinq.IDTrabalhador, folhaLinq.IDRisco, folhaLinq.dataHora)
