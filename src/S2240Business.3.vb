@@ -446,15 +446,15 @@ Partial Public Class S2240Business
                         Else
 
                             'Caso seja uma Exclusão 
-                            Dim itemEnviado = listaEsocial.Where(Function(lnq) (lnq.IDTrabalhador = itemBusiness.IDTrabalhador And lnq.IDRisco = itemBusiness.IDRisco)).SingleOrDefault
+                            Dim itemEnviado = listaEsocial.Where(Function(lnq) (lnq.IDTrabalhador = itemBusiness.IDTrabalhador And lnq.IDRisco = itemBusiness.IDRisco)).ToList
 
-                            ' The record counted above exists, so itemEnviado is not Nothing here.
-                            ' SingleOrDefault still throws if more than one sent record shares
-                            ' this worker and risk, and that ends in the Catch. A record is
-                            ' rebuilt only if its return type is 2 or it is marked excluded. Any
+                            ' The records counted above exist, so itemEnviado is not empty here.
+                            ' Several sent records may share this worker and risk. A record is
+                            ' rebuilt only if every sent record for the pair has return type 2 or
+                            ' is marked excluded. Any
                             ' other pair that was already sent is left out of the result.
-                            If (itemEnviado.idTipoRetorno = 2 OrElse
-                                (itemEnviado.excluido = True)) Then
+                            If itemEnviado.All(Function(env) If(env.idTipoRetorno = 2 OrElse
+                                (env.excluido = True), True, False)) Then
 
                                 ' A rejected or excluded record is rebuilt from current payroll
                                 ' data as a fresh original, not from the data that was sent.
