@@ -237,8 +237,8 @@ Public Class S2298Business
                                           Where _regEsocial.IDTrabalhador = reg.IDTrabalhador).SingleOrDefault()
                         ' Existing workers get a new pending row only when the S2299/S2298 check
                         ' returns 1, the latest row has idTipoRetorno 1, and it is marked
-                        ' excluido. RETORNA_DADOS does not test excluido, so the grid and the data
-                        ' list can differ for the same worker.
+                        ' excluido. RETORNA_DADOS applies the same excluido test, so the grid and
+                        ' the data list agree for the same worker.
                         Dim bGeraAlteracao = (ultimoEstadoEsocial = 1 AndAlso (regEsocial.idTipoRetorno = 1) AndAlso regEsocial.excluido)
 
                         If bGeraAlteracao Then
@@ -328,7 +328,7 @@ Public Class S2298Business
             Dim listFolha = (New S2298Business()).ListFolha() 'buscando os dados da folha
             ' Without receipts this builds original submissions (indRetif 1) for three kinds of
             ' worker: those never sent, those passing the resend check, and those whose latest row
-            ' has idTipoRetorno 2. The rules mirror mostraGridS2298 apart from the excluido test.
+            ' has idTipoRetorno 2. The rules mirror mostraGridS2298.
             If IsNothing(listaNumeroRecibo) Then
                 If listESocial.Count = 0 Then
                     For Each reg In listFolha
@@ -387,9 +387,9 @@ Public Class S2298Business
                             Dim ultimoEstadoEsocial = (New S2298Business()).BuscaUltimoEstadoEsocial(reg)
                             Dim regEsocial = (From _regEsocial In listESocial
                                               Where _regEsocial.IDTrabalhador = reg.IDTrabalhador).SingleOrDefault()
-                            ' The two conditions are mutually exclusive with the idTipoRetorno 2
+                            ' These conditions are mutually exclusive with the idTipoRetorno 2
                             ' branch below, so no worker is added twice.
-                            Dim bGeraAlteracao = (ultimoEstadoEsocial = 1 AndAlso (regEsocial.idTipoRetorno = 1))
+                            Dim bGeraAlteracao = (ultimoEstadoEsocial = 1 AndAlso (regEsocial.idTipoRetorno = 1) AndAlso regEsocial.excluido)
 
                             If bGeraAlteracao Then
                                 Dim item = New S2298Mapping()
