@@ -50,7 +50,7 @@ Partial Public Class S2299Business
 
                 Dim totInssRetFontes As Decimal = listaDados.Where(Function(dados) dados.IDTrabalhador = IDTrabalhador).Sum(Function(dados) dados.valorinss)
 
-                If totalBaseSemMV >= valorMaximoInss Then
+                If totalBaseSemMV > 0 And totalBaseSemMV >= valorMaximoInss Then
                     Return 3
                 End If
 
