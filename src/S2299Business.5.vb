@@ -313,6 +313,7 @@ Partial Public Class S2299Business
 
                                         s2299.nmTrab = Folha.nmTrab
                                         s2299.tpRegTrab = Folha.tpRegTrab
+                                        s2299.tpRegPrev = Folha.tpRegPrev
                                         s2299.mtvDeslig = Folha.mtvDeslig
                                         s2299.dtDeslig = Folha.dtDeslig
                                         s2299.dtAvPrv = Folha.dtAvPrv
@@ -348,8 +349,8 @@ Partial Public Class S2299Business
                                         Dim listaDmDev = New List(Of S2299DmDev)
 
                                         ' In this branch the severance tree is copied when
-                                        ' tpRegPrev = 1.
-                                        If Folha.tpRegPrev = 1 Then
+                                        ' tpRegTrab = 1.
+                                        If Folha.tpRegTrab = 1 Then
                                             For Each item In Folha.listaDmDev
                                                 Dim obj As New S2299DmDev
                                                 obj.IDTrabalhador = item.IDTrabalhador
@@ -536,8 +537,8 @@ Partial Public Class S2299Business
                                         Dim listaDmDev = New List(Of S2299DmDev)
 
                                         ' As in the branch above, the severance tree here depends
-                                        ' on tpRegPrev = 1.
-                                        If Folha.tpRegPrev = 1 Then
+                                        ' on tpRegTrab = 1.
+                                        If Folha.tpRegTrab = 1 Then
                                             For Each item In Folha.listaDmDev
                                                 Dim obj As New S2299DmDev
                                                 obj.IDTrabalhador = item.IDTrabalhador
