@@ -453,6 +453,7 @@ Partial Public Class S2300Business
                         ' the stored report. The rectification therefore carries whatever the
                         ' payroll data says now.
                         dados.IDTrabalhador = linha.IDTrabalhador
+                        dados.IDAutonomo = linha.IDAutonomo
                         dados.Cpf = linha.Cpf
                         dados.nmTrab = linha.nmTrab
                         dados.sexo = linha.sexo
