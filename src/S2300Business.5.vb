@@ -266,7 +266,7 @@ Partial Public Class S2300Business
                         _mapping.cnpjCednt_infoTrabCedido = rowinfoTrabCedido("cnpjCednt").ToString
                         _mapping.matricCed_infoTrabCedido = rowinfoTrabCedido("matricCed").ToString
                         _mapping.dtAdmCed_infoTrabCedido = rowinfoTrabCedido("dtAdmCed").ToString
-                        _mapping.tpRegPrev_infoTrabCedido = rowinfoTrabCedido("tpRegTrab").ToString
+                        _mapping.tpRegTrab_infoTrabCedido = rowinfoTrabCedido("tpRegTrab").ToString
                         _mapping.tpRegPrev_infoTrabCedido = rowinfoTrabCedido("tpRegPrev").ToString
                     Next
                 End If
