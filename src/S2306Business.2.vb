@@ -142,7 +142,7 @@ Partial Public Class S2306Business
                 ' clause. Workers without such a row are therefore left out rather than returned
                 ' with NULLs. Category 410 is excluded here even though the main query admits it.
                 Dim sql9 As String = "SELECT AFPAI09.ID AS IDTrabalhador, LOTACAOAGP.id AS IDLotacao, AFPAI07.CategoriaEsocial AS categOrig, LOTACAOAGP.cnpjCess AS cnpjCednt, LOTACAOAGP.matricCed AS matricCed, LOTACAOAGP.dtAdmCed AS dtAdmCed, " &
-                                    "AFpai06.Regime AS tpRegTrab, AFPAI07.TIPOPREV AS tpRegPrev " &
+                                    "AFpai06.Regime AS tpRegTrab, AFPAI07.TIPOPREV AS tpRegPrev_infoTrabCedido " &
                                     "FROM AFPAI07 " &
                                     "LEFT JOIN AFPAI09 " &
                                         "ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA " &
@@ -158,8 +158,8 @@ Partial Public Class S2306Business
                 ' mapping (1 to 'S', 0 to 'N') returns 'S' for every row. LOTACAOAGP is joined on
                 ' TPREGISTRO = 1 here, not 2 as in the previous query.
                 Dim sql10 As String = "SELECT AFPAI09.ID AS IDTrabalhador, LOTACAOAGP.id AS IDLotacao, " &
-                                    "CASE WHEN LOTACAOAGP.indRemunCargo = 1 THEN 'S' WHEN LOTACAOAGP.indRemunCargo = 0 THEN 'N' ELSE NULL END as indRemunCargo, " &
-                                    "AFpai06.Regime AS tpRegTrab, AFPAI07.TIPOPREV AS tpRegPrev " &
+                                    "CASE WHEN LOTACAOAGP.indRemunCargo = 1 THEN 'S' WHEN LOTACAOAGP.indRemunCargo = 0 THEN 'N' ELSE NULL END as indRemunCargo_infoMandElet, " &
+                                    "AFpai06.Regime AS tpRegTrab, AFPAI07.TIPOPREV AS tpRegPrev_infoMandElet " &
                                     "FROM AFPAI07 " &
                                     "LEFT JOIN AFPAI09 " &
                                         "ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA " &
@@ -201,7 +201,7 @@ Partial Public Class S2306Business
                                     "WHERE AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND TrabalhadorEstagio.DELETADO IS NULL and afpai09.ID is not null"
                 Dim lista12 = dbClass.Query(Of S2306Mapping)(sql12, parametros).ToList
 
-                Dim sql13 As String = "SELECT AFPAI09.ID AS IDTrabalhador, AFPAI07.chapa as matricula, TrabalhadorEstagio.CNPJAg as cnpjAgntInteg " &
+                Dim sql13 As String = "SELECT AFPAI09.ID AS IDTrabalhador, AFPAI07.chapa as matricula, TrabalhadorEstagio.CNPJAg as cnpjAgntInteg_ageIntegracao " &
                                       "FROM AFPAI07 " &
                                           "LEFT JOIN AFPAI09 " &
                                               "ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA " &
@@ -210,7 +210,7 @@ Partial Public Class S2306Business
                                     "WHERE AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND TrabalhadorEstagio.DELETADO IS NULL and afpai09.ID is not null"
                 Dim lista13 = dbClass.Query(Of S2306Mapping)(sql13, parametros).ToList
 
-                Dim sql14 As String = "SELECT AFPAI09.ID AS IDTrabalhador, AFPAI07.chapa as matricula, TrabalhadorEstagio.CPFSup as sqlCpfSupervisor " &
+                Dim sql14 As String = "SELECT AFPAI09.ID AS IDTrabalhador, AFPAI07.chapa as matricula, TrabalhadorEstagio.CPFSup as cpfSupervisor " &
                                       "FROM AFPAI07 " &
                                           "LEFT JOIN AFPAI09 " &
                                               "ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA " &
@@ -234,9 +234,7 @@ Partial Public Class S2306Business
                     itemS2300.matricula = (From a In lista1
                                            Where a.IDTrabalhador = itens.IDTrabalhador
                                            Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.matricula
-                    itemS2300.codCateg = (From a In lista1
-                                          Where a.IDTrabalhador = itens.IDTrabalhador
-                                          Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.codCateg
+                    itemS2300.codCateg = itens.codCateg
                     itemS2300.natAtividade = (From a In lista1
                                               Where a.IDTrabalhador = itens.IDTrabalhador
                                               Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.natAtividade
@@ -253,7 +251,7 @@ Partial Public Class S2306Business
                                           Select a).DefaultIfEmpty(New S2300InfoContatoAux).SingleOrDefault.nmFuncao
                     itemS2300.CBOFuncao = (From a In lista3
                                            Where a.IDTrabalhador = itens.IDTrabalhador
-                                           Select a).DefaultIfEmpty(New S2300InfoContatoAux).SingleOrDefault.CBOCargo
+                                           Select a).DefaultIfEmpty(New S2300InfoContatoAux).SingleOrDefault.CBOFuncao
                     ' lista4 has no category or activity filter. Because it lists every worker in
                     ' the month, a worker with more than one payroll row in the month makes this
                     ' lookup throw.
