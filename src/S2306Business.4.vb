@@ -129,7 +129,8 @@ Partial Public Class S2306Business
                                     mapping.cep_instEnsino = item.cep_instEnsino
                                     mapping.codMunic_instEnsino = item.codMunic_instEnsino
                                     mapping.uf_instEnsino = item.uf_instEnsino
-                                    mapping.cnpjInstEnsino_instEnsino = item.cnpjInstEnsino_instEnsino
+                                    mapping.cnpjAgntInteg_ageIntegracao = item.cnpjAgntInteg_ageIntegracao
+                                    mapping.nrApol = item.nrApol
                                     mapping.cpfSupervisor = item.cpfSupervisor
                                     listagem.Add(mapping)
                                 End If
@@ -205,7 +206,8 @@ Partial Public Class S2306Business
                                         mapping.cep_instEnsino = item.cep_instEnsino
                                         mapping.codMunic_instEnsino = item.codMunic_instEnsino
                                         mapping.uf_instEnsino = item.uf_instEnsino
-                                        mapping.cnpjInstEnsino_instEnsino = item.cnpjInstEnsino_instEnsino
+                                        mapping.cnpjAgntInteg_ageIntegracao = item.cnpjAgntInteg_ageIntegracao
+                                        mapping.nrApol = item.nrApol
                                         mapping.cpfSupervisor = item.cpfSupervisor
                                         listagem.Add(mapping)
                                     End If
@@ -280,7 +282,8 @@ Partial Public Class S2306Business
                                         mapping.cep_instEnsino = item.cep_instEnsino
                                         mapping.codMunic_instEnsino = item.codMunic_instEnsino
                                         mapping.uf_instEnsino = item.uf_instEnsino
-                                        mapping.cnpjInstEnsino_instEnsino = item.cnpjInstEnsino_instEnsino
+                                        mapping.cnpjAgntInteg_ageIntegracao = item.cnpjAgntInteg_ageIntegracao
+                                        mapping.nrApol = item.nrApol
                                         mapping.cpfSupervisor = item.cpfSupervisor
                                         listagem.Add(mapping)
                                     End If
@@ -361,7 +364,8 @@ Partial Public Class S2306Business
                                                     mapping.cep_instEnsino = item.cep_instEnsino
                                                     mapping.codMunic_instEnsino = item.codMunic_instEnsino
                                                     mapping.uf_instEnsino = item.uf_instEnsino
-                                                    mapping.cnpjInstEnsino_instEnsino = item.cnpjInstEnsino_instEnsino
+                                                    mapping.cnpjAgntInteg_ageIntegracao = item.cnpjAgntInteg_ageIntegracao
+                                                    mapping.nrApol = item.nrApol
                                                     mapping.cpfSupervisor = item.cpfSupervisor
                                                     listagem.Add(mapping)
                                                 End If
@@ -430,7 +434,8 @@ Partial Public Class S2306Business
                             mapping.cep_instEnsino = item.cep_instEnsino
                             mapping.codMunic_instEnsino = item.codMunic_instEnsino
                             mapping.uf_instEnsino = item.uf_instEnsino
-                            mapping.cnpjInstEnsino_instEnsino = item.cnpjInstEnsino_instEnsino
+                            mapping.cnpjAgntInteg_ageIntegracao = item.cnpjAgntInteg_ageIntegracao
+                            mapping.nrApol = item.nrApol
                             mapping.cpfSupervisor = item.cpfSupervisor
                             listagem.Add(mapping)
                         End If
@@ -462,6 +467,8 @@ Partial Public Class S2306Business
                         mapping.verProc = VersaoAplicativoEsocial
                         mapping.versaoEsocial = VersaoEsocial
                         mapping.tpInsc = 1
+                        mapping.tpAmb = TipoAmbiente
+                        mapping.nrInsc = Mid(CNPJEmpregador, 1, 8)
                         mapping.IDOperacao = 1
                         mapping.usuario = UsuarioBanco
                         mapping.maquina = Environment.MachineName
@@ -497,7 +504,8 @@ Partial Public Class S2306Business
                         mapping.cep_instEnsino = infoMovimento.cep_instEnsino
                         mapping.codMunic_instEnsino = infoMovimento.codMunic_instEnsino
                         mapping.uf_instEnsino = infoMovimento.uf_instEnsino
-                        mapping.cnpjInstEnsino_instEnsino = infoMovimento.cnpjInstEnsino_instEnsino
+                        mapping.cnpjAgntInteg_ageIntegracao = infoMovimento.cnpjAgntInteg_ageIntegracao
+                        mapping.nrApol = infoMovimento.nrApol
                         mapping.cpfSupervisor = infoMovimento.cpfSupervisor
                         listagem.Add(mapping)
                     End If
