@@ -237,7 +237,7 @@ Public Class S2399Business
                                              "FROM AFPAI07 " & _
                                                "LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA " & _
                                              "WHERE( AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND ( AFPAI07.DTDEMISSAO IS NOT NULL) AND afpai07.ATIVID = 1 ) " & _
-                                           "AND ( afpai07.CategoriaEsocial IN ( 201, 202, 304, 305, 308, 401, 410, 701, 721, 722, 723, 731, 734, 738, 761, 771, 901, 902 ) ) " & _
+                                           "AND ( afpai07.CategoriaEsocial IN ( 201, 202, 304, 305, 308, 401, 410, 701, 721, 722, 723, 731, 734, 738, 761, 771, 901, 902 ) )  and AFPAI07.NaoGerarEsocial = 0 and AFPAI07.TIPMOVTO in (1,2,8,13,20,22) " & _
                                            "ORDER BY AFPAI09.ID"
 
                 Dim result3 As List(Of S2399Mapping) = banco.Query(Of S2399Mapping)(consulta2, parametrosCompetencia).ToList
@@ -269,8 +269,8 @@ Public Class S2399Business
                     trabalhador.matricula = item.matricula
                     trabalhador.nmTrab = item.nmTrab
                     trabalhador.codCateg = item.codCateg
-                    ' result3 has no NaoGerarEsocial or TIPMOVTO filter, so it can hold more rows
-                    ' than result. A worker with two rows there makes SingleOrDefault throw, and
+                    ' result3 uses the same NaoGerarEsocial and TIPMOVTO filters as result. A
+                    ' worker with two rows there makes SingleOrDefault throw, and
                     ' the whole call returns Nothing. A worker with no row gets the dtTerm of a
                     ' new S2399Mapping.
                     trabalhador.dtTerm = result3.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).DefaultIfEmpty(New S2399Mapping).SingleOrDefault.dtTerm
