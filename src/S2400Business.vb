@@ -324,6 +324,7 @@ Public Class S2400Business
                 ' first.
                 sql = "SELECT distinct " &
                     "afpai09.CPF AS cpf, " &
+                    "AFPAI09.ID AS IDTrabalhador, " &
                     "AFPAI09.NOME AS nmBenefic, " &
                     "AFPAI09.DTNASC AS dtNascto, " &
                     "AFPAI09.SEXO AS sexo, " &
@@ -393,6 +394,7 @@ Public Class S2400Business
                 ' for the same month.
                 sqlD = "SELECT " &
                         "afpai09.CPF AS cpf, " &
+                        "AFPAI09.ID AS IDTrabalhador, " &
                         "AFPAI08.CODIGO AS IDDependente, " &
                         "CASE " &
                         "WHEN lEN( AFPAI08.TipoDependente) = 1 THEN CONVERT( NVARCHAR, '0' + CONVERT ( NVARCHAR, AFPAI08.TipoDependente ) ) " &
