@@ -203,9 +203,9 @@ Public Class S2410Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            ' An empty list here looks the same as "nothing stored yet" to mostraGridS2410 and
-            ' RETORNA_DADOS. In that case every payroll pair is offered as a new submission.
-            Return New List(Of S2410Mapping)
+            ' Nothing here keeps mostraGridS2410 and RETORNA_DADOS from reading a failed read as
+            ' "nothing stored yet" and offering every payroll pair as a new submission.
+            Return Nothing
         End Try
     End Function
     ''' <summary>
@@ -367,16 +367,16 @@ Public Class S2410Business
                 ' Only pairs in lista1 become output rows. Each one is filled from the other
                 ' lists, all keyed on IDTrabalhador plus nrBeneficio. DefaultIfEmpty(New
                 ' S2410Mapping) means a pair absent from a list just leaves that field at its
-                ' default. SingleOrDefault means a list holding two rows for the same pair throws,
-                ' and the catch returns Nothing.
+                ' default. FirstOrDefault means a list holding two rows for the same pair uses the
+                ' first one.
                 For Each item In lista1
                     Dim item2 As New S2410Mapping
 
                     item2.IDTrabalhador = item.IDTrabalhador
                     item2.Cpf = item.Cpf
                     item2.nrBeneficio = item.nrBeneficio
-                    ' lista3 is the one lookup read with FirstOrDefault, so repeated rows for a
-                    ' pair are tolerated there and the first one wins.
+                    ' Every lookup is read with FirstOrDefault, so repeated rows for a pair are
+                    ' tolerated and the first one wins.
                     item2.nmBeneficiario = lista3.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.nmBeneficiario
                     item2.tipoMovimento = lista3.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.tipoMovimento
 
@@ -385,30 +385,30 @@ Public Class S2410Business
                     ' lista7, or one with no admission date, leaves dtIniBeneficio empty. .Value
                     ' then throws and ListFolha returns Nothing.
                     If [Shared].TipoAmbiente = 2 Then
-                        If lista7.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.dtIniBeneficio.Value < "2020-05-01" Then
+                        If lista7.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.dtIniBeneficio.Value < "2020-05-01" Then
                             item2.cadIni = "S"
                         Else
                             item2.cadIni = "N"
                         End If
                     Else
-                        item2.cadIni = lista7.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.cadIni
+                        item2.cadIni = lista7.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.cadIni
                     End If
 
-                    item2.indSitBenef = lista7.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.indSitBenef
-                    item2.dtIniBeneficio = lista7.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.dtIniBeneficio
-                    item2.dtPublic = lista7.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.dtPublic
+                    item2.indSitBenef = lista7.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.indSitBenef
+                    item2.dtIniBeneficio = lista7.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.dtIniBeneficio
+                    item2.dtPublic = lista7.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.dtPublic
 
-                    item2.tpBeneficio = lista8.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.tpBeneficio
-                    item2.tpPlanRP = lista8.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.tpPlanRP
+                    item2.tpBeneficio = lista8.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.tpBeneficio
+                    item2.tpPlanRP = lista8.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.tpPlanRP
                     ' dsc is copied only when non-empty. Otherwise it stays Nothing rather than an
                     ' empty string.
-                    If Not String.IsNullOrEmpty(lista8.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.dsc) Then
-                        item2.dsc = lista8.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.dsc
+                    If Not String.IsNullOrEmpty(lista8.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.dsc) Then
+                        item2.dsc = lista8.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.dsc
                     End If
                     ' indDecJud is copied only when cadIni is "N". For "S" or an empty cadIni it
                     ' stays Nothing.
-                    If Not String.IsNullOrEmpty(lista8.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.indDecJud) And item2.cadIni = "N" Then
-                        item2.indDecJud = lista8.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.indDecJud
+                    If Not String.IsNullOrEmpty(lista8.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.indDecJud) And item2.cadIni = "N" Then
+                        item2.indDecJud = lista8.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.indDecJud
                     End If
 
                     ' The matricula is filled only for the benefit codes listed here. For any
@@ -419,28 +419,28 @@ Public Class S2410Business
 
                         ' The movement type picks the source: 6 reads lista5 and the other listed
                         ' types read lista4. Any other type leaves the matricula empty.
-                        If item.tipoMovimento = 7 Or item.tipoMovimento = 9 Or item.tipoMovimento = 17 Or item.tipoMovimento = 18 Or item.tipoMovimento = 19 Or item.tipoMovimento = 21 Or item.tipoMovimento = 23 Or item.tipoMovimento = 24 Then item2.matricula = lista4.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.matricula
-                        If item.tipoMovimento = 6 Then item2.matricula = lista5.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.matricula
+                        If item.tipoMovimento = 7 Or item.tipoMovimento = 9 Or item.tipoMovimento = 17 Or item.tipoMovimento = 18 Or item.tipoMovimento = 19 Or item.tipoMovimento = 21 Or item.tipoMovimento = 23 Or item.tipoMovimento = 24 Then item2.matricula = lista4.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.matricula
+                        If item.tipoMovimento = 6 Then item2.matricula = lista5.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.matricula
                     End If
 
-                    item2.cnpjOrigem = lista6.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.cnpjOrigem
+                    item2.cnpjOrigem = lista6.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.cnpjOrigem
 
-                    item2.tpPenMorte = lista9.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.tpPenMorte
-                    item2.cpfInst = lista10.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.cpfInst
-                    item2.dtInst = lista10.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.dtInst
+                    item2.tpPenMorte = lista9.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.tpPenMorte
+                    item2.cpfInst = lista10.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.cpfInst
+                    item2.dtInst = lista10.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.dtInst
 
-                    item2.cnpjOrgaoAnt_sucessaoBenef = lista11.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.cnpjOrgaoAnt_sucessaoBenef
-                    item2.nrBeneficioAnt_sucessaoBenef = lista11.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.nrBeneficioAnt_sucessaoBenef
-                    item2.dtTransf_sucessaoBenef = lista11.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.dtTransf_sucessaoBenef
-                    item2.observacao_sucessaoBenef = lista11.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.observacao_sucessaoBenef
+                    item2.cnpjOrgaoAnt_sucessaoBenef = lista11.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.cnpjOrgaoAnt_sucessaoBenef
+                    item2.nrBeneficioAnt_sucessaoBenef = lista11.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.nrBeneficioAnt_sucessaoBenef
+                    item2.dtTransf_sucessaoBenef = lista11.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.dtTransf_sucessaoBenef
+                    item2.observacao_sucessaoBenef = lista11.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.observacao_sucessaoBenef
 
-                    item2.cpfAnt_mudancaCPF = lista12.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.cpfAnt_mudancaCPF
-                    item2.nrBeneficioAnt_mudancaCPF = lista12.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.nrBeneficioAnt_mudancaCPF
-                    item2.dtAltCPF_mudancaCPF = lista12.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.dtAltCPF_mudancaCPF
-                    item2.observacao_mudancaCPF = lista12.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.observacao_mudancaCPF
+                    item2.cpfAnt_mudancaCPF = lista12.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.cpfAnt_mudancaCPF
+                    item2.nrBeneficioAnt_mudancaCPF = lista12.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.nrBeneficioAnt_mudancaCPF
+                    item2.dtAltCPF_mudancaCPF = lista12.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.dtAltCPF_mudancaCPF
+                    item2.observacao_mudancaCPF = lista12.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.observacao_mudancaCPF
 
-                    item2.dtTermBeneficio = lista13.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.dtTermBeneficio
-                    item2.mtvTermino = lista13.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).SingleOrDefault.mtvTermino
+                    item2.dtTermBeneficio = lista13.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.dtTermBeneficio
+                    item2.mtvTermino = lista13.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).DefaultIfEmpty(New S2410Mapping).FirstOrDefault.mtvTermino
 
 
                     lista.Add(item2)
@@ -618,7 +618,7 @@ Public Class S2410Business
 
     End Function
     ''' <summary>
-    ''' Unlike ListESocial, this returns Nothing rather than an empty list on error. The rows come
+    ''' Like ListESocial, this returns Nothing on error. The rows come
     ''' ordered by dataHora.
     ''' </summary>
     Public Function ListESocialSucesso() As List(Of S2410Mapping)
