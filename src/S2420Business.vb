@@ -213,9 +213,9 @@ Public Class S2420Business
     ''' <summary>
     ''' Builds the grid rows for this event. Pass one proposes new sends for payroll rows whose
     ''' S2410 was accepted (idTipoRetorno 1), is not excluido and carries the same CPF and benefit
-    ''' number. Pass two lists stored events still waiting (2) or in error (3). Pass one acts only
-    ''' when there is no stored event or its state is 1, and pass two only on 2 or 3, so a payroll
-    ''' row gets rows from at most one pass.
+    ''' number. Pass two lists stored events rejected (2) or still awaiting processing (3). Pass one
+    ''' acts only when there is no stored event or its state is 1, and pass two only on 2 or 3, so a
+    ''' payroll row gets rows from at most one pass.
     ''' </summary>
     Public Function mostraGridS2420(listESocial As List(Of S2420Mapping), listFolha As List(Of S2420Mapping), listEsocialPrimario As List(Of S2410Mapping)) As List(Of Evento)
         Try
@@ -224,7 +224,7 @@ Public Class S2420Business
             Dim mes = [Shared].Ano & "-" & [Shared].Mes & "-01"
 
 
-            If listEsocialPrimario.Count = 0 AndAlso listEsocialPrimario.Where(Function(x) x.idTipoRetorno = 1).Count >= 1 Then
+            If listEsocialPrimario.Count = 0 OrElse listEsocialPrimario.Where(Function(x) x.idTipoRetorno = 1).Count = 0 Then
                 Return listEvento
 
             End If
@@ -265,7 +265,7 @@ Public Class S2420Business
                                 ' come back only after sending, through DeserializeXML.
                                 evt.IDOperacao = 1 ' 1-inclusão,2-alteração 3-exclusão
                                 evt.SituacaoEnvio = "Aguardando Envio"
-                                evt.idTipoRetorno = 4 ' 1-Processado com sucesso,2-Aguardando Processamento,3-Erro no Processamento,4-Aguardando Envio
+                                evt.idTipoRetorno = 4 ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                                 evt.NumeroRecibo = ""
                                 evt.Observacao = "" & s2420Folha.IDTrabalhador & " - " & s2420Folha.Cpf & " - " & s2420Folha.nmBeneficiario & " - " & s2420Folha.nrBeneficio
                                 evt.Id = ""
@@ -310,7 +310,7 @@ Public Class S2420Business
                                     evt.XmlRetorno = ""
                                     evt.IDOperacao = 1 ' 1-inclusão,2-alteração 3-exclusão
                                     evt.SituacaoEnvio = "Aguardando Envio"
-                                    evt.idTipoRetorno = 4 ' 1-Processado com sucesso,2-Aguardando Processamento,3-Erro no Processamento,4-Aguardando Envio
+                                    evt.idTipoRetorno = 4 ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                                     evt.NumeroRecibo = ""
                                     evt.Observacao = "" & s2420Folha.IDTrabalhador & " - " & s2420Folha.Cpf & " - " & s2420Folha.nmBeneficiario & " - " & s2420Folha.nrBeneficio
                                     evt.Id = ""
@@ -350,7 +350,7 @@ Public Class S2420Business
                                     evt.XmlRetorno = ""
                                     evt.IDOperacao = 2 ' 1-inclusão,2-alteração 3-exclusão
                                     evt.SituacaoEnvio = "Alterarção"
-                                    evt.idTipoRetorno = 4 ' 1-Processado com sucesso,2-Aguardando Processamento,3-Erro no Processamento,4-Aguardando Envio
+                                    evt.idTipoRetorno = 4 ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                                     evt.NumeroRecibo = ""
                                     evt.Observacao = "" & s2420Folha.IDTrabalhador & " - " & s2420Folha.Cpf & " - " & s2420Folha.nmBeneficiario & " - " & s2420Folha.nrBeneficio
                                     evt.Id = ""
@@ -389,7 +389,7 @@ Public Class S2420Business
                                             evt.XmlRetorno = ""
                                             evt.IDOperacao = 2 ' 1-inclusão,2-alteração 3-exclusão
                                             evt.SituacaoEnvio = "Alterarção"
-                                            evt.idTipoRetorno = 4 ' 1-Processado com sucesso,2-Aguardando Processamento,3-Erro no Processamento,4-Aguardando Envio
+                                            evt.idTipoRetorno = 4 ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                                             evt.NumeroRecibo = ""
                                             evt.Observacao = "" & s2420Folha.IDTrabalhador & " - " & s2420Folha.Cpf & " - " & s2420Folha.nmBeneficiario & " - " & s2420Folha.nrBeneficio
                                             evt.Id = ""
@@ -431,8 +431,8 @@ Public Class S2420Business
                         evt.Protocolo = s2420.Protocolo
                         evt.XmlRetorno = s2420.mensagemProcessamento
                         evt.IDOperacao = s2420.IDOperacao
-                        evt.SituacaoEnvio = "Aguardando Processamento"
-                        evt.idTipoRetorno = 2 ' 1-Processado com sucesso,2-Aguardando Processamento,3-Erro no Processamento,4-Aguardando Envio
+                        evt.SituacaoEnvio = "Rejeitado"
+                        evt.idTipoRetorno = 2 ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                         evt.NumeroRecibo = s2420.numeroRecibo
                         evt.Observacao = "" & s2420Folha.IDTrabalhador & " - " & s2420Folha.Cpf & " - " & s2420Folha.nmBeneficiario & " - " & s2420Folha.nrBeneficio
                         evt.Id = s2420.IdESocial
@@ -449,7 +449,7 @@ Public Class S2420Business
                         evt.XmlRetorno = s2420.mensagemProcessamento
                         evt.IDOperacao = s2420.IDOperacao
                         evt.SituacaoEnvio = "Aguardando Processamento"
-                        evt.idTipoRetorno = 3 ' 1-Processado com sucesso,2-Aguardando Processamento,3-Erro no Processamento,4-Aguardando Envio
+                        evt.idTipoRetorno = 3 ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                         evt.NumeroRecibo = s2420.numeroRecibo
                         evt.Observacao = "" & s2420Folha.IDTrabalhador & " - " & s2420Folha.Cpf & " - " & s2420Folha.nmBeneficiario & " - " & s2420Folha.nrBeneficio
                         evt.Id = s2420.IdESocial
@@ -618,9 +618,9 @@ Public Class S2420Business
                                 If Not IsNothing(s2420) Then
 
                                     'SE FOR UM EVENTO INCLUSÃO
-                                    If (If(s2420.idTipoRetorno = 1, True, False)) AndAlso (s2420.excluido = True) Then
+                                    If (If(s2420.idTipoRetorno = 1, True, False)) AndAlso (s2420.excluido = False) Then
 
-                                        If s2420.IDTrabalhador = s2420Folha.IDTrabalhador AndAlso s2420Folha.Cpf = s2420.Cpf And s2420Folha.nrBeneficio = s2420.nrBeneficio Then
+                                        If s2420.IDTrabalhador = s2420Folha.IDTrabalhador AndAlso s2420Folha.Cpf = s2420.Cpf And s2420Folha.nrBeneficio = s2420.nrBeneficio And s2420.excluido = True Then
 
                                             Dim evt As New S2420Mapping
                                             evt.IDOperacao = 1
@@ -716,9 +716,9 @@ Public Class S2420Business
                         End If
                     Next
 
-                    ' Stored events still waiting (state 2) are rebuilt as new original events
-                    ' from current payroll data. Error rows (state 3) are not rebuilt here,
-                    ' although the grid lists them.
+                    ' Rejected stored events (state 2) are rebuilt as new original events from
+                    ' current payroll data. Rows awaiting processing (state 3) are not rebuilt
+                    ' here, although the grid lists them.
                     For Each s2420Folha In listFolha
 
                         'VERIFICAÇÃO DA S2410 DE ANALISE, VERIFICA SE TEM S2410 MODIFICADO PARA AGUADRDAR ALTERAÇÃO
@@ -772,9 +772,9 @@ Public Class S2420Business
                     ' Otherwise s2420 is Nothing, the next line throws, and the catch returns
                     ' Nothing.
                     Dim s2420 = listESocial.Where(Function(x) x.IdESocial = numeroRecibo.IdESocial).SingleOrDefault
-                    ' The payroll match uses IDTrabalhador alone, so a worker with two benefit
-                    ' rows in the month makes SingleOrDefault throw.
-                    Dim s2420Folha = listFolha.Where(Function(x) x.IDTrabalhador = s2420.IDTrabalhador).SingleOrDefault
+                    ' The payroll match uses IDTrabalhador and nrBeneficio, the same keys as the
+                    ' other lookups.
+                    Dim s2420Folha = listFolha.Where(Function(x) x.IDTrabalhador = s2420.IDTrabalhador AndAlso x.nrBeneficio = s2420.nrBeneficio).SingleOrDefault
 
                     ' A stored event whose worker is not in this month's payroll is skipped
                     ' without notice.
@@ -938,7 +938,7 @@ Public Class S2420Business
             End If
 
             ' A receipt number marks the event as accepted (1). Without it the event is stored as
-            ' waiting (2) and no message is kept.
+            ' rejected (2) and no message is kept.
             If Not String.IsNullOrEmpty(item.numeroRecibo) Then
                 item.idTipoRetorno = 1
                 item.mensagemProcessamento = ReceiptXML
