@@ -64,23 +64,25 @@ Public Class S3000Business
     ''' <returns>Retorna verdadeiro ou falso dependendo da execução do método</returns>
     Public Function UpdateEventoProcessado(idTipoRetorno As Integer, retornoProcessamento As Boolean, IdESocial As String, mensagemProcessamento As String,
                                            numeroRecibo As String, Optional listLog As List(Of LogXml) = Nothing, Optional codigo As String = Nothing) As Boolean
-        ' These statements run without a transaction. If a later one throws, the updates already
-        ' executed stay in the database and the caller still gets False.
+        ' These statements run in one transaction. If a later one throws, nothing is committed
+        ' and the caller gets False.
         Try
             Using banco = New Connection().bancoESocial
+                If banco.State = ConnectionState.Closed Then banco.Open()
+                Using transacao = banco.BeginTransaction()
                 ' Se processamento aceito no ambiente
                 If retornoProcessamento = True Then
                     Dim paramUpdate As String = "UPDATE S3000 SET retornoProcessamento = @retornoProcessamento, mensagemProcessamento = @mensagemProcessamento, idTipoRetorno = @idTipoRetorno, numeroRecibo = @numeroRecibo " &
                                                 "WHERE IdESocial = @IdESocial"
 
-                    Dim resultadoUpdate = banco.Execute(paramUpdate, New With {retornoProcessamento, mensagemProcessamento, idTipoRetorno, numeroRecibo, IdESocial}) <> 0
+                    Dim resultadoUpdate = banco.Execute(paramUpdate, New With {retornoProcessamento, mensagemProcessamento, idTipoRetorno, numeroRecibo, IdESocial}, transacao) <> 0
 
                     Dim listaS3000 As String = "Select * from S3000 where IDEsocial = @ID"
                     ' The request row is read back to learn which event it cancels. tpEvento names
                     ' that event's table, and IDesocialEvento is the id of the cancelled event,
                     ' not of the request. Two request rows with the same IdESocial make
                     ' SingleOrDefault throw.
-                    Dim ValeserializadoS3000 = banco.Query(Of S3000Mapping)(listaS3000, New With {.ID = IdESocial}).SingleOrDefault
+                    Dim ValeserializadoS3000 = banco.Query(Of S3000Mapping)(listaS3000, New With {.ID = IdESocial}, transacao).SingleOrDefault
 
                     If Not IsNothing(ValeserializadoS3000) Then
 
@@ -92,7 +94,7 @@ Public Class S3000Business
                         ' Soft-deletes the cancelled event's own row, found by the original
                         ' event's id.
                         Dim update As String = "update " & tpEvento & " set excluido = 1 where idEsocial = @id"
-                        Dim result = banco.Execute(update, New With {.id = ValeserializadoS3000.IDesocialEvento}) <> 0
+                        Dim result = banco.Execute(update, New With {.id = ValeserializadoS3000.IDesocialEvento}, transacao) <> 0
 
                         ' Derived totals are marked only for S1200, S2299 and S2399 (S5001, S5003)
                         ' and for S1210 (S5002). For the first three, nothing happens unless
@@ -104,21 +106,21 @@ Public Class S3000Business
                                 For Each item In listLog
                                     If item.evento = "S5001" Then 'validar evento S5001-----------
                                         Dim valid As String = "select count(*) from S5001 where IDEsocialEvento = @id"
-                                        Dim resultvalid = banco.Query(Of Integer)(valid, New With {.id = ValeserializadoS3000.IDesocialEvento}).SingleOrDefault
+                                        Dim resultvalid = banco.Query(Of Integer)(valid, New With {.id = ValeserializadoS3000.IDesocialEvento}, transacao).SingleOrDefault
 
                                         ' Marked only when exactly one total row points at the
                                         ' event. With none or several, the totals are left as they
                                         ' are.
                                         If resultvalid = 1 Then
                                             Dim update04 As String = "Update S5001 set excluido = 1 where IDEsocialEvento = @id"
-                                            Dim result04 = banco.Execute(update04, New With {.id = ValeserializadoS3000.IDesocialEvento}) <> 0
+                                            Dim result04 = banco.Execute(update04, New With {.id = ValeserializadoS3000.IDesocialEvento}, transacao) <> 0
 
                                             Dim list1200 As String = "SELECT S1200.* FROM s1200 INNER JOIN s5001 ON s1200.idESocial = s5001.IDEsocialEvento where S1200.idEsocial = @id"
-                                            Dim listS1200 = banco.Query(Of S1200Mapping)(list1200, New With {.ID = IdESocial}).ToList
+                                            Dim listS1200 = banco.Query(Of S1200Mapping)(list1200, New With {.ID = IdESocial}, transacao).ToList
 
                                             For Each item01 In listS1200
                                                 Dim update02 As String = "update S5001 set Excluido = @excluido where IDEsocialEvento = @id"
-                                                Dim result02 = banco.Execute(update02, New With {.excluido = item01.excluido, .id = item01.IdESocial}) <> 0
+                                                Dim result02 = banco.Execute(update02, New With {.excluido = item01.excluido, .id = item01.IdESocial}, transacao) <> 0
                                             Next
 
 
@@ -127,18 +129,18 @@ Public Class S3000Business
                                     End If
                                     If item.evento = "S5003" Then 'validar evento S5003-----------
                                         Dim valid As String = "select count(*) from S5003 where IDEsocialEvento = @id"
-                                        Dim resultvalid = banco.Query(Of Integer)(valid, New With {.id = ValeserializadoS3000.IDesocialEvento}).SingleOrDefault
+                                        Dim resultvalid = banco.Query(Of Integer)(valid, New With {.id = ValeserializadoS3000.IDesocialEvento}, transacao).SingleOrDefault
 
                                         If resultvalid = 1 Then
                                             Dim update04 As String = "Update S5003 set excluido = 1 where IDEsocialEvento = @id"
-                                            Dim result04 = banco.Execute(update04, New With {.id = ValeserializadoS3000.IDesocialEvento}) <> 0
+                                            Dim result04 = banco.Execute(update04, New With {.id = ValeserializadoS3000.IDesocialEvento}, transacao) <> 0
 
                                             Dim list1200 As String = "SELECT S1200.* FROM s1200 INNER JOIN s5003 ON s1200.idESocial = s5003.IDEsocialEvento where S1200.idEsocial = @id"
-                                            Dim listS1200 = banco.Query(Of S1200Mapping)(list1200, New With {.ID = IdESocial}).ToList
+                                            Dim listS1200 = banco.Query(Of S1200Mapping)(list1200, New With {.ID = IdESocial}, transacao).ToList
 
                                             For Each item01 In listS1200
                                                 Dim update02 As String = "update s5003 set Excluido = @excluido where IDEsocialEvento = @id"
-                                                Dim result02 = banco.Execute(update02, New With {.excluido = item01.excluido, .id = item01.IdESocial}) <> 0
+                                                Dim result02 = banco.Execute(update02, New With {.excluido = item01.excluido, .id = item01.IdESocial}, transacao) <> 0
                                             Next
 
 
@@ -155,17 +157,17 @@ Public Class S3000Business
                                 For Each item In listLog
                                     If item.evento = "S5001" Then 'validar evento S5001-----------
                                         Dim valid As String = "select count(*) from S5001 where IDEsocialEvento = @id"
-                                        Dim resultvalid = banco.Query(Of Integer)(valid, New With {.id = ValeserializadoS3000.IDesocialEvento}).SingleOrDefault
+                                        Dim resultvalid = banco.Query(Of Integer)(valid, New With {.id = ValeserializadoS3000.IDesocialEvento}, transacao).SingleOrDefault
                                         If resultvalid = 1 Then
                                             Dim update04 As String = "Update S5001 set excluido = 1 where IDEsocialEvento = @id"
-                                            Dim result04 = banco.Execute(update04, New With {.id = ValeserializadoS3000.IDesocialEvento}) <> 0
+                                            Dim result04 = banco.Execute(update04, New With {.id = ValeserializadoS3000.IDesocialEvento}, transacao) <> 0
 
                                             Dim list1200 As String = "SELECT s2299.* FROM s2299 INNER JOIN s5001 ON s2299.idESocial = s5001.IDEsocialEvento where s2299.idEsocial = @id"
-                                            Dim listS1200 = banco.Query(Of S1200Mapping)(list1200, New With {.ID = IdESocial}).ToList
+                                            Dim listS1200 = banco.Query(Of S1200Mapping)(list1200, New With {.ID = IdESocial}, transacao).ToList
 
                                             For Each item01 In listS1200
                                                 Dim update02 As String = "update S5001 set Excluido = @excluido where IDEsocialEvento = @id"
-                                                Dim result02 = banco.Execute(update02, New With {.excluido = item01.excluido, .id = item01.IdESocial}) <> 0
+                                                Dim result02 = banco.Execute(update02, New With {.excluido = item01.excluido, .id = item01.IdESocial}, transacao) <> 0
                                             Next
 
 
@@ -174,17 +176,17 @@ Public Class S3000Business
 
                                     If item.evento = "S5003" Then 'validar evento S5003-----------
                                         Dim valid As String = "select count(*) from S5003 where IDEsocialEvento = @id"
-                                        Dim resultvalid = banco.Query(Of Integer)(valid, New With {.id = ValeserializadoS3000.IDesocialEvento}).SingleOrDefault
+                                        Dim resultvalid = banco.Query(Of Integer)(valid, New With {.id = ValeserializadoS3000.IDesocialEvento}, transacao).SingleOrDefault
                                         If resultvalid = 1 Then
                                             Dim update04 As String = "Update S5003 set excluido = 1 where IDEsocialEvento = @id"
-                                            Dim result04 = banco.Execute(update04, New With {.id = ValeserializadoS3000.IDesocialEvento}) <> 0
+                                            Dim result04 = banco.Execute(update04, New With {.id = ValeserializadoS3000.IDesocialEvento}, transacao) <> 0
 
                                             Dim list1200 As String = "SELECT s2299.* FROM s2299 INNER JOIN S5003 ON s2299.idESocial = S5003.IDEsocialEvento where s2299.idEsocial = @id"
-                                            Dim listS1200 = banco.Query(Of S1200Mapping)(list1200, New With {.ID = IdESocial}).ToList
+                                            Dim listS1200 = banco.Query(Of S1200Mapping)(list1200, New With {.ID = IdESocial}, transacao).ToList
 
                                             For Each item01 In listS1200
                                                 Dim update02 As String = "update S5003 set Excluido = @excluido where IDEsocialEvento = @id"
-                                                Dim result02 = banco.Execute(update02, New With {.excluido = item01.excluido, .id = item01.IdESocial}) <> 0
+                                                Dim result02 = banco.Execute(update02, New With {.excluido = item01.excluido, .id = item01.IdESocial}, transacao) <> 0
                                             Next
 
 
@@ -199,18 +201,18 @@ Public Class S3000Business
                                 For Each item In listLog
                                     If item.evento = "S5001" Then 'validar evento S5001-----------
                                         Dim valid As String = "select count(*) from S5001 where IDEsocialEvento = @id"
-                                        Dim resultvalid = banco.Query(Of Integer)(valid, New With {.id = ValeserializadoS3000.IDesocialEvento}).SingleOrDefault
+                                        Dim resultvalid = banco.Query(Of Integer)(valid, New With {.id = ValeserializadoS3000.IDesocialEvento}, transacao).SingleOrDefault
 
                                         If resultvalid = 1 Then
                                             Dim update04 As String = "Update S5001 set excluido = 1 where IDEsocialEvento = @id"
-                                            Dim result04 = banco.Execute(update04, New With {.id = ValeserializadoS3000.IDesocialEvento}) <> 0
+                                            Dim result04 = banco.Execute(update04, New With {.id = ValeserializadoS3000.IDesocialEvento}, transacao) <> 0
 
                                             Dim list1200 As String = "SELECT S2399.* FROM S2399 INNER JOIN s5001 ON S2399.idESocial = s5001.IDEsocialEvento where S2399.idEsocial = @id"
-                                            Dim listS1200 = banco.Query(Of S1200Mapping)(list1200, New With {.ID = IdESocial}).ToList
+                                            Dim listS1200 = banco.Query(Of S1200Mapping)(list1200, New With {.ID = IdESocial}, transacao).ToList
 
                                             For Each item01 In listS1200
                                                 Dim update02 As String = "update S5001 set Excluido = @excluido where IDEsocialEvento = @id"
-                                                Dim result02 = banco.Execute(update02, New With {.excluido = item01.excluido, .id = item01.IdESocial}) <> 0
+                                                Dim result02 = banco.Execute(update02, New With {.excluido = item01.excluido, .id = item01.IdESocial}, transacao) <> 0
                                             Next
 
 
@@ -219,18 +221,18 @@ Public Class S3000Business
                                     End If
                                     If item.evento = "S5003" Then 'validar evento S5003-----------
                                         Dim valid As String = "select count(*) from S5003 where IDEsocialEvento = @id"
-                                        Dim resultvalid = banco.Query(Of Integer)(valid, New With {.id = ValeserializadoS3000.IDesocialEvento}).SingleOrDefault
+                                        Dim resultvalid = banco.Query(Of Integer)(valid, New With {.id = ValeserializadoS3000.IDesocialEvento}, transacao).SingleOrDefault
 
                                         If resultvalid = 1 Then
                                             Dim update04 As String = "Update S5003 set excluido = 1 where IDEsocialEvento = @id"
-                                            Dim result04 = banco.Execute(update04, New With {.id = ValeserializadoS3000.IDesocialEvento}) <> 0
+                                            Dim result04 = banco.Execute(update04, New With {.id = ValeserializadoS3000.IDesocialEvento}, transacao) <> 0
 
                                             Dim list1200 As String = "SELECT S2399.* FROM S2399 INNER JOIN S5003 ON S2399.idESocial = S5003.IDEsocialEvento where S2399.idEsocial = @id"
-                                            Dim listS1200 = banco.Query(Of S1200Mapping)(list1200, New With {.ID = IdESocial}).ToList
+                                            Dim listS1200 = banco.Query(Of S1200Mapping)(list1200, New With {.ID = IdESocial}, transacao).ToList
 
                                             For Each item01 In listS1200
                                                 Dim update02 As String = "update S5003 set Excluido = @excluido where IDEsocialEvento = @id"
-                                                Dim result02 = banco.Execute(update02, New With {.excluido = item01.excluido, .id = item01.IdESocial}) <> 0
+                                                Dim result02 = banco.Execute(update02, New With {.excluido = item01.excluido, .id = item01.IdESocial}, transacao) <> 0
                                             Next
 
 
@@ -248,12 +250,12 @@ Public Class S3000Business
                         If tpEvento = "S1210" Then
 
                             Dim vallog As String = "SELECT S1210.* FROM S1210 LEFT JOIN S5002 ON S1210.idESocial = S5002.IDEsocialEvento INNER JOIN S3000 ON S1210.idESocial = S3000.IDEsocialEvento where S3000.idESocial = @id"
-                            Dim vallogup = banco.Query(Of S1210Mapping)(vallog, New With {.id = IdESocial}).SingleOrDefault
+                            Dim vallogup = banco.Query(Of S1210Mapping)(vallog, New With {.id = IdESocial}, transacao).SingleOrDefault
 
                             If Not IsNothing(vallogup) Then
 
                                 Dim update04 As String = "update S5002 set excluido = 1 where idEsocialEvento = @id"
-                                Dim result04 = banco.Execute(update04, New With {.id = vallogup.IdESocial}) <> 0
+                                Dim result04 = banco.Execute(update04, New With {.id = vallogup.IdESocial}, transacao) <> 0
 
                             End If
 
@@ -262,15 +264,18 @@ Public Class S3000Business
 
                     End If
                     ' True means no exception was raised, not that any row changed.
+                    transacao.Commit()
                     Return True
                 Else
                     ' On rejection only status and message are stored. numeroRecibo keeps its
                     ' earlier value, and the cancelled event and its totals are not marked.
                     Dim paramUpdate As String = "UPDATE S3000 SET retornoProcessamento = @retornoProcessamento, mensagemProcessamento = @mensagemProcessamento, idTipoRetorno = @idTipoRetorno " &
                                                 "WHERE IdESocial = @IdESocial"
-                    Dim resultadoUpdate = banco.Execute(paramUpdate, New With {retornoProcessamento, mensagemProcessamento, idTipoRetorno, IdESocial}) <> 0
+                    Dim resultadoUpdate = banco.Execute(paramUpdate, New With {retornoProcessamento, mensagemProcessamento, idTipoRetorno, IdESocial}, transacao) <> 0
+                    transacao.Commit()
                     Return True
                 End If
+                End Using
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString, MsgBoxStyle.Critical)
@@ -470,8 +475,8 @@ Public Class S3000Business
     End Function
 
     ''' <summary>
-    ''' Returns 0 when no row matches, or after an error, since the function then ends without a
-    ''' return value.
+    ''' Returns 0 when no row matches. An error is passed on to the caller, RetornaDados, which
+    ''' shows it.
     ''' </summary>
     Public Function BuscaIndApuracao(ByVal tabela As String, ByVal idEsocial As String) As Integer
         Try
@@ -483,7 +488,7 @@ Public Class S3000Business
 
             End Using
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Throw
         End Try
 
     End Function
