@@ -32,7 +32,7 @@ Partial Public Class S5001Business
             S5001.IDOperacao = 1   'evento de envio
             S5001.Cpf = BuscaCPF(S5001.IDEvento, S5001.IDEsocialEvento)
             ' The name is looked up with the CPF found in the database. The cpfTrab value from the
-            ' XML replaces Cpf further down, but nome is not looked up again.
+            ' XML replaces Cpf further down, and nome is looked up again with it.
             S5001.nome = BuscaNomeTrabalhador(S5001.Cpf)
 
             S5001.tpAmb = TipoAmbiente
@@ -72,6 +72,7 @@ Partial Public Class S5001Business
                 ' one wins, as with the other scalar loops here.
                 S5001.Cpf = dr("cpfTrab").ToString
             Next
+            S5001.nome = BuscaNomeTrabalhador(S5001.Cpf)
             Dim Tag As DataTable = ds.Tables("sucessaoVinc")
 
             ' sucessaoVinc is optional. When there are several rows, each one overwrites the same
@@ -258,13 +259,14 @@ Partial Public Class S5001Business
                     '     lista de incidências
                     Dim infoCategIncid As New List(Of S5001InfoCategIncid)
 
-                    ' This table is read again for every establishment and its rows are not
-                    ' matched on an establishment id, so each establishment gets every category
-                    ' row in the document.
+                    ' This table is read again for every establishment and its rows are
+                    ' matched on the generated "ideEstabLot_id" column, so each establishment
+                    ' gets only its own category rows.
                     Dim TagCatIncid As DataTable = ds.Tables("infoCategIncid")
                     If Not IsNothing(TagCatIncid) Then
 
                         For Each dr1 As DataRow In TagCatIncid.Rows
+                            If dr1("ideEstabLot_id").ToString <> dr("ideEstabLot_id").ToString Then Continue For
                             Dim Cat As New S5001InfoCategIncid
                             Cat.IDEsocial = S5001.IdESocial
 
@@ -348,9 +350,10 @@ Partial Public Class S5001Business
                             Dim TagCalcTerc As DataTable = ds.Tables("calcTerc")
                             If Not IsNothing(TagCalcTerc) Then
 
-                                ' Third-party rows are not matched on "infoCategIncid_id" here, so
-                                ' every category receives all calcTerc rows.
+                                ' Third-party rows are matched on "infoCategIncid_id" here, so
+                                ' each category receives only its own calcTerc rows.
                                 For Each dr2 As DataRow In TagCalcTerc.Rows
+                                    If dr2("infoCategIncid_id").ToString <> dr1("infoCategIncid_id").ToString Then Continue For
                                     Dim CalcT As New S5001CalcTerc
                                     CalcT.IDEsocial = S5001.IdESocial
 
@@ -410,9 +413,10 @@ Partial Public Class S5001Business
                                         Dim TagIdeADC As DataTable = ds.Tables("ideADC")
                                         If Not IsNothing(TagIdeADC) Then
 
-                                            ' ideADC rows are not matched on a parent id, so every
-                                            ' reference period receives every agreement row.
+                                            ' ideADC rows are matched on "infoPerRef_id", so each
+                                            ' reference period receives only its own agreement rows.
                                             For Each dr3 As DataRow In TagIdeADC.Rows
+                                                If dr3("infoPerRef_id").ToString <> dr2("infoPerRef_id").ToString Then Continue For
                                                 Dim Adc As New S5001IdeADC
                                                 Adc.IDEsocial = S5001.IdESocial
 
