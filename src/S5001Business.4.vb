@@ -106,14 +106,14 @@ Partial Public Class S5001Business
                         Case 11
                             ' The WHERE conditions on CalculoAutonomo and AFPAI09A drop rows where
                             ' either join finds nothing, so these LEFT JOINs act as inner joins.
-                            ' The query does not filter by company or firm, so a CPF with rows in
-                            ' several firms for the month makes SingleOrDefault throw.
-                            Dim sql = "SELECT Cast(CalculoAutonomo.valor as decimal(18,2)) FROM AFPAI07A LEFT JOIN AFPAI09A ON AFPAI09A.CODEMP = AFPAI07A.CODEMP and AFPAI09A.CODFIRMA = AFPAI07A.CODFIRMA and AFPAI09A.CHAPA = AFPAI07A.CHAPA LEFT JOIN CalculoAutonomo on CalculoAutonomo.CodEmp = AFPAI07A.CODEMP and CalculoAutonomo.Codfirma = AFPAI07A.CODFIRMA and CalculoAutonomo.Ano = AFPAI07A.ano and CalculoAutonomo.mes = AFPAI07A.mes and CalculoAutonomo.CodAut = AFPAI07A.CHAPA WHERE CalculoAutonomo.ano = @ano and CalculoAutonomo.mes = @mes and CalculoAutonomo.codvendes = 2000 and AFPAI09A.cpf = @cpf "
-                            valores = banco.Query(Of Decimal)(sql, New With {.ano = [Shared].Ano, .mes = [Shared].Mes, .cpf = cpf}).SingleOrDefault()
+                            ' The query filters by the current company and firm, so only that
+                            ' firm's rows for the month are read.
+                            Dim sql = "SELECT Cast(CalculoAutonomo.valor as decimal(18,2)) FROM AFPAI07A LEFT JOIN AFPAI09A ON AFPAI09A.CODEMP = AFPAI07A.CODEMP and AFPAI09A.CODFIRMA = AFPAI07A.CODFIRMA and AFPAI09A.CHAPA = AFPAI07A.CHAPA LEFT JOIN CalculoAutonomo on CalculoAutonomo.CodEmp = AFPAI07A.CODEMP and CalculoAutonomo.Codfirma = AFPAI07A.CODFIRMA and CalculoAutonomo.Ano = AFPAI07A.ano and CalculoAutonomo.mes = AFPAI07A.mes and CalculoAutonomo.CodAut = AFPAI07A.CHAPA WHERE CalculoAutonomo.CodEmp = @empresa and CalculoAutonomo.Codfirma = @firma and CalculoAutonomo.ano = @ano and CalculoAutonomo.mes = @mes and CalculoAutonomo.codvendes = 2000 and AFPAI09A.cpf = @cpf "
+                            valores = banco.Query(Of Decimal)(sql, New With {.empresa = [Shared].Empresa, .firma = [Shared].Firma, .ano = [Shared].Ano, .mes = [Shared].Mes, .cpf = cpf}).SingleOrDefault()
                             Return valores
                         Case 21
-                            Dim sql = "SELECT Cast(CalculoAutonomo.valor as decimal(18,2)) FROM AFPAI07A LEFT JOIN AFPAI09A ON AFPAI09A.CODEMP = AFPAI07A.CODEMP and AFPAI09A.CODFIRMA = AFPAI07A.CODFIRMA and AFPAI09A.CHAPA = AFPAI07A.CHAPA LEFT JOIN CalculoAutonomo on CalculoAutonomo.CodEmp = AFPAI07A.CODEMP and CalculoAutonomo.Codfirma = AFPAI07A.CODFIRMA and CalculoAutonomo.Ano = AFPAI07A.ano and CalculoAutonomo.mes = AFPAI07A.mes and CalculoAutonomo.CodAut = AFPAI07A.CHAPA WHERE CalculoAutonomo.ano = @ano and CalculoAutonomo.mes = @mes and CalculoAutonomo.codvendes = 2001 and AFPAI09A.cpf = @cpf "
-                            valores = banco.Query(Of Decimal)(sql, New With {.ano = [Shared].Ano, .mes = [Shared].Mes, .cpf = cpf}).SingleOrDefault()
+                            Dim sql = "SELECT Cast(CalculoAutonomo.valor as decimal(18,2)) FROM AFPAI07A LEFT JOIN AFPAI09A ON AFPAI09A.CODEMP = AFPAI07A.CODEMP and AFPAI09A.CODFIRMA = AFPAI07A.CODFIRMA and AFPAI09A.CHAPA = AFPAI07A.CHAPA LEFT JOIN CalculoAutonomo on CalculoAutonomo.CodEmp = AFPAI07A.CODEMP and CalculoAutonomo.Codfirma = AFPAI07A.CODFIRMA and CalculoAutonomo.Ano = AFPAI07A.ano and CalculoAutonomo.mes = AFPAI07A.mes and CalculoAutonomo.CodAut = AFPAI07A.CHAPA WHERE CalculoAutonomo.CodEmp = @empresa and CalculoAutonomo.Codfirma = @firma and CalculoAutonomo.ano = @ano and CalculoAutonomo.mes = @mes and CalculoAutonomo.codvendes = 2001 and AFPAI09A.cpf = @cpf "
+                            valores = banco.Query(Of Decimal)(sql, New With {.empresa = [Shared].Empresa, .firma = [Shared].Firma, .ano = [Shared].Ano, .mes = [Shared].Mes, .cpf = cpf}).SingleOrDefault()
                             Return valores
                         Case Else
                             Return 0

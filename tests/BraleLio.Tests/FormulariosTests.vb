@@ -61,6 +61,28 @@ Public Class FormulariosTests
             Assert.Equal(1500D, linha.ValorEsocial.Value)
             Assert.Equal(1400D, linha.ValorFolha.Value)
         End Using
+
+        ' A contractor (no matricula) paid by firm 1 and by firm 2 of the company: the payroll side is firm 1's.
+        Executar("INSERT INTO S5001 (idESocial, IDEvento, cpf, perApur, tpAmb, excluido) VALUES ('X2', 'EV2', '98765432100', '2026-05', 2, 0)")
+        Executar("INSERT INTO S5001IdeEstabLot (IDEsocial, nrInsc, codLotacao) VALUES ('X2', '12345678000195', 'LOT1')")
+        Executar("INSERT INTO S5001InfoCategIncid (IDEsocial, codCateg, indSimples) VALUES ('X2', 701, 0)")
+        Executar("INSERT INTO S5001InfoBaseCS (IDEsocial, ind13, tpValor, valor) VALUES ('X2', 0, 11, 1000.00)")
+        Using folha = New Connection().banco
+            folha.Execute("INSERT INTO AFPAI07A (CODEMP, CODFIRMA, ANO, MES, CHAPA) VALUES (17, 1, 2026, 5, 98), (17, 2, 2026, 5, 98);
+                INSERT INTO AFPAI09A (CODEMP, CODFIRMA, CHAPA, cpf) VALUES (17, 1, 98, '98765432100'), (17, 2, 98, '98765432100');
+                INSERT INTO CalculoAutonomo (CodEmp, Codfirma, ano, mes, CodAut, CodVendes, valor) VALUES (17, 1, 2026, 5, 98, 2000, 1000.00), (17, 2, 2026, 5, 98, 2000, 700.00)")
+        End Using
+        Try
+            Using form As New S5001Form With {.idEsocial = "X2"}
+                Respondendo(DialogResult.OK, Sub() Abrir(form))
+                Dim linha = Assert.Single(CType(CType(Campo(form, "pesquisaReciboGridControl"), DevExpress.XtraGrid.GridControl).DataSource, List(Of S5001MontaGrid)))
+                Assert.Equal(1000D, linha.ValorFolha.Value)
+            End Using
+        Finally
+            Using folha = New Connection().banco
+                folha.Execute("DELETE FROM AFPAI07A WHERE CHAPA = 98; DELETE FROM AFPAI09A WHERE CHAPA = 98; DELETE FROM CalculoAutonomo WHERE CodAut = 98")
+            End Using
+        End Try
     End Sub
 
     <Fact>
