@@ -75,6 +75,8 @@ Partial Public Class S5001Business
             Return "88 - Incidência suspensa em decorrência de decisão judicial - BC CP aposentadoria especial aos 25 anos de trabalho - Exclusiva do empregador - Categorias 107 e 108"
         ElseIf (tpValor = 91) Then
             Return "91 - Incidência suspensa em decorrência de decisão judicial - BC CP normal"
+        ElseIf (tpValor = 92) Then
+            Return "92 - Incidência suspensa em decorrência de decisão judicial - BC CP aposentadoria especial aos 15 anos de trabalho"
         ElseIf (tpValor = 93) Then
             Return "93 - Incidência suspensa em decorrência de decisão judicial - BC CP aposentadoria especial aos 20 anos de trabalho"
         ElseIf (tpValor = 94) Then
