@@ -6,7 +6,7 @@ Partial Public Class S5001Business
 
     ''' <summary>
     ''' Maps one returned S5001 XML into an S5001Mapping with its nested lists and saves it through
-    ''' Insert. The function has no Return, so callers always get Nothing. Any exception, including
+    ''' Insert. The function returns the mapping, or Nothing when an exception occurs. Any exception, including
     ''' one from Insert, is shown with MsgBox and not rethrown.
     ''' </summary>
     Public Function DeserializeXML(Xml As String) As S5001Mapping
@@ -89,6 +89,7 @@ Partial Public Class S5001Business
                     Dim dtInfoCategIncid As DataTable = ds.Tables("infoCategIncid")
                     If Not IsNothing(dtInfoCategIncid) Then
                         For Each drIci As DataRow In dtInfoCategIncid.Rows
+                            If drIci("ideEstabLot_id").ToString <> dr("ideEstabLot_id").ToString Then Continue For
                             Dim infoCategIncid As New S5001InfoCategIncid
                             infoCategIncid.IDEsocial = _Mapping.IdESocial
                             ' ReadXml creates a column only for elements present somewhere in the
@@ -161,6 +162,7 @@ Partial Public Class S5001Business
                             Dim dtCalcTerc As DataTable = ds.Tables("calcTerc")
                             If Not IsNothing(dtCalcTerc) Then
                                 For Each drCalcTerc As DataRow In dtCalcTerc.Rows
+                                    If drCalcTerc("infoCategIncid_id").ToString <> drIci("infoCategIncid_id").ToString Then Continue For
                                     Dim calcTerc As New S5001CalcTerc
                                     calcTerc.IDEsocial = _Mapping.IdESocial
                                     If Not String.IsNullOrEmpty(drCalcTerc("tpCR").ToString) Then
@@ -211,6 +213,7 @@ Partial Public Class S5001Business
                                         Dim dtIdeADC As DataTable = ds.Tables("ideADC")
                                         If Not IsNothing(dtIdeADC) Then
                                             For Each drIdeADC As DataRow In dtIdeADC.Rows
+                                                If drIdeADC("infoPerRef_id").ToString <> drInfoPerRef("infoPerRef_id").ToString Then Continue For
                                                 Dim ideADC As New S5001IdeADC
                                                 ideADC.IDEsocial = _Mapping.IdESocial
                                                 ' dtAcConv and remunSuc are optional in the XML and
@@ -324,6 +327,7 @@ Partial Public Class S5001Business
             ' Saving happens inside the Try, after all reading. Any earlier exception skips this
             ' call, so a partly read event is never passed to Insert.
             Insert(_Mapping)
+            Return _Mapping
         Catch ex As Exception
             MsgBox(ex.ToString)
         End Try
