@@ -174,10 +174,10 @@ Public Class S5002Business
                 Dim rows As Integer
 
                 If retornoProcessamento Then
-                    rows = banco.Execute("UPDATE S5001 SET retornoProcessamento = @retornoProcessamento, mensagemProcessamento = @mensagemProcessamento, idTipoRetorno = @idTipoRetorno, numeroRecibo = @numeroRecibo WHERE IdESocial = @IdESocial", New With {retornoProcessamento, mensagemProcessamento, idTipoRetorno, numeroRecibo, IdESocial})
+                    rows = banco.Execute("UPDATE S5002 SET retornoProcessamento = @retornoProcessamento, mensagemProcessamento = @mensagemProcessamento, idTipoRetorno = @idTipoRetorno, numeroRecibo = @numeroRecibo WHERE IdESocial = @IdESocial", New With {retornoProcessamento, mensagemProcessamento, idTipoRetorno, numeroRecibo, IdESocial})
                     Return True
                 Else
-                    rows = banco.Execute("UPDATE S5001 SET retornoProcessamento = @retornoProcessamento, mensagemProcessamento = @mensagemProcessamento, idTipoRetorno = @idTipoRetorno WHERE IdESocial = @IdESocial", New With {retornoProcessamento, mensagemProcessamento, idTipoRetorno, IdESocial})
+                    rows = banco.Execute("UPDATE S5002 SET retornoProcessamento = @retornoProcessamento, mensagemProcessamento = @mensagemProcessamento, idTipoRetorno = @idTipoRetorno WHERE IdESocial = @IdESocial", New With {retornoProcessamento, mensagemProcessamento, idTipoRetorno, IdESocial})
                     Return True
                 End If
 
@@ -642,6 +642,7 @@ Public Class S5002Business
                             If Not IsNothing(dedDepen) Then
                                 If dedDepen.Rows.Count > 0 Then
                                     For Each rowdedDepen As DataRow In dedDepen.Rows
+                                        If rowInfoIRCR("infoIRCR_Id").ToString <> rowdedDepen("infoIRCR_Id").ToString Then Continue For
                                         Dim dedepen As New S5002DedDepen
                                         dedepen.idEsocial = s5002.IdESocial
                                         dedepen.tpRend = CInt(rowdedDepen("tpRend").ToString)
@@ -1083,7 +1084,7 @@ Public Class S5002Business
 
             For Each ax1 In aux1
                 For Each ax2 In aux2
-                    If ax1.valor <> ax2.valor And ax1.cpf = ax2.cpf And ax1.ideDmDev = ax2.ideDmDev And ax1.IDEsocial = ax2.IDEsocial And ax1.referencia = 1 And ax2.referencia = 2 Then
+                    If ax1.valor <> ax2.valor And ax1.IDTipo = ax2.IDTipo And ax1.cpf = ax2.cpf And ax1.ideDmDev = ax2.ideDmDev And ax1.IDEsocial = ax2.IDEsocial And ax1.referencia = 1 And ax2.referencia = 2 Then
                         IdESocialIgual = ax1.IDEsocial
                     End If
                 Next
@@ -1267,7 +1268,7 @@ Public Class S5002Business
                             ' Only an age of exactly 18 is lowered by one, depending on the birth
                             ' month against the shared month. A dependent is then counted when
                             ' under 18, or when 18 or older with ImpostoRenda "P".
-                            If idadeDependente = 18 And mesde >= [Shared].Mes Then
+                            If idadeDependente = 18 And CInt(mesde) >= CInt([Shared].Mes) Then
                                 idadeDependente -= 1
                             End If
 
@@ -1722,7 +1723,7 @@ Public Class S5002Business
                 Case 9014
                     Return "Exigibilidade suspensa - Rendimento tributável (base de cálculo do IR) - PLR"
                 Case 9031
-                    Return "Exigibilidade suspensa - Retenção do IRRF efetuada sobre: - Depósito judicial - Mensal"
+                    Return "Exigibilidade suspensa - Retenção do IRRF efetuada sobre: - Remuneração mensal"
                 Case 9032
                     Return "Exigibilidade suspensa - Retenção do IRRF efetuada sobre: - 13º salário"
                 Case 9034
