@@ -694,6 +694,7 @@ Public Class S5003Business
                                                         Dim dtsucessaoVinc As DataTable = Ds.Tables("sucessaoVinc")
                                                         If Not IsNothing(dtsucessaoVinc) Then
                                                             For Each dtsucessaoVincRow As DataRow In dtsucessaoVinc.Rows
+                                                                If dtsucessaoVincRow("infoTrabFGTS_id").ToString() <> dtInfoTrabFGTSRow("infoTrabFGTS_id").ToString() Then Continue For
                                                                 If Not String.IsNullOrEmpty(dtsucessaoVincRow("tpInsc").ToString()) Then
                                                                     infoTrabFGTS.tpInsc = CInt(dtsucessaoVincRow("tpInsc").ToString())
 
@@ -828,11 +829,11 @@ Public Class S5003Business
                                                                                                     ideProcessoFGTS.nrProc = Nothing
                                                                                                 End If
 
-                                                                                                listaIdeProcessoFGTS.Add(ideProcessoFGTS)
+                                                                                                If dtIdeProcessoFGTSRow("detRubrSusp_Id").ToString() = dtdetRubrSuspRow("detRubrSusp_id").ToString() Then listaIdeProcessoFGTS.Add(ideProcessoFGTS)
                                                                                             Next
                                                                                         End If
                                                                                         detRubrSusp.listaIdeProcessoFGTS = listaIdeProcessoFGTS
-                                                                                        listaDetRubrSusp.Add(detRubrSusp)
+                                                                                        If dtdetRubrSuspRow("basePerApur_Id").ToString() = dtBasePerApurRow("basePerApur_Id").ToString() Then listaDetRubrSusp.Add(detRubrSusp)
                                                                                     Next
                                                                                 End If
                                                                                 basePerApur.listaDetRubrSusp = listaDetRubrSusp
@@ -847,6 +848,7 @@ Public Class S5003Business
 
                                                                     If Not IsNothing(dtInfoBasePerAntE) Then
                                                                         For Each dtInfoBasePerAntERow As DataRow In dtInfoBasePerAntE.Rows
+                                                                            If dtInfoBasePerAntERow("infoBaseFGTS_id").ToString() <> dtInfoBaseFGTSRow("infoBaseFGTS_id").ToString() Then Continue For
                                                                             Dim infoBasePerAntE = New S5003InfoBasePerAntE
                                                                             infoBasePerAntE.IdESocial = S5003.IdESocial
                                                                             If Not String.IsNullOrEmpty(dtInfoBasePerAntERow("perRef").ToString()) Then
@@ -860,6 +862,7 @@ Public Class S5003Business
                                                                             Dim dtBasePerAntE As DataTable = Ds.Tables("basePerAntE")
                                                                             If Not IsNothing(dtBasePerAntE) Then
                                                                                 For Each dtBasePerAntERow As DataRow In dtBasePerAntE.Rows
+                                                                                    If dtBasePerAntERow("infoBasePerAntE_id").ToString() <> dtInfoBasePerAntERow("infoBasePerAntE_id").ToString() Then Continue For
                                                                                     Dim basePerAntE = New S5003BasePerAntE
                                                                                     basePerAntE.IdESocial = S5003.IdESocial
                                                                                     If Not String.IsNullOrEmpty(dtBasePerAntERow("tpValorE").ToString()) Then
@@ -905,6 +908,7 @@ Public Class S5003Business
                                                                             listaInfoBasePerAntE.Add(infoBasePerAntE)
                                                                         Next
                                                                     End If
+                                                                    infoTrabFGTS.listaInfoBasePerAntE = listaInfoBasePerAntE
                                                                 End If
                                                             Next
                                                         End If
@@ -1332,6 +1336,7 @@ Public Class S5003Business
                 ' mismatch, while dpsFGTS 8 against 9 does.
                 If (l.remFGTS <> l.remFGTSFolha) Or (l.dpsFGTS <> l.dpsFGTSFolha) Then
                     retorno = l.idEsocial
+                    Exit For
                 End If
 
             Next
