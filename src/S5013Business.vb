@@ -354,7 +354,7 @@ Public Class S5013Business
                     Dim novaIdeLotacaoList As New List(Of S5013IdeLotacao)
                     Dim ide_Lotacoss = ds.Tables("ideLotacao")
                     If Not IsNothing(ide_Lotacoss) Then
-                        For Each row2 As DataRow In ide_Lotacoss.Rows
+                        For Each row2 As DataRow In row.GetChildRows("ideEstab_ideLotacao")
                             Dim novoLote As New S5013IdeLotacao
 
                             novoLote.IDEsocial = nova.IdESocial
@@ -392,7 +392,10 @@ Public Class S5013Business
                             Dim novaBasePerApurList As New List(Of S5013BasePerApur)
                             Dim basePerApurs = ds.Tables("basePerApur")
                             If Not IsNothing(basePerApurs) Then
+                                ' basePerApur sits in ideLotacao or in its infoBaseFGTS; either parent
+                                ' row carries this lotação's ideLotacao_Id.
                                 For Each row3 As DataRow In basePerApurs.Rows
+                                    If row3.GetParentRow(basePerApurs.ParentRelations(0))("ideLotacao_id").ToString() <> row2("ideLotacao_id").ToString() Then Continue For
                                     Dim novoIdeLotacaoTpInsc As New S5013BasePerApur
 
                                     novoIdeLotacaoTpInsc.IDEsocial = nova.IdESocial
@@ -725,6 +728,7 @@ Public Class S5013Business
                 idEsocialIncosistente = ""
                 If item.baseFGTS <> item.baseFgtsFolha OrElse item.vrFGTS <> item.vrFGTSFolha Then
                     idEsocialIncosistente = item.idEsocial
+                    Exit For
                 End If
             Next
 
