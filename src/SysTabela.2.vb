@@ -469,8 +469,8 @@ Partial Public Class SysTabela
                 resp = VerificaCriarColuna("IDesocial", "nvarchar", "36", 0, False, False, False, nomeTabela)
                 resp = VerificaCriarColuna("tpProc", "int", "", 0, False, False, False, nomeTabela)
                 resp = VerificaCriarColuna("nrProc", "nvarchar", "21", 0, False, False, False, nomeTabela)
-                resp = VerificaCriarColuna("codSusp", "14", "", 0, False, False, False, nomeTabela)
-                resp = VerificaCriarColuna("indSusp", "", "2", 0, False, False, False, nomeTabela)
+                resp = VerificaCriarColuna("codSusp", "nvarchar", "14", 0, False, False, False, nomeTabela)
+                resp = VerificaCriarColuna("indSusp", "nvarchar", "2", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("dtDecisao", "date", "", 0, False, False, False, nomeTabela)
                 resp = VerificaCriarColuna("indDeposito", "nvarchar", "1", 0, False, False, False, nomeTabela)
             End If
@@ -1467,7 +1467,7 @@ Partial Public Class SysTabela
                 resp = VerificaCriarColuna("indRemunCargo", "nvarchar", "1", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("origRetif", "int", "", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("tpProc", "int", "", 0, True, False, False, nomeTabela)
-                resp = VerificaCriarColuna("nrProc", "int", "", 0, True, False, False, nomeTabela)
+                If VerificaCriarColuna("nrProc", "nvarchar", "21", 0, True, False, False, nomeTabela) = 1 Then AlterarTabelaNulo(nomeTabela, "nrProc", "nvarchar(21)")
                 resp = VerificaCriarColuna("dtTermAfast", "date", "", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("IDFerias", "int", "", 0, True, False, False, nomeTabela)
             End If
@@ -1685,7 +1685,7 @@ Partial Public Class SysTabela
                 resp = VerificaCriarColuna("nrInsc", "nvarchar", "14", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("codLotacao", "nvarchar", "30", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("grauExp", "int", "", 0, True, False, False, nomeTabela)
-                resp = VerificaCriarColuna("indSimples", "", "", 0, True, False, False, nomeTabela)
+                resp = VerificaCriarColuna("indSimples", "int", "", 0, True, False, False, nomeTabela)
 
                 ' The primary key of S2299InfoPerApurIdeEstabLot is dropped here, and only for a
                 ' table that already existed. This has its own Try so that a failure shows a
@@ -1991,8 +1991,8 @@ Partial Public Class SysTabela
                 resp = VerificaCriarColuna("dtTerm", "date", "", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("mtvDesligTSV", "nvarchar", "2", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("pensAlim", "int", "", 0, True, False, False, nomeTabela)
-                resp = VerificaCriarColuna("percAliment", "int", "", 0, True, False, False, nomeTabela)
-                resp = VerificaCriarColuna("vrAlim", "int", "", 0, True, False, False, nomeTabela)
+                If VerificaCriarColuna("percAliment", "decimal", "5", 2, True, False, False, nomeTabela) = 1 Then AlterarTabelaNulo(nomeTabela, "percAliment", "decimal(5,2)")
+                If VerificaCriarColuna("vrAlim", "decimal", "14", 2, True, False, False, nomeTabela) = 1 Then AlterarTabelaNulo(nomeTabela, "vrAlim", "decimal(14,2)")
                 resp = VerificaCriarColuna("nrProcTrab", "nvarchar", "20", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("novoCPF", "nvarchar", "11", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("indMV", "int", "", 0, True, False, False, nomeTabela)
@@ -2065,7 +2065,7 @@ Partial Public Class SysTabela
                 resp = VerificaCriarColuna("racaCor", "int", "", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("estCiv", "int", "", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("incFisMen", "nvarchar", "1", 0, True, False, False, nomeTabela)
-                resp = VerificaCriarColuna("dtIncFisMen", "", "date", 0, True, False, False, nomeTabela)
+                resp = VerificaCriarColuna("dtIncFisMen", "date", "", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("tpLograd_brasil", "nvarchar", "4", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("dscLograd_brasil", "nvarchar", "100", 0, True, False, False, nomeTabela)
                 resp = VerificaCriarColuna("nrLograd_brasil", "nvarchar", "10", 0, True, False, False, nomeTabela)
