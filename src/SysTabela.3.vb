@@ -14,8 +14,8 @@ Partial Public Class SysTabela
                 Return CONTAGEM
             End Using
         Catch ex As Exception
-            ' Any error yields zero, same as an absent table.
-            Return 0
+            ' Any error is passed on to the caller.
+            Throw
         End Try
 
     End Function
