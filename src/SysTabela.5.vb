@@ -140,13 +140,17 @@ Partial Public Class SysTabela
         Try
             Using conn As SqlClient.SqlConnection = New Connection().bancoESocial
 
-                ' The delete and insert share no transaction, so a failed insert leaves the table
-                ' empty and returns False.
-                Dim queryDel As String = "Delete from RelatoriosErrosDescricoes"
-                Dim resultadoDel As Boolean = conn.Execute(queryDel) <> 0
-
+                ' The delete and insert share one transaction, so a failed insert rolls back the
+                ' delete and returns False.
                 Dim queryInsert As String = InsereDadosRelatoriosErrosDescricoes()
-                conn.Execute(queryInsert)
+                If conn.State <> System.Data.ConnectionState.Open Then conn.Open()
+                Using tran As SqlClient.SqlTransaction = conn.BeginTransaction()
+                    Dim queryDel As String = "Delete from RelatoriosErrosDescricoes"
+                    Dim resultadoDel As Boolean = conn.Execute(queryDel, Nothing, tran) <> 0
+
+                    conn.Execute(queryInsert, Nothing, tran)
+                    tran.Commit()
+                End Using
 
             End Using
             Return True
