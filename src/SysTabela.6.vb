@@ -283,7 +283,7 @@ INSERT INTO [dbo].[RelatoriosErrosDescricoes]  VALUES (N'134', N'S2400', N'tpDep
 
 INSERT INTO [dbo].[RelatoriosErrosDescricoes]  VALUES (N'135', N'S2400', N'nmDep', N'Cadastro de Dependentes: preencha o campo NOME.', N'0', N'1');
 
-INSERT INTO [dbo].[RelatoriosErrosDescricoes]  VALUES (N'136', N'S2400', N'dtNascto', N'Cadastro de Trabalhadores > aba Dados Pessoais: preencha o campo DT NASCIMENTO.', N'0', N'1');
+INSERT INTO [dbo].[RelatoriosErrosDescricoes]  VALUES (N'136', N'S2400', N'dtNascto', N'Cadastro de Dependentes: preencha o campo DATA NASCIMENTO.', N'0', N'1');
 
 INSERT INTO [dbo].[RelatoriosErrosDescricoes]  VALUES (N'137', N'S2400', N'cpfDep', NULL, N'0', N'0');
 
