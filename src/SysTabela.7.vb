@@ -22,7 +22,7 @@ Partial Public Class SysTabela
         Catch ex As Exception
             ' Any failure shows the full exception text to the user.
             MsgBox(ex.ToString)
-            Return False
+            Return -1
         End Try
     End Function
 
