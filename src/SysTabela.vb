@@ -30,7 +30,7 @@ Partial Public Class SysTabela
             Using banco = New Connection().bancoESocial
 
                 Dim sql As String = "Insert into VersaoSistema (versao, datahora) values (@versao, @datahora)"
-                Dim dataHora As String = DateTime.Now.ToString("MM/dd/yyyy HH:mm:ss")
+                Dim dataHora As DateTime = DateTime.Now
                 ' The anonymous object's member names supply the @versao and @datahora parameters;
                 ' the affected-row count becomes True when nonzero.
                 Dim query As Boolean = banco.Execute(sql, New With {versao, dataHora})
