@@ -10,9 +10,10 @@ Imports System.Text
 
 Public Class TesteForm
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
-        Me.Gera()
-        Me.Envelopar("ID1112223330000002017110816044500001")
-        Me.EnviarXml()
+        If Me.Gera() Then
+            Me.Envelopar("ID1112223330000002017110816044500001")
+            Me.EnviarXml()
+        End If
     End Sub
 
     ''' <summary>
@@ -166,7 +167,7 @@ Public Class TesteForm
             xSub = XElement.Parse(File.ReadAllText("eventoSigned.xml"))
             xRoot.Add(xSub)
 
-            xDoc.Save("loteEventosTeste.xml")
+            xDoc.Save("loteEventosTeste.xml", SaveOptions.DisableFormatting)
             Envelopar = True
         Catch ex As Exception
             Envelopar = False
@@ -221,7 +222,9 @@ Public Class TesteForm
         Dim xmlDocument As New XmlDocument()
         ' PreserveWhitespace is False by default, so the indentation written by Gera is dropped
         ' before signing. The digest covers the unindented form.
-        xmlDocument.Load(New XmlTextReader(FileName))
+        Using reader As New XmlTextReader(FileName)
+            xmlDocument.Load(reader)
+        End Using
 
 
         Dim signedXml As New SignedXml(xmlDocument)
