@@ -13,7 +13,7 @@ Public Class TransmissaoEventoBusiness
             parametros.Add("@maquina", Environment.MachineName)
             ' The timestamp is stored as text in the current culture's format.
             parametros.Add("@datahora", CStr(Now))
-            evento.Id = banco.Execute("insert into TransmissaoEventos (evento, id, xml, operacao, iniValid, fimValid, xmlRetorno, xmlRetornoConsulta, protocolo, status, usuario, maquina, datahora) values (@evento, @id, @xml, @operacao, @iniValid, @fimValid, @xmlRetorno, @xmlRetornoConsulta, @protocolo, @status, @usuario, @maquina, @datahora);
+            evento.Id = banco.ExecuteScalar(Of Integer)("insert into TransmissaoEventos (evento, id, xml, operacao, iniValid, fimValid, xmlRetorno, xmlRetornoConsulta, protocolo, status, usuario, maquina, datahora) values (@evento, @id, @xml, @operacao, @iniValid, @fimValid, @xmlRetorno, @xmlRetornoConsulta, @protocolo, @status, @usuario, @maquina, @datahora);
             SELECT CAST(SCOPE_IDENTITY() as int)", parametros)
             Return True
         Catch ex As Exception
@@ -41,7 +41,10 @@ Public Class TransmissaoEventoBusiness
             ' five characters of IdEvento, so "00012" follows "00009".
             Dim transmissaoEvento = banco.Query(Of TransmissaoEvento)("select * from TransmissaoEventos where evento = @evento order by right(IdEvento, 5)", New With {.evento = evento}).Last
             Return transmissaoEvento
+        Catch ex As InvalidOperationException
+            Return Nothing
         Catch ex As Exception
+            MsgBox(ex.ToString)
             Return Nothing
         End Try
 
