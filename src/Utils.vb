@@ -51,12 +51,14 @@ Public Class Utils
             Using Cnn As SqlConnection = New Connection().bancoESocial
                 CnnStr = Cnn.ConnectionString
             End Using
-            Dim Cnn2 As SqlConnection = New SqlConnection(CnnStr)
-            Dim Cmd2 As New SqlCommand("SELECT xml_envio FROM logXML WHERE id = @id", Cnn2)
-            Cmd2.Parameters.Add("@id", SqlDbType.NVarChar).Value = id
-            If Cnn2.State = ConnectionState.Closed Then Cnn2.Open()
-            Dim result2 As Object = Cmd2.ExecuteScalar
-            Cnn2.Close()
+            Dim result2 As Object = Nothing
+            Using Cnn2 As SqlConnection = New SqlConnection(CnnStr)
+                Dim Cmd2 As New SqlCommand("SELECT xml_envio FROM logXML WHERE id = @id", Cnn2)
+                Cmd2.Parameters.Add("@id", SqlDbType.NVarChar).Value = id
+                If Cnn2.State = ConnectionState.Closed Then Cnn2.Open()
+                result2 = Cmd2.ExecuteScalar
+                Cnn2.Close()
+            End Using
 
             ' Parsing is only a check. The text as stored is what comes back.
             Dim xml As New XmlDocument
@@ -92,13 +94,14 @@ Public Class Utils
     ''' False.
     ''' </summary>
     Function GravaLOG(ByVal id As String, ByVal evento As String, ByVal xml_envio As XmlDocument, ByVal xml_retorno As XmlDocument, Optional ByVal IDTipoRetono As Integer? = Nothing, Optional listaLogXml As List(Of LogXml) = Nothing) As Boolean
+        Dim Cnn As SqlConnection = Nothing
         Try
             Dim strCnn As String = ""
             Using CnnAux As SqlConnection = New Connection().bancoESocial
                 strCnn = CnnAux.ConnectionString
             End Using
 
-            Dim Cnn As SqlConnection = New SqlConnection(strCnn)
+            Cnn = New SqlConnection(strCnn)
             Dim Cmd As SqlCommand
             Dim count As Integer = 0
             ' count is read before listaLogXml is processed, so rows inserted from the list do not
@@ -124,8 +127,9 @@ Public Class Utils
             End If
             If count > 0 Then
                 If Not IsNothing(xml_envio) Then
-                    Cmd = New SqlCommand("UPDATE logXML SET xml_envio = @xml, idTipoRetorno = " & IDTipoRetono & " WHERE id = @id", Cnn)
+                    Cmd = New SqlCommand("UPDATE logXML SET xml_envio = @xml, idTipoRetorno = COALESCE(@tipo, idTipoRetorno) WHERE id = @id", Cnn)
                     Cmd.Parameters.Add("@id", SqlDbType.NVarChar).Value = id
+                    Cmd.Parameters.Add("@tipo", SqlDbType.Int).Value = If(IDTipoRetono.HasValue, CObj(IDTipoRetono.Value), DBNull.Value)
                     ' The column receives the document's text taken from InnerXml, including any
                     ' declaration it carries.
                     Cmd.Parameters.Add("@xml", SqlDbType.Xml).Value = New SqlTypes.SqlXml(New XmlTextReader(xml_envio.InnerXml, XmlNodeType.Document, Nothing))
@@ -135,8 +139,9 @@ Public Class Utils
                 End If
 
                 If Not IsNothing(xml_retorno) Then
-                    Cmd = New SqlCommand("UPDATE logXML SET xml_retorno = @xml, idTipoRetorno = " & IDTipoRetono & "  WHERE id = @id", Cnn)
+                    Cmd = New SqlCommand("UPDATE logXML SET xml_retorno = @xml, idTipoRetorno = COALESCE(@tipo, idTipoRetorno)  WHERE id = @id", Cnn)
                     Cmd.Parameters.Add("@id", SqlDbType.NVarChar).Value = id
+                    Cmd.Parameters.Add("@tipo", SqlDbType.Int).Value = If(IDTipoRetono.HasValue, CObj(IDTipoRetono.Value), DBNull.Value)
                     Cmd.Parameters.Add("@xml", SqlDbType.Xml).Value = New SqlTypes.SqlXml(New XmlTextReader(xml_retorno.InnerXml, XmlNodeType.Document, Nothing))
                     If Cnn.State = ConnectionState.Closed Then Cnn.Open()
                     Cmd.ExecuteNonQuery()
@@ -189,6 +194,8 @@ Public Class Utils
         Catch ex As Exception
             MsgBox(ex.ToString(), MsgBoxStyle.Critical)
             Return False
+        Finally
+            If Cnn IsNot Nothing Then Cnn.Dispose()
         End Try
     End Function
     ''' <summary>
@@ -322,8 +329,9 @@ Public Class Utils
                 MsgBox10("Erro ao assinar documento XML. Corrija o erro abaixo e tente novamente!", ex.ToString, MsgBoxStyle.OkCancel)
                 PrincipalForm.certificadoButton.ShowFocusRectangle = DevExpress.Utils.DefaultBoolean.True
                 PrincipalForm.certificadoButton.Select()
+            Else
+                MsgBox10("Erro ao assinar documento XML. Corrija o erro abaixo e tente novamente!", ex.ToString, MsgBoxStyle.OkCancel)
             End If
-            MsgBox10("Erro ao assinar documento XML. Corrija o erro abaixo e tente novamente!", ex.ToString, MsgBoxStyle.OkCancel)
             Return False
         End Try
     End Function
@@ -882,9 +890,9 @@ Public Class Utils
             Dim provider As RSACryptoServiceProvider = LerDispositivo(key, pin)
             If Not IsNothing(provider) Then
                 xmlAssinado.SigningKey = provider
+            Else
+                xmlAssinado.SigningKey = certificado.GetRSAPrivateKey()
             End If
-
-            xmlAssinado.SigningKey = certificado.GetRSAPrivateKey()
 
             xmlAssinado.KeyInfo = objKeyInfo
 
