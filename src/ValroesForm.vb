@@ -137,6 +137,12 @@ Public Class ValroesForm
                 dataAlteracaoTextBox.Focus()
                 Return
             End If
+            Dim dataAlteracaoValida As Date
+            If Not Date.TryParse(dataAlteracaoTextBox.Text, dataAlteracaoValida) Then
+                MessageBox.Show("A data de Alteracao é invalida", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                dataAlteracaoTextBox.Focus()
+                Return
+            End If
 
         End If
 
@@ -158,8 +164,8 @@ Public Class ValroesForm
         valor.geraPeriodoAquisitivoInicial = periodoAquisitivoInicialCheckBox.Checked
         valor.geraPeriodoAquisitivoFinal = periodoAquisitivoFinalCheckBox.Checked
         If dataAlteracaoCheckBox.Checked Then
-            ' Convert.ToDateTime parses with the current culture. Text that is not a date throws
-            ' here, after the checks above have passed and before anything is saved.
+            ' Convert.ToDateTime parses with the current culture. The checks above have already
+            ' confirmed that the text parses as a date.
             valor.dataAlteracao = Convert.ToDateTime(dataAlteracaoTextBox.Text)
             ' DataAlteracao is only written while the box is checked. Unchecking leaves its
             ' previous value, and Carregar does not clear it either.
@@ -175,9 +181,11 @@ Public Class ValroesForm
             MessageBox.Show("Erro ao gravar", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End If
 
-        ' This reloads whether or not the save succeeded. After a failed save, the values typed by
-        ' the user are replaced by the stored ones.
-        Carregar()
+        ' This reloads only when the save succeeded. After a failed save, the values typed by
+        ' the user stay in the form.
+        If salvou Then
+            Carregar()
+        End If
     End Sub
 
     Private Function Carregar()

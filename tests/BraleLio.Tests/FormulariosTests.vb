@@ -93,6 +93,12 @@ Public Class FormulariosTests
             Assert.Equal("4", CType(Campo(form, "grupoTextBox"), TextBox).Text)
             CType(Campo(form, "grupoTextBox"), TextBox).Text = "3"
             CType(Campo(form, "dataImportacaoTextBox"), TextBox).Text = "15/03/2026"
+            ' A change date that is no date is refused with a message, and nothing is saved.
+            CType(Campo(form, "dataAlteracaoCheckBox"), CheckBox).Checked = True
+            CType(Campo(form, "dataAlteracaoTextBox"), TextBox).Text = "31/02/2026"
+            Respondendo(DialogResult.OK, Sub() ClicarBotao(form, "salvarBarButtonItem"))
+            Assert.Equal(4, New Business.ValorParametroBusiness().Item().grupo)
+            CType(Campo(form, "dataAlteracaoCheckBox"), CheckBox).Checked = False
 
             Respondendo(DialogResult.OK, Sub() ClicarBotao(form, "salvarBarButtonItem"))
         End Using
