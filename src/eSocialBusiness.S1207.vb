@@ -237,21 +237,21 @@ Partial Public Class S1207Business
                                                     End If
                                                 ElseIf existsRubr > 1 Then
 
-                                                    ' Takes every item sharing this ideDmDev, from any
-                                                    ' worker, to find the demonstrative's category.
-                                                    Dim lCategoria = resInfoPerApur_ItensRemunTodos.Where(Function(x) x.ideDmDev = itensRemun.ideDmDev).ToList
+                                                    ' Takes this worker's items sharing this ideDmDev
+                                                    ' to find the worker's category.
+                                                    Dim lCategoria = resInfoPerApur_ItensRemunTodos.Where(Function(x) x.ideDmDev = itensRemun.ideDmDev And x.IDTrabalhador = itensRemun.IDTrabalhador).ToList
 
                                                     ' SingleOrDefault throws InvalidOperationException
-                                                    ' when the items sharing this ideDmDev carry more
-                                                    ' than one distinct category. The Catch below then
-                                                    ' discards the whole result, not just this worker.
+                                                    ' when this worker's items sharing this ideDmDev
+                                                    ' carry more than one distinct category. The Catch
+                                                    ' below then discards the whole result.
                                                     Dim categoria As Integer = lCategoria.Select(Function(x) x.categoria).Distinct.SingleOrDefault
 
                                                     ' With several items, these categories skip the
                                                     ' CodIncFGTS check that lone items get.
                                                     If categoria = 20 Or categoria = 12 Or categoria = 19 Or categoria = 2 Then
 
-                                                        Dim codRubrParcela = lCategoria.Where(Function(x) x.codRubr = itensRemun.codRubr).SingleOrDefault
+                                                        Dim codRubrParcela = lCategoria.Where(Function(x) x.codRubr = itensRemun.codRubr).FirstOrDefault
 
                                                         ' Within one establishment the first item with a
                                                         ' given codRubr wins, and later items with the same
@@ -278,7 +278,7 @@ Partial Public Class S1207Business
 
                                                     Else
 
-                                                        Dim codRubrFerias = lCategoria.Where(Function(x) x.codRubr = itensRemun.codRubr And x.categoria = categoria).SingleOrDefault
+                                                        Dim codRubrFerias = lCategoria.Where(Function(x) x.codRubr = itensRemun.codRubr And x.categoria = categoria).FirstOrDefault
 
                                                         Dim existsRubrFer = instInfoApurItensRemun.Where(Function(exists) exists.codRubr = itensRemun.codRubr).Count
 
