@@ -1442,10 +1442,10 @@ Public Class S2230Business
                         ' BuscaFerias and BuscaAfastamento return 0, not Nothing, when nothing
                         ' matches or on error. The stored record then carries ID 0, and no payroll
                         ' item will ever match it by ID.
-                        s2230.IDFerias = BuscaFerias(s2230.matricula, s2230.Cpf, s2230.dtIniAfast)
+                        s2230.IDFerias = BuscaFerias(CInt(Val(s2230.matricula)), s2230.Cpf, s2230.dtIniAfast)
 
                     Else
-                        s2230.IDAfastamento = BuscaAfastamento(s2230.matricula, s2230.Cpf, s2230.dtIniAfast)
+                        s2230.IDAfastamento = BuscaAfastamento(CInt(Val(s2230.matricula)), s2230.Cpf, s2230.dtIniAfast)
 
                     End If
 
