@@ -3,8 +3,8 @@ Partial Public Class S1207Business
 #Region "RETORNA DADOS DOS PRORPIO ESOCIAL OU RETIFICAÇÃO"
     ''' <summary>
     ''' With no receipt list, builds new events (indRetif 1) from the payroll. With a receipt list,
-    ''' builds only correction events (indRetif 2). Any exception is shown in a message box and an
-    ''' empty list is returned, so an empty result can mean a failure or nothing to send.
+    ''' builds only correction events (indRetif 2). Any exception is passed on to the caller,
+    ''' S1207.Gera, which shows it and returns Nothing.
     ''' </summary>
     Public Function RETORNA_DADOS(Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S1207Mapping)
 
@@ -232,8 +232,8 @@ Partial Public Class S1207Business
 
                             If e.indApuracao = 1 Then
                                 ' SingleOrDefault allows at most one registered event per worker
-                                ' and indApuracao. A second one throws, and the run returns an
-                                ' empty list.
+                                ' and indApuracao. A second one throws, and the error is passed
+                                ' on to the caller.
                                 vLocalizaEventoAlterar = ListaMapping.Where(Function(x) x.IDTrabalhador = e.IDTrabalhador And x.indApuracao = 1).SingleOrDefault
                             ElseIf e.indApuracao = 2 Then
                                 vLocalizaEventoAlterar = ListaMapping.Where(Function(x) x.IDTrabalhador = e.IDTrabalhador And x.indApuracao = 2).SingleOrDefault
@@ -460,10 +460,8 @@ Partial Public Class S1207Business
 
             Return ListaGeral
         Catch ex As Exception
-            ' The full exception text, including the stack, is shown to the user.
-            MsgBox(ex.ToString)
-            Dim lista As New List(Of S1207Mapping)
-            Return lista
+            ' The caller, S1207.Gera, shows the error and returns Nothing.
+            Throw
         End Try
     End Function
 #End Region

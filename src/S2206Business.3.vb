@@ -6,8 +6,8 @@ Partial Public Class S2206Business
     ''' compared with a baseline: the worker's last S2206, or the S2200 record when there is no
     ''' S2206. An original event (indRetif 1) is emitted only where some compared field differs.
     ''' With a receipt list, one rectification (indRetif 2) is rebuilt per receipt from current
-    ''' payroll data, with no comparison. Any exception anywhere ends in a modal message box and an
-    ''' empty list, so callers get the same result for "nothing changed" and for a failure.
+    ''' payroll data, with no comparison. Any exception is passed on to the caller, S2206.Gera,
+    ''' which shows it and returns Nothing, so a failure is not taken for "nothing changed".
     ''' </summary>
     Public Function RETORNA_DADOS(Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2206Mapping)
 
@@ -33,8 +33,8 @@ Partial Public Class S2206Business
 
                 Else
                     ' Ano and Mes are joined as they stand. The resulting string is parsed later
-                    ' by Convert.ToDateTime under the current culture, and a parse failure shows
-                    ' up only as the message box with an empty result.
+                    ' by Convert.ToDateTime under the current culture, and a parse failure is
+                    ' passed on to the caller.
                     dataDoEvento = Ano & "-" & Mes & "-" & "01"
 
                 End If
@@ -915,7 +915,7 @@ Partial Public Class S2206Business
                     For Each numeroRecibo In listaNumeroRecibo
 
                         ' If GetIdesocial returns Nothing, reading IDTrabalhador throws and the
-                        ' whole call returns an empty list.
+                        ' error is passed on to the caller.
                         Dim retornoIdEsocial = New S2206Business().GetIdesocial(numeroRecibo.IdESocial)
                         Dim registroEsocial = listaFolha.Where(Function(x) x.IDTrabalhador = retornoIdEsocial.IDTrabalhador).SingleOrDefault()
 
@@ -1025,10 +1025,8 @@ Partial Public Class S2206Business
             End Using
 
         Catch ex As Exception
-            ' MsgBox blocks until dismissed. The exception is not rethrown, and the empty list
-            ' returned afterwards looks the same as "no changes found".
-            MsgBox(ex.ToString)
-            Return New List(Of S2206Mapping)
+            ' The caller, S2206.Gera, shows the error and returns Nothing.
+            Throw
         End Try
     End Function
 End Class

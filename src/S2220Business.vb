@@ -671,8 +671,8 @@ Public Class S2220Business
         Try
             Dim listAso As New List(Of S2220Mapping)
             ' Both lists are reloaded on each call, running the eSocial query and the six payroll
-            ' queries. A Nothing from either, after an error, throws on first use and ends in an
-            ' empty result.
+            ' queries. A Nothing from either, after an error, throws on first use, and the error
+            ' passes to the caller.
             Dim listESocial = New S2220Business().ListESocial
 
             Dim listFolha = New S2220Business().ListFolha
@@ -883,7 +883,7 @@ Public Class S2220Business
             Else
 
                 ' Each given event is reloaded by IdESocial. If GetIdesocial returns Nothing,
-                ' reading dtf.IDTrabalhador throws, and the whole call ends with an empty list.
+                ' reading dtf.IDTrabalhador throws, and the error passes to the caller.
                 For Each dtt In listaNumeroRecibo
 
                     Dim dtf As S2220Mapping = New S2220Business().GetIdesocial(dtt.IdESocial)
@@ -959,8 +959,8 @@ Public Class S2220Business
             End If
             Return listAso
         Catch ex As Exception
-            MsgBox(ex.ToString)
-            Return New List(Of S2220Mapping)
+            ' The caller, S2220.Gera, shows the error and returns Nothing.
+            Throw
         End Try
     End Function
     Public Function UpdateEventoAceito(s2220 As S2220Mapping) As Boolean

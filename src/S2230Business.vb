@@ -729,8 +729,8 @@ Public Class S2230Business
     ''' <summary>
     ''' Builds the records to send. With no list it returns payroll items that have no stored event,
     ''' or whose newest stored event was rejected or excluded, as originals. With a list of receipts
-    ''' it returns rectifications of those stored events, built from current payroll data. On any
-    ''' error it returns an empty list.
+    ''' it returns rectifications of those stored events, built from current payroll data. Any
+    ''' error passes to the caller, S2230.Gera, which shows it and returns Nothing.
     ''' </summary>
     Function RETORNA_DADOS(Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2230Mapping)
 
@@ -816,7 +816,7 @@ Public Class S2230Business
 
                             ' The payroll value is 0 or 1, mapped to N or S. Any other number
                             ' leaves objs.indRemunCargo Nothing. Non-numeric text makes CInt
-                            ' throw, and the catch returns an empty list for the whole call.
+                            ' throw, and the error passes to the caller.
                             Select Case CInt(registroFolha.indRemunCargo)
 
                                 Case 0
@@ -837,7 +837,7 @@ Public Class S2230Business
                         ' The payroll end date is moved back one day; a stored 2022-03-10 is sent
                         ' as 2022-03-09. The guard tests the start date, not the end date. A
                         ' record with a start date but no end date makes .Value throw, and the
-                        ' catch then returns an empty list for the whole call.
+                        ' error passes to the caller.
                         If Not IsNothing(objs.dtIniAfast) Then objs.dtTermAfast = registroFolha.dtTermAfast.Value.AddDays(-1)
 
                         lista.Add(objs)
@@ -1063,8 +1063,7 @@ Public Class S2230Business
                 For Each registroParaAtualizar In listaNumeroRecibo
 
                     ' GetIdesocial returns Nothing for an unknown idESocial. Reading IDAfastamento
-                    ' on it then throws, and the catch returns an empty list for every selected
-                    ' receipt.
+                    ' on it then throws, and the error passes to the caller.
                     Dim dadosESocial = New S2230Business().GetIdesocial(registroParaAtualizar.IdESocial)
 
                     Dim registroFolha = New S2230Mapping
@@ -1150,8 +1149,8 @@ Public Class S2230Business
             Return lista
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
-            Return New List(Of S2230Mapping)
+            ' The caller, S2230.Gera, shows the error and returns Nothing.
+            Throw
         End Try
 
     End Function

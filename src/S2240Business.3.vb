@@ -6,8 +6,7 @@ Partial Public Class S2240Business
     ''' <summary>
     ''' Returns one S2240Mapping per payroll worker-and-risk row to be sent. listaNumeroRecibo
     ''' selects the mode. Nothing builds from payroll and skips what was already sent, while a list
-    ''' rebuilds only the rows behind the chosen receipts. The result is never Nothing, and an error
-    ''' gives an empty list.
+    ''' rebuilds only the rows behind the chosen receipts. An error is passed on to the caller.
     ''' </summary>
     Public Function RETORNA_DADOS(Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2240Mapping)
 
@@ -652,8 +651,8 @@ Partial Public Class S2240Business
 
                     ' A receipt is linked back to payroll by matching NovoID of its sent record
                     ' against IDTrabalhador alone, with no risk ID. If ListFolha holds more than
-                    ' one row for that worker, SingleOrDefault throws and the whole call returns
-                    ' an empty list.
+                    ' one row for that worker, SingleOrDefault throws and the error is passed on
+                    ' to the caller.
                     Dim itemEnviado = New S2240Business().GetIdesocial(itemNumeroRecibo.IdESocial)
 
                     Dim itemBusiness = (From lnqBusiness In listaMapping
@@ -855,13 +854,9 @@ Partial Public Class S2240Business
 
         Catch ex As Exception
             ' Any exception in any mode lands here, including a lookup that finds more than one
-            ' match. The user sees the full exception text and the caller gets an empty list.
-            ' Everything built before the failure is discarded, and an error looks the same as
-            ' having nothing to send.
-            MsgBox(ex.ToString)
-
-            Dim lista As New List(Of S2240Mapping)
-            Return lista
+            ' match. It is passed on to the caller, S2240.Gera, which shows it and returns Nothing,
+            ' so an error does not look the same as having nothing to send.
+            Throw
         End Try
 
     End Function

@@ -532,8 +532,8 @@ Public Class S2399Business
     ''' 1, IDOperacao 1) for three cases: workers with no S2399 row, workers whose newest row is
     ''' rejected, and workers whose newest row is accepted but excluded. Newest rows that are
     ''' accepted and not excluded get nothing here, even when the grid lists them as an alteration.
-    ''' Only the listaNumeroRecibo branch builds rectifications (indRetif 2). Any error gives an
-    ''' empty list.
+    ''' Only the listaNumeroRecibo branch builds rectifications (indRetif 2). Any error is passed
+    ''' on to the caller.
     ''' </summary>
     Public Function RETORNA_DADOS(Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2399Mapping)
         Try
@@ -762,7 +762,7 @@ Public Class S2399Business
             Else
                 For Each item In listaNumeroRecibo
                     ' If no row has this IdESocial, S2399ESocial is Nothing and the next line
-                    ' throws, ending the whole call with an empty list.
+                    ' throws, and the error is passed on to the caller.
                     Dim S2399ESocial As S2399Mapping = ListESocial().Where(Function(x) x.IdESocial = item.IdESocial).SingleOrDefault
                     Dim S2205 As S2399Mapping = listaFolha.Where(Function(x) x.IDTrabalhador = S2399ESocial.IDTrabalhador).SingleOrDefault
                     If Not IsNothing(S2205) Then
@@ -799,8 +799,8 @@ Public Class S2399Business
 
             Return listaRetorno
         Catch ex As Exception
-            MsgBox(ex.ToString())
-            Return New List(Of S2399Mapping)
+            ' The caller, S2399.Gera, shows the error and returns Nothing.
+            Throw
         End Try
     End Function
 

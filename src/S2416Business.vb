@@ -271,7 +271,7 @@ Public Class S2416Business
             If IsNothing(listaNumeroRecibo) Then
                 ' Nothing is generated until at least one listESocialPrimario record has
                 ' idTipoRetorno 1. If any of the three lists came back Nothing, this .Count or the
-                ' loops below throw and the Catch returns an empty list.
+                ' loops below throw and the error is passed on to the caller.
                 If listESocialPrimario.Count = 0 OrElse listESocialPrimario.Where(Function(x) x.idTipoRetorno = 1).Count < 1 Then
                     Return RETORNO
                 End If
@@ -279,7 +279,7 @@ Public Class S2416Business
                 For Each benef In listFolha
                     If listESocial.Count = 0 Then
                         ' SingleOrDefault throws if listESocialPrimario holds more than one record
-                        ' for the pair, and the whole call then returns an empty list.
+                        ' for the pair, and the error is passed on to the caller.
                         Dim y = listESocialPrimario.Where(Function(x) x.IDTrabalhador = benef.IDTrabalhador And x.nrBeneficio = benef.nrBeneficio).SingleOrDefault
                         If Not IsNothing(y) Then
                             ' A compared record counts only when it has idTipoRetorno 1 and is not
@@ -530,7 +530,7 @@ Public Class S2416Business
                 ' Rectification mode. Each IdESocial must be the latest row of its (IDTrabalhador,
                 ' nrBeneficio) pair in the current tpAmb, because listESocial holds only those
                 ' rows. Any other IdESocial leaves EnviadosEsocial Nothing, the next line throws,
-                ' and the whole call returns an empty list.
+                ' and the error is passed on to the caller.
                 For Each benef In listaNumeroRecibo
                     Dim EnviadosEsocial As S2416Mapping = listESocial.Where(Function(x) x.IdESocial = benef.IdESocial).SingleOrDefault
                     ' Payroll is matched by IDTrabalhador only. A worker with two benefits in
@@ -575,9 +575,8 @@ Public Class S2416Business
 
             Return RETORNO
         Catch ex As exception
-            MsgBox(ex.ToString)
-            Dim retorno As New List(Of S2416Mapping)
-            Return retorno
+            ' The caller, S2416.Gera, shows the error and returns Nothing.
+            Throw
         End Try
     End Function
 
