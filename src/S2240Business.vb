@@ -298,8 +298,7 @@ Partial Public Class S2240Business
                 End Using
             End Using
         Catch ex As Exception
-            ' Success and failure both leave Nothing as the result; a failure also shows the full
-            ' exception text.
+            ' Success returns True; a failure shows the full exception text and returns Nothing.
             MsgBox(ex.ToString)
             Return Nothing
         End Try
