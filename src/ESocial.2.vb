@@ -36,8 +36,7 @@ Public Class S5011
 
     ''' <summary>
     ''' Records whose envelope fails are skipped, and the loop goes on. A signing failure or any
-    ''' exception returns Nothing. After a signing failure, eventoList may already hold the events
-    ''' added for earlier records; an exception removes them.
+    ''' exception returns Nothing and removes the events this call added to eventoList.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento)) As List(Of S5011Mapping)
 
@@ -375,7 +374,10 @@ Public Class S5011
 
                 ' Signing runs after the Using block has closed the file, so the signer reads the
                 ' finished XML. A False result abandons the remaining records and returns Nothing.
-                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
+                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+                    Return Nothing
+                End If
 
                 '
                 existeArquivoEmUso = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")
@@ -511,9 +513,12 @@ Public Class S5012
 
                 End Using
 
-                ' As in S5011, a signing failure ends the whole call with Nothing, even if earlier
-                ' records were already added to eventoList.
-                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
+                ' As in S5011, a signing failure ends the whole call with Nothing and removes the
+                ' events this call already added to eventoList.
+                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+                    Return Nothing
+                End If
 
                 '
                 existeArquivoEmUso = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")

@@ -122,9 +122,12 @@ Public Class S2418
                     oWriter.Dispose()
                 End Using
 
-                ' A signing failure ends the whole call with Nothing. Events already added to
-                ' eventoList stay there.
-                If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
+                ' A signing failure ends the whole call with Nothing. Events this call already
+                ' added to eventoList are removed.
+                If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+                    Return Nothing
+                End If
 
                 emUso = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
 

@@ -127,8 +127,11 @@ Public Class S2420
                 End Using
 
                 ' If signing fails, the call returns Nothing at once. Events queued for earlier
-                ' records remain in eventoList.
-                If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
+                ' records are removed from eventoList.
+                If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+                    Return Nothing
+                End If
 
                 emUso = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
 

@@ -112,9 +112,12 @@ Public Class S3000
                     oWriter.Dispose()
                 End Using
 
-                ' A signing failure returns Nothing, but events queued for earlier records remain
-                ' in eventoList.
-                If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
+                ' A signing failure returns Nothing, and events queued for earlier records are
+                ' removed from eventoList.
+                If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+                    Return Nothing
+                End If
 
                 emUso = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
 

@@ -44,7 +44,10 @@ Public Class S1000
 
                 Dim evento = GeraEvento(registro, sequencia)
                 sequencia += 1
-                If IsNothing(evento) Then Return Nothing
+                If IsNothing(evento) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+                    Return Nothing
+                End If
 
                 If New Utils().Envelopar(evento) Then
                     eventoList.Add(evento)

@@ -156,8 +156,9 @@ Public Class S1005
                 Dim retorno As Boolean = New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)
 
                 ' A signing failure returns Nothing at once. Records gathered so far are dropped,
-                ' but events already added to the caller's eventoList stay there.
+                ' and events this call already added to the caller's eventoList are removed.
                 If Not retorno Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 Else
 
@@ -416,6 +417,7 @@ Public Class S1005
                 Dim retorno As Boolean = New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)
 
                 If Not retorno Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 Else
                     If New Utils().Envelopar(evento) Then

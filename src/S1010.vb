@@ -13,8 +13,8 @@ Imports DevExpress.XtraEditors
 Public Class S1010
     ''' <summary>
     ''' Returns the records whose events were enveloped, in the same order as the events added to
-    ''' eventoList. Returns Nothing on any exception or signing failure, and events already added to
-    ''' eventoList stay there.
+    ''' eventoList. Returns Nothing on a signing failure, removing the events this call added to
+    ''' eventoList, and on any exception.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento)) As List(Of S1010Mapping)
         Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
@@ -161,6 +161,7 @@ Public Class S1010
                 End Using
                 If Not (New Utils).SignXmlFile2(CaminhoPastaXml & "\evento.xml",
                                                CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
                 usoCertificado = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")

@@ -137,6 +137,7 @@ Public Class S1020
                 ' overwrites it.
                 If Not (New Utils).SignXmlFile2(CaminhoPastaXml & "\evento.xml",
                                                CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
                 usoCertificado = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")

@@ -172,9 +172,10 @@ Public Class S1070
                     writer.Dispose()
                 End Using
 
-                ' A signing failure ends the whole run with Nothing. Events already added to
-                ' eventoList stay there, while the mapping list is discarded.
+                ' A signing failure ends the whole run with Nothing. Events this call already added
+                ' to eventoList are removed, and the mapping list is discarded.
                 If New Utils().SignXmlFile2([Shared].CaminhoPastaXml + "\evento.xml", [Shared].CaminhoPastaXml + "\eventoSigned.xml", [Shared].Certificado) = False Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 

@@ -385,9 +385,10 @@ Public Class S1200
                 End Using
 
                 ' A signing failure ends the whole run with Nothing. Events already added to
-                ' eventoList by earlier rows stay there, but the mapping list built so far is
+                ' eventoList by earlier rows are removed, and the mapping list built so far is
                 ' lost.
                 If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\" & "evento.xml", [Shared].CaminhoPastaXml & "\" & "eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 

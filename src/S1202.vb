@@ -30,8 +30,7 @@ Public Class S1202
 
     ''' <summary>
     ''' Returns the mappings whose envelope succeeded, in input order. Returns Nothing if signing
-    ''' fails or any exception is raised. eventoList belongs to the caller and keeps the events
-    ''' added before a signing failure; an exception removes the events this call added.
+    ''' fails or any exception is raised; both remove the events this call added to eventoList.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento), Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S1202Mapping)
         ' Starts at 0 on each call and grows only for items that get a new Id, so the suffix is
@@ -286,6 +285,7 @@ Public Class S1202
 
                 ' A signing failure ends the whole run with Nothing and skips the remaining items.
                 If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 

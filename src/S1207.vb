@@ -27,8 +27,7 @@ Public Class S1207
 
     ''' <summary>
     ''' Returns the enveloped mappings, or Nothing. An exception shows an error message and removes
-    ''' the events this call added to eventoList. eventoList keeps the events added before a
-    ''' signing failure.
+    ''' the events this call added to eventoList. A signing failure removes them too.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento), Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S1207Mapping)
         ' Resets on each call and grows only when a new Id is made.
@@ -222,6 +221,7 @@ Public Class S1207
 
                 ' A signing failure ends the whole run with Nothing and skips the remaining items.
                 If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 

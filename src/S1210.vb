@@ -23,8 +23,8 @@ Public Class S1210
 
     ''' <summary>
     ''' Returns only the records whose event was enveloped. Returns Nothing if signing fails or
-    ''' anything throws. After a signing failure eventoList keeps the events added before that
-    ''' point; an exception shows a message and removes the events this call added.
+    ''' anything throws. Both remove the events this call added to eventoList; an exception also
+    ''' shows a message.
     ''' </summary>
     Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S1210Mapping)
 
@@ -211,9 +211,12 @@ Public Class S1210
                 End Using
 
                 Dim assinado As Boolean = New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)
-                ' Returning here drops retorno for earlier records, although their events stay in
+                ' Returning here drops retorno for earlier records and removes their events from
                 ' eventoList.
-                If Not assinado Then Return Nothing
+                If Not assinado Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+                    Return Nothing
+                End If
                 arquivoOcupado = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
                 ' Only enveloped events reach eventoList and retorno.
                 If New Utils().Envelopar(evento) Then

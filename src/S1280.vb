@@ -18,9 +18,8 @@ Public Class S1280
     End Function
 
     ''' <summary>
-    ''' Returns the enveloped records, or Nothing when signing fails or anything throws. eventoList
-    ''' keeps the earlier events after a signing failure; an exception shows a message and removes
-    ''' the events this call added.
+    ''' Returns the enveloped records, or Nothing when signing fails or anything throws. Both remove
+    ''' the events this call added to eventoList; an exception also shows a message.
     ''' </summary>
     Function Gera(eventoList As List(Of Evento)) As List(Of S1280Mapping)
 
@@ -138,7 +137,10 @@ Public Class S1280
                 End Using
 
                 Dim assinado As Boolean = New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)
-                If Not assinado Then Return Nothing
+                If Not assinado Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+                    Return Nothing
+                End If
                 arquivoOcupado = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
                 ' Only enveloped events reach eventoList and retorno.
                 If New Utils().Envelopar(evento) Then

@@ -31,8 +31,8 @@ Public Class S1295
     ''' <summary>
     ''' Builds, signs and packages one S1295 per record. Returns only records whose packaging
     ''' succeeded. Returns Nothing if any signing fails or any exception occurs, so callers must
-    ''' tell Nothing apart from an empty list; events already added to eventoList stay there after a
-    ''' signing failure, while an exception shows a message and removes them.
+    ''' tell Nothing apart from an empty list; both remove the events this call added to eventoList,
+    ''' and an exception also shows a message.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento)) As List(Of S1295Mapping)
         Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
@@ -125,6 +125,7 @@ Public Class S1295
                 ' Signing reads evento.xml, so it must follow the Using block that flushes and
                 ' closes the writer.
                 If Not (New Utils).SignXmlFile2("evento.xml", "eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 

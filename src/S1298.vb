@@ -23,8 +23,8 @@ Public Class S1298
 
     ''' <summary>
     ''' Builds, signs and packages one S1298 per record and returns the records that were packaged.
-    ''' Returns Nothing on a signing failure or any exception; events already added to eventoList
-    ''' remain there after a signing failure, while an exception shows a message and removes them.
+    ''' Returns Nothing on a signing failure or any exception; both remove the events this call
+    ''' added to eventoList, and an exception also shows a message.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento)) As List(Of S1298Mapping)
         Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
@@ -102,6 +102,7 @@ Public Class S1298
 
                 ' Signing reads evento.xml, so it must come after the writer is closed.
                 If Not (New Utils).SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 

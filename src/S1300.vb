@@ -27,8 +27,8 @@ Public Class S1300
 
     ''' <summary>
     ''' Builds, signs and packages one S1300 per record and returns those that were packaged.
-    ''' Returns Nothing on a signing failure or any exception; events already added to eventoList
-    ''' stay in it after a signing failure, while an exception shows a message and removes them.
+    ''' Returns Nothing on a signing failure or any exception; both remove the events this call
+    ''' added to eventoList, and an exception also shows a message.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento)) As List(Of S1300Mapping)
         Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
@@ -123,6 +123,7 @@ Public Class S1300
 
                 ' Signing reads evento.xml, so it must come after the writer has been closed.
                 If Not (New Utils).SignXmlFile2("evento.xml", "eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 

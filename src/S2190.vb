@@ -130,8 +130,11 @@ Public Class S2190
                 End Using
 
                 ' A signing failure ends the whole run with Nothing. Employees already processed
-                ' are dropped from the result, but events already added to eventoList stay there.
-                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
+                ' are dropped from the result, and their events are removed from eventoList.
+                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+                    Return Nothing
+                End If
                 um = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")
                 'Envelopa o XML
                 If New Utils().Envelopar(evento) Then

@@ -621,9 +621,10 @@ Public Class S2200
                 Dim signed As Boolean = New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)
 
                 ' A signing failure ends the whole batch with Nothing. Events added to eventoList
-                ' for earlier records stay in the caller's list, but the caller gets no mapping
-                ' list for them.
+                ' for earlier records are removed from the caller's list, as is their mapping
+                ' list.
                 If signed = False Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
                 emUso = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")

@@ -66,8 +66,7 @@ Public Class S2205
     ''' <summary>
     ''' Returns the mappings whose event was signed and enveloped, and appends each matching Evento
     ''' to eventoList in the same order. Returns Nothing when signing fails or any exception occurs.
-    ''' Events already appended stay in eventoList after a signing failure; an exception removes
-    ''' them.
+    ''' Both remove the events this call appended to eventoList.
     ''' </summary>
     Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2205Mapping)
         ' Counts only records that receive a new Id, and starts at 0 on every call.
@@ -264,6 +263,7 @@ Public Class S2205
                 ' Signing reads evento.xml, so it runs only after the Using block has closed the
                 ' writer. If signing fails, Gera exits and returns Nothing.
                 If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Exit Function
                 End If
                 varArquivoemUso = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")

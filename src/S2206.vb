@@ -331,6 +331,7 @@ Public Class S2206
                 ' The writer is already closed here, so the signer reads a complete file. If
                 ' signing fails, Gera exits and returns Nothing.
                 If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Exit Function
                 End If
                 varArquivoemUso = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")

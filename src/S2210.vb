@@ -27,8 +27,8 @@ Public Class S2210
     End Function
     ''' <summary>
     ''' Returns the records whose envelope succeeded, in step with the events appended to
-    ''' eventoList. Returns Nothing when signing fails or any exception is raised. Events appended
-    ''' before a signing failure stay in eventoList; an exception removes them.
+    ''' eventoList. Returns Nothing when signing fails or any exception is raised; both remove the
+    ''' events this call appended to eventoList.
     ''' </summary>
     Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2210Mapping)
         Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
@@ -255,6 +255,7 @@ Public Class S2210
                 ' A signing failure ends the whole run, so the remaining records are not
                 ' processed.
                 If Not retorno1 Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
                 '</SIGN FILE EVENTO.XML>

@@ -26,8 +26,7 @@ Public Class S2220
 
     ''' <summary>
     ''' Returns the records whose envelope succeeded. Returns Nothing on a signing failure or an
-    ''' exception. Events already added stay in eventoList after a signing failure; an exception
-    ''' removes them.
+    ''' exception. Both remove the events this call already added to eventoList.
     ''' </summary>
     Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2220Mapping)
         Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
@@ -157,6 +156,7 @@ Public Class S2220
                 Dim retorno1 = New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)
                 ' A signing failure ends the run for the remaining records.
                 If Not retorno1 Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
                 '</SIGN FILE EVENTO.XML>

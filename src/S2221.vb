@@ -135,8 +135,9 @@ Public Class S2221
 
                 '<SIGN FILE EVENTO.XML>
                 Dim retorno1 = New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)
-                ' A signing failure ends the run, and events already added stay in eventoList.
+                ' A signing failure ends the run and removes the events already added to eventoList.
                 If Not retorno1 Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
                 '</SIGN FILE EVENTO.XML>

@@ -267,9 +267,10 @@ Public Class S2230
                     writer.Dispose()
                 End Using
 
-                ' A signing failure abandons the whole batch. Events already added to eventoList
-                ' for earlier records stay there.
+                ' A signing failure abandons the whole batch and removes the events already added
+                ' to eventoList for earlier records.
                 If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 

@@ -154,8 +154,9 @@ Public Class S2231
                 End Using
 
 
-                ' Returns Nothing for the whole batch; events already added to eventoList remain.
+                ' Returns Nothing for the whole batch; events already added to eventoList are removed.
                 If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 

@@ -30,8 +30,8 @@ Public Class S2240
 
     ''' <summary>
     ''' Returns the records that were signed and wrapped, in source order, and appends their events
-    ''' to eventoList. Returns Nothing when signing fails or any exception occurs; events already
-    ''' added to eventoList stay in it after a signing failure, while an exception removes them.
+    ''' to eventoList. Returns Nothing when signing fails or any exception occurs; both remove the
+    ''' events this call added to eventoList.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2240Mapping)
         Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
@@ -258,8 +258,10 @@ Public Class S2240
                 ' is read for signing. The signed copy goes to eventoSigned.xml, which the next
                 ' record also overwrites.
                 Dim assinouEvento = New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)
-                ' A signing failure stops the whole run and discards the records collected so far.
+                ' A signing failure stops the whole run and discards the records collected so far
+                ' and their events.
                 If Not assinouEvento Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 

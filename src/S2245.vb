@@ -150,6 +150,7 @@ Public Class S2245
                 Dim assinouEvento = New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)
                 ' As in S2240, a signing failure returns Nothing for the whole run.
                 If Not assinouEvento Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 

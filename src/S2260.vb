@@ -28,8 +28,8 @@ Public Class S2260
 
     ''' <summary>
     ''' Returns the mappings whose event was signed and enveloped. Returns Nothing if signing fails
-    ''' or any exception is raised, so Nothing means failure, not an empty batch. eventoList may
-    ''' already hold the events added before a signing failure; an exception removes them.
+    ''' or any exception is raised, so Nothing means failure, not an empty batch. Both remove the
+    ''' events this call added to eventoList.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento)) As List(Of S2260Mapping)
 
@@ -172,7 +172,10 @@ Public Class S2260
                 End Using
                 '------------------------------------------------------------------------------------
 
-                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
+                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+                    Return Nothing
+                End If
 
                 Aberta = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")
 

@@ -24,8 +24,7 @@ Public Class S2298
 
     ''' <summary>
     ''' listaNumeroRecibo is passed unchanged to RETORNA_DADOS. Returns Nothing on a signing failure
-    ''' or any exception. After a signing failure eventoList may already hold the events enveloped
-    ''' before that; an exception removes them.
+    ''' or any exception; both remove the events this call added to eventoList.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2298Mapping)
 
@@ -125,7 +124,10 @@ Public Class S2298
                 End Using
                 '------------------------------------------------------------------------------------
 
-                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
+                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+                    Return Nothing
+                End If
 
                 Aberta = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")
 

@@ -27,8 +27,8 @@ Public Class S2299
 
     ''' <summary>
     ''' Appends each successfully wrapped event to eventoList in place and returns the matching
-    ''' mappings. Returns Nothing if signing fails or any exception occurs. Events added to
-    ''' eventoList before a signing failure stay in it; an exception removes them.
+    ''' mappings. Returns Nothing if signing fails or any exception occurs; both remove the events
+    ''' this call added to eventoList.
     ''' </summary>
     Function Gera(ByVal eventoList As List(Of Evento), Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2299Mapping)
         ' Counter for new Ids. It starts at 0 on every call and advances only when an Id is
@@ -324,6 +324,7 @@ Public Class S2299
                 ' Signs evento.xml into eventoSigned.xml. A failure stops the whole batch, and the
                 ' remaining items are not processed.
                 If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml + "\evento.xml", [Shared].CaminhoPastaXml + "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
                 EmUso = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")

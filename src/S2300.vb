@@ -33,9 +33,8 @@ Public Class S2300
 
     ''' <summary>
     ''' Returns the mappings that were signed and enveloped, or Nothing when signing fails or any
-    ''' exception occurs. eventoList belongs to the caller and grows as each record succeeds, so
-    ''' after a signing failure it can still hold events from earlier records; an exception
-    ''' removes them.
+    ''' exception occurs. eventoList belongs to the caller and grows as each record succeeds; a
+    ''' signing failure or an exception removes the events this call added.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2300Mapping)
 
@@ -425,7 +424,10 @@ Public Class S2300
 
                 ' A signing failure ends the whole run with Nothing, dropping records already
                 ' collected in listaRetorno.
-                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
+                If Not New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+                    Return Nothing
+                End If
 
                 bUsed = ArquivoEmUso(CaminhoPastaXml & "\evento.xml")
 

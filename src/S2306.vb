@@ -22,8 +22,8 @@ Public Class S2306
 
     ''' <summary>
     ''' Returns only the records whose event was signed and enveloped. It returns Nothing if signing
-    ''' fails or anything throws. Events already added to eventoList stay there after a signing
-    ''' failure; an exception shows a message and removes them.
+    ''' fails or anything throws. Both remove the events already added to eventoList; an exception
+    ''' also shows a message.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento),
                          Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2306Mapping)
@@ -219,6 +219,7 @@ Public Class S2306
                 ' Signing reads evento.xml only after the writer has released it. A signing
                 ' failure abandons the whole batch, including records that were already prepared.
                 If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml + "\evento.xml", [Shared].CaminhoPastaXml + "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 

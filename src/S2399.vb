@@ -34,8 +34,8 @@ Public Class S2399
     ''' <summary>
     ''' For each record from RETORNA_DADOS, writes evento.xml, signs it into eventoSigned.xml and
     ''' envelopes it. Only enveloped records reach eventoList and the returned list, so both grow in
-    ''' step. Returns Nothing if signing fails or anything throws. eventoList keeps the events
-    ''' added before a signing failure; an exception removes them.
+    ''' step. Returns Nothing if signing fails or anything throws. Both remove the events
+    ''' this call added to eventoList.
     ''' </summary>
     Function Gera(ByVal eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2399Mapping)
 
@@ -277,6 +277,7 @@ Public Class S2399
                 ' A failed signature ends the whole run, not just this record.
                 Dim resultAssinatura As Boolean = New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)
                 If Not resultAssinatura Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
                 retornoEmUso = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")

@@ -30,8 +30,8 @@ Public Class S2400
     ''' <summary>
     ''' For each record, writes evento.xml, signs it into eventoSigned.xml and envelopes it. Only
     ''' enveloped records reach eventoList and the returned list. Returns Nothing if signing fails
-    ''' or anything throws. eventoList keeps the events added earlier after a signing failure; an
-    ''' exception removes them.
+    ''' or anything throws. Both remove the events this call added to
+    ''' eventoList.
     ''' </summary>
     Function Gera(ByVal eventoList As List(Of Evento), Optional listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2400Mapping)
 
@@ -182,6 +182,7 @@ Public Class S2400
                 Dim resultAssinatura As Boolean = New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)
                 ' A failed signature ends the whole run and leaves the bar where it stopped.
                 If Not resultAssinatura Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
                 retornoEmUso = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")

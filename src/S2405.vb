@@ -29,8 +29,8 @@ Public Class S2405
     End Function
     ''' <summary>
     ''' Each accepted event is added to eventoList as soon as it is built. If signing fails or an
-    ''' exception is caught, the caller gets Nothing. After a signing failure eventoList still holds
-    ''' the events added before that point; a caught exception removes them.
+    ''' exception is caught, the caller gets Nothing. Both remove the events
+    ''' this call added to eventoList.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento), Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2405Mapping)
         Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
@@ -173,6 +173,7 @@ Public Class S2405
 
                 ' A single signing failure abandons the whole run and returns Nothing.
                 If signed = False Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 

@@ -27,8 +27,7 @@ Public Class S2410
     End Function
     ''' <summary>
     ''' Events go into eventoList as they are accepted. A signing failure or a caught exception
-    ''' returns Nothing. After a signing failure eventoList keeps what was already added; a caught
-    ''' exception removes it.
+    ''' returns Nothing and removes from eventoList what this call already added.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento), Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2410Mapping)
         Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
@@ -183,6 +182,7 @@ Public Class S2410
                 Dim signed = New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)
 
                 If signed = False Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 

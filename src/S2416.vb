@@ -28,8 +28,8 @@ Public Class S2416
 
     ''' <summary>
     ''' Unlike S2405 and S2410, this method does not touch the progress bar. A caught exception
-    ''' shows a message and returns Nothing. As in those methods, eventoList keeps the events added
-    ''' before a signing failure, and a caught exception removes them.
+    ''' shows a message and returns Nothing. As in those methods, a signing failure or a caught
+    ''' exception removes the events this call added to eventoList.
     ''' </summary>
     Public Function Gera(ByVal eventoList As List(Of Evento), Optional ByVal listaNumeroRecibo As List(Of EnviadosGrid) = Nothing) As List(Of S2416Mapping)
 
@@ -150,6 +150,7 @@ Public Class S2416
 
                 ' One signing failure returns Nothing for the whole run.
                 If signed = False Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 

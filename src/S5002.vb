@@ -28,9 +28,8 @@ Public Class S5002
     End Function
 
     ''' <summary>
-    ''' Returns the enveloped rows, or Nothing if signing fails or any exception occurs. Events
-    ''' already appended to eventoList remain there after a signing failure; an exception removes
-    ''' them.
+    ''' Returns the enveloped rows, or Nothing if signing fails or any exception occurs. Both
+    ''' remove the events this call appended to eventoList.
     ''' </summary>
     Public Function Gera(eventoList As List(Of Evento)) As List(Of S5002Mapping)
         Dim qtdInicial As Integer = If(eventoList Is Nothing, 0, eventoList.Count)
@@ -126,6 +125,7 @@ Public Class S5002
 
                 ' Signing must follow the writer's close. A failure stops the remaining rows.
                 If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Exit Function
                 End If
                 ret = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")

@@ -277,9 +277,12 @@ Public Class S5003
 
                 End Using
 
-                ' A signing failure aborts the whole call with Nothing. Events added to eventoList
-                ' for earlier records stay there.
-                If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then Return Nothing
+                ' A signing failure aborts the whole call with Nothing and removes the events added
+                ' to eventoList for earlier records.
+                If Not New Utils().SignXmlFile2([Shared].CaminhoPastaXml & "\evento.xml", [Shared].CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado) Then
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
+                    Return Nothing
+                End If
 
                 fileInUse = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
 

@@ -176,10 +176,11 @@ Public Class S5013
 
                 End Using
 
-                ' A signing failure ends the whole run with Nothing. Events already added to
-                ' eventoList for earlier records stay there.
+                ' A signing failure ends the whole run with Nothing and removes the events already
+                ' added to eventoList for earlier records.
                 If Not (New Utils().SignXmlFile2(CaminhoPastaXml & "\evento.xml", CaminhoPastaXml & "\eventoSigned.xml", [Shared].Certificado)) Then
                     'Condições de Sair com Erro
+                    If eventoList IsNot Nothing AndAlso eventoList.Count > qtdInicial Then eventoList.RemoveRange(qtdInicial, eventoList.Count - qtdInicial)
                     Return Nothing
                 End If
 
