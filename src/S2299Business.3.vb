@@ -101,10 +101,10 @@ Partial Public Class S2299Business
                 Else 'Else Da ESocial > 0
 
                     'Caso de inclusão
-                    Dim existeESocial = listESocial.Where(Function(x) x.cpf = registroFolha.cpf).Count
+                    Dim existeESocial = listESocial.Where(Function(x) x.cpf = registroFolha.cpf And x.IDTrabalhador = registroFolha.IDTrabalhador).Count
 
-                    ' A CPF with no S2299 record yet is treated as a new termination and goes
-                    ' through the same checks as the branch for an empty list.
+                    ' A contract (CPF and IDTrabalhador) with no S2299 record yet is treated as a new
+                    ' termination and goes through the same checks as the branch for an empty list.
                     If existeESocial = 0 Then
 
                         Dim eventoInicialEsocial = listEsocialPrimario.Where(Function(x) x.cpf = registroFolha.cpf And x.matricula = registroFolha.matricula).SingleOrDefault
@@ -168,10 +168,8 @@ Partial Public Class S2299Business
                     Else
 
                         'Alteração estes dados necessitam de alteração
-                        Dim existeESocialAlteracao = listESocial.Where(Function(x) x.cpf = registroFolha.cpf).SingleOrDefault
+                        Dim existeESocialAlteracao = listESocial.Where(Function(x) x.cpf = registroFolha.cpf And x.IDTrabalhador = registroFolha.IDTrabalhador).SingleOrDefault
 
-                        ' A CPF with more than one S2299 record makes SingleOrDefault throw before
-                        ' this check is reached.
                         If Not IsNothing(existeESocialAlteracao) Then
 
                             'Caso o evento da folha necessite de uma inclusão ao esocial 
@@ -243,7 +241,7 @@ Partial Public Class S2299Business
 
                                 If tipoRetorno = True AndAlso esocialExcluido = True Then
 
-                                    Dim eventoCriacao = listEsocialPrimario.Where(Function(x) x.cpf = registroFolha.cpf).SingleOrDefault
+                                    Dim eventoCriacao = listEsocialPrimario.Where(Function(x) x.cpf = registroFolha.cpf And x.IDTrabalhador = registroFolha.IDTrabalhador).SingleOrDefault
 
                                     If Not IsNothing(eventoCriacao) Then
 
@@ -323,7 +321,7 @@ Partial Public Class S2299Business
             ' a payroll record never gets a row from both passes.
             For Each esocial In listFolha
 
-                Dim existeESocial = listESocial.Where(Function(x) x.cpf = esocial.cpf).SingleOrDefault
+                Dim existeESocial = listESocial.Where(Function(x) x.cpf = esocial.cpf And x.IDTrabalhador = esocial.IDTrabalhador).SingleOrDefault
 
                 If Not IsNothing(existeESocial) Then
 
@@ -373,9 +371,8 @@ Partial Public Class S2299Business
             Return listEventos
 
         Catch ex As Exception
-            ' Any exception, including SingleOrDefault finding more than one record for a CPF,
-            ' shows the full trace and returns an empty list. The whole grid is then blank rather
-            ' than partial, and the caller never receives Nothing.
+            ' Any exception shows the full trace and returns an empty list. The whole grid is
+            ' then blank rather than partial, and the caller never receives Nothing.
             MsgBox(ex.ToString())
 
             Return New List(Of Evento)
