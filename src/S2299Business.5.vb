@@ -30,14 +30,14 @@ Partial Public Class S2299Business
                 End If
 
                 ' First pass makes one decision per payroll record. It branches on whether any
-                ' S-2299 has been sent at all, then on whether this CPF has one.
+                ' S-2299 has been sent at all, then on whether this contract has one.
                 For Each Folha In listaS2299Folha
                     ' When no S-2299 has been sent for anyone, each payroll termination is judged
                     ' only against its S-2200.
                     If listaS2299Esocial.Count = 0 Then
-                        ' SingleOrDefault throws when two S-2200 rows share a CPF. The Catch then
-                        ' turns the whole run into Nothing, not just this worker.
-                        Dim s2200 = listaS2200Esocial.SingleOrDefault(Function(x) x.Cpf = Folha.cpf)
+                        ' The S-2200 is matched on CPF and IDTrabalhador, so a worker with two
+                        ' contracts finds the one of this contract.
+                        Dim s2200 = listaS2200Esocial.SingleOrDefault(Function(x) x.Cpf = Folha.cpf And x.IDTrabalhador = Folha.IDTrabalhador)
 
                         If IsNothing(s2200) = False Then
 
@@ -246,13 +246,11 @@ Partial Public Class S2299Business
 
                     Else
                         '---tem s2299-----'
-                        Dim existS2299 = listaS2299Esocial.Where(Function(x) x.cpf = Folha.cpf).Count
-                        ' Some S-2299 has been sent, but none for this CPF, so the same rules as
-                        ' the first case apply.
+                        Dim existS2299 = listaS2299Esocial.Where(Function(x) x.cpf = Folha.cpf And x.IDTrabalhador = Folha.IDTrabalhador).Count
+                        ' Some S-2299 has been sent, but none for this contract (CPF and
+                        ' IDTrabalhador), so the same rules as the first case apply.
                         If existS2299 = 0 Then
-                            ' This lookup also throws on a duplicate CPF among the S-2200 rows,
-                            ' which ends the whole run in the Catch.
-                            Dim s2200 = listaS2200Esocial.SingleOrDefault(Function(x) x.Cpf = Folha.cpf)
+                            Dim s2200 = listaS2200Esocial.SingleOrDefault(Function(x) x.Cpf = Folha.cpf And x.IDTrabalhador = Folha.IDTrabalhador)
 
                             If IsNothing(s2200) = False Then
 
@@ -287,7 +285,7 @@ Partial Public Class S2299Business
                                     If ativo = 1 Then
                                         Dim s2299 As New S2299Mapping
                                         ' This is still an original event, because no S-2299
-                                        ' exists yet for this CPF.
+                                        ' exists yet for this contract.
                                         s2299.indRetif = 1
                                         s2299.tpAmb = [Shared].TipoAmbiente
                                         s2299.procEmi = 1
@@ -435,9 +433,8 @@ Partial Public Class S2299Business
                             End If
 
                         Else
-                            ' This CPF already has a sent S-2299. SingleOrDefault throws when more
-                            ' than one is on file, and the Catch then returns Nothing.
-                            Dim s2299Existe = listaS2299Esocial.SingleOrDefault(Function(x) x.cpf = Folha.cpf)
+                            ' This contract already has a sent S-2299.
+                            Dim s2299Existe = listaS2299Esocial.SingleOrDefault(Function(x) x.cpf = Folha.cpf And x.IDTrabalhador = Folha.IDTrabalhador)
                             If IsNothing(s2299Existe) = False Then
 
                                 Dim retorno = s2299Existe.idTipoRetorno = 1
@@ -623,7 +620,7 @@ Partial Public Class S2299Business
                                 Dim retorno = s2299Existe.idTipoRetorno = 1
                                 Dim lex = s2299Existe.excluido = True
                                 If retorno = True AndAlso lex = True Then
-                                    Dim s2200 = listaS2200Esocial.SingleOrDefault(Function(x) x.Cpf = Folha.cpf)
+                                    Dim s2200 = listaS2200Esocial.SingleOrDefault(Function(x) x.Cpf = Folha.cpf And x.IDTrabalhador = Folha.IDTrabalhador)
 
                                     If IsNothing(s2200) = False Then
 
@@ -812,9 +809,7 @@ Partial Public Class S2299Business
                 ' while payroll still has a termination date.
                 For Each Esocial In listaS2299Folha
 
-                    ' A duplicate CPF among sent S-2299 rows throws here as well, ending the run
-                    ' in the Catch.
-                    Dim s2299 = listaS2299Esocial.SingleOrDefault(Function(x) x.cpf = Esocial.cpf)
+                    Dim s2299 = listaS2299Esocial.SingleOrDefault(Function(x) x.cpf = Esocial.cpf And x.IDTrabalhador = Esocial.IDTrabalhador)
 
                     If IsNothing(s2299) = False Then
                         Dim retorno = s2299.idTipoRetorno = 2
