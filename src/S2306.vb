@@ -99,15 +99,33 @@ Public Class S2306
                     writer.WriteElementString("dtAlteracao", item.dtAlteracao.DateToString())
                     If Not String.IsNullOrEmpty(item.natAtividade.IntegerToString()) Then writer.WriteElementString("natAtividade", item.natAtividade.IntegerToString)
 
-                    ' infoComplementares is opened only when a cargoFuncao or remuneracao field
-                    ' has a value. The groups after those two are written only inside this block.
+                    ' infoComplementares is opened only when a field of one of its groups has a
+                    ' value. Each group inside is then written only when its own fields have one.
                     If Not String.IsNullOrEmpty(item.nmCargo) Or
                    Not String.IsNullOrEmpty(item.CBOCargo) Or
                    Not String.IsNullOrEmpty(item.nmFuncao) Or
                    Not String.IsNullOrEmpty(item.CBOFuncao) Or
                    Not String.IsNullOrEmpty(item.vrSalFx.DecimalToString()) Or
                    Not String.IsNullOrEmpty(item.undSalFixo.IntegerToString()) Or
-                   Not String.IsNullOrEmpty(item.dscSalVar) Then
+                   Not String.IsNullOrEmpty(item.dscSalVar) Or
+                   Not String.IsNullOrEmpty(item.tpRegPrev_infoDirigenteSindical.IntegerToString()) Or
+                   Not String.IsNullOrEmpty(item.tpRegPrev_infoTrabCedido.IntegerToString()) Or
+                   Not String.IsNullOrEmpty(item.indRemunCargo_infoMandElet) Or
+                   Not String.IsNullOrEmpty(item.tpRegPrev_infoMandElet.IntegerToString()) Or
+                   Not String.IsNullOrEmpty(item.natEstagio) Or
+                   Not String.IsNullOrEmpty(item.nivEstagio.IntegerToString) Or
+                   Not String.IsNullOrEmpty(item.areaAtuacao) Or
+                   Not String.IsNullOrEmpty(item.dtPrevTerm.DateToString()) Or
+                   Not String.IsNullOrEmpty(item.cnpjInstEnsino_instEnsino) Or
+                   Not String.IsNullOrEmpty(item.nmRazao_instEnsino) Or
+                   Not String.IsNullOrEmpty(item.dscLograd_instEnsino) Or
+                   Not String.IsNullOrEmpty(item.nrLograd_instEnsino) Or
+                   Not String.IsNullOrEmpty(item.bairro_instEnsino) Or
+                   Not String.IsNullOrEmpty(item.cep_instEnsino) Or
+                   Not String.IsNullOrEmpty(item.codMunic_instEnsino.IntegerToString) Or
+                   Not String.IsNullOrEmpty(item.uf_instEnsino) Or
+                   Not String.IsNullOrEmpty(item.cnpjAgntInteg_ageIntegracao) Or
+                   Not String.IsNullOrEmpty(item.cpfSupervisor) Then
                         writer.WriteStartElement("infoComplementares")
 
                         If Not String.IsNullOrEmpty(item.nmCargo) Or
