@@ -130,7 +130,7 @@ Partial Public Class S2300Business
                 Dim ListaInfoDirigenteSindical As List(Of S2300Mapping) = cone.Query(Of S2300Mapping)(InfoDirigenteSindical, Parametros).ToList
 
                 'Buscando InfoTrabCedido
-                Dim InfoTrabCedido As String = "SELECT AFPAI09.ID AS IDTrabalhador, LOTACAOAGP.id AS IDLotacao, AFPAI07.CategoriaEsocial AS categOrig, LOTACAOAGP.cnpjCess AS cnpjCednt, LOTACAOAGP.matricCed AS matricCed, LOTACAOAGP.dtAdmCed AS dtAdmCed, AFpai06.Regime AS tpRegTrab, AFPAI07.TIPOPREV AS tpRegPrev FROM AFPAI07 LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA LEFT JOIN AFPAI06 ON AFPAI06.CODEMP = AFPAI07.CODEMP AND AFPAI06.CODFIRMA = AFPAI07.CODFIRMA AND AFPAI06.ANO = AFPAI07.ANO AND AFPAI06.MES = AFPAI07.MES AND AFPAI06.CODFUN = AFPAI07.CGFUNCAO LEFT JOIN LOTACAOAGP ON AFPAI07.CODEMP = LOTACAOAGP.CODEMP AND AFPAI07.CODFIRMA = LOTACAOAGP.CODFIRMA AND AFPAI07.CHAPA = LOTACAOAGP.CHAPA AND LOTACAOAGP.TPREGISTRO = 2 WHERE AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND AFPAI07.ATIVID <> 1 AND LOTACAOAGP.SITUACAO = 3 AND AFPAI07.CategoriaEsocial <> 410 and afpai09.ID is not null ORDER BY AFPAI09.ID"
+                Dim InfoTrabCedido As String = "SELECT AFPAI09.ID AS IDTrabalhador, LOTACAOAGP.id AS IDLotacao, AFPAI07.CategoriaEsocial AS categOrig_infoTrabCedido, LOTACAOAGP.cnpjCess AS cnpjCednt_infoTrabCedido, LOTACAOAGP.matricCed AS matricCed_infoTrabCedido, LOTACAOAGP.dtAdmCed AS dtAdmCed_infoTrabCedido, AFpai06.Regime AS tpRegTrab_infoTrabCedido, AFPAI07.TIPOPREV AS tpRegPrev_infoTrabCedido FROM AFPAI07 LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA LEFT JOIN AFPAI06 ON AFPAI06.CODEMP = AFPAI07.CODEMP AND AFPAI06.CODFIRMA = AFPAI07.CODFIRMA AND AFPAI06.ANO = AFPAI07.ANO AND AFPAI06.MES = AFPAI07.MES AND AFPAI06.CODFUN = AFPAI07.CGFUNCAO LEFT JOIN LOTACAOAGP ON AFPAI07.CODEMP = LOTACAOAGP.CODEMP AND AFPAI07.CODFIRMA = LOTACAOAGP.CODFIRMA AND AFPAI07.CHAPA = LOTACAOAGP.CHAPA AND LOTACAOAGP.TPREGISTRO = 2 WHERE AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND AFPAI07.ATIVID <> 1 AND LOTACAOAGP.SITUACAO = 3 AND AFPAI07.CategoriaEsocial <> 410 and afpai09.ID is not null ORDER BY AFPAI09.ID"
                 Dim ListaInfoTrabCednt As List(Of S2300Mapping) = cone.Query(Of S2300Mapping)(InfoTrabCedido, Parametros).ToList
 
                 'Buscando infoMandElet
@@ -146,11 +146,11 @@ Partial Public Class S2300Business
                 Dim ListaInfoInstEnsino As List(Of S2300Mapping) = cone.Query(Of S2300Mapping)(InfoInstEnsino, Parametros).ToList
 
                 'Buscando infoAgenteInteg
-                Dim infoAgenteInteg As String = "SELECT AFPAI09.ID AS IDTrabalhador, AFPAI07.chapa as matricula, TrabalhadorEstagio.CNPJAg as cnpjAgntInteg FROM AFPAI07 LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA LEFT JOIN TrabalhadorEstagio ON AFPAI07.CODEMP = TrabalhadorEstagio.CODEMP and TrabalhadorEstagio.CODFIRMA = AFPAI07.CODFIRMA and TrabalhadorEstagio.CHAPA = AFPAI07.CHAPA WHERE AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND TrabalhadorEstagio.DELETADO IS NULL and afpai09.ID is not null"
+                Dim infoAgenteInteg As String = "SELECT AFPAI09.ID AS IDTrabalhador, AFPAI07.chapa as matricula, TrabalhadorEstagio.CNPJAg as cnpjAgntInteg_ageIntegracao FROM AFPAI07 LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA LEFT JOIN TrabalhadorEstagio ON AFPAI07.CODEMP = TrabalhadorEstagio.CODEMP and TrabalhadorEstagio.CODFIRMA = AFPAI07.CODFIRMA and TrabalhadorEstagio.CHAPA = AFPAI07.CHAPA WHERE AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND TrabalhadorEstagio.DELETADO IS NULL and afpai09.ID is not null"
                 Dim ListaInfoAgenteInteg As List(Of S2300Mapping) = cone.Query(Of S2300Mapping)(infoAgenteInteg, Parametros).ToList
 
                 'Buscando supervisorEstagio
-                Dim supervisorEstagio As String = "SELECT AFPAI09.ID AS IDTrabalhador, AFPAI07.chapa as matricula, TrabalhadorEstagio.CPFSup as sqlCpfSupervisor FROM AFPAI07 LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA LEFT JOIN TrabalhadorEstagio ON AFPAI07.CODEMP = TrabalhadorEstagio.CODEMP and TrabalhadorEstagio.CODFIRMA = AFPAI07.CODFIRMA and TrabalhadorEstagio.CHAPA = AFPAI07.CHAPA WHERE AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND TrabalhadorEstagio.DELETADO IS NULL and afpai09.ID is not null"
+                Dim supervisorEstagio As String = "SELECT AFPAI09.ID AS IDTrabalhador, AFPAI07.chapa as matricula, TrabalhadorEstagio.CPFSup as cpfSupervisor FROM AFPAI07 LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA LEFT JOIN TrabalhadorEstagio ON AFPAI07.CODEMP = TrabalhadorEstagio.CODEMP and TrabalhadorEstagio.CODFIRMA = AFPAI07.CODFIRMA and TrabalhadorEstagio.CHAPA = AFPAI07.CHAPA WHERE AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND TrabalhadorEstagio.DELETADO IS NULL and afpai09.ID is not null"
                 Dim ListaSupervisorEstagio As List(Of S2300Mapping) = cone.Query(Of S2300Mapping)(supervisorEstagio, Parametros).ToList
 
                 'Buscando infoMudCateg
@@ -253,7 +253,7 @@ Partial Public Class S2300Business
 
                     Dim DadosFuncao = lista7.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300InfoContatoAux).SingleOrDefault
                     NovoTrabalhador.nmFuncao = DadosFuncao.nmFuncao
-                    NovoTrabalhador.CBOFuncao = DadosFuncao.CBOCargo
+                    NovoTrabalhador.CBOFuncao = DadosFuncao.CBOFuncao
 
                     'Atribuição de Remuneração Trabalhador
                     Dim DadosRemuneracao = ListaRemuneracao.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).SingleOrDefault
