@@ -271,9 +271,9 @@ Partial Public Class S1200Business
                 Dim valorTotalCalculado As Decimal
 
                 ' Equality counts as reaching the ceiling. With no AFPAI01 row for the period,
-                ' SingleOrDefault yields 0 for the ceiling, so any base of 0 or more returns 3.
+                ' SingleOrDefault yields 0 for the ceiling, so any positive base returns 3.
                 ' More than one row throws, and the catch returns 0.
-                If pegaValorInssAutonomo >= valorMaximoInss Then
+                If pegaValorInssAutonomo > 0 And pegaValorInssAutonomo >= valorMaximoInss Then
                     Return 3
                 ElseIf pegaValorInssAutonomo > 0 And pegaValorInssAutonomo < valorMaximoInss Then
                     ' Example: base 3000 and rate 11 give 330. With deduction 0 and 327 already
@@ -292,8 +292,8 @@ Partial Public Class S1200Business
             End Using
 
 
-            ' Reached when the summed base is zero or negative and still below the ceiling. This
-            ' is the no-status case, kept apart from the 0 returned on error.
+            ' Reached when the summed base is zero or negative. This is the no-status case, kept
+            ' apart from the 0 returned on error.
             Return Nothing
 
         Catch ex As Exception
