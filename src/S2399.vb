@@ -254,13 +254,13 @@ Public Class S2399
                     End If
                     'fim verbasResc
 
-                    'inicio remunOutrEmpr
+                    'inicio quarentena
                     If (Not String.IsNullOrEmpty(item.dtFimQuar.DateToString())) Then
-                        writer.WriteStartElement("remunOutrEmpr")
+                        writer.WriteStartElement("quarentena")
                         writer.WriteElementString("dtFimQuar", item.dtFimQuar.DateToString())
                         writer.WriteEndElement()
                     End If
-                    'fim remunOutrEmpr
+                    'fim quarentena
 
                     writer.WriteEndElement()
                     'fim infoTSVTermino
