@@ -119,7 +119,7 @@ Public Class S2416
 
                     If Not String.IsNullOrEmpty(ExtendedMethods.IntegerToString(file.tpPenMorte)) Then
                         sw.WriteStartElement("infoPenMorte")
-                        sw.WriteElementString("tpPenMorte ", ExtendedMethods.IntegerToString(file.tpPenMorte))
+                        sw.WriteElementString("tpPenMorte", ExtendedMethods.IntegerToString(file.tpPenMorte))
                         sw.WriteEndElement()
                     End If
 
