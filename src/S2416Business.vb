@@ -339,11 +339,10 @@ Public Class S2416Business
                             End If
                         End If
                     Else
-                        ' Matches on IDTrabalhador alone, so this branch is taken only when the
-                        ' worker has no S2416 row for any benefit. Once one benefit has a row,
-                        ' every benefit of that worker goes to the Else, where it needs its own
-                        ' S2416 row for the pair to produce anything.
-                        If listESocial.Where(Function(x) x.IDTrabalhador = benef.IDTrabalhador).Count = 0 Then
+                        ' Matches on the (IDTrabalhador, nrBeneficio) pair, so this branch is taken
+                        ' when the benefit has no S2416 row of its own, even if another benefit of
+                        ' the same worker has one. Otherwise the Else compares against the pair's row.
+                        If listESocial.Where(Function(x) x.IDTrabalhador = benef.IDTrabalhador And x.nrBeneficio = benef.nrBeneficio).Count = 0 Then
                             Dim xy = listESocialPrimario.Where(Function(x) x.IDTrabalhador = benef.IDTrabalhador And x.nrBeneficio = benef.nrBeneficio).SingleOrDefault
                             If Not IsNothing(xy) Then
                                 Dim auxiliar = xy.idTipoRetorno = 1 And Not xy.excluido
@@ -533,10 +532,10 @@ Public Class S2416Business
                 ' and the error is passed on to the caller.
                 For Each benef In listaNumeroRecibo
                     Dim EnviadosEsocial As S2416Mapping = listESocial.Where(Function(x) x.IdESocial = benef.IdESocial).SingleOrDefault
-                    ' Payroll is matched by IDTrabalhador only. A worker with two benefits in
-                    ' listFolha makes SingleOrDefault throw, and a worker absent from this month's
+                    ' Payroll is matched by IDTrabalhador and nrBeneficio. A pair repeated in
+                    ' listFolha makes SingleOrDefault throw, and a pair absent from this month's
                     ' payroll is skipped without a message.
-                    Dim EnviadosFolha As S2416Mapping = listFolha.Where(Function(x) x.IDTrabalhador = EnviadosEsocial.IDTrabalhador).SingleOrDefault
+                    Dim EnviadosFolha As S2416Mapping = listFolha.Where(Function(x) x.IDTrabalhador = EnviadosEsocial.IDTrabalhador And x.nrBeneficio = EnviadosEsocial.nrBeneficio).SingleOrDefault
 
                     If Not IsNothing(EnviadosFolha) Then
                         Dim retificacao As New S2416Mapping
@@ -613,7 +612,7 @@ Public Class S2416Business
         Try
             Dim eventos As New List(Of Evento)
             Dim dataReferencia As String = Ano & "-" & Mes & "-01"
-            If listESocialPrimario.Count = 0 AndAlso listESocialPrimario.Where(Function(x) x.idTipoRetorno = 1).Count >= 1 Then
+            If listESocialPrimario.Count = 0 OrElse listESocialPrimario.Where(Function(x) x.idTipoRetorno = 1).Count < 1 Then
                 Return eventos
             End If
 
