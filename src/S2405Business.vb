@@ -211,7 +211,7 @@ Public Class S2405Business
                 ' gives "1234-" followed by the code. dtInicio is the admission date, raised to
                 ' DataObrigatoriedadeFase2 for anyone admitted on or before it. Ordering by cpf
                 ' and then ID makes the lookups below take the lowest-ID row for each CPF.
-                SQL = "SELECT distinct AFPAI09.ID, cast(AFPAI09.CHAPA as nvarchar(255)) + '-" & CodigoEstabelecimento & "' AS matricula, afpai09.CPF AS cpf, AFPAI09.NOME AS nmBenefic, AFPAI09.DTNASC AS dtNascto, " &
+                SQL = "SELECT distinct AFPAI09.ID AS IDTrabalhador, cast(AFPAI09.CHAPA as nvarchar(255)) + '-" & CodigoEstabelecimento & "' AS matricula, afpai09.CPF AS cpf, AFPAI09.NOME AS nmBenefic, AFPAI09.DTNASC AS dtNascto, " &
                     "case WHEN AFPAI07.DTAADMISSAO <= '" & DataObrigatoriedadeFase2.ToString("yyyy-MM-dd") & "' THEN '" & DataObrigatoriedadeFase2.ToString("yyyy-MM-dd") & "' ELSE AFPAI07.DTAADMISSAO END as dtInicio, " &
                     "AFPAI09.SEXO AS sexo, " &
                     "CASE WHEN AFPAI09.COR = 2 THEN 1 WHEN AFPAI09.COR = 4 THEN 2 WHEN AFPAI09.COR = 8 THEN 3 WHEN AFPAI09.COR = 6 THEN 4 WHEN AFPAI09.COR = 0 THEN 5 END AS racaCor, " &
@@ -244,7 +244,7 @@ Public Class S2405Business
 
                 ' tpDep is padded to two characters: 3 becomes "03" and 10 stays "10". Dependants
                 ' are tied to the month through both AFPAI08.ANO/MES and the AFPAI07 join.
-                SQL = "SELECT distinct  AFPAI09.ID, AFPAI09.cpf, AFPAI08.CODIGO AS IDDependente, " &
+                SQL = "SELECT distinct  AFPAI09.ID AS IDTrabalhador, AFPAI09.cpf, AFPAI08.CODIGO AS IDDependente, " &
                         "CASE WHEN lEN(AFPAI08.TipoDependente) = 1 THEN CONVERT( NVARCHAR, '0' + CONVERT ( NVARCHAR, AFPAI08.TipoDependente) ) WHEN LEN(AFPAI08.TipoDependente) > 1 THEN CONVERT ( NVARCHAR, AFPAI08.TipoDependente ) END AS tpDep, " &
                         "AFPAI08.NomDep AS nmDep, " &
                         "AFPAI08.DTNASC AS dtNascto, " &
@@ -263,6 +263,7 @@ Public Class S2405Business
                 For Each item As S2405Mapping In listCPF
                     Dim dados As S2405Mapping = New S2405Mapping()
                     dados.Cpf = item.Cpf
+                    dados.IDTrabalhador = (From x In list0 Where x.Cpf = item.Cpf Select x).DefaultIfEmpty(New S2405Mapping()).FirstOrDefault.IDTrabalhador
 
                     ' DefaultIfEmpty supplies a blank record, so a CPF with no row in list0 or
                     ' list1 gets the type's default values instead of throwing. FirstOrDefault
@@ -301,6 +302,7 @@ Public Class S2405Business
                         Dim dependente As S2405Dependente = New S2405Dependente()
                         If item1.Cpf = item.Cpf Then
                             dependente.IDDependente = item1.IDDependente
+                            dependente.IDTrabalhador = item1.IDTrabalhador
                             dependente.Cpf = item1.Cpf
                             dependente.tpDep = item1.tpDep
                             dependente.nmDep = item1.nmDep
