@@ -232,14 +232,14 @@ Public Class S2416Business
                     x.nrBeneficio = beneficiario.nrBeneficio
                     ' DefaultIfEmpty supplies a blank S2416Mapping when the auxiliary list has no
                     ' row for the pair, so the field takes that object's default instead of
-                    ' failing on Nothing. SingleOrDefault still throws when the pair appears
+                    ' failing on Nothing. FirstOrDefault takes the first row when the pair appears
                     ' twice, for example with two TrabalhadorAdmissao rows or two AFPAI07 rows for
-                    ' the month. The Catch then makes ListFolha return Nothing.
-                    x.tpBeneficio = beneficioAuxiliar.Where(Function(y) y.IDTrabalhador = beneficiario.IDTrabalhador And y.nrBeneficio = beneficiario.nrBeneficio).DefaultIfEmpty(New S2416Mapping()).SingleOrDefault.tpBeneficio
-                    x.tpPlanRP = beneficioAuxiliar.Where(Function(y) y.IDTrabalhador = beneficiario.IDTrabalhador And y.nrBeneficio = beneficiario.nrBeneficio).DefaultIfEmpty(New S2416Mapping()).SingleOrDefault.tpPlanRP
-                    x.dsc = beneficioAuxiliar.Where(Function(y) y.IDTrabalhador = beneficiario.IDTrabalhador And y.nrBeneficio = beneficiario.nrBeneficio).DefaultIfEmpty(New S2416Mapping()).SingleOrDefault.dsc
-                    x.indSuspensao = beneficioAuxiliar.Where(Function(y) y.IDTrabalhador = beneficiario.IDTrabalhador And y.nrBeneficio = beneficiario.nrBeneficio).DefaultIfEmpty(New S2416Mapping()).SingleOrDefault.indSuspensao
-                    x.tpPenMorte = afpai09Auxiliar.Where(Function(y) y.IDTrabalhador = beneficiario.IDTrabalhador And y.nrBeneficio = beneficiario.nrBeneficio).DefaultIfEmpty(New S2416Mapping()).SingleOrDefault.tpPenMorte
+                    ' the month.
+                    x.tpBeneficio = beneficioAuxiliar.Where(Function(y) y.IDTrabalhador = beneficiario.IDTrabalhador And y.nrBeneficio = beneficiario.nrBeneficio).DefaultIfEmpty(New S2416Mapping()).FirstOrDefault.tpBeneficio
+                    x.tpPlanRP = beneficioAuxiliar.Where(Function(y) y.IDTrabalhador = beneficiario.IDTrabalhador And y.nrBeneficio = beneficiario.nrBeneficio).DefaultIfEmpty(New S2416Mapping()).FirstOrDefault.tpPlanRP
+                    x.dsc = beneficioAuxiliar.Where(Function(y) y.IDTrabalhador = beneficiario.IDTrabalhador And y.nrBeneficio = beneficiario.nrBeneficio).DefaultIfEmpty(New S2416Mapping()).FirstOrDefault.dsc
+                    x.indSuspensao = beneficioAuxiliar.Where(Function(y) y.IDTrabalhador = beneficiario.IDTrabalhador And y.nrBeneficio = beneficiario.nrBeneficio).DefaultIfEmpty(New S2416Mapping()).FirstOrDefault.indSuspensao
+                    x.tpPenMorte = afpai09Auxiliar.Where(Function(y) y.IDTrabalhador = beneficiario.IDTrabalhador And y.nrBeneficio = beneficiario.nrBeneficio).DefaultIfEmpty(New S2416Mapping()).FirstOrDefault.tpPenMorte
 
                     folha.Add(x)
                 Next
