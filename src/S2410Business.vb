@@ -903,11 +903,11 @@ Public Class S2410Business
                     ' ListESocial. If it is not, existeESocial is Nothing and the next line
                     ' throws, ending the method with Nothing.
                     Dim existeESocial = listaESocial.Where(Function(x) x.IdESocial = itemMigrados.IdESocial).SingleOrDefault
-                    ' This payroll match uses IDTrabalhador only, not nrBeneficio. A worker with
-                    ' more than one payroll row makes SingleOrDefault throw, and the whole call
-                    ' returns Nothing. A worker no longer in this month's payroll gives Nothing
+                    ' This payroll match uses IDTrabalhador and nrBeneficio. A pair with more
+                    ' than one payroll row makes SingleOrDefault throw, and the whole call
+                    ' returns Nothing. A pair no longer in this month's payroll gives Nothing
                     ' here and is skipped below.
-                    Dim existeFolha = listaFolha.Where(Function(x) x.IDTrabalhador = existeESocial.IDTrabalhador).SingleOrDefault
+                    Dim existeFolha = listaFolha.Where(Function(x) x.IDTrabalhador = existeESocial.IDTrabalhador And x.nrBeneficio = existeESocial.nrBeneficio).SingleOrDefault
 
                     If Not IsNothing(existeFolha) Then
                         Dim item As New S2410Mapping
