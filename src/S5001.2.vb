@@ -154,19 +154,17 @@ Public Class S5001
                             Next
                         End If
                         writer.WriteEndElement()
+                    End If
 
-                        ' procJudTrab goes after infoCompl closes, as a sibling under
-                        ' ideTrabalhador. It is reached only when the infoCompl condition above
-                        ' held.
-                        If Not IsNothing(s5001.listaProcJudTrab) Then
-                            For Each procJudTrab As S5001ProcJudTrab In s5001.listaProcJudTrab
-                                writer.WriteStartElement("procJudTrab")
-                                writer.WriteElementString("nrProcJud", procJudTrab.nrProcJud)
-                                writer.WriteElementString("codSusp", IntegerToString(CType(procJudTrab.codSusp, Integer)))
-                                writer.WriteEndElement()
-                            Next
-                        End If
-
+                    ' procJudTrab goes after infoCompl closes, as a sibling under
+                    ' ideTrabalhador. It is written whether or not infoCompl was.
+                    If Not IsNothing(s5001.listaProcJudTrab) Then
+                        For Each procJudTrab As S5001ProcJudTrab In s5001.listaProcJudTrab
+                            writer.WriteStartElement("procJudTrab")
+                            writer.WriteElementString("nrProcJud", procJudTrab.nrProcJud)
+                            writer.WriteElementString("codSusp", IntegerToString(CType(procJudTrab.codSusp, Integer)))
+                            writer.WriteEndElement()
+                        Next
                     End If
 
                     ' Closes ideTrabalhador. infoCpCalc and infoCp follow directly under
