@@ -121,8 +121,8 @@ Partial Public Class S5001Business
                 Return resultado
             End Using
         Catch ex As Exception
-            ' The exception is swallowed with no message, unlike the other methods. A Nothing
-            ' result is the only sign of failure.
+            ' Errors are shown to the user here and not rethrown. Callers see only Nothing.
+            MsgBox(ex.ToString)
             Return Nothing
         End Try
     End Function
