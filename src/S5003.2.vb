@@ -142,7 +142,7 @@ Public Class S5003
 
                             'ideEstab
                             If Not String.IsNullOrEmpty(IntegerToString(ideEstabLot.tpInsc)) Then writer.WriteElementString("tpInsc", IntegerToString(ideEstabLot.tpInsc))
-                            If Not String.IsNullOrEmpty(item.nrInsc) Then writer.WriteElementString("nrInsc", ideEstabLot.nrInsc)
+                            If Not String.IsNullOrEmpty(ideEstabLot.nrInsc) Then writer.WriteElementString("nrInsc", ideEstabLot.nrInsc)
 
                             For Each ideLotacao In ideEstabLot.listaIdeLotacao
 
