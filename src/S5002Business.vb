@@ -349,8 +349,7 @@ Public Class S5002Business
             s5002.IDOperacao = 1
             ' cpf is first fetched from the table of the originating event, with evento.Nome used
             ' as the table name, so the worker name can be resolved. The ideTrabalhador step later
-            ' replaces cpf with cpfBenef from the XML, but nome stays the one found with this
-            ' first cpf.
+            ' replaces cpf with cpfBenef from the XML, and nome is looked up again with it.
             s5002.cpf = BuscaCpf(s5002.IDEvento, s5002.IDEsocialEvento)
             s5002.nome = BuscaNomeTrabalhador(s5002.cpf)
             s5002.verProc = [Shared].VersaoAplicativoEsocial
@@ -392,6 +391,7 @@ Public Class S5002Business
             For Each row As DataRow In ideTrabalhador.Rows
                 s5002.cpf = row("cpfBenef").ToString()
             Next
+            s5002.nome = BuscaNomeTrabalhador(s5002.cpf)
 
             Dim listaDmDev As New List(Of S5002DmDev)
 

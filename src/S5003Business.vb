@@ -453,7 +453,7 @@ Public Class S5003Business
             S5003.IDOperacao = 1
             ' The CPF is first fetched from the event table named by evento.Nome, and the worker
             ' name is resolved from that CPF right away. The cpfTrab read further down replaces
-            ' Cpf but leaves nome as found here.
+            ' Cpf, and nome is looked up again with it.
             S5003.Cpf = BuscaCpf(S5003.IDEvento, S5003.IDEsocialEvento)
             S5003.nome = BuscaNomeTrabalhador(S5003.Cpf)
             S5003.verProc = [Shared].VersaoAplicativoEsocial
@@ -491,6 +491,7 @@ Public Class S5003Business
             For Each row As DataRow In dtIdeTrabalhador.Rows
                 S5003.Cpf = row("cpfTrab").ToString()
             Next
+            S5003.nome = BuscaNomeTrabalhador(S5003.Cpf)
 
             Dim dtInfoFGTS As DataTable = Ds.Tables("infoFGTS")
 
