@@ -204,8 +204,8 @@ Partial Public Class S5001Business
 
                         Dim deducao = ""
                         If [Shared].Empresa = 20 Then
-                            deducao = "SELECT AFPAI12.VALVENDES as valorDeucao FROM AFPAI09 INNER JOIN AFPAI07 ON AFPAI09.CODEMP = AFPAI07.CODEMP AND AFPAI09.CODFIRMA = AFPAI07.CODFIRMA AND AFPAI09.CHAPA = AFPAI07.CHAPA INNER JOIN AFPAI12 ON AFPAI07.CODEMP = AFPAI12.CODEMP AND AFPAI07.CODFIRMA = AFPAI12.CODFIRMA AND AFPAI07.ANO = AFPAI12.ANO AND AFPAI07.MES = AFPAI12.MES AND AFPAI07.CHAPA = AFPAI12.CHAPA WHERE AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND AFPAI07.CHAPA = @Matricula AND AFPAI09.CPF = @Cpf AND AFPAI12.codTab = 08"
-                            Dim deducaoAtivo = connSql.Query(Of Decimal?)(deducao, New With {.Ano = [Shared].Ano, .Mes = [Shared].Mes, .Matricula = item.matricula, .Cpf = item.cpf}).SingleOrDefault
+                            deducao = "SELECT AFPAI12.VALVENDES as valorDeucao FROM AFPAI09 INNER JOIN AFPAI07 ON AFPAI09.CODEMP = AFPAI07.CODEMP AND AFPAI09.CODFIRMA = AFPAI07.CODFIRMA AND AFPAI09.CHAPA = AFPAI07.CHAPA INNER JOIN AFPAI12 ON AFPAI07.CODEMP = AFPAI12.CODEMP AND AFPAI07.CODFIRMA = AFPAI12.CODFIRMA AND AFPAI07.ANO = AFPAI12.ANO AND AFPAI07.MES = AFPAI12.MES AND AFPAI07.CHAPA = AFPAI12.CHAPA WHERE AFPAI07.CODEMP = @Empresa AND AFPAI07.CODFIRMA = @Firma AND AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND AFPAI07.CHAPA = @Matricula AND AFPAI09.CPF = @Cpf AND AFPAI12.codTab = 08"
+                            Dim deducaoAtivo = connSql.Query(Of Decimal?)(deducao, New With {.Empresa = [Shared].Empresa, .Firma = [Shared].Firma, .Ano = [Shared].Ano, .Mes = [Shared].Mes, .Matricula = item.matricula, .Cpf = item.cpf}).SingleOrDefault
                             If Not (IsNothing(deducaoAtivo)) Then
                                 ' The payroll query yields NULL for a deduction that is not
                                 ' positive. Subtracting from Nothing gives Nothing.
@@ -223,8 +223,8 @@ Partial Public Class S5001Business
                         ' exists, the payroll deduction is kept. More than one row makes
                         ' SingleOrDefault throw, ending the report.
                         If item.categoriaEsocial = 771 Then
-                            deducao = "SELECT AFPAI12.VALVENDES as valorDeucao FROM AFPAI09 INNER JOIN AFPAI07 ON AFPAI09.CODEMP = AFPAI07.CODEMP AND AFPAI09.CODFIRMA = AFPAI07.CODFIRMA AND AFPAI09.CHAPA = AFPAI07.CHAPA INNER JOIN AFPAI12 ON AFPAI07.CODEMP = AFPAI12.CODEMP AND AFPAI07.CODFIRMA = AFPAI12.CODFIRMA AND AFPAI07.ANO = AFPAI12.ANO AND AFPAI07.MES = AFPAI12.MES AND AFPAI07.CHAPA = AFPAI12.CHAPA WHERE AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND AFPAI07.CHAPA = @Matricula AND AFPAI09.CPF = @Cpf AND AFPAI07.CategoriaEsocial = 771 AND AFPAI12.codTab = 97"
-                            Dim deducaoAtivo = connSql.Query(Of Decimal?)(deducao, New With {.Ano = [Shared].Ano, .Mes = [Shared].Mes, .Matricula = item.matricula, .Cpf = item.cpf}).SingleOrDefault
+                            deducao = "SELECT AFPAI12.VALVENDES as valorDeucao FROM AFPAI09 INNER JOIN AFPAI07 ON AFPAI09.CODEMP = AFPAI07.CODEMP AND AFPAI09.CODFIRMA = AFPAI07.CODFIRMA AND AFPAI09.CHAPA = AFPAI07.CHAPA INNER JOIN AFPAI12 ON AFPAI07.CODEMP = AFPAI12.CODEMP AND AFPAI07.CODFIRMA = AFPAI12.CODFIRMA AND AFPAI07.ANO = AFPAI12.ANO AND AFPAI07.MES = AFPAI12.MES AND AFPAI07.CHAPA = AFPAI12.CHAPA WHERE AFPAI07.CODEMP = @Empresa AND AFPAI07.CODFIRMA = @Firma AND AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND AFPAI07.CHAPA = @Matricula AND AFPAI09.CPF = @Cpf AND AFPAI07.CategoriaEsocial = 771 AND AFPAI12.codTab = 97"
+                            Dim deducaoAtivo = connSql.Query(Of Decimal?)(deducao, New With {.Empresa = [Shared].Empresa, .Firma = [Shared].Firma, .Ano = [Shared].Ano, .Mes = [Shared].Mes, .Matricula = item.matricula, .Cpf = item.cpf}).SingleOrDefault
                             If Not (IsNothing(deducaoAtivo)) Then
                                 confDTO.deducaoFolha = item.deducao - deducaoAtivo
                             Else
