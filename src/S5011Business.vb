@@ -787,6 +787,7 @@ Public Class S5011Business
                     Dim ideLotacao = ds.Tables("ideLotacao")
                     If Not IsNothing(ideLotacao) Then
                         For Each tabelaideLotacao As DataRow In ideLotacao.Rows
+                            If tabelaideLotacao("ideEstab_id").ToString() <> tabela("ideEstab_id").ToString() Then Continue For
                             Dim novoIdeLotacao As New S5011IdeLotacao
                             novoIdeLotacao.IDEsocial = s5011.IdESocial
                             ' Child rows carry the establishment's nrInsc next to IDEsocial. In
@@ -914,6 +915,7 @@ Public Class S5011Business
                             Dim basesRemun = ds.Tables("basesRemun")
                             If Not IsNothing(basesRemun) Then
                                 For Each tabelaBasesRemun As DataRow In basesRemun.Rows
+                                    If tabelaBasesRemun("ideLotacao_id").ToString() <> tabelaideLotacao("ideLotacao_id").ToString() Then Continue For
                                     Dim novoBasesRemun As New S5011BasesRemun
                                     novoBasesRemun.IDEsocial = s5011.IdESocial
                                     If Not String.IsNullOrEmpty(tabelaBasesRemun("indIncid").ToString()) Then
@@ -1108,6 +1110,7 @@ Public Class S5011Business
                     Dim basesComerc = ds.Tables("basesComerc")
                     If Not IsNothing(basesComerc) Then
                         For Each tabelaBasesComerc As DataRow In basesComerc.Rows
+                            If tabelaBasesComerc("ideEstab_id").ToString() <> tabela("ideEstab_id").ToString() Then Continue For
                             Dim novoBasesComerc As New S5011BasesComerc
 
                             novoBasesComerc.IDEsocial = s5011.IdESocial
@@ -1161,6 +1164,7 @@ Public Class S5011Business
                     Dim infoCREstab = ds.Tables("infoCREstab")
                     If Not IsNothing(infoCREstab) Then
                         For Each tabelaInfoCREstab As DataRow In infoCREstab.Rows
+                            If tabelaInfoCREstab("ideEstab_id").ToString() <> tabela("ideEstab_id").ToString() Then Continue For
                             Dim novoInfoCREstab As New S5011InfoCREstab
 
                             novoInfoCREstab.IDEsocial = s5011.IdESocial
@@ -1297,7 +1301,7 @@ Public Class S5011Business
                 ' ISNULL turns each missing base into 0.00 before adding, so one absent field does
                 ' not make the whole sum NULL. Example: vrBcCp00 1000.00, vrBcCp15 NULL, vrBcCp20
                 ' 200.00, vrBcCp25 NULL and vrSalMat 50.00 give 1250.00.
-                Dim sql As String = "SELECT S5011.IdESocial, S5011.indApuracao, s5011.perApur, S5011IdeEstab.nrInsc, S5011BasesRemun.indIncid, S5011BasesRemun.codCateg, ISNULL( S5011BasesRemun.vrBcCp00, 0.00) + ISNULL( S5011BasesRemun.vrBcCp15, 0.00 ) + ISNULL( S5011BasesRemun.vrBcCp20, 0.00 ) + ISNULL( S5011BasesRemun.vrBcCp25, 0.00 ) + ISNULL( S5011BasesRemun.vrSalMat, 0.00 ) AS valorEsocialBaseCalculo,  ISNULL( S5011BasesRemun.vrSalFam, 0.00 ) as valorESocialSalarioFamilia FROM S5011 LEFT JOIN S5011IdeEstab ON S5011.IdESocial = S5011IdeEstab.IDEsocial LEFT JOIN S5011BasesRemun ON S5011.IdESocial = S5011BasesRemun.IDEsocial WHERE S5011.idEsocial = @idEsocial"
+                Dim sql As String = "SELECT S5011.IdESocial, S5011.indApuracao, s5011.perApur, S5011IdeEstab.nrInsc, S5011BasesRemun.indIncid, S5011BasesRemun.codCateg, ISNULL( S5011BasesRemun.vrBcCp00, 0.00) + ISNULL( S5011BasesRemun.vrBcCp15, 0.00 ) + ISNULL( S5011BasesRemun.vrBcCp20, 0.00 ) + ISNULL( S5011BasesRemun.vrBcCp25, 0.00 ) + ISNULL( S5011BasesRemun.vrSalMat, 0.00 ) AS valorEsocialBaseCalculo,  ISNULL( S5011BasesRemun.vrSalFam, 0.00 ) as valorESocialSalarioFamilia FROM S5011 LEFT JOIN S5011IdeEstab ON S5011.IdESocial = S5011IdeEstab.IDEsocial LEFT JOIN S5011BasesRemun ON S5011.IdESocial = S5011BasesRemun.IDEsocial AND S5011IdeEstab.nrInsc = S5011BasesRemun.nrInsc WHERE S5011.idEsocial = @idEsocial"
                 Dim all = esocial.Query(Of S5011MontaGrid)(sql, New With {idEsocial}, buffered:=True).ToList
                 For Each item In all
                     Dim montaGrid As New S5011MontaGrid
@@ -1376,6 +1380,7 @@ Public Class S5011Business
                 idESocialReturn = ""
                 If item.valorEsocialBaseCalculo <> item.valorFolhaBaseCalculo Then
                     idESocialReturn = item.idEsocial
+                    Exit For
                 End If
             Next
 
@@ -1535,7 +1540,7 @@ Public Class S5011Business
             End Using
         Catch ex As Exception
             MsgBox(ex.ToString)
-            Return 0
+            Return Nothing
         End Try
     End Function
 
