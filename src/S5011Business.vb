@@ -745,6 +745,7 @@ Public Class S5011Business
                     Dim infoEstab = ds.Tables("infoEstab")
                     If Not IsNothing(infoEstab) Then
                         For Each tabelaInfoEstab As DataRow In infoEstab.Rows
+                            If tabelaInfoEstab("ideEstab_id").ToString() <> tabela("ideEstab_id").ToString() Then Continue For
                             If Not String.IsNullOrEmpty(tabelaInfoEstab("cnaePrep").ToString()) Then
                                 novoIdeEstab.cnaePrep = tabelaInfoEstab("cnaePrep").ToString()
                             Else
@@ -774,6 +775,7 @@ Public Class S5011Business
                     Dim infoComplObra = ds.Tables("infoComplObra")
                     If Not IsNothing(infoComplObra) Then
                         For Each tabelaInfoComplObra As DataRow In infoComplObra.Rows
+                            If tabelaInfoComplObra.GetParentRow(infoComplObra.ParentRelations(0))("ideEstab_id").ToString() <> tabela("ideEstab_id").ToString() Then Continue For
                             If Not String.IsNullOrEmpty(tabelaInfoComplObra("indSubstPatrObra").ToString()) Then
                                 novoIdeEstab.indSubstPatrObra = tabelaInfoComplObra("indSubstPatrObra").ToString()
                             Else
@@ -829,6 +831,7 @@ Public Class S5011Business
                             Dim infoTercSusp = ds.Tables("infoTercSusp")
                             If Not IsNothing(infoTercSusp) Then
                                 For Each tabelaInfoTercSusp As DataRow In infoTercSusp.Rows
+                                    If tabelaInfoTercSusp("ideLotacao_id").ToString() <> tabelaideLotacao("ideLotacao_id").ToString() Then Continue For
                                     Dim novoInfoTercSusp As New S5011InfoTercSusp
                                     novoInfoTercSusp.IDEsocial = s5011.IdESocial
 
@@ -846,6 +849,7 @@ Public Class S5011Business
                             Dim infoEmprParcial = ds.Tables("infoEmprParcial")
                             If Not IsNothing(infoEmprParcial) Then
                                 For Each tabelaInfoEmprParcial As DataRow In infoEmprParcial.Rows
+                                    If tabelaInfoEmprParcial("ideLotacao_id").ToString() <> tabelaideLotacao("ideLotacao_id").ToString() Then Continue For
                                     If Not String.IsNullOrEmpty(tabelaInfoEmprParcial("tpInscContrat").ToString()) Then
                                         novoIdeLotacao.tpInscContrat = tabelaInfoEmprParcial("tpInscContrat").ToString()
                                     Else
@@ -881,6 +885,7 @@ Public Class S5011Business
                             Dim dadosOpPort = ds.Tables("dadosOpPort")
                             If Not IsNothing(dadosOpPort) Then
                                 For Each tabelaDadosOpPort As DataRow In dadosOpPort.Rows
+                                    If tabelaDadosOpPort("ideLotacao_id").ToString() <> tabelaideLotacao("ideLotacao_id").ToString() Then Continue For
                                     If Not String.IsNullOrEmpty(tabelaDadosOpPort("opPort").ToString()) Then
                                         ' The XML element is opPort while the property and column
                                         ' are cnpjOpPortuarioDadosOpPort. Renaming either side
