@@ -254,7 +254,7 @@ Public Class S5012Business
                     ' the whole parse return Nothing.
                     itemLista.perApurDia = CDec(rowInfoCRDIA("perApurDia")).ToString
                     itemLista.CRDia = rowInfoCRDIA("CRDia").ToString
-                    itemLista.vrCRDia = CDec(rowInfoCRDIA("vrCRDia")).ToString
+                    itemLista.vrCRDia = ConvertStringToDecimalDataObject(rowInfoCRDIA("vrCRDia").ToString)
 
                     If rowInfoCRDIA.Table.Columns.Contains("vrCRDiaSusp") Then
                         itemLista.vrCRDiaSusp = rowInfoCRDIA("vrCRDiaSusp").ToString
@@ -409,7 +409,7 @@ Public Class S5012Business
                 ' returned.
                 Dim idESocial = conn.Query(Of String)(sqlIdESocial, New With {.perApur = perApurString, .tpAmb = [Shared].TipoAmbiente}).SingleOrDefault
                 Dim stringSql As String = "SELECT S5012.IdESocial, S5012.perApur, S5012InfoCRMen.CRMen, S5012InfoCRMen.vrCRMen, S5012InfoCRMen.vrCRMenSusp " &
-                        "FROM S5012 LEFT JOIN S5012InfoCRDia ON S5012.IdESocial = S5012InfoCRDia.idEsocial " &
+                        "FROM S5012 " &
                         "LEFT JOIN S5012InfoCRMen ON S5012.IdESocial = S5012InfoCRMen.idEsocial " &
                         "WHERE s5012.idEsocial = @idEsocial"
                 Dim listaTemp = conn.Query(Of S5012ValoresRelatorio)(stringSql, New With {.idEsocial = idESocial}).ToList()
