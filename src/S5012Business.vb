@@ -228,9 +228,9 @@ Public Class S5012Business
 
                     ' The column exists only if some row in the return had the element. A row that
                     ' lacks it while the column exists gives DBNull, and ToString turns that into
-                    ' "".
+                    ' "", which is read as no value.
                     If row.Table.Columns.Contains("vrCRMenSusp") Then
-                        item.vrCRMenSusp = row("vrCRMenSusp").ToString
+                        item.vrCRMenSusp = ConvertStringToDecimalDataObject(row("vrCRMenSusp").ToString)
                     End If
 
 
@@ -257,7 +257,7 @@ Public Class S5012Business
                     itemLista.vrCRDia = ConvertStringToDecimalDataObject(rowInfoCRDIA("vrCRDia").ToString)
 
                     If rowInfoCRDIA.Table.Columns.Contains("vrCRDiaSusp") Then
-                        itemLista.vrCRDiaSusp = rowInfoCRDIA("vrCRDiaSusp").ToString
+                        itemLista.vrCRDiaSusp = ConvertStringToDecimalDataObject(rowInfoCRDIA("vrCRDiaSusp").ToString)
                     End If
 
 
