@@ -229,10 +229,10 @@ Partial Public Class S1207Business
                                                 ElseIf Sum > 1 Then
 
                                                     Dim listaRubricasRepetidas As List(Of S1207InfoPerApur_ItensRemun) = DadosRubricas_IdeEstab.Where(Function(k)
-                                                                                                                                                          Return (k.ideDmDev = DadosListaValoresPorRubricaFiltradosRubricas.ideDmDev) AndAlso (k.codRubr = DadosListaValoresPorRubricaFiltradosRubricas.codRubr)
+                                                                                                                                                          Return (k.ideDmDev = DadosListaValoresPorRubricaFiltradosRubricas.ideDmDev) AndAlso (k.codRubr = DadosListaValoresPorRubricaFiltradosRubricas.codRubr) AndAlso k.IDTrabalhador.Equals(DadosListaValoresPorRubricaFiltradosRubricas.IDTrabalhador)
                                                                                                                                                       End Function).ToList
-                                                    ' Repeated rows for one statement and rubric must
-                                                    ' share a single categoria. If they don't,
+                                                    ' This worker's repeated rows for one statement and
+                                                    ' rubric must share a single categoria. If they don't,
                                                     ' Distinct.SingleOrDefault throws and the Catch
                                                     ' returns an empty list for every worker.
                                                     Dim categoriaRubrica As Integer = listaRubricasRepetidas.Select(Function(x) x.categoria).Distinct.SingleOrDefault
