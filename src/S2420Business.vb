@@ -617,45 +617,10 @@ Public Class S2420Business
 
                                 If Not IsNothing(s2420) Then
 
-                                    'SE FOR UM EVENTO INCLUSÃO
-                                    If (If(s2420.idTipoRetorno = 1, True, False)) AndAlso (s2420.excluido = False) Then
-
-                                        If s2420.IDTrabalhador = s2420Folha.IDTrabalhador AndAlso s2420Folha.Cpf = s2420.Cpf And s2420Folha.nrBeneficio = s2420.nrBeneficio And s2420.excluido = True Then
-
-                                            Dim evt As New S2420Mapping
-                                            evt.IDOperacao = 1
-                                            evt.indRetif = 1
-                                            evt.nrRecibo = Nothing
-                                            evt.tpAmb = [Shared].TipoAmbiente
-                                            evt.procEmi = 1
-                                            evt.verProc = [Shared].VersaoAplicativoEsocial
-                                            evt.versaoEsocial = [Shared].VersaoEsocial
-                                            evt.Usuario = [Shared].UsuarioBanco
-                                            evt.Maquina = Environment.MachineName
-
-                                            evt.tpInsc = 1
-                                            evt.nrInsc = Mid([Shared].CNPJEmpregador, 1, 8)
-                                            evt.dataHora = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")
-
-                                            evt.Cpf = s2420Folha.Cpf
-                                            evt.IDTrabalhador = s2420Folha.IDTrabalhador
-                                            evt.nmBeneficiario = s2420Folha.nmBeneficiario
-                                            evt.nrBeneficio = s2420Folha.nrBeneficio
-
-                                            evt.Cpf = s2420Folha.Cpf
-                                            evt.nrBeneficio = s2420Folha.nrBeneficio
-                                            evt.dtTermBeneficio = s2420Folha.dtTermBeneficio
-                                            evt.mtvTermino = s2420Folha.mtvTermino
-
-                                            If String.IsNullOrEmpty(s2420Folha.novoCPF) = False And evt.mtvTermino = "10" Then
-                                                evt.novoCPF = s2420Folha.novoCPF
-                                            End If
-
-                                            listEnviaEvento.Add(evt)
-                                        End If
-
-                                        'SE FOR EVENTO EXCLUIDO
-                                    ElseIf (If(s2420.idTipoRetorno = 1, True, False)) AndAlso (s2420.excluido = True) Then
+                                    ' An accepted event that is not excluded needs nothing. An accepted, excluded one is
+                                    ' rebuilt only while its S2410 is accepted and not excluded, the grid's rule.
+                                    'SE FOR EVENTO EXCLUIDO
+                                    If (If(s2420.idTipoRetorno = 1, True, False)) AndAlso (s2420.excluido = True) Then
 
                                         Dim s2410 = listEsocialPrimario.Where(Function(x) x.IDTrabalhador = s2420Folha.IDTrabalhador AndAlso x.nrBeneficio = s2420Folha.nrBeneficio).SingleOrDefault
 
