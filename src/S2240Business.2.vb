@@ -70,7 +70,8 @@ Partial Public Class S2240Business
                         ' When several sent records share this CPF, the one with the same risk ID
                         ' is taken, else the first. A null result cannot happen here,
                         ' because the count above was greater than zero.
-                        Dim folhaLinq As S2240Mapping = If(listESocial.Where(Function(x) x.cpf = s.cpf).FirstOrDefault(Function(x) [Object].Equals(x.IDRisco, s.IDRisco)), listESocial.Where(Function(x) x.cpf = s.cpf).FirstOrDefault)
+                        Dim enviadosDoCpf = listESocial.Where(Function(x) x.cpf = s.cpf)
+                        Dim folhaLinq As S2240Mapping = If(enviadosDoCpf.FirstOrDefault(Function(x) [Object].Equals(x.IDRisco, s.IDRisco)), enviadosDoCpf.FirstOrDefault)
                         ' This overwrites IDOperacao on the object held in listESocial itself. The
                         ' rows added below take this fresh value rather than the stored one.
                         folhaLinq.IDOperacao = New S2240Business().RetornaIDOperacao(folhaLinq.IDTrabalhador, folhaLinq.IDRisco, folhaLinq.dataHora)
