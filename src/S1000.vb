@@ -14,7 +14,7 @@ Public Class S1000
         Try
             Dim mapping As List(Of S1000Mapping)
 
-            ' The same data source per version as the grid (PrincipalForm.4.vb); S-1.1 shares the
+            ' The same data source per version as the grid (PrincipalForm.RegistrosEmProcessamento.vb); S-1.1 shares the
             ' S-1.0 layout, as in S1005.Gera, and S-1.3 the S-1.2 layout.
             If [Shared].VersaoEsocial = "Versão 2.5" Then
                 mapping = New S1000Business().RETORNA_DADOSv2_5

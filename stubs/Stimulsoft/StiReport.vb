@@ -1,5 +1,5 @@
 ' Stand-in for the Stimulsoft report renderer (Stimulsoft.Report.StiReport): only the members the program uses
-' (PrincipalForm.12.vb). Load reads the layout file; Show opens a plain window with the layout's title, the
+' (PrincipalForm.ValidacaoEEnvioEmLotes.vb). Load reads the layout file; Show opens a plain window with the layout's title, the
 ' variables and one grid per registered data source (an object or a list of objects).
 Namespace Stimulsoft.Report
 
