@@ -1,3 +1,0 @@
-Partial Public Class S1000Business
-
-End Class
