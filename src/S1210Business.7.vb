@@ -1,3 +1,0 @@
-Partial Public Class S1210Business
-
-End Class
