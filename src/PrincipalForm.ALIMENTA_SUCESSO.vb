@@ -57,7 +57,7 @@ Partial Public Class PrincipalForm
                     ' idTipoRetorno is fixed at 1 in every branch except S1299, which copies it
                     ' from the record.
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' For S1000 the observation repeats the description text, since no per-record
                     ' field is shown.
@@ -88,7 +88,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' A record with CNPJ c and nomeFirma n gives "c - n".
                     eventoRetorno.Observacao = sucessoItem.CNPJ + " - " + sucessoItem.nomeFirma
@@ -115,7 +115,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' Shows the rubric code and its description, for example "c - d".
                     eventoRetorno.Observacao = sucessoItem.CodRubr + " - " + sucessoItem.dscRubr
@@ -142,7 +142,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' S1020 shows a fixed text, so rows of this event can only be told apart by
                     ' protocol, receipt or Id.
@@ -170,7 +170,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' CStr makes TpProc a String, so + joins it to the rest as text rather than
                     ' being taken as numeric addition.
@@ -196,7 +196,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' & follows IDTrabalhador because & turns any operand into text, while + only
                     ' joins when both sides are strings. + binds tighter than &, so " - " + Cpf +
@@ -227,7 +227,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = sucessoItem.IDTrabalhador & " - " + sucessoItem.Cpf + " - " + sucessoItem.matricula + " - " + sucessoItem.nmTrab
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -252,7 +252,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' S2205 shows no registration number; only id, CPF and name.
                     eventoRetorno.Observacao = sucessoItem.IDTrabalhador & " - " + sucessoItem.Cpf + " - " + sucessoItem.nmTrab
@@ -278,7 +278,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = sucessoItem.IDTrabalhador & " - " + sucessoItem.Cpf + " - " + sucessoItem.matricula + " - " + sucessoItem.nmTrab
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -303,7 +303,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' A record with IDAfastamento set is labelled as a leave. Any other record is
                     ' labelled with IDFerias, with no check that IDFerias is set either.
@@ -338,7 +338,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = sucessoItem.IDTrabalhador & " - " + sucessoItem.cpf + " - " + sucessoItem.nmTrab
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -363,7 +363,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = sucessoItem.IDTrabalhador & " - " + sucessoItem.Cpf + " - " + sucessoItem.nmTrab
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -388,7 +388,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = sucessoItem.IDTrabalhador & " - " + sucessoItem.cpf + " - " + sucessoItem.matricula + " - " + sucessoItem.nmTrab
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -413,7 +413,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = sucessoItem.IDTrabalhador & " - " + sucessoItem.Cpf + " - " + sucessoItem.matricula + " - " + sucessoItem.nmTrab
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -438,7 +438,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = sucessoItem.IDTrabalhador & " - " + sucessoItem.Cpf + " - " + sucessoItem.matricula + " - " + sucessoItem.nmTrab
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -463,7 +463,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = sucessoItem.IDTrabalhador & " - " + sucessoItem.cpf + " - " + sucessoItem.matricula + " - " + sucessoItem.nmTrab
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -488,7 +488,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' The benefit-holder events S2400 and S2405 show the beneficiary's CPF and
                     ' name instead of a worker id: "CPF: c - Nome: n".
@@ -515,7 +515,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = "CPF: " + sucessoItem.Cpf + " - Nome: " + sucessoItem.nmBenefic
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -540,7 +540,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' Worker 15 with CPF c, beneficiary b and benefit number k gives "15 - c - b -
                     ' k".
@@ -567,7 +567,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = sucessoItem.IDTrabalhador & " - " + sucessoItem.Cpf + " - " + sucessoItem.nmBeneficiario + " - " + sucessoItem.nrBeneficio
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -592,7 +592,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = sucessoItem.IDTrabalhador & " - " + sucessoItem.Cpf + " - " + sucessoItem.nmBeneficiario + " - " + sucessoItem.nrBeneficio
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -617,7 +617,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = sucessoItem.IDTrabalhador & " - " + sucessoItem.Cpf + " - " + sucessoItem.nmBeneficiario + " - " + sucessoItem.nrBeneficio
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -642,7 +642,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' S3000 identifies the row only by tpEvento and CPF, so two rows of the same
                     ' type for the same CPF look alike.
@@ -672,7 +672,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' This label has no space after "Nome:", unlike the S1202, S5001 and other
                     ' branches.
@@ -700,7 +700,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = "Cpf: " + sucessoItem.cpf + " - Nome: " + sucessoItem.nome
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -726,7 +726,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' indApuracao is joined with &, so it need not be a string. CPF c, name n,
                     ' indApuracao 1 and period p give "CPF: c - Nome: n - IndApuracao: 1 -
@@ -754,7 +754,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' S1210 puts the name after the CPF with no "Nome:" label.
                     eventoRetorno.Observacao = "Cpf: " + sucessoItem.Cpf + " - " + sucessoItem.nome
@@ -811,7 +811,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = "indApuracao: " & sucessoItem.indApuracao & " -  perApur: " + sucessoItem.perApur
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -837,7 +837,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = "Cpf: " + sucessoItem.Cpf + " - Nome: " + sucessoItem.nome
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -863,7 +863,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = "Cpf: " + sucessoItem.cpf + " - Nome: " + sucessoItem.nome
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -889,7 +889,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = "Cpf: " + sucessoItem.Cpf + " - Nome: " + sucessoItem.nome
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -915,7 +915,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' nrInsc is shown under the label "Cnpj" whatever kind of registration number
                     ' it holds. Period p and number r give "PerApur: p - Cnpj: r".
@@ -943,7 +943,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = "PerApur: " + sucessoItem.perApur + " - Cnpj: " + sucessoItem.nrInsc
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -969,7 +969,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     eventoRetorno.Observacao = "PerApur: " + sucessoItem.perApur + " - Cnpj: " + sucessoItem.nrInsc
                     eventoRetorno.Id = sucessoItem.IdESocial
@@ -997,7 +997,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' The ids are joined with &, so they need not be strings. Worker 15 and
                     ' accident 3 give "IDTrabalhador: 15 - Nome: n - IDAcidente: 3".
@@ -1025,7 +1025,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' Worker 15 and exam 4 give "IDTrabalhador: 15 - Nome: n - IDExame: 4".
                     eventoRetorno.Observacao = "IDTrabalhador: " & sucessoItem.IDTrabalhador & " - Nome: " + sucessoItem.nome + " - IDExame: " & sucessoItem.IDExame
@@ -1052,7 +1052,7 @@ Partial Public Class PrincipalForm
                     eventoRetorno.XmlRetorno = sucessoItem.mensagemProcessamento
                     eventoRetorno.IDOperacao = sucessoItem.IDOperacao
                     eventoRetorno.SituacaoEnvio = "Concluído"
-                    eventoRetorno.idTipoRetorno = 1
+                    eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoRetorno.NumeroRecibo = sucessoItem.numeroRecibo
                     ' S2240 reads the name from nmTrab, whereas S2210 and S2220 use nome. The CPF
                     ' is placed last.

@@ -143,7 +143,7 @@ Partial Public Class PrincipalForm
 
             ' Events with idTipoRetorno = 1 are skipped, so only events not yet accepted reach the
             ' pending grid.
-            If lista(count).idTipoRetorno <> 1 Then
+            If lista(count).idTipoRetorno <> TipoRetorno.SUCESSO Then
 
                 Dim obj As New SituacaoGrid
 
@@ -165,20 +165,20 @@ Partial Public Class PrincipalForm
                     obj.Operacao = "Exclusão"
                 End If
 
-                If lista(count).idTipoRetorno = 1 Then
+                If lista(count).idTipoRetorno = TipoRetorno.SUCESSO Then
                     obj.Status = "Enviado com Sucesso"
                 End If
 
                 ' Status stays unset for return types outside the values tested here.
-                If lista(count).idTipoRetorno = 2 Then
+                If lista(count).idTipoRetorno = TipoRetorno.REJEITADOS Then
                     obj.Status = "Rejeitado"
                 End If
 
-                If lista(count).idTipoRetorno = 3 Then
+                If lista(count).idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                     obj.Status = "Aguardando Processamento"
                 End If
 
-                If lista(count).idTipoRetorno = 4 Then
+                If lista(count).idTipoRetorno = TipoRetorno.NAO_GERADO Then
                     obj.Status = "Aguardando Envio"
                 End If
 

@@ -621,7 +621,7 @@ Partial Public Class PrincipalForm
         ' Replaces eventoList with a new filtered list, so only events whose idTipoRetorno equals
         ' 3 reach ProcessarEventos. The other entries are dropped from this list only, not changed
         ' in storage.
-        eventoList = eventoList.Where(Function(x) x.idTipoRetorno = 3).ToList()
+        eventoList = eventoList.Where(Function(x) x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList()
 
         ' With no matching events ProcessarEventos is skipped, but the status is still rechecked
         ' and the lists cleared below.
