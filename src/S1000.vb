@@ -27,7 +27,7 @@ Public Class S1000
             End If
 
             ' Only rejected (2) and waiting (4) records become events.
-            mapping = mapping.Where(Function(x) x.idTipoRetorno = 2 Or x.idTipoRetorno = 4).ToList
+            mapping = mapping.Where(Function(x) x.idTipoRetorno = TipoRetorno.REJEITADOS Or x.idTipoRetorno = TipoRetorno.NAO_GERADO).ToList
 
             Dim listaGeral As New List(Of S1000Mapping)
             PrincipalForm.BarraCarregamento.EditValue = 0
@@ -84,7 +84,7 @@ Public Class S1000
 
             Dim sequencia As Integer = 0
             For Each registro In mapping
-                registro.idTipoRetorno = 3
+                registro.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                 registro.IDOperacao = 4
 
                 Dim evento = GeraEvento(registro, sequencia)

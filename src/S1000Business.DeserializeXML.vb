@@ -75,10 +75,10 @@ Partial Public Class S1000Business
       ' A receipt number means return type 1, and the receipt XML is kept as the processing
       ' message. Without one the type is 2.
       If Not String.IsNullOrEmpty(objEntity.numeroRecibo) Then
-        objEntity.idTipoRetorno = 1
+        objEntity.idTipoRetorno = TipoRetorno.SUCESSO
         objEntity.mensagemProcessamento = strXmlReciboEventoS1000
       Else
-        objEntity.idTipoRetorno = 2
+        objEntity.idTipoRetorno = TipoRetorno.REJEITADOS
       End If
 
       ' Defaults to inclusion. The blocks below overwrite it in order, so exclusao (4) wins over

@@ -56,7 +56,7 @@ Partial Public Class S1000Business
                 ' Every newly built inclusion is IDOperacao 1 with idTipoRetorno 4 and the status
                 ' "Aguardando Envio".
                 obj.SituacaoEnvio = "Aguardando Envio"
-                obj.idTipoRetorno = 4
+                obj.idTipoRetorno = TipoRetorno.NAO_GERADO
                 obj.numeroRecibo = item.numeroRecibo
                 obj.IDOperacao = 1
                 Lista.Add(obj)
@@ -100,7 +100,7 @@ Partial Public Class S1000Business
                     obj.retornoProcessamento = item.retornoProcessamento
                     obj.mensagemProcessamento = item.mensagemProcessamento
                     obj.SituacaoEnvio = "Aguardando Envio"
-                    obj.idTipoRetorno = 4
+                    obj.idTipoRetorno = TipoRetorno.NAO_GERADO
                     obj.numeroRecibo = item.numeroRecibo
                     obj.IDOperacao = 1
                     Lista.Add(obj)
@@ -117,7 +117,7 @@ Partial Public Class S1000Business
                     ' A record with return type 1 whose last operation was 4 (exclusion) is
                     ' included again as a new record. It gets the current reference as IniValid,
                     ' and its identifiers are copied from the payroll item.
-                    Dim dif = (objseraAlterado.idTipoRetorno = 1 And objseraAlterado.IDOperacao = 4)
+                    Dim dif = (objseraAlterado.idTipoRetorno = TipoRetorno.SUCESSO And objseraAlterado.IDOperacao = 4)
                     If dif Then
                         Dim obj As New S1000Mapping
                         obj.CNPJ = item.CNPJ
@@ -151,7 +151,7 @@ Partial Public Class S1000Business
                         obj.retornoProcessamento = item.retornoProcessamento
                         obj.mensagemProcessamento = item.mensagemProcessamento
                         obj.SituacaoEnvio = "Aguardando Envio"
-                        obj.idTipoRetorno = 4
+                        obj.idTipoRetorno = TipoRetorno.NAO_GERADO
                         obj.numeroRecibo = item.numeroRecibo
                         obj.IDOperacao = 1
                         Lista.Add(obj)
@@ -165,7 +165,7 @@ Partial Public Class S1000Business
         Or item.email <> objseraAlterado.email Or item.foneFixo <> objseraAlterado.foneFixo Or item.foneCel <> objseraAlterado.foneCel Or item.nrSiafi <> objseraAlterado.nrSiafi Or item.ideEFR <> objseraAlterado.ideEFR _
         Or item.cnpjEFR <> objseraAlterado.cnpjEFR Or item.nmEnte <> objseraAlterado.nmEnte Or item.uf <> objseraAlterado.uf Or item.codMunic <> objseraAlterado.codMunic Or item.indRPPS <> objseraAlterado.indRPPS _
         Or item.subteto <> objseraAlterado.subteto Or item.vrSubteto <> objseraAlterado.vrSubteto Or (item.indSitPJ <> objseraAlterado.indSitPJ)) _
-        And (objseraAlterado.IDOperacao = "1" Or objseraAlterado.IDOperacao = "2") And objseraAlterado.idTipoRetorno = 1 Then
+        And (objseraAlterado.IDOperacao = "1" Or objseraAlterado.IDOperacao = "2") And objseraAlterado.idTipoRetorno = TipoRetorno.SUCESSO Then
                             Dim obj As New S1000Mapping
                             obj.CNPJ = item.CNPJ
                             ' An update keeps the stored IniValid, idESocial, Protocolo, return
@@ -201,13 +201,13 @@ Partial Public Class S1000Business
                             obj.retornoProcessamento = objseraAlterado.retornoProcessamento
                             obj.mensagemProcessamento = objseraAlterado.mensagemProcessamento
                             obj.SituacaoEnvio = "Aguardando Envio"
-                            obj.idTipoRetorno = 4
+                            obj.idTipoRetorno = TipoRetorno.NAO_GERADO
                             obj.numeroRecibo = objseraAlterado.numeroRecibo
                             ' The record is queued as IDOperacao 2 (update) with status
                             ' "Aguardando Envio" and idTipoRetorno 4.
                             obj.IDOperacao = 2
                             Lista.Add(obj)
-                        ElseIf objseraAlterado.idTipoRetorno = 2 Then
+                        ElseIf objseraAlterado.idTipoRetorno = TipoRetorno.REJEITADOS Then
                             Dim obj As New S1000Mapping
                             obj.CNPJ = item.CNPJ
                             obj.IniValid = objseraAlterado.IniValid
@@ -240,11 +240,11 @@ Partial Public Class S1000Business
                             obj.retornoProcessamento = objseraAlterado.retornoProcessamento
                             obj.mensagemProcessamento = objseraAlterado.mensagemProcessamento
                             obj.SituacaoEnvio = "Rejeitado"
-                            obj.idTipoRetorno = 2
+                            obj.idTipoRetorno = TipoRetorno.REJEITADOS
                             obj.numeroRecibo = objseraAlterado.numeroRecibo
                             obj.IDOperacao = objseraAlterado.IDOperacao
                             Lista.Add(obj)
-                        ElseIf objseraAlterado.idTipoRetorno = 3 Then
+                        ElseIf objseraAlterado.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim obj As New S1000Mapping
                             obj.CNPJ = item.CNPJ
                             obj.IniValid = objseraAlterado.IniValid
@@ -277,7 +277,7 @@ Partial Public Class S1000Business
                             obj.retornoProcessamento = objseraAlterado.retornoProcessamento
                             obj.mensagemProcessamento = objseraAlterado.mensagemProcessamento
                             obj.SituacaoEnvio = "Aguardando Processamento"
-                            obj.idTipoRetorno = 3
+                            obj.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             obj.numeroRecibo = objseraAlterado.numeroRecibo
                             obj.IDOperacao = objseraAlterado.IDOperacao
                             ' Any other combination adds nothing. For example, an unchanged record
@@ -290,7 +290,7 @@ Partial Public Class S1000Business
             ' Only return types 1 and 3 are considered for exclusion. A rejected or awaiting-send
             ' record whose CNPJ left payroll is dropped without an entry. The reassignment touches
             ' only this local list.
-            vlistaESocial = vlistaESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList()
+            vlistaESocial = vlistaESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList()
             For Each itemExcluir In vlistaESocial
                 Dim qtdItemExcluido = vlistaFolha.Where(Function(x) x.CNPJ = itemExcluir.CNPJ).Count
 
@@ -299,7 +299,7 @@ Partial Public Class S1000Business
                     ' A record with return type 1 is queued for exclusion (IDOperacao 4) with its
                     ' stored data. If its last operation was already 4, it is skipped, so repeated
                     ' runs do not queue a second exclusion.
-                    If itemExcluir.idTipoRetorno = 1 And itemExcluir.IDOperacao <> 4 Then
+                    If itemExcluir.idTipoRetorno = TipoRetorno.SUCESSO And itemExcluir.IDOperacao <> 4 Then
                         Dim obj As New S1000Mapping
                         obj.CNPJ = itemExcluir.CNPJ
                         obj.IniValid = itemExcluir.IniValid
@@ -332,11 +332,11 @@ Partial Public Class S1000Business
                         obj.retornoProcessamento = itemExcluir.retornoProcessamento
                         obj.mensagemProcessamento = itemExcluir.mensagemProcessamento
                         obj.SituacaoEnvio = "Aguardando Envio"
-                        obj.idTipoRetorno = 4
+                        obj.idTipoRetorno = TipoRetorno.NAO_GERADO
                         obj.numeroRecibo = itemExcluir.numeroRecibo
                         obj.IDOperacao = 4
                         Lista.Add(obj)
-                    ElseIf itemExcluir.idTipoRetorno = 3 Then
+                    ElseIf itemExcluir.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                         Dim obj As New S1000Mapping
                         obj.CNPJ = itemExcluir.CNPJ
                         obj.IniValid = itemExcluir.IniValid
@@ -369,7 +369,7 @@ Partial Public Class S1000Business
                         obj.retornoProcessamento = itemExcluir.retornoProcessamento
                         obj.mensagemProcessamento = itemExcluir.mensagemProcessamento
                         obj.SituacaoEnvio = "Aguardando Processamento"
-                        obj.idTipoRetorno = 3
+                        obj.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                         obj.numeroRecibo = itemExcluir.numeroRecibo
                         obj.IDOperacao = itemExcluir.IDOperacao
                         Lista.Add(obj)

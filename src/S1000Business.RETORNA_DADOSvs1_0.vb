@@ -62,7 +62,7 @@ Partial Public Class S1000Business
                 novoeSocial.retornoProcessamento = item.retornoProcessamento
                 novoeSocial.mensagemProcessamento = item.mensagemProcessamento
                 novoeSocial.SituacaoEnvio = "Aguardando Envio"
-                novoeSocial.idTipoRetorno = 4
+                novoeSocial.idTipoRetorno = TipoRetorno.NAO_GERADO
                 novoeSocial.numeroRecibo = item.numeroRecibo
                 novoeSocial.IDOperacao = 1
 
@@ -89,7 +89,7 @@ Partial Public Class S1000Business
                 novoesocial.retornoProcessamento = itemfolha.retornoProcessamento
                 novoesocial.mensagemProcessamento = itemfolha.mensagemProcessamento
                 novoesocial.SituacaoEnvio = "Aguardando Envio"
-                novoesocial.idTipoRetorno = 4
+                novoesocial.idTipoRetorno = TipoRetorno.NAO_GERADO
                 novoesocial.numeroRecibo = itemfolha.numeroRecibo
                 novoesocial.IDOperacao = 1
 
@@ -106,7 +106,7 @@ Partial Public Class S1000Business
 
                 ' A company whose accepted last event was a removal but which is back in payroll
                 ' is sent again as a new company for the current period.
-                If retorno.idTipoRetorno = 1 And retorno.IDOperacao = 4 Then
+                If retorno.idTipoRetorno = TipoRetorno.SUCESSO And retorno.IDOperacao = 4 Then
                     Dim novoesocial As New S1000Mapping
                     novoesocial.CNPJ = itemfolha.CNPJ
                     novoesocial.IniValid = IniValid
@@ -121,7 +121,7 @@ Partial Public Class S1000Business
                     novoesocial.retornoProcessamento = itemfolha.retornoProcessamento
                     novoesocial.mensagemProcessamento = itemfolha.mensagemProcessamento
                     novoesocial.SituacaoEnvio = "Aguardando Envio"
-                    novoesocial.idTipoRetorno = 4
+                    novoesocial.idTipoRetorno = TipoRetorno.NAO_GERADO
                     novoesocial.numeroRecibo = itemfolha.numeroRecibo
                     novoesocial.IDOperacao = 1
 
@@ -134,7 +134,7 @@ Partial Public Class S1000Business
                 (itemfolha.indDesFolha <> retorno.indDesFolha)) And
                 (retorno.IDOperacao = "1" Or
                 retorno.IDOperacao = "2") And
-                retorno.idTipoRetorno = 1 Then
+                retorno.idTipoRetorno = TipoRetorno.SUCESSO Then
 
                     ' Payroll fields differ from an accepted new or changed record, so a change
                     ' event is queued.
@@ -154,7 +154,7 @@ Partial Public Class S1000Business
                     novoesocial.retornoProcessamento = retorno.retornoProcessamento
                     novoesocial.mensagemProcessamento = retorno.mensagemProcessamento
                     novoesocial.SituacaoEnvio = "Aguardando Envio"
-                    novoesocial.idTipoRetorno = 4
+                    novoesocial.idTipoRetorno = TipoRetorno.NAO_GERADO
                     novoesocial.numeroRecibo = retorno.numeroRecibo
                     novoesocial.IDOperacao = 2
 
@@ -163,7 +163,7 @@ Partial Public Class S1000Business
                 Else
                     ' A rejected earlier event is listed again as rejected with its original
                     ' operation. No new event is queued for it.
-                    If retorno.idTipoRetorno = 2 Then
+                    If retorno.idTipoRetorno = TipoRetorno.REJEITADOS Then
                         Dim novoesocial As New S1000Mapping
                         novoesocial.CNPJ = itemfolha.CNPJ
                         novoesocial.IniValid = retorno.IniValid
@@ -178,7 +178,7 @@ Partial Public Class S1000Business
                         novoesocial.retornoProcessamento = retorno.retornoProcessamento
                         novoesocial.mensagemProcessamento = retorno.mensagemProcessamento
                         novoesocial.SituacaoEnvio = "Rejeitado"
-                        novoesocial.idTipoRetorno = 2
+                        novoesocial.idTipoRetorno = TipoRetorno.REJEITADOS
                         novoesocial.numeroRecibo = retorno.numeroRecibo
                         novoesocial.IDOperacao = retorno.IDOperacao
 
@@ -186,7 +186,7 @@ Partial Public Class S1000Business
                     Else
                         ' Any other case adds nothing, so a company whose fields still match its
                         ' last event produces no event.
-                        If retorno.idTipoRetorno = 3 Then
+                        If retorno.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim novoesocial As New S1000Mapping
                             novoesocial.CNPJ = itemfolha.CNPJ
                             novoesocial.IniValid = retorno.IniValid
@@ -201,7 +201,7 @@ Partial Public Class S1000Business
                             novoesocial.retornoProcessamento = retorno.retornoProcessamento
                             novoesocial.mensagemProcessamento = retorno.mensagemProcessamento
                             novoesocial.SituacaoEnvio = "Aguardando Processamento"
-                            novoesocial.idTipoRetorno = 3
+                            novoesocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             novoesocial.numeroRecibo = retorno.numeroRecibo
                             novoesocial.IDOperacao = retorno.IDOperacao
 
@@ -215,7 +215,7 @@ Partial Public Class S1000Business
 
         ' Only accepted (1) or still-processing (3) records can lead to a removal. Rejected or
         ' unsent ones are dropped here.
-        listaesocial = listaesocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList
+        listaesocial = listaesocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList
 
         For Each item In listaesocial
             Dim countitens As Integer = listafolha.Where(Function(x) x.CNPJ = item.CNPJ).Count
@@ -225,7 +225,7 @@ Partial Public Class S1000Business
                 ' IDOperacao here is the value loaded by ListESocialVs1_0, because the replacement
                 ' above only touched CNPJs still in payroll. An accepted record that is not
                 ' already a removal becomes a removal event built from the old record's data.
-                If item.idTipoRetorno = 1 And item.IDOperacao <> 4 Then
+                If item.idTipoRetorno = TipoRetorno.SUCESSO And item.IDOperacao <> 4 Then
                     Dim novoesocial As New S1000Mapping
                     novoesocial.CNPJ = item.CNPJ
                     novoesocial.IniValid = item.IniValid
@@ -240,7 +240,7 @@ Partial Public Class S1000Business
                     novoesocial.retornoProcessamento = item.retornoProcessamento
                     novoesocial.mensagemProcessamento = item.mensagemProcessamento
                     novoesocial.SituacaoEnvio = "Aguardando Envio"
-                    novoesocial.idTipoRetorno = 4
+                    novoesocial.idTipoRetorno = TipoRetorno.NAO_GERADO
                     novoesocial.numeroRecibo = item.numeroRecibo
                     novoesocial.IDOperacao = 4
 
@@ -249,7 +249,7 @@ Partial Public Class S1000Business
                 Else
                     ' An earlier event still being processed is only listed, so no removal is
                     ' queued until its result is known.
-                    If item.idTipoRetorno = 3 Then
+                    If item.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                         Dim novoesocial As New S1000Mapping
                         novoesocial.CNPJ = item.CNPJ
                         novoesocial.IniValid = item.IniValid
@@ -264,7 +264,7 @@ Partial Public Class S1000Business
                         novoesocial.retornoProcessamento = item.retornoProcessamento
                         novoesocial.mensagemProcessamento = item.mensagemProcessamento
                         novoesocial.SituacaoEnvio = "Aguardando Processamento"
-                        novoesocial.idTipoRetorno = 3
+                        novoesocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                         novoesocial.numeroRecibo = item.numeroRecibo
                         novoesocial.IDOperacao = item.IDOperacao
 

@@ -39,7 +39,7 @@ Partial Public Class S1000Business
                     c.SituacaoEnvio = "Aguardando Envio"
                     ' Status 4 always goes with "Aguardando Envio", 2 with "Rejeitado" and 3 with
                     ' "Aguardando Processamento".
-                    c.idTipoRetorno = 4
+                    c.idTipoRetorno = TipoRetorno.NAO_GERADO
                     c.numeroRecibo = folha.numeroRecibo
                     c.IDOperacao = 1
                     S1000ReturnList.Add(c)
@@ -67,7 +67,7 @@ Partial Public Class S1000Business
                         c.retornoProcessamento = folha.retornoProcessamento
                         c.mensagemProcessamento = folha.mensagemProcessamento
                         c.SituacaoEnvio = "Aguardando Envio"
-                        c.idTipoRetorno = 4
+                        c.idTipoRetorno = TipoRetorno.NAO_GERADO
                         c.numeroRecibo = folha.numeroRecibo
                         c.IDOperacao = 1
                         S1000ReturnList.Add(c)
@@ -84,7 +84,7 @@ Partial Public Class S1000Business
                         ' value or .Value throws.
                         s.IDOperacao = CInt((New S1000Business).RetornaIDOperacao(s.CNPJ, s.IniValid, s.dataHora.Value))
 
-                        Dim isIncluir As Boolean? = s.idTipoRetorno = 1
+                        Dim isIncluir As Boolean? = s.idTipoRetorno = TipoRetorno.SUCESSO
                         Dim isInclusao As Boolean? = s.IDOperacao = 4
                         Dim criaNovoNaFolha As Boolean? = isIncluir And isInclusao
 
@@ -107,7 +107,7 @@ Partial Public Class S1000Business
                             c.retornoProcessamento = folha.retornoProcessamento
                             c.mensagemProcessamento = folha.mensagemProcessamento
                             c.SituacaoEnvio = "Aguardando Envio"
-                            c.idTipoRetorno = 4
+                            c.idTipoRetorno = TipoRetorno.NAO_GERADO
                             c.numeroRecibo = folha.numeroRecibo
                             c.IDOperacao = 1
                             S1000ReturnList.Add(c)
@@ -126,7 +126,7 @@ Partial Public Class S1000Business
 
                             ' A change is queued only when the last operation was 1 or 2. The
                             ' string literals are compared numerically against the integer.
-                            Dim criaNovaOpExcl As Boolean? = (atualizaFolha And ("1" = s.IDOperacao Or "2" = s.IDOperacao) And s.idTipoRetorno = 1)
+                            Dim criaNovaOpExcl As Boolean? = (atualizaFolha And ("1" = s.IDOperacao Or "2" = s.IDOperacao) And s.idTipoRetorno = TipoRetorno.SUCESSO)
 
                             If criaNovaOpExcl Then
                                 Dim c As New S1000Mapping
@@ -146,7 +146,7 @@ Partial Public Class S1000Business
                                 c.retornoProcessamento = s.retornoProcessamento
                                 c.mensagemProcessamento = s.mensagemProcessamento
                                 c.SituacaoEnvio = "Aguardando Envio"
-                                c.idTipoRetorno = 4
+                                c.idTipoRetorno = TipoRetorno.NAO_GERADO
                                 c.numeroRecibo = s.numeroRecibo
                                 c.IDOperacao = 2
                                 S1000ReturnList.Add(c)
@@ -154,7 +154,7 @@ Partial Public Class S1000Business
                                 ' Reached when nothing differs, or the last operation was not 1 or
                                 ' 2. A rejected record is listed again with its operation
                                 ' unchanged. A status 1 record ends here too and adds nothing.
-                                If s.idTipoRetorno = 2 Then
+                                If s.idTipoRetorno = TipoRetorno.REJEITADOS Then
 
                                     'Where idTipoRetorno = 2
                                     Dim c As New S1000Mapping
@@ -172,12 +172,12 @@ Partial Public Class S1000Business
                                     c.retornoProcessamento = s.retornoProcessamento
                                     c.mensagemProcessamento = s.mensagemProcessamento
                                     c.SituacaoEnvio = "Rejeitado"
-                                    c.idTipoRetorno = 2
+                                    c.idTipoRetorno = TipoRetorno.REJEITADOS
                                     c.numeroRecibo = s.numeroRecibo
                                     c.IDOperacao = s.IDOperacao
                                     S1000ReturnList.Add(c)
                                 Else
-                                    If s.idTipoRetorno = 3 Then
+                                    If s.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                                         'Where idTipoRetorno = 3
                                         Dim c As New S1000Mapping
                                         c.CNPJ = folha.CNPJ
@@ -194,7 +194,7 @@ Partial Public Class S1000Business
                                         c.retornoProcessamento = s.retornoProcessamento
                                         c.mensagemProcessamento = s.mensagemProcessamento
                                         c.SituacaoEnvio = "Aguardando Processamento"
-                                        c.idTipoRetorno = 3
+                                        c.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                         c.numeroRecibo = s.numeroRecibo
                                         c.IDOperacao = s.IDOperacao
                                         S1000ReturnList.Add(c)
@@ -212,8 +212,8 @@ Partial Public Class S1000Business
                 ' Only statuses 1 and 3 are checked for removal, so rejected records (2) never
                 ' produce an exclusion. This reassigns the local list and does not touch the
                 ' stored records.
-                S1000Retorno = S1000Retorno.Where(Function(x) x.idTipoRetorno = 1 Or
-                                              x.idTipoRetorno = 3).ToList()
+                S1000Retorno = S1000Retorno.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or
+                                              x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList()
 
                 For Each s In S1000Retorno
 
@@ -223,7 +223,7 @@ Partial Public Class S1000Business
                     Dim identical = folhaList.Where(Function(x) x.CNPJ = s.CNPJ).Count()
                     If identical = 0 Then
 
-                        Dim isIncluir As Boolean? = s.idTipoRetorno = 1
+                        Dim isIncluir As Boolean? = s.idTipoRetorno = TipoRetorno.SUCESSO
                         ' An exclusion already sent (operation 4) is not queued a second time.
                         Dim isInclusao As Boolean? = s.IDOperacao <> 4
                         If isIncluir And isInclusao Then
@@ -242,14 +242,14 @@ Partial Public Class S1000Business
                             c.retornoProcessamento = s.retornoProcessamento
                             c.mensagemProcessamento = s.mensagemProcessamento
                             c.SituacaoEnvio = "Aguardando Envio"
-                            c.idTipoRetorno = 4
+                            c.idTipoRetorno = TipoRetorno.NAO_GERADO
                             c.numeroRecibo = s.numeroRecibo
                             c.IDOperacao = 4
                             S1000ReturnList.Add(c)
                         Else
                             ' A record still awaiting processing is listed with its status and
                             ' operation, even though the payroll no longer has it.
-                            Dim isTec1 As Boolean? = s.idTipoRetorno = 3
+                            Dim isTec1 As Boolean? = s.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             If isTec1 Then
                                 Dim c As New S1000Mapping
                                 c.CNPJ = s.CNPJ
@@ -266,7 +266,7 @@ Partial Public Class S1000Business
                                 c.retornoProcessamento = s.retornoProcessamento
                                 c.mensagemProcessamento = s.mensagemProcessamento
                                 c.SituacaoEnvio = "Aguardando Processamento"
-                                c.idTipoRetorno = 3
+                                c.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                 c.numeroRecibo = s.numeroRecibo
                                 c.IDOperacao = s.IDOperacao
                                 S1000ReturnList.Add(c)

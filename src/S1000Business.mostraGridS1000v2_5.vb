@@ -35,7 +35,7 @@ Partial Public Class S1000Business
                 evento.XmlRetorno = ""
                 evento.IDOperacao = 1
                 evento.SituacaoEnvio = "Aguardando Envio"
-                evento.idTipoRetorno = 4
+                evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                 evento.NumeroRecibo = ""
                 evento.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                 evento.Id = ""
@@ -67,7 +67,7 @@ Partial Public Class S1000Business
                 evento.XmlRetorno = ""
                 evento.IDOperacao = 1
                 evento.SituacaoEnvio = "Aguardando Envio"
-                evento.idTipoRetorno = 4
+                evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                 evento.NumeroRecibo = ""
                 evento.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                 evento.Id = ""
@@ -90,7 +90,7 @@ Partial Public Class S1000Business
                 ' A successful record whose last operation is 4 (the code the removal loop emits)
                 ' no longer exists on the service. The CNPJ is offered again as a fresh inclusion
                 ' with no validity, receipt or Id.
-                isInclusao = (itemESocial.idTipoRetorno = 1)
+                isInclusao = (itemESocial.idTipoRetorno = TipoRetorno.SUCESSO)
                 isAlteracao = (itemESocial.IDOperacao = 4)
                 If isInclusao = True AndAlso isAlteracao = True Then
 
@@ -106,7 +106,7 @@ Partial Public Class S1000Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Aguardando Envio"
-                    evento.idTipoRetorno = 4
+                    evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
                     evento.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                     evento.Id = ""
@@ -153,7 +153,7 @@ Partial Public Class S1000Business
                 ' A change (operation 2) is offered only when the last operation is 1 or 2. A
                 ' record whose last operation was 4 falls through to the status rows even if its
                 ' fields differ.
-                If compare = True AndAlso (isAlteracao = True OrElse isInclusao = True) AndAlso itemESocial.idTipoRetorno = 1 Then
+                If compare = True AndAlso (isAlteracao = True OrElse isInclusao = True) AndAlso itemESocial.idTipoRetorno = TipoRetorno.SUCESSO Then
 
                     Dim evento As New Evento
 
@@ -170,7 +170,7 @@ Partial Public Class S1000Business
                     ' 2 is the change operation. Status 4 puts the row back to awaiting sending.
                     evento.IDOperacao = 2
                     evento.SituacaoEnvio = "Aguardando Envio"
-                    evento.idTipoRetorno = 4
+                    evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = itemESocial.numeroRecibo
                     evento.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                     evento.Id = itemESocial.idESocial
@@ -181,9 +181,9 @@ Partial Public Class S1000Business
 
                     ' 1 means done, 2 rejected, 3 awaiting processing. Any other value with no
                     ' differences adds no row, so the CNPJ drops out of the grid.
-                    Dim isSucesso As Boolean? = (itemESocial.idTipoRetorno = 1)
-                    Dim isRejeitado As Boolean? = (itemESocial.idTipoRetorno = 2)
-                    Dim isAguardarRetorno As Boolean? = (itemESocial.idTipoRetorno = 3)
+                    Dim isSucesso As Boolean? = (itemESocial.idTipoRetorno = TipoRetorno.SUCESSO)
+                    Dim isRejeitado As Boolean? = (itemESocial.idTipoRetorno = TipoRetorno.REJEITADOS)
+                    Dim isAguardarRetorno As Boolean? = (itemESocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO)
 
                     If isSucesso = True Then
 
@@ -199,7 +199,7 @@ Partial Public Class S1000Business
                         eventoS1000.XmlRetorno = itemESocial.mensagemProcessamento
                         eventoS1000.IDOperacao = itemESocial.IDOperacao
                         eventoS1000.SituacaoEnvio = "Concluído"
-                        eventoS1000.idTipoRetorno = 1
+                        eventoS1000.idTipoRetorno = TipoRetorno.SUCESSO
                         eventoS1000.NumeroRecibo = itemESocial.numeroRecibo
                         eventoS1000.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                         eventoS1000.Id = itemESocial.idESocial
@@ -220,7 +220,7 @@ Partial Public Class S1000Business
                         eventoS1000.XmlRetorno = itemESocial.mensagemProcessamento
                         eventoS1000.IDOperacao = itemESocial.IDOperacao
                         eventoS1000.SituacaoEnvio = "Rejeitado"
-                        eventoS1000.idTipoRetorno = 2
+                        eventoS1000.idTipoRetorno = TipoRetorno.REJEITADOS
                         eventoS1000.NumeroRecibo = itemESocial.numeroRecibo
                         eventoS1000.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                         eventoS1000.Id = itemESocial.idESocial
@@ -241,7 +241,7 @@ Partial Public Class S1000Business
                         eventoS1000.XmlRetorno = itemESocial.mensagemProcessamento
                         eventoS1000.IDOperacao = itemESocial.IDOperacao
                         eventoS1000.SituacaoEnvio = "Aguardando Processamento"
-                        eventoS1000.idTipoRetorno = 3
+                        eventoS1000.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                         eventoS1000.NumeroRecibo = itemESocial.numeroRecibo
                         eventoS1000.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                         eventoS1000.Id = itemESocial.idESocial
@@ -257,7 +257,7 @@ Partial Public Class S1000Business
 
         ' Rejected records are not offered for removal. Reassigning the parameter does not change
         ' the caller's list.
-        listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList
+        listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList
 
         For Each itemESocial As S1000Mapping In listESocial
 
@@ -270,7 +270,7 @@ Partial Public Class S1000Business
                 ' A successful record not already removed (operation other than 4) becomes a
                 ' removal event with operation 4. A successful record whose operation is already 4
                 ' shows nothing.
-                Dim isExclusao As Boolean? = (itemESocial.idTipoRetorno = 1)
+                Dim isExclusao As Boolean? = (itemESocial.idTipoRetorno = TipoRetorno.SUCESSO)
                 Dim isAlteracao As Boolean? = (itemESocial.IDOperacao <> 4)
 
                 If isExclusao = True AndAlso isAlteracao = True Then
@@ -289,7 +289,7 @@ Partial Public Class S1000Business
                     ' removed.
                     eventoS1000.IDOperacao = 4
                     eventoS1000.SituacaoEnvio = "Aguardando Envio"
-                    eventoS1000.idTipoRetorno = 4
+                    eventoS1000.idTipoRetorno = TipoRetorno.NAO_GERADO
                     eventoS1000.NumeroRecibo = itemESocial.numeroRecibo
                     eventoS1000.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                     eventoS1000.Id = itemESocial.idESocial
@@ -298,7 +298,7 @@ Partial Public Class S1000Business
                 Else
                     ' A record awaiting processing is still shown, whatever its operation, so the
                     ' pending submission stays visible.
-                    Dim isAguardandoRetorno As Boolean? = (itemESocial.idTipoRetorno = 3)
+                    Dim isAguardandoRetorno As Boolean? = (itemESocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO)
 
                     If isAguardandoRetorno Then
                         Dim eventoS1000 As New Evento
@@ -313,7 +313,7 @@ Partial Public Class S1000Business
                         eventoS1000.XmlRetorno = itemESocial.mensagemProcessamento
                         eventoS1000.IDOperacao = itemESocial.IDOperacao
                         eventoS1000.SituacaoEnvio = "Aguardando Processamento"
-                        eventoS1000.idTipoRetorno = 3
+                        eventoS1000.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                         eventoS1000.NumeroRecibo = itemESocial.numeroRecibo
                         eventoS1000.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                         eventoS1000.Id = itemESocial.idESocial

@@ -33,7 +33,7 @@ Partial Public Class S1000Business
                     eve.SituacaoEnvio = "Aguardando Envio"
                     ' Throughout this method, return type 4 pairs with "Aguardando Envio", 1 with
                     ' "Concluído", 2 with "Rejeitado" and 3 with "Aguardando Processamento".
-                    eve.idTipoRetorno = 4
+                    eve.idTipoRetorno = TipoRetorno.NAO_GERADO
                     eve.NumeroRecibo = ""
                     eve.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                     eve.Id = ""
@@ -56,7 +56,7 @@ Partial Public Class S1000Business
                         eve.XmlRetorno = ""
                         eve.IDOperacao = 1
                         eve.SituacaoEnvio = "Aguardando Envio"
-                        eve.idTipoRetorno = 4
+                        eve.idTipoRetorno = TipoRetorno.NAO_GERADO
                         eve.NumeroRecibo = ""
                         eve.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                         eve.Id = ""
@@ -73,7 +73,7 @@ Partial Public Class S1000Business
 
                         ' An accepted deletion means the employer no longer exists at eSocial, so
                         ' it is sent again as a fresh inclusion with no IniValid, receipt or Id.
-                        If (rowFolha.idTipoRetorno = 1 And rowFolha.IDOperacao = 4) Then
+                        If (rowFolha.idTipoRetorno = TipoRetorno.SUCESSO And rowFolha.IDOperacao = 4) Then
                             Dim eve As New Evento
                             eve.Nome = "S1000"
                             eve.Descricao = "Informações do Empregador / Contribuinte / Orgão Público"
@@ -85,7 +85,7 @@ Partial Public Class S1000Business
                             eve.XmlRetorno = ""
                             eve.IDOperacao = 1
                             eve.SituacaoEnvio = "Aguardando Envio"
-                            eve.idTipoRetorno = 4
+                            eve.idTipoRetorno = TipoRetorno.NAO_GERADO
                             eve.NumeroRecibo = ""
                             eve.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                             eve.Id = ""
@@ -101,7 +101,7 @@ Partial Public Class S1000Business
                              (row.indConstr <> rowFolha.indConstr) Or
                              (row.indDesFolha <> rowFolha.indDesFolha)) And
                              ((rowFolha.IDOperacao = "1") Or
-                             (rowFolha.IDOperacao = "2")) And rowFolha.idTipoRetorno = 1 Then
+                             (rowFolha.IDOperacao = "2")) And rowFolha.idTipoRetorno = TipoRetorno.SUCESSO Then
                                 ' Unlike a new inclusion, a change carries over the sent IniValid,
                                 ' protocol, receipt and eSocial Id.
                                 Dim eve As New Evento
@@ -115,12 +115,12 @@ Partial Public Class S1000Business
                                 eve.XmlRetorno = rowFolha.mensagemProcessamento
                                 eve.IDOperacao = 2
                                 eve.SituacaoEnvio = "Aguardando Envio"
-                                eve.idTipoRetorno = 4
+                                eve.idTipoRetorno = TipoRetorno.NAO_GERADO
                                 eve.NumeroRecibo = rowFolha.numeroRecibo
                                 eve.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                                 eve.Id = rowFolha.idESocial
                                 list.Add(eve)
-                            ElseIf rowFolha.idTipoRetorno = 1 Then
+                            ElseIf rowFolha.idTipoRetorno = TipoRetorno.SUCESSO Then
                                 Dim eve As New Evento
                                 eve.Nome = "S1000"
                                 eve.Descricao = "Informações do Empregador / Contribuinte / Orgão Público"
@@ -132,12 +132,12 @@ Partial Public Class S1000Business
                                 eve.XmlRetorno = rowFolha.mensagemProcessamento
                                 eve.IDOperacao = rowFolha.IDOperacao.Value
                                 eve.SituacaoEnvio = "Concluído"
-                                eve.idTipoRetorno = 1
+                                eve.idTipoRetorno = TipoRetorno.SUCESSO
                                 eve.NumeroRecibo = rowFolha.numeroRecibo
                                 eve.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                                 eve.Id = rowFolha.idESocial
                                 list.Add(eve)
-                            ElseIf rowFolha.idTipoRetorno = 2 Then
+                            ElseIf rowFolha.idTipoRetorno = TipoRetorno.REJEITADOS Then
                                 Dim eve As New Evento
                                 eve.Nome = "S1000"
                                 eve.Descricao = "Informações do Empregador / Contribuinte / Orgão Público"
@@ -149,12 +149,12 @@ Partial Public Class S1000Business
                                 eve.XmlRetorno = rowFolha.mensagemProcessamento
                                 eve.IDOperacao = rowFolha.IDOperacao.Value
                                 eve.SituacaoEnvio = "Rejeitado"
-                                eve.idTipoRetorno = 2
+                                eve.idTipoRetorno = TipoRetorno.REJEITADOS
                                 eve.NumeroRecibo = rowFolha.numeroRecibo
                                 eve.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                                 eve.Id = rowFolha.idESocial
                                 list.Add(eve)
-                            ElseIf rowFolha.idTipoRetorno = 3 Then
+                            ElseIf rowFolha.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                                 Dim eve As New Evento
                                 eve.Nome = "S1000"
                                 eve.Descricao = "Informações do Empregador / Contribuinte / Orgão Público"
@@ -166,7 +166,7 @@ Partial Public Class S1000Business
                                 eve.XmlRetorno = rowFolha.mensagemProcessamento
                                 eve.IDOperacao = rowFolha.IDOperacao.Value
                                 eve.SituacaoEnvio = "Aguardando Processamento"
-                                eve.idTipoRetorno = 3
+                                eve.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                 eve.NumeroRecibo = rowFolha.numeroRecibo
                                 eve.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                                 eve.Id = rowFolha.idESocial
@@ -179,14 +179,14 @@ Partial Public Class S1000Business
                 ' Rejected records are left out here, so a rejected CNPJ that disappears from
                 ' payroll gets no deletion. Only the local variable is reassigned, and the
                 ' caller's list is untouched.
-                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList
+                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList
                 For Each row As S1000Mapping In listESocial
                     Dim rowFolha As Integer = (From x In listFolha Where Utils.RetornaSomenteNumeros(x.CNPJ) = Utils.RetornaSomenteNumeros(row.CNPJ)).Count
                     If rowFolha = 0 Then
                         ' These records had no payroll match, so IDOperacao is the value as
                         ' loaded. Only matched rows were refreshed above. An accepted record that
                         ' is not already a deletion must be deleted at eSocial.
-                        If row.idTipoRetorno = 1 And row.IDOperacao <> 4 Then
+                        If row.idTipoRetorno = TipoRetorno.SUCESSO And row.IDOperacao <> 4 Then
                             Dim eve As New Evento
                             eve.Nome = "S1000"
                             eve.Descricao = "Informações do Empregador / Contribuinte / Orgão Público"
@@ -198,12 +198,12 @@ Partial Public Class S1000Business
                             eve.XmlRetorno = row.mensagemProcessamento
                             eve.IDOperacao = 4 'Tem que ser Exclusão
                             eve.SituacaoEnvio = "Aguardando Envio"
-                            eve.idTipoRetorno = 4
+                            eve.idTipoRetorno = TipoRetorno.NAO_GERADO
                             eve.NumeroRecibo = row.numeroRecibo
                             eve.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                             eve.Id = row.idESocial
                             list.Add(eve)
-                        ElseIf row.idTipoRetorno = 3 Then
+                        ElseIf row.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim eve As New Evento
                             eve.Nome = "S1000"
                             eve.Descricao = "Informações do Empregador / Contribuinte / Orgão Público"
@@ -215,7 +215,7 @@ Partial Public Class S1000Business
                             eve.XmlRetorno = row.mensagemProcessamento
                             eve.IDOperacao = row.IDOperacao.Value
                             eve.SituacaoEnvio = "Aguardando Processamento"
-                            eve.idTipoRetorno = 3
+                            eve.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             eve.NumeroRecibo = row.numeroRecibo
                             eve.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                             eve.Id = row.idESocial

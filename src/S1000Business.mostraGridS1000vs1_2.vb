@@ -37,7 +37,7 @@ Partial Public Class S1000Business
                     objEvento.SituacaoEnvio = "Aguardando Envio"
                     ' idTipoRetorno 4 always goes with "Aguardando Envio"; values 1, 2 and 3 are
                     ' only copied from a sent record's return.
-                    objEvento.idTipoRetorno = 4
+                    objEvento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     objEvento.NumeroRecibo = ""
                     objEvento.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                     objEvento.Id = ""
@@ -66,7 +66,7 @@ Partial Public Class S1000Business
                         objEvento.XmlRetorno = ""
                         objEvento.IDOperacao = 1
                         objEvento.SituacaoEnvio = "Aguardando Envio"
-                        objEvento.idTipoRetorno = 4
+                        objEvento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         objEvento.NumeroRecibo = ""
                         objEvento.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                         objEvento.Id = ""
@@ -82,7 +82,7 @@ Partial Public Class S1000Business
                         itemESocial.IDOperacao = New S1000Business().RetornaIDOperacao(itemESocial.CNPJ, itemESocial.IniValid, itemESocial.dataHora)
 
                         'inclusão
-                        Dim foiIncluido As Boolean? = itemESocial.idTipoRetorno = 1                 'evento teve sucesso
+                        Dim foiIncluido As Boolean? = itemESocial.idTipoRetorno = TipoRetorno.SUCESSO                 'evento teve sucesso
                         ' True when the last operation on the sent record was an exclusion (4);
                         ' together with a successful return the employer is offered again as a
                         ' fresh inclusion, with no link to the old receipt or Id.
@@ -100,7 +100,7 @@ Partial Public Class S1000Business
                             objEvento.XmlRetorno = ""
                             objEvento.IDOperacao = 1
                             objEvento.SituacaoEnvio = "Aguardando Envio"
-                            objEvento.idTipoRetorno = 4
+                            objEvento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             objEvento.NumeroRecibo = ""
                             objEvento.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                             objEvento.Id = ""
@@ -114,7 +114,7 @@ Partial Public Class S1000Business
                                                              itemFolha.indConstr <> itemESocial.indConstr Or
                                                              itemFolha.indDesFolha <> itemESocial.indDesFolha Or
                                                              alterarClasseTrib) 'ENVIAR APENAS SE ALGUMA INF FOI ALTERADA
-                            Dim enviarinc_alt2 As Boolean? = ((itemESocial.IDOperacao = "1" Or itemESocial.IDOperacao = "2") AndAlso itemESocial.idTipoRetorno = 1)
+                            Dim enviarinc_alt2 As Boolean? = ((itemESocial.IDOperacao = "1" Or itemESocial.IDOperacao = "2") AndAlso itemESocial.idTipoRetorno = TipoRetorno.SUCESSO)
 
                             ' A change (IDOperacao 2) is offered only when some field differs and
                             ' the last operation was an inclusion or a change. It reuses the sent
@@ -133,7 +133,7 @@ Partial Public Class S1000Business
                                 objEvento.XmlRetorno = itemESocial.mensagemProcessamento
                                 objEvento.IDOperacao = 2
                                 objEvento.SituacaoEnvio = "Aguardando Envio"
-                                objEvento.idTipoRetorno = 4
+                                objEvento.idTipoRetorno = TipoRetorno.NAO_GERADO
                                 objEvento.NumeroRecibo = itemESocial.numeroRecibo
                                 objEvento.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                                 objEvento.Id = itemESocial.idESocial
@@ -141,7 +141,7 @@ Partial Public Class S1000Business
 
                             Else
                                 'CADASTRADO COM SUCESSO 
-                                If (itemESocial.idTipoRetorno = 1) Then
+                                If (itemESocial.idTipoRetorno = TipoRetorno.SUCESSO) Then
                                     Dim objEvento As Evento
                                     objEvento = New Evento()
                                     objEvento.Nome = "S1000"
@@ -154,13 +154,13 @@ Partial Public Class S1000Business
                                     objEvento.XmlRetorno = itemESocial.mensagemProcessamento
                                     objEvento.IDOperacao = itemESocial.IDOperacao
                                     objEvento.SituacaoEnvio = "Concluído"
-                                    objEvento.idTipoRetorno = 1
+                                    objEvento.idTipoRetorno = TipoRetorno.SUCESSO
                                     objEvento.NumeroRecibo = itemESocial.numeroRecibo
                                     objEvento.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                                     objEvento.Id = itemESocial.idESocial
                                     listEventos.Add(objEvento)
 
-                                ElseIf (itemESocial.idTipoRetorno = 2) Then
+                                ElseIf (itemESocial.idTipoRetorno = TipoRetorno.REJEITADOS) Then
                                     Dim objEvento As Evento
                                     objEvento = New Evento()
                                     objEvento.Nome = "S1000"
@@ -173,13 +173,13 @@ Partial Public Class S1000Business
                                     objEvento.XmlRetorno = itemESocial.mensagemProcessamento
                                     objEvento.IDOperacao = itemESocial.IDOperacao
                                     objEvento.SituacaoEnvio = "Rejeitado"
-                                    objEvento.idTipoRetorno = 2
+                                    objEvento.idTipoRetorno = TipoRetorno.REJEITADOS
                                     objEvento.NumeroRecibo = itemESocial.numeroRecibo
                                     objEvento.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                                     objEvento.Id = itemESocial.idESocial
                                     listEventos.Add(objEvento)
 
-                                ElseIf (itemESocial.idTipoRetorno = 3) Then
+                                ElseIf (itemESocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO) Then
                                     Dim objEvento As Evento
                                     objEvento = New Evento()
                                     objEvento.Nome = "S1000"
@@ -192,7 +192,7 @@ Partial Public Class S1000Business
                                     objEvento.XmlRetorno = itemESocial.mensagemProcessamento
                                     objEvento.IDOperacao = itemESocial.IDOperacao
                                     objEvento.SituacaoEnvio = "Aguardando Processamento"
-                                    objEvento.idTipoRetorno = 3
+                                    objEvento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                     objEvento.NumeroRecibo = itemESocial.numeroRecibo
                                     objEvento.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                                     objEvento.Id = itemESocial.idESocial
@@ -206,14 +206,14 @@ Partial Public Class S1000Business
                 Next
 
                 'exclusão
-                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList()
+                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList()
                 ' Second pass: only sent records that succeeded (1) or are still pending (3) are
                 ' considered, so a rejected submission is never offered for exclusion. Reassigning
                 ' the parameter does not change the caller's list variable.
                 For Each itemESocial In listESocial
                     Dim quantidade As Integer = listFolha.Where(Function(x) x.CNPJ = itemESocial.CNPJ And x.IniValid = itemESocial.IniValid).Count()
                     If quantidade = 0 Then
-                        Dim foiIncluido As Boolean? = itemESocial.idTipoRetorno = 1                  'evento teve sucesso
+                        Dim foiIncluido As Boolean? = itemESocial.idTipoRetorno = TipoRetorno.SUCESSO                  'evento teve sucesso
                         ' Records reaching this point have no payroll match, so they never went
                         ' through RetornaIDOperacao; this tests IDOperacao as loaded.
                         Dim envioExclusao As Boolean? = itemESocial.IDOperacao <> 4
@@ -233,7 +233,7 @@ Partial Public Class S1000Business
                             objEvento.XmlRetorno = itemESocial.mensagemProcessamento
                             objEvento.IDOperacao = 4
                             objEvento.SituacaoEnvio = "Aguardando Envio"
-                            objEvento.idTipoRetorno = 4
+                            objEvento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             objEvento.NumeroRecibo = itemESocial.numeroRecibo
                             objEvento.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                             objEvento.Id = itemESocial.idESocial
@@ -241,7 +241,7 @@ Partial Public Class S1000Business
                         Else
                             ' Pending exclusions and pending inclusions of removed payroll records
                             ' are still shown so their processing can be followed.
-                            If (itemESocial.idTipoRetorno = 3) Then
+                            If (itemESocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO) Then
                                 Dim objEvento As Evento
                                 objEvento = New Evento()
                                 objEvento.Nome = "S1000"
@@ -254,7 +254,7 @@ Partial Public Class S1000Business
                                 objEvento.XmlRetorno = itemESocial.mensagemProcessamento
                                 objEvento.IDOperacao = itemESocial.IDOperacao
                                 objEvento.SituacaoEnvio = "Aguardando Processamento"
-                                objEvento.idTipoRetorno = 3
+                                objEvento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                 objEvento.NumeroRecibo = itemESocial.numeroRecibo
                                 objEvento.Observacao = "Informações do Empregador / Contribuinte / Orgão Público"
                                 objEvento.Id = itemESocial.idESocial

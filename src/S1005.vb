@@ -33,7 +33,7 @@ Public Class S1005
             ' Only records with idTipoRetorno 2 or 4 become events, and the progress bar maximum
             ' is set from this filtered count.
             Dim mapping = New S1005Business().RETORNA_DADOSVs1_0 _
-                .Where(Function(x) x.idTipoRetorno = 2 Or x.idTipoRetorno = 4).ToList
+                .Where(Function(x) x.idTipoRetorno = TipoRetorno.REJEITADOS Or x.idTipoRetorno = TipoRetorno.NAO_GERADO).ToList
 
             Dim maxID = (New S1005Business().MaxID)
 
@@ -263,7 +263,7 @@ Public Class S1005
 
                 Writter.WriteStartElement("exclusao")
 
-                listFuncionarios(0).idTipoRetorno = 3
+                listFuncionarios(0).idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                 evento.IDOperacao = 4
 
                 listFuncionarios(0).IDOperacao = "4"
@@ -327,7 +327,7 @@ Public Class S1005
             Dim listaGeralContribuinte As New List(Of S1005Mapping)
 
             Dim mapping = (New S1005Business().RETORNA_DADOSv2_5 _
-            .Where(Function(x) x.idTipoRetorno = 2 Or x.idTipoRetorno = 4).ToList)
+            .Where(Function(x) x.idTipoRetorno = TipoRetorno.REJEITADOS Or x.idTipoRetorno = TipoRetorno.NAO_GERADO).ToList)
 
             Dim maxID = (New S1005Business().MaxID)
 
@@ -505,7 +505,7 @@ Public Class S1005
 
                 Writter.WriteStartElement("exclusao")
 
-                listFuncionarios(0).idTipoRetorno = 3
+                listFuncionarios(0).idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                 evento.IDOperacao = 4
 
                 listFuncionarios(0).IDOperacao = "4"

@@ -270,7 +270,7 @@ Public Class S1005Business
                 mapping.retornoProcessamento = Linha.retornoProcessamento
                 mapping.mensagemProcessamento = Linha.mensagemProcessamento
                 mapping.SituacaoEnvio = "Aguardando Envio"
-                mapping.idTipoRetorno = 4
+                mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                 mapping.numeroRecibo = Linha.numeroRecibo
                 mapping.IDOperacao = 1
                 tabelaCargos.Add(mapping)
@@ -296,7 +296,7 @@ Public Class S1005Business
                     mapping.retornoProcessamento = linhaFolha.retornoProcessamento
                     mapping.mensagemProcessamento = linhaFolha.mensagemProcessamento
                     mapping.SituacaoEnvio = "Aguardando Envio"
-                    mapping.idTipoRetorno = 4
+                    mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                     mapping.numeroRecibo = linhaFolha.numeroRecibo
                     mapping.IDOperacao = 1
                     tabelaCargos.Add(mapping)
@@ -310,7 +310,7 @@ Public Class S1005Business
                     ' An accepted exclusion means the establishment was closed at eSocial. A
                     ' payroll row that is present again is therefore queued as a fresh inclusion
                     ' for the current period, with new identifiers taken from the payroll row.
-                    If linhaS1005.idTipoRetorno = 1 And linhaS1005.IDOperacao = 4 Then
+                    If linhaS1005.idTipoRetorno = TipoRetorno.SUCESSO And linhaS1005.IDOperacao = 4 Then
                         Dim mapping As New S1005Mapping()
                         mapping.CNPJ = linhaFolha.CNPJ
                         mapping.IniValid = AnoMes
@@ -323,11 +323,11 @@ Public Class S1005Business
                         mapping.retornoProcessamento = linhaFolha.retornoProcessamento
                         mapping.mensagemProcessamento = linhaFolha.mensagemProcessamento
                         mapping.SituacaoEnvio = "Aguardando Envio"
-                        mapping.idTipoRetorno = 4
+                        mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                         mapping.numeroRecibo = linhaFolha.numeroRecibo
                         mapping.IDOperacao = 1
                         tabelaCargos.Add(mapping)
-                    ElseIf (linhaFolha.AliqRat <> linhaS1005.AliqRat Or linhaFolha.CNPJ <> linhaS1005.CNPJ Or linhaFolha.CnaePrep <> linhaS1005.CnaePrep Or linhaFolha.Fap <> linhaS1005.Fap) And (linhaS1005.IDOperacao = "1" Or linhaS1005.IDOperacao = "2") And linhaS1005.idTipoRetorno = 1 Then
+                    ElseIf (linhaFolha.AliqRat <> linhaS1005.AliqRat Or linhaFolha.CNPJ <> linhaS1005.CNPJ Or linhaFolha.CnaePrep <> linhaS1005.CnaePrep Or linhaFolha.Fap <> linhaS1005.Fap) And (linhaS1005.IDOperacao = "1" Or linhaS1005.IDOperacao = "2") And linhaS1005.idTipoRetorno = TipoRetorno.SUCESSO Then
                         Dim mapping As New S1005Mapping()
                         mapping.CNPJ = linhaFolha.CNPJ
                         mapping.IniValid = linhaS1005.IniValid
@@ -340,11 +340,11 @@ Public Class S1005Business
                         mapping.retornoProcessamento = linhaS1005.retornoProcessamento
                         mapping.mensagemProcessamento = linhaS1005.mensagemProcessamento
                         mapping.SituacaoEnvio = "Aguardando Envio"
-                        mapping.idTipoRetorno = 4
+                        mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                         mapping.numeroRecibo = linhaS1005.numeroRecibo
                         mapping.IDOperacao = 2
                         tabelaCargos.Add(mapping)
-                    ElseIf linhaS1005.idTipoRetorno = 2 Then
+                    ElseIf linhaS1005.idTipoRetorno = TipoRetorno.REJEITADOS Then
                         Dim mapping As New S1005Mapping()
                         mapping.CNPJ = linhaFolha.CNPJ
                         mapping.IniValid = linhaS1005.IniValid
@@ -357,11 +357,11 @@ Public Class S1005Business
                         mapping.retornoProcessamento = linhaS1005.retornoProcessamento
                         mapping.mensagemProcessamento = linhaS1005.mensagemProcessamento
                         mapping.SituacaoEnvio = "Rejeitado"
-                        mapping.idTipoRetorno = 2
+                        mapping.idTipoRetorno = TipoRetorno.REJEITADOS
                         mapping.numeroRecibo = linhaS1005.numeroRecibo
                         mapping.IDOperacao = linhaS1005.IDOperacao
                         tabelaCargos.Add(mapping)
-                    ElseIf linhaS1005.idTipoRetorno = 3 Then
+                    ElseIf linhaS1005.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                         Dim mapping As New S1005Mapping()
                         mapping.CNPJ = linhaFolha.CNPJ
                         mapping.IniValid = linhaS1005.IniValid
@@ -374,7 +374,7 @@ Public Class S1005Business
                         mapping.retornoProcessamento = linhaS1005.retornoProcessamento
                         mapping.mensagemProcessamento = linhaS1005.mensagemProcessamento
                         mapping.SituacaoEnvio = "Aguardando Processamento"
-                        mapping.idTipoRetorno = 3
+                        mapping.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                         mapping.numeroRecibo = linhaS1005.numeroRecibo
                         mapping.IDOperacao = linhaS1005.IDOperacao
                         tabelaCargos.Add(mapping)
@@ -384,7 +384,7 @@ Public Class S1005Business
             ' The second pass looks for sent events whose establishment no longer appears in
             ' payroll. Only accepted (1) and awaiting (3) events are kept, so rejected events
             ' never turn into exclusions.
-            TabelaS1005 = TabelaS1005.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList
+            TabelaS1005 = TabelaS1005.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList
             For Each linhaS1005 In TabelaS1005
                 Dim count As Integer = TabelaFolha.Where(Function(x) x.CNPJ = linhaS1005.CNPJ And x.IniValid = linhaS1005.IniValid).Count
                 If count = 0 Then
@@ -392,7 +392,7 @@ Public Class S1005Business
                     ' exclusion carrying the sent IniValid and IdESocial. IDOperacao here is the
                     ' value set in the first pass for matched rows, or otherwise the query's
                     ' idOperacao column.
-                    If linhaS1005.idTipoRetorno = 1 And Not linhaS1005.IDOperacao = 4 Then
+                    If linhaS1005.idTipoRetorno = TipoRetorno.SUCESSO And Not linhaS1005.IDOperacao = 4 Then
                         Dim mapping As New S1005Mapping()
                         mapping.CNPJ = linhaS1005.CNPJ
                         mapping.IniValid = linhaS1005.IniValid
@@ -405,11 +405,11 @@ Public Class S1005Business
                         mapping.retornoProcessamento = linhaS1005.retornoProcessamento
                         mapping.mensagemProcessamento = linhaS1005.mensagemProcessamento
                         mapping.SituacaoEnvio = "Aguardando Envio"
-                        mapping.idTipoRetorno = 4
+                        mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                         mapping.numeroRecibo = linhaS1005.numeroRecibo
                         mapping.IDOperacao = 4
                         tabelaCargos.Add(mapping)
-                    ElseIf linhaS1005.idTipoRetorno = 3 Then
+                    ElseIf linhaS1005.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                         Dim mapping As New S1005Mapping()
                         mapping.CNPJ = linhaS1005.CNPJ
                         mapping.IniValid = linhaS1005.IniValid
@@ -422,7 +422,7 @@ Public Class S1005Business
                         mapping.retornoProcessamento = linhaS1005.retornoProcessamento
                         mapping.mensagemProcessamento = linhaS1005.mensagemProcessamento
                         mapping.SituacaoEnvio = "Aguardando Processamento"
-                        mapping.idTipoRetorno = 3
+                        mapping.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                         mapping.numeroRecibo = linhaS1005.numeroRecibo
                         mapping.IDOperacao = linhaS1005.IDOperacao
                         tabelaCargos.Add(mapping)
@@ -472,7 +472,7 @@ Public Class S1005Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Aguardando Envio"
-                    evento.idTipoRetorno = 4
+                    evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
                     evento.Observacao = Linha.CNPJ & " - " & Linha.nomeFirma
                     evento.Id = ""
@@ -495,7 +495,7 @@ Public Class S1005Business
                         evento.XmlRetorno = ""
                         evento.IDOperacao = 1
                         evento.SituacaoEnvio = "Aguardando Envio"
-                        evento.idTipoRetorno = 4
+                        evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         evento.NumeroRecibo = ""
                         evento.Observacao = linhaFolha.CNPJ & " - " & linhaFolha.nomeFirma
                         evento.Id = ""
@@ -505,7 +505,7 @@ Public Class S1005Business
                         ' caught and the grid comes back empty.
                         Dim linha As S1005Mapping = ListESocial.Where(Function(x) x.CNPJ = linhaFolha.CNPJ And x.IniValid = linhaFolha.IniValid).SingleOrDefault
                         linha.IDOperacao = New S1005Business().RetornaIDOperacao(linha.CNPJ, linha.IniValid, linha.dataHora)
-                        If linha.idTipoRetorno = 1 And linha.IDOperacao = 4 Then
+                        If linha.idTipoRetorno = TipoRetorno.SUCESSO And linha.IDOperacao = 4 Then
                             Dim evento As New Evento()
                             evento.Nome = "S1005"
                             evento.Descricao = "Tabela de Estabelecimentos, Obras ou Unidades de Orgãos Públicos"
@@ -517,12 +517,12 @@ Public Class S1005Business
                             evento.XmlRetorno = ""
                             evento.IDOperacao = 1
                             evento.SituacaoEnvio = "Aguardando Envio"
-                            evento.idTipoRetorno = 4
+                            evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = ""
                             evento.Observacao = linhaFolha.CNPJ & " - " & linhaFolha.nomeFirma
                             evento.Id = ""
                             tabela.Add(evento)
-                        ElseIf (linhaFolha.AliqRat <> linha.AliqRat Or linhaFolha.CNPJ <> linha.CNPJ Or linhaFolha.CnaePrep <> linha.CnaePrep Or linhaFolha.Fap <> linha.Fap) And (linha.IDOperacao = "1" Or linha.IDOperacao = "2") And linha.idTipoRetorno = 1 Then
+                        ElseIf (linhaFolha.AliqRat <> linha.AliqRat Or linhaFolha.CNPJ <> linha.CNPJ Or linhaFolha.CnaePrep <> linha.CnaePrep Or linhaFolha.Fap <> linha.Fap) And (linha.IDOperacao = "1" Or linha.IDOperacao = "2") And linha.idTipoRetorno = TipoRetorno.SUCESSO Then
                             Dim evento As New Evento()
                             evento.Nome = "S1005"
                             evento.Descricao = "Tabela de Estabelecimentos, Obras ou Unidades de Orgãos Públicos"
@@ -534,12 +534,12 @@ Public Class S1005Business
                             evento.XmlRetorno = linha.mensagemProcessamento
                             evento.IDOperacao = 2
                             evento.SituacaoEnvio = "Aguardando Envio"
-                            evento.idTipoRetorno = 4
+                            evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = linha.numeroRecibo
                             evento.Observacao = linhaFolha.CNPJ & " - " & linhaFolha.nomeFirma
                             evento.Id = linha.IdESocial
                             tabela.Add(evento)
-                        ElseIf linha.idTipoRetorno = 1 Then
+                        ElseIf linha.idTipoRetorno = TipoRetorno.SUCESSO Then
                             Dim evento As New Evento()
                             evento.Nome = "S1005"
                             evento.Descricao = "Tabela de Estabelecimentos, Obras ou Unidades de Orgãos Públicos"
@@ -551,12 +551,12 @@ Public Class S1005Business
                             evento.XmlRetorno = linha.mensagemProcessamento
                             evento.IDOperacao = linha.IDOperacao
                             evento.SituacaoEnvio = "Concluído"
-                            evento.idTipoRetorno = 1
+                            evento.idTipoRetorno = TipoRetorno.SUCESSO
                             evento.NumeroRecibo = linha.numeroRecibo
                             evento.Observacao = linhaFolha.CNPJ & " - " & linhaFolha.nomeFirma
                             evento.Id = linha.IdESocial
                             tabela.Add(evento)
-                        ElseIf linha.idTipoRetorno = 2 Then
+                        ElseIf linha.idTipoRetorno = TipoRetorno.REJEITADOS Then
                             Dim evento As New Evento()
                             evento.Nome = "S1005"
                             evento.Descricao = "Tabela de Estabelecimentos, Obras ou Unidades de Orgãos Públicos"
@@ -568,12 +568,12 @@ Public Class S1005Business
                             evento.XmlRetorno = linha.mensagemProcessamento
                             evento.IDOperacao = linha.IDOperacao
                             evento.SituacaoEnvio = "Rejeitado"
-                            evento.idTipoRetorno = 2
+                            evento.idTipoRetorno = TipoRetorno.REJEITADOS
                             evento.NumeroRecibo = linha.numeroRecibo
                             evento.Observacao = linhaFolha.CNPJ & " - " & linhaFolha.nomeFirma
                             evento.Id = linha.IdESocial
                             tabela.Add(evento)
-                        ElseIf linha.idTipoRetorno = 3 Then
+                        ElseIf linha.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim evento As New Evento()
                             evento.Nome = "S1005"
                             evento.Descricao = "Tabela de Estabelecimentos, Obras ou Unidades de Orgãos Públicos"
@@ -585,7 +585,7 @@ Public Class S1005Business
                             evento.XmlRetorno = linha.mensagemProcessamento
                             evento.IDOperacao = linha.IDOperacao
                             evento.SituacaoEnvio = "Aguardando Processamento"
-                            evento.idTipoRetorno = 3
+                            evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             evento.NumeroRecibo = linha.numeroRecibo
                             evento.Observacao = linhaFolha.CNPJ & " - " & linhaFolha.nomeFirma
                             evento.Id = linha.IdESocial
@@ -595,11 +595,11 @@ Public Class S1005Business
                 Next
                 ' Same second pass as RETORNA_DADOSVs1_0: only accepted and awaiting events
                 ' missing from payroll are listed.
-                ListESocial = ListESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList
+                ListESocial = ListESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList
                 For Each linha In ListESocial
                     Dim count As Integer = ListFolha.Where(Function(x) x.CNPJ = linha.CNPJ And x.IniValid = linha.IniValid).Count
                     If count = 0 Then
-                        If linha.idTipoRetorno = 1 And Not linha.IDOperacao = 4 Then
+                        If linha.idTipoRetorno = TipoRetorno.SUCESSO And Not linha.IDOperacao = 4 Then
                             Dim evento As New Evento()
                             evento.Nome = "S1005"
                             evento.Descricao = "Tabela de Estabelecimentos, Obras ou Unidades de Orgãos Públicos"
@@ -611,12 +611,12 @@ Public Class S1005Business
                             evento.XmlRetorno = linha.mensagemProcessamento
                             evento.IDOperacao = 4
                             evento.SituacaoEnvio = "Aguardando Envio"
-                            evento.idTipoRetorno = 4
+                            evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = linha.numeroRecibo
                             evento.Observacao = linha.CNPJ & " - " & linha.nomeFirma
                             evento.Id = linha.IdESocial
                             tabela.Add(evento)
-                        ElseIf linha.idTipoRetorno = 3 Then
+                        ElseIf linha.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim evento As New Evento()
                             evento.Nome = "S1005"
                             evento.Descricao = "Tabela de Estabelecimentos, Obras ou Unidades de Orgãos Públicos"
@@ -628,7 +628,7 @@ Public Class S1005Business
                             evento.XmlRetorno = linha.mensagemProcessamento
                             evento.IDOperacao = linha.IDOperacao
                             evento.SituacaoEnvio = "Aguardando Processamento"
-                            evento.idTipoRetorno = 3
+                            evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             evento.NumeroRecibo = linha.numeroRecibo
                             evento.Observacao = linha.CNPJ & " - " & linha.nomeFirma
                             evento.Id = linha.IdESocial
@@ -708,7 +708,7 @@ Public Class S1005Business
                 mapping.retornoProcessamento = Linha.retornoProcessamento
                 mapping.mensagemProcessamento = Linha.mensagemProcessamento
                 mapping.SituacaoEnvio = "Aguardando Envio"
-                mapping.idTipoRetorno = 4
+                mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                 mapping.numeroRecibo = Linha.numeroRecibo
                 mapping.IDOperacao = 1
                 tabelaCargos.Add(mapping)
@@ -731,7 +731,7 @@ Public Class S1005Business
                     mapping.retornoProcessamento = linhaFolha.retornoProcessamento
                     mapping.mensagemProcessamento = linhaFolha.mensagemProcessamento
                     mapping.SituacaoEnvio = "Aguardando Envio"
-                    mapping.idTipoRetorno = 4
+                    mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                     mapping.numeroRecibo = linhaFolha.numeroRecibo
                     mapping.IDOperacao = 1
                     tabelaCargos.Add(mapping)
@@ -741,7 +741,7 @@ Public Class S1005Business
                     Dim linhaS1005 As S1005Mapping = TabelaS1005.Where(Function(x) x.CNPJ = linhaFolha.CNPJ And x.IniValid = linhaFolha.IniValid).SingleOrDefault
                     'adiciona a propriedade IDOPERACAO no linhaS1005
                     linhaS1005.IDOperacao = New S1005Business().RetornaIDOperacao(linhaS1005.CNPJ, linhaS1005.IniValid, linhaS1005.dataHora)
-                    If linhaS1005.idTipoRetorno = 1 And linhaS1005.IDOperacao = 4 Then
+                    If linhaS1005.idTipoRetorno = TipoRetorno.SUCESSO And linhaS1005.IDOperacao = 4 Then
                         Dim mapping As New S1005Mapping()
                         mapping.CNPJ = linhaFolha.CNPJ
                         mapping.IniValid = AnoMes
@@ -754,11 +754,11 @@ Public Class S1005Business
                         mapping.retornoProcessamento = linhaFolha.retornoProcessamento
                         mapping.mensagemProcessamento = linhaFolha.mensagemProcessamento
                         mapping.SituacaoEnvio = "Aguardando Envio"
-                        mapping.idTipoRetorno = 4
+                        mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                         mapping.numeroRecibo = linhaFolha.numeroRecibo
                         mapping.IDOperacao = 1
                         tabelaCargos.Add(mapping)
-                    ElseIf (linhaFolha.AliqRat <> linhaS1005.AliqRat Or linhaFolha.CNPJ <> linhaS1005.CNPJ Or linhaFolha.CnaePrep <> linhaS1005.CnaePrep Or linhaFolha.Fap <> linhaS1005.Fap) And (linhaS1005.IDOperacao = "1" Or linhaS1005.IDOperacao = "2") And linhaS1005.idTipoRetorno = 1 Then
+                    ElseIf (linhaFolha.AliqRat <> linhaS1005.AliqRat Or linhaFolha.CNPJ <> linhaS1005.CNPJ Or linhaFolha.CnaePrep <> linhaS1005.CnaePrep Or linhaFolha.Fap <> linhaS1005.Fap) And (linhaS1005.IDOperacao = "1" Or linhaS1005.IDOperacao = "2") And linhaS1005.idTipoRetorno = TipoRetorno.SUCESSO Then
                         Dim mapping As New S1005Mapping()
                         mapping.CNPJ = linhaFolha.CNPJ
                         mapping.IniValid = linhaS1005.IniValid
@@ -771,11 +771,11 @@ Public Class S1005Business
                         mapping.retornoProcessamento = linhaS1005.retornoProcessamento
                         mapping.mensagemProcessamento = linhaS1005.mensagemProcessamento
                         mapping.SituacaoEnvio = "Aguardando Envio"
-                        mapping.idTipoRetorno = 4
+                        mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                         mapping.numeroRecibo = linhaS1005.numeroRecibo
                         mapping.IDOperacao = 2
                         tabelaCargos.Add(mapping)
-                    ElseIf linhaS1005.idTipoRetorno = 2 Then
+                    ElseIf linhaS1005.idTipoRetorno = TipoRetorno.REJEITADOS Then
                         Dim mapping As New S1005Mapping()
                         mapping.CNPJ = linhaFolha.CNPJ
                         mapping.IniValid = linhaS1005.IniValid
@@ -788,11 +788,11 @@ Public Class S1005Business
                         mapping.retornoProcessamento = linhaS1005.retornoProcessamento
                         mapping.mensagemProcessamento = linhaS1005.mensagemProcessamento
                         mapping.SituacaoEnvio = "Rejeitado"
-                        mapping.idTipoRetorno = 2
+                        mapping.idTipoRetorno = TipoRetorno.REJEITADOS
                         mapping.numeroRecibo = linhaS1005.numeroRecibo
                         mapping.IDOperacao = linhaS1005.IDOperacao
                         tabelaCargos.Add(mapping)
-                    ElseIf linhaS1005.idTipoRetorno = 3 Then
+                    ElseIf linhaS1005.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                         Dim mapping As New S1005Mapping()
                         mapping.CNPJ = linhaFolha.CNPJ
                         mapping.IniValid = linhaS1005.IniValid
@@ -805,7 +805,7 @@ Public Class S1005Business
                         mapping.retornoProcessamento = linhaS1005.retornoProcessamento
                         mapping.mensagemProcessamento = linhaS1005.mensagemProcessamento
                         mapping.SituacaoEnvio = "Aguardando Processamento"
-                        mapping.idTipoRetorno = 3
+                        mapping.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                         mapping.numeroRecibo = linhaS1005.numeroRecibo
                         mapping.IDOperacao = linhaS1005.IDOperacao
                         tabelaCargos.Add(mapping)
@@ -814,11 +814,11 @@ Public Class S1005Business
             Next
             ' Only accepted and awaiting events can turn into exclusions or be listed as still
             ' processing.
-            TabelaS1005 = TabelaS1005.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList
+            TabelaS1005 = TabelaS1005.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList
             For Each linhaS1005 In TabelaS1005
                 Dim count As Integer = TabelaFolha.Where(Function(x) x.CNPJ = linhaS1005.CNPJ And x.IniValid = linhaS1005.IniValid).Count
                 If count = 0 Then
-                    If linhaS1005.idTipoRetorno = 1 And Not linhaS1005.IDOperacao = 4 Then
+                    If linhaS1005.idTipoRetorno = TipoRetorno.SUCESSO And Not linhaS1005.IDOperacao = 4 Then
                         Dim mapping As New S1005Mapping()
                         mapping.CNPJ = linhaS1005.CNPJ
                         mapping.IniValid = linhaS1005.IniValid
@@ -831,11 +831,11 @@ Public Class S1005Business
                         mapping.retornoProcessamento = linhaS1005.retornoProcessamento
                         mapping.mensagemProcessamento = linhaS1005.mensagemProcessamento
                         mapping.SituacaoEnvio = "Aguardando Envio"
-                        mapping.idTipoRetorno = 4
+                        mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                         mapping.numeroRecibo = linhaS1005.numeroRecibo
                         mapping.IDOperacao = 4
                         tabelaCargos.Add(mapping)
-                    ElseIf linhaS1005.idTipoRetorno = 3 Then
+                    ElseIf linhaS1005.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                         Dim mapping As New S1005Mapping()
                         mapping.CNPJ = linhaS1005.CNPJ
                         mapping.IniValid = linhaS1005.IniValid
@@ -848,7 +848,7 @@ Public Class S1005Business
                         mapping.retornoProcessamento = linhaS1005.retornoProcessamento
                         mapping.mensagemProcessamento = linhaS1005.mensagemProcessamento
                         mapping.SituacaoEnvio = "Aguardando Processamento"
-                        mapping.idTipoRetorno = 3
+                        mapping.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                         mapping.numeroRecibo = linhaS1005.numeroRecibo
                         mapping.IDOperacao = linhaS1005.IDOperacao
                         tabelaCargos.Add(mapping)
@@ -949,10 +949,10 @@ Public Class S1005Business
             ' A receipt number marks the event as accepted (1) and keeps the receipt XML as the
             ' message. Without a receipt the event gets 2 and the message stays empty.
             If Not String.IsNullOrEmpty(obj.numeroRecibo) Then
-                obj.idTipoRetorno = 1
+                obj.idTipoRetorno = TipoRetorno.SUCESSO
                 obj.mensagemProcessamento = xmlReciboString
             Else
-                obj.idTipoRetorno = 2
+                obj.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
             ' Defaults to inclusion. The inclusao, alteracao and exclusao checks below replace it,
             ' and when several groups are present the later check wins, exclusion last.

@@ -24,7 +24,7 @@ Public Class S1010
             Dim mappingList As List(Of S1010Mapping) = (New S1010Business).RETORNA_DADOS
             ' Only records with idTipoRetorno 2 or 4 are sent. All others are dropped before the
             ' progress bar is sized, so its maximum matches the loop.
-            mappingList = mappingList.Where(Function(x) x.idTipoRetorno = 2 Or x.idTipoRetorno = 4).ToList
+            mappingList = mappingList.Where(Function(x) x.idTipoRetorno = TipoRetorno.REJEITADOS Or x.idTipoRetorno = TipoRetorno.NAO_GERADO).ToList
             ' Event Ids continue from MaxId and rise by one per record, including records whose
             ' envelope later fails.
             Dim idxId As Integer = (New S1010Business).MaxId
@@ -242,7 +242,7 @@ Public Class S1010
                     xml.WriteStartElement("infoRubrica")
 
                     xml.WriteStartElement("exclusao")
-                    itm.idTipoRetorno = 3
+                    itm.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     evento.IDOperacao = 4
                     itm.IDOperacao = 4
                     xml.WriteStartElement("ideRubrica")

@@ -456,7 +456,7 @@ Public Class S1010Business
                 S1010.retornoProcessamento = registro.retornoProcessamento
                 S1010.mensagemProcessamento = registro.mensagemProcessamento
                 S1010.SituacaoEnvio = "Aguardando Envio"
-                S1010.idTipoRetorno = 4
+                S1010.idTipoRetorno = TipoRetorno.NAO_GERADO
                 S1010.numeroRecibo = registro.numeroRecibo
                 S1010.IDOperacao = 1
                 grid.Add(S1010)
@@ -489,7 +489,7 @@ Public Class S1010Business
                     S1010.retornoProcessamento = registro.retornoProcessamento
                     S1010.mensagemProcessamento = registro.mensagemProcessamento
                     S1010.SituacaoEnvio = "Aguardando Envio"
-                    S1010.idTipoRetorno = 4
+                    S1010.idTipoRetorno = TipoRetorno.NAO_GERADO
                     S1010.numeroRecibo = registro.numeroRecibo
                     S1010.IDOperacao = 1
                     grid.Add(S1010)
@@ -508,7 +508,7 @@ Public Class S1010Business
                     ' The last accepted send for this key was an exclusion, so the item still in
                     ' the payroll is offered as a new inclusion (operation 1), not as an
                     ' alteration.
-                    If registroESOCIAL.idTipoRetorno = 1 And registroESOCIAL.IDOperacao = 4 Then
+                    If registroESOCIAL.idTipoRetorno = TipoRetorno.SUCESSO And registroESOCIAL.IDOperacao = 4 Then
 
                         Dim S1010 As New S1010Mapping()
                         S1010.CodRubr = registro.CodRubr
@@ -534,7 +534,7 @@ Public Class S1010Business
                         S1010.retornoProcessamento = registro.retornoProcessamento
                         S1010.mensagemProcessamento = registro.mensagemProcessamento
                         S1010.SituacaoEnvio = "Aguardando Envio"
-                        S1010.idTipoRetorno = 4
+                        S1010.idTipoRetorno = TipoRetorno.NAO_GERADO
                         S1010.numeroRecibo = registro.numeroRecibo
                         S1010.IDOperacao = 1
                         grid.Add(S1010)
@@ -593,7 +593,7 @@ Public Class S1010Business
                         If (registro.natRubr <> registroESOCIAL.natRubr Or (registro.CodRubr <> registroESOCIAL.CodRubr Or registro.IdeTabRubr <> registroESOCIAL.IdeTabRubr Or registro.dscRubr <> registroESOCIAL.dscRubr) Or registro.tpRubr <> registroESOCIAL.tpRubr Or (
                             registro.codIncCP <> registroESOCIAL.codIncCP Or registro.codIncIRRF <> registroESOCIAL.codIncIRRF Or registro.codIncFGTS <> registroESOCIAL.codIncFGTS Or registro.codIncCPRP <> registroESOCIAL.codIncCPRP Or registro.tetoRemun <> registroESOCIAL.tetoRemun Or
                           registro.observacao <> registroESOCIAL.observacao Or registro.codIncPisPasep <> registroESOCIAL.codIncPisPasep) Or div = 1) And
-                          (registroESOCIAL.IDOperacao = "1" Or registroESOCIAL.IDOperacao = "2") And registroESOCIAL.idTipoRetorno = 1 Then
+                          (registroESOCIAL.IDOperacao = "1" Or registroESOCIAL.IDOperacao = "2") And registroESOCIAL.idTipoRetorno = TipoRetorno.SUCESSO Then
                             Dim S1010 As New S1010Mapping()
                             S1010.CodRubr = registro.CodRubr
                             S1010.IniValid = dtC
@@ -619,11 +619,11 @@ Public Class S1010Business
                             S1010.retornoProcessamento = registroESOCIAL.retornoProcessamento
                             S1010.mensagemProcessamento = registroESOCIAL.mensagemProcessamento
                             S1010.SituacaoEnvio = "Aguardando Envio"
-                            S1010.idTipoRetorno = 4
+                            S1010.idTipoRetorno = TipoRetorno.NAO_GERADO
                             S1010.numeroRecibo = registroESOCIAL.numeroRecibo
                             S1010.IDOperacao = 2
                             grid.Add(S1010)
-                        ElseIf registroESOCIAL.idTipoRetorno = 2 Then
+                        ElseIf registroESOCIAL.idTipoRetorno = TipoRetorno.REJEITADOS Then
                             If registroESOCIAL.mensagemProcessamento.Contains("<codigo>1505</codigo>") Then
                                 Continue For
                             End If
@@ -652,11 +652,11 @@ Public Class S1010Business
                             S1010.retornoProcessamento = registroESOCIAL.retornoProcessamento
                             S1010.mensagemProcessamento = registroESOCIAL.mensagemProcessamento
                             S1010.SituacaoEnvio = "Rejeitado"
-                            S1010.idTipoRetorno = 2
+                            S1010.idTipoRetorno = TipoRetorno.REJEITADOS
                             S1010.numeroRecibo = registroESOCIAL.numeroRecibo
                             S1010.IDOperacao = registroESOCIAL.IDOperacao
                             grid.Add(S1010)
-                        ElseIf registroESOCIAL.idTipoRetorno = 3 Then
+                        ElseIf registroESOCIAL.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim S1010 As New S1010Mapping()
                             S1010.CodRubr = registro.CodRubr
                             S1010.IniValid = dtC
@@ -681,7 +681,7 @@ Public Class S1010Business
                             S1010.retornoProcessamento = registroESOCIAL.retornoProcessamento
                             S1010.mensagemProcessamento = registroESOCIAL.mensagemProcessamento
                             S1010.SituacaoEnvio = "Aguardando Processamento"
-                            S1010.idTipoRetorno = 3
+                            S1010.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             S1010.numeroRecibo = registroESOCIAL.numeroRecibo
                             S1010.IDOperacao = registroESOCIAL.IDOperacao
                             grid.Add(S1010)
@@ -692,7 +692,7 @@ Public Class S1010Business
 
             ' Only accepted (1) and pending (3) sends are checked against the payroll here.
             ' Rejected sends of removed items are not offered for exclusion.
-            ListESocial = ListESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList()
+            ListESocial = ListESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList()
             For Each registro In ListESocial
                 ' The payroll is matched on code and start date only, not on table id. An item
                 ' that moved to another table still counts as present.
@@ -701,7 +701,7 @@ Public Class S1010Business
                     ' An item that was accepted and then left the payroll is offered as an
                     ' exclusion (operation 4). It keeps the sent IdESocial and receipt. An
                     ' exclusion that was already accepted is not offered again.
-                    If registro.idTipoRetorno = 1 And registro.IDOperacao <> 4 Then
+                    If registro.idTipoRetorno = TipoRetorno.SUCESSO And registro.IDOperacao <> 4 Then
                         Dim S1010 As New S1010Mapping()
                         S1010.CodRubr = registro.CodRubr
                         S1010.IniValid = dtC
@@ -724,11 +724,11 @@ Public Class S1010Business
                         S1010.retornoProcessamento = registro.retornoProcessamento
                         S1010.mensagemProcessamento = registro.mensagemProcessamento
                         S1010.SituacaoEnvio = "Aguardando Envio"
-                        S1010.idTipoRetorno = 4
+                        S1010.idTipoRetorno = TipoRetorno.NAO_GERADO
                         S1010.numeroRecibo = registro.numeroRecibo
                         S1010.IDOperacao = 4
                         grid.Add(S1010)
-                    ElseIf registro.idTipoRetorno = 3 Then
+                    ElseIf registro.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                         Dim S1010 As New S1010Mapping()
                         S1010.CodRubr = registro.CodRubr
                         S1010.IniValid = dtC
@@ -751,7 +751,7 @@ Public Class S1010Business
                         S1010.retornoProcessamento = registro.retornoProcessamento
                         S1010.mensagemProcessamento = registro.mensagemProcessamento
                         S1010.SituacaoEnvio = "Aguardando Processamento"
-                        S1010.idTipoRetorno = 3
+                        S1010.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                         S1010.numeroRecibo = registro.numeroRecibo
                         S1010.IDOperacao = registro.IDOperacao
                         grid.Add(S1010)
@@ -850,7 +850,7 @@ Public Class S1010Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Aguardando Envio"
-                    evento.idTipoRetorno = 4
+                    evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
                     evento.Observacao = registro.CodRubr & " - " & registro.dscRubr
                     evento.Id = ""
@@ -871,7 +871,7 @@ Public Class S1010Business
                         evento.XmlRetorno = ""
                         evento.IDOperacao = 1
                         evento.SituacaoEnvio = "Aguardando Envio"
-                        evento.idTipoRetorno = 4
+                        evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         evento.NumeroRecibo = ""
                         evento.Observacao = registro.CodRubr & " - " & registro.dscRubr
                         evento.Id = ""
@@ -883,7 +883,7 @@ Public Class S1010Business
                         ' In this grid an accepted exclusion is offered again as an inclusion only
                         ' when a field differs. Linked processes are not compared on this path. An
                         ' unchanged item adds no row.
-                        If registroESOCIAL.idTipoRetorno = 1 And registroESOCIAL.IDOperacao = 4 Then
+                        If registroESOCIAL.idTipoRetorno = TipoRetorno.SUCESSO And registroESOCIAL.IDOperacao = 4 Then
                             If ((registro.natRubr <> registroESOCIAL.natRubr) Or (registro.CodRubr <> registroESOCIAL.CodRubr Or registro.IdeTabRubr <> registroESOCIAL.IdeTabRubr Or registro.dscRubr <> registroESOCIAL.dscRubr) Or (registro.tpRubr <> registroESOCIAL.tpRubr) Or
                   (registro.codIncCP <> registroESOCIAL.codIncCP Or registro.codIncIRRF <> registroESOCIAL.codIncIRRF Or registro.codIncFGTS <> registroESOCIAL.codIncFGTS Or registro.codIncCPRP <> registroESOCIAL.codIncCPRP Or registro.tetoRemun <> registroESOCIAL.tetoRemun Or
                   registro.observacao <> registroESOCIAL.observacao Or registro.codIncPisPasep <> registroESOCIAL.codIncPisPasep)) Then
@@ -898,7 +898,7 @@ Public Class S1010Business
                                 evento.XmlRetorno = ""
                                 evento.IDOperacao = 1
                                 evento.SituacaoEnvio = "Aguardando Envio"
-                                evento.idTipoRetorno = 4
+                                evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                                 evento.NumeroRecibo = ""
                                 evento.Observacao = registro.CodRubr & " - " & registro.dscRubr
                                 evento.Id = ""
@@ -948,7 +948,7 @@ Public Class S1010Business
                             Next
                             If (registro.natRubr <> registroESOCIAL.natRubr Or (registro.CodRubr <> registroESOCIAL.CodRubr Or registro.IdeTabRubr <> registroESOCIAL.IdeTabRubr Or registro.dscRubr <> registroESOCIAL.dscRubr) Or registro.tpRubr <> registroESOCIAL.tpRubr Or
                                 (registro.codIncCP <> registroESOCIAL.codIncCP Or registro.codIncIRRF <> registroESOCIAL.codIncIRRF Or registro.codIncFGTS <> registroESOCIAL.codIncFGTS Or registro.codIncCPRP <> registroESOCIAL.codIncCPRP Or registro.codIncPisPasep <> registroESOCIAL.codIncPisPasep Or registro.tetoRemun <> registroESOCIAL.tetoRemun Or registro.observacao <> registroESOCIAL.observacao) Or div = 1) And
-                                (registroESOCIAL.IDOperacao = "1" Or registroESOCIAL.IDOperacao = "2") And registroESOCIAL.idTipoRetorno = 1 Then
+                                (registroESOCIAL.IDOperacao = "1" Or registroESOCIAL.IDOperacao = "2") And registroESOCIAL.idTipoRetorno = TipoRetorno.SUCESSO Then
                                 Dim evento As New Evento
                                 evento.Nome = "S1010"
                                 evento.Descricao = "Tabela de Rubricas"
@@ -960,12 +960,12 @@ Public Class S1010Business
                                 evento.XmlRetorno = registroESOCIAL.mensagemProcessamento
                                 evento.IDOperacao = 2
                                 evento.SituacaoEnvio = "Aguardando Envio"
-                                evento.idTipoRetorno = 4
+                                evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                                 evento.NumeroRecibo = registroESOCIAL.numeroRecibo
                                 evento.Observacao = registro.CodRubr & " - " & registro.dscRubr
                                 evento.Id = registroESOCIAL.IdESocial
                                 grid.Add(evento)
-                            ElseIf registroESOCIAL.idTipoRetorno = 1 Then
+                            ElseIf registroESOCIAL.idTipoRetorno = TipoRetorno.SUCESSO Then
                                 Dim evento As New Evento
                                 evento.Nome = "S1010"
                                 evento.Descricao = "Tabela de Rubricas"
@@ -977,12 +977,12 @@ Public Class S1010Business
                                 evento.XmlRetorno = registroESOCIAL.mensagemProcessamento
                                 evento.IDOperacao = registroESOCIAL.IDOperacao
                                 evento.SituacaoEnvio = "Concluído"
-                                evento.idTipoRetorno = 1
+                                evento.idTipoRetorno = TipoRetorno.SUCESSO
                                 evento.NumeroRecibo = registroESOCIAL.numeroRecibo
                                 evento.Observacao = registro.CodRubr & " - " & registro.dscRubr
                                 evento.Id = registroESOCIAL.IdESocial
                                 grid.Add(evento)
-                            ElseIf registroESOCIAL.idTipoRetorno = 2 Then
+                            ElseIf registroESOCIAL.idTipoRetorno = TipoRetorno.REJEITADOS Then
                                 If registroESOCIAL.mensagemProcessamento.Contains("<codigo>1505</codigo>") Then
                                     Continue For
                                 End If
@@ -998,12 +998,12 @@ Public Class S1010Business
                                 evento.XmlRetorno = registroESOCIAL.mensagemProcessamento
                                 evento.IDOperacao = registroESOCIAL.IDOperacao
                                 evento.SituacaoEnvio = "Rejeitado"
-                                evento.idTipoRetorno = 2
+                                evento.idTipoRetorno = TipoRetorno.REJEITADOS
                                 evento.NumeroRecibo = registroESOCIAL.numeroRecibo
                                 evento.Observacao = registro.CodRubr & " - " & registro.dscRubr
                                 evento.Id = registroESOCIAL.IdESocial
                                 grid.Add(evento)
-                            ElseIf registroESOCIAL.idTipoRetorno = 3 Then
+                            ElseIf registroESOCIAL.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                                 Dim evento As New Evento
                                 evento.Nome = "S1010"
                                 evento.Descricao = "Tabela de Rubricas"
@@ -1015,7 +1015,7 @@ Public Class S1010Business
                                 evento.XmlRetorno = registroESOCIAL.mensagemProcessamento
                                 evento.IDOperacao = registroESOCIAL.IDOperacao
                                 evento.SituacaoEnvio = "Aguardando Processamento"
-                                evento.idTipoRetorno = 3
+                                evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                 evento.NumeroRecibo = registroESOCIAL.numeroRecibo
                                 evento.Observacao = registro.CodRubr & " - " & registro.dscRubr
                                 evento.Id = registroESOCIAL.IdESocial
@@ -1026,13 +1026,13 @@ Public Class S1010Business
                 Next
                 ' Reassigning the parameter changes only this method's variable. The caller's list
                 ' is left as it was.
-                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList()
+                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList()
                 For Each registro In listESocial
                     ' Unlike RETORNA_DADOS, this match also requires the table id. An item that
                     ' changed table is therefore listed for exclusion here.
                     Dim total As Integer = listFolha.Where(Function(x) x.CodRubr = registro.CodRubr And x.IdeTabRubr = registro.IdeTabRubr And x.IniValid = registro.IniValid).Count()
                     If total = 0 Then
-                        If registro.idTipoRetorno = 1 And registro.IDOperacao <> 4 Then
+                        If registro.idTipoRetorno = TipoRetorno.SUCESSO And registro.IDOperacao <> 4 Then
                             Dim evento As New Evento
                             evento.Nome = "S1010"
                             evento.Descricao = "Tabela de Rubricas"
@@ -1044,12 +1044,12 @@ Public Class S1010Business
                             evento.XmlRetorno = registro.mensagemProcessamento
                             evento.IDOperacao = 4
                             evento.SituacaoEnvio = "Aguardando Envio"
-                            evento.idTipoRetorno = 4
+                            evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = registro.numeroRecibo
                             evento.Observacao = registro.CodRubr & " - " & registro.dscRubr
                             evento.Id = registro.IdESocial
                             grid.Add(evento)
-                        ElseIf registro.idTipoRetorno = 3 Then
+                        ElseIf registro.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim evento As New Evento
                             evento.Nome = "S1010"
                             evento.Descricao = "Tabela de Rubricas"
@@ -1061,7 +1061,7 @@ Public Class S1010Business
                             evento.XmlRetorno = registro.mensagemProcessamento
                             evento.IDOperacao = registro.IDOperacao
                             evento.SituacaoEnvio = "Aguardando Processamento"
-                            evento.idTipoRetorno = 3
+                            evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             evento.NumeroRecibo = registro.numeroRecibo
                             evento.Observacao = registro.CodRubr & " - " & registro.dscRubr
                             evento.Id = registro.IdESocial
@@ -1137,10 +1137,10 @@ Public Class S1010Business
             ' as the message. Without a receipt the send is marked rejected (2) and the message is
             ' left empty.
             If Not String.IsNullOrEmpty(eventoS1010.numeroRecibo) Then
-                eventoS1010.idTipoRetorno = 1
+                eventoS1010.idTipoRetorno = TipoRetorno.SUCESSO
                 eventoS1010.mensagemProcessamento = stringWs1
             Else
-                eventoS1010.idTipoRetorno = 2
+                eventoS1010.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
             eventoS1010.IDOperacao = 1
             eventoS1010.retornoProcessamento = True

@@ -52,7 +52,7 @@ Public Class S1020
         Try
             Dim mapping As New List(Of S1020Mapping)
             Dim mappingList As List(Of S1020Mapping) = (New S1020Business).RETORNA_DADOS
-            mappingList = mappingList.Where(Function(x) x.idTipoRetorno = 2 Or x.idTipoRetorno = 4).ToList
+            mappingList = mappingList.Where(Function(x) x.idTipoRetorno = TipoRetorno.REJEITADOS Or x.idTipoRetorno = TipoRetorno.NAO_GERADO).ToList
 
             ' Ids continue from MaxId and rise by one per record, even when an envelope fails.
             Dim idxId As Integer = (New S1020Business).MaxId
@@ -210,7 +210,7 @@ Public Class S1020
                 xml.WriteStartElement("infoLotacao")
                 xml.WriteStartElement("exclusao")
                 ' Only the first record is marked with idTipoRetorno 3 and operation 4.
-                mapping(0).idTipoRetorno = 3
+                mapping(0).idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                 mapping(0).IDOperacao = "4"
                 xml.WriteStartElement("ideLotacao")
                 xml.WriteElementString("codLotacao", mapping(0).CodLotacao)

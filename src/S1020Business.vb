@@ -356,7 +356,7 @@ Public Class S1020Business
                 S1020Incluir.retornoProcessamento = linha.retornoProcessamento
                 S1020Incluir.mensagemProcessamento = linha.mensagemProcessamento
                 S1020Incluir.SituacaoEnvio = "Aguardando Envio"
-                S1020Incluir.idTipoRetorno = 4
+                S1020Incluir.idTipoRetorno = TipoRetorno.NAO_GERADO
                 S1020Incluir.numeroRecibo = linha.numeroRecibo
                 S1020Incluir.IDOperacao = 1
                 listaRETORNO.Add(S1020Incluir)
@@ -379,7 +379,7 @@ Public Class S1020Business
                     S1020Incluir.retornoProcessamento = linha.retornoProcessamento
                     S1020Incluir.mensagemProcessamento = linha.mensagemProcessamento
                     S1020Incluir.SituacaoEnvio = "Aguardando Envio"
-                    S1020Incluir.idTipoRetorno = 4
+                    S1020Incluir.idTipoRetorno = TipoRetorno.NAO_GERADO
                     S1020Incluir.numeroRecibo = linha.numeroRecibo
                     S1020Incluir.IDOperacao = 1
                     listaRETORNO.Add(S1020Incluir)
@@ -391,7 +391,7 @@ Public Class S1020Business
                     ' exception.
                     ultimoRegistro.IDOperacao = CInt(New S1020Business().RetornaIDOperacao(ultimoRegistro.CodLotacao, ultimoRegistro.IniValid, ultimoRegistro.dataHora))
                     'verifica se o ultimo registro esta com operacao = 4. se sim, insere novamente;
-                    If ultimoRegistro.idTipoRetorno = 1 And ultimoRegistro.IDOperacao = 4 Then
+                    If ultimoRegistro.idTipoRetorno = TipoRetorno.SUCESSO And ultimoRegistro.IDOperacao = 4 Then
                         Dim S1020Incluir As New S1020Mapping
                         S1020Incluir.CodLotacao = linha.CodLotacao
                         S1020Incluir.IniValid = inicio
@@ -403,11 +403,11 @@ Public Class S1020Business
                         S1020Incluir.retornoProcessamento = linha.retornoProcessamento
                         S1020Incluir.mensagemProcessamento = linha.mensagemProcessamento
                         S1020Incluir.SituacaoEnvio = "Aguardando Envio"
-                        S1020Incluir.idTipoRetorno = 4
+                        S1020Incluir.idTipoRetorno = TipoRetorno.NAO_GERADO
                         S1020Incluir.numeroRecibo = linha.numeroRecibo
                         S1020Incluir.IDOperacao = 1
                         listaRETORNO.Add(S1020Incluir)
-                    ElseIf (linha.Fpas <> ultimoRegistro.Fpas Or linha.CodLotacao <> ultimoRegistro.CodLotacao Or linha.TpLotacao <> ultimoRegistro.TpLotacao Or linha.CodTercs <> ultimoRegistro.CodTercs) And (ultimoRegistro.IDOperacao = "1" Or ultimoRegistro.IDOperacao = "2") And ultimoRegistro.idTipoRetorno = 1 Then
+                    ElseIf (linha.Fpas <> ultimoRegistro.Fpas Or linha.CodLotacao <> ultimoRegistro.CodLotacao Or linha.TpLotacao <> ultimoRegistro.TpLotacao Or linha.CodTercs <> ultimoRegistro.CodTercs) And (ultimoRegistro.IDOperacao = "1" Or ultimoRegistro.IDOperacao = "2") And ultimoRegistro.idTipoRetorno = TipoRetorno.SUCESSO Then
                         Dim S1020Incluir As New S1020Mapping
                         S1020Incluir.CodLotacao = linha.CodLotacao
                         S1020Incluir.IniValid = ultimoRegistro.IniValid
@@ -419,7 +419,7 @@ Public Class S1020Business
                         S1020Incluir.retornoProcessamento = ultimoRegistro.retornoProcessamento
                         S1020Incluir.mensagemProcessamento = ultimoRegistro.mensagemProcessamento
                         S1020Incluir.SituacaoEnvio = "Aguardando Envio"
-                        S1020Incluir.idTipoRetorno = 4
+                        S1020Incluir.idTipoRetorno = TipoRetorno.NAO_GERADO
                         S1020Incluir.numeroRecibo = ultimoRegistro.numeroRecibo
                         S1020Incluir.IDOperacao = 2
                         listaRETORNO.Add(S1020Incluir)
@@ -428,7 +428,7 @@ Public Class S1020Business
                         ' lotação is left out of the result. mostraGridS1020 shows the same case
                         ' as "Concluído". Keep the two decision trees in step when changing
                         ' either.
-                        If ultimoRegistro.idTipoRetorno = 2 Then
+                        If ultimoRegistro.idTipoRetorno = TipoRetorno.REJEITADOS Then
                             Dim S1020Incluir As New S1020Mapping
                             S1020Incluir.CodLotacao = linha.CodLotacao
                             S1020Incluir.IniValid = ultimoRegistro.IniValid
@@ -440,11 +440,11 @@ Public Class S1020Business
                             S1020Incluir.retornoProcessamento = ultimoRegistro.retornoProcessamento
                             S1020Incluir.mensagemProcessamento = ultimoRegistro.mensagemProcessamento
                             S1020Incluir.SituacaoEnvio = "Rejeitado"
-                            S1020Incluir.idTipoRetorno = 2
+                            S1020Incluir.idTipoRetorno = TipoRetorno.REJEITADOS
                             S1020Incluir.numeroRecibo = ultimoRegistro.numeroRecibo
                             S1020Incluir.IDOperacao = ultimoRegistro.IDOperacao
                             listaRETORNO.Add(S1020Incluir)
-                        ElseIf ultimoRegistro.idTipoRetorno = 3 Then
+                        ElseIf ultimoRegistro.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim S1020Incluir As New S1020Mapping
                             S1020Incluir.CodLotacao = linha.CodLotacao
                             S1020Incluir.IniValid = ultimoRegistro.IniValid
@@ -456,7 +456,7 @@ Public Class S1020Business
                             S1020Incluir.retornoProcessamento = ultimoRegistro.retornoProcessamento
                             S1020Incluir.mensagemProcessamento = ultimoRegistro.mensagemProcessamento
                             S1020Incluir.SituacaoEnvio = "Aguardando Processamento"
-                            S1020Incluir.idTipoRetorno = 3
+                            S1020Incluir.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             S1020Incluir.numeroRecibo = ultimoRegistro.numeroRecibo
                             S1020Incluir.IDOperacao = ultimoRegistro.IDOperacao
                             listaRETORNO.Add(S1020Incluir)
@@ -467,11 +467,11 @@ Public Class S1020Business
             ' Second pass: rejected rows (2) are discarded first. An accepted non-exclusion with
             ' no payroll row becomes an exclusion (4). A pending row (3) is shown as waiting. An
             ' accepted exclusion produces nothing.
-            listaESocial = listaESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList
+            listaESocial = listaESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList
             For Each linha In listaESocial
                 Dim contador As Integer = listaFolha.Where(Function(x) x.CodLotacao = linha.CodLotacao And x.IniValid = linha.IniValid).Count
                 If contador = 0 Then
-                    If linha.idTipoRetorno = 1 And linha.IDOperacao <> 4 Then
+                    If linha.idTipoRetorno = TipoRetorno.SUCESSO And linha.IDOperacao <> 4 Then
                         Dim S1020Incluir As New S1020Mapping
                         S1020Incluir.CodLotacao = linha.CodLotacao
                         S1020Incluir.IniValid = linha.IniValid
@@ -483,11 +483,11 @@ Public Class S1020Business
                         S1020Incluir.retornoProcessamento = linha.retornoProcessamento
                         S1020Incluir.mensagemProcessamento = linha.mensagemProcessamento
                         S1020Incluir.SituacaoEnvio = "Aguardando Envio"
-                        S1020Incluir.idTipoRetorno = 4
+                        S1020Incluir.idTipoRetorno = TipoRetorno.NAO_GERADO
                         S1020Incluir.numeroRecibo = linha.numeroRecibo
                         S1020Incluir.IDOperacao = 4
                         listaRETORNO.Add(S1020Incluir)
-                    ElseIf linha.idTipoRetorno = 3 Then
+                    ElseIf linha.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                         Dim S1020Incluir As New S1020Mapping
                         S1020Incluir.CodLotacao = linha.CodLotacao
                         S1020Incluir.IniValid = linha.IniValid
@@ -499,7 +499,7 @@ Public Class S1020Business
                         S1020Incluir.retornoProcessamento = linha.retornoProcessamento
                         S1020Incluir.mensagemProcessamento = linha.mensagemProcessamento
                         S1020Incluir.SituacaoEnvio = "Aguardando Processamento"
-                        S1020Incluir.idTipoRetorno = 3
+                        S1020Incluir.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                         S1020Incluir.numeroRecibo = linha.numeroRecibo
                         S1020Incluir.IDOperacao = linha.IDOperacao
                         listaRETORNO.Add(S1020Incluir)
@@ -553,7 +553,7 @@ Public Class S1020Business
                     ev.XmlRetorno = ""
                     ev.IDOperacao = 1
                     ev.SituacaoEnvio = "Aguardando Envio"
-                    ev.idTipoRetorno = 4
+                    ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                     ev.NumeroRecibo = ""
                     ev.Observacao = "Tabela de Lotações Tributárias"
                     ev.Id = ""
@@ -575,7 +575,7 @@ Public Class S1020Business
                         ev.XmlRetorno = ""
                         ev.IDOperacao = 1
                         ev.SituacaoEnvio = "Aguardando Envio"
-                        ev.idTipoRetorno = 4
+                        ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                         ev.NumeroRecibo = ""
                         ev.Observacao = "Tabela de Lotações Tributárias"
                         ev.Id = ""
@@ -584,7 +584,7 @@ Public Class S1020Business
                         Dim ultimoRegistro As S1020Mapping = listESocial.Where(Function(x) x.CodLotacao = linhaFolha.CodLotacao And x.IniValid = linhaFolha.IniValid).SingleOrDefault
                         ultimoRegistro.IDOperacao = CInt(New S1020Business().RetornaIDOperacao(ultimoRegistro.CodLotacao, ultimoRegistro.IniValid, ultimoRegistro.dataHora))
                         'verifica se o ultimo registro esta com operacao = 4. se sim, insere novamente;
-                        If ultimoRegistro.idTipoRetorno = 1 And ultimoRegistro.IDOperacao = 4 Then
+                        If ultimoRegistro.idTipoRetorno = TipoRetorno.SUCESSO And ultimoRegistro.IDOperacao = 4 Then
                             Dim ev As New Evento
                             ev.Nome = "S1020"
                             ev.Descricao = "Tabela de Lotações Tributárias"
@@ -596,12 +596,12 @@ Public Class S1020Business
                             ev.XmlRetorno = ""
                             ev.IDOperacao = 1
                             ev.SituacaoEnvio = "Aguardando Envio"
-                            ev.idTipoRetorno = 4
+                            ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                             ev.NumeroRecibo = ""
                             ev.Observacao = "Tabela de Lotações Tributárias"
                             ev.Id = ""
                             lista.Add(ev)
-                        ElseIf (linhaFolha.Fpas <> ultimoRegistro.Fpas Or linhaFolha.CodLotacao <> ultimoRegistro.CodLotacao Or linhaFolha.TpLotacao <> ultimoRegistro.TpLotacao Or linhaFolha.CodTercs <> ultimoRegistro.CodTercs) And (ultimoRegistro.IDOperacao = "1" Or ultimoRegistro.IDOperacao = "2") And ultimoRegistro.idTipoRetorno = 1 Then
+                        ElseIf (linhaFolha.Fpas <> ultimoRegistro.Fpas Or linhaFolha.CodLotacao <> ultimoRegistro.CodLotacao Or linhaFolha.TpLotacao <> ultimoRegistro.TpLotacao Or linhaFolha.CodTercs <> ultimoRegistro.CodTercs) And (ultimoRegistro.IDOperacao = "1" Or ultimoRegistro.IDOperacao = "2") And ultimoRegistro.idTipoRetorno = TipoRetorno.SUCESSO Then
                             Dim ev As New Evento
                             ev.Nome = "S1020"
                             ev.Descricao = "Tabela de Lotações Tributárias"
@@ -615,7 +615,7 @@ Public Class S1020Business
                             ev.XmlRetorno = ultimoRegistro.mensagemProcessamento
                             ev.IDOperacao = 2
                             ev.SituacaoEnvio = "Aguardando Envio"
-                            ev.idTipoRetorno = 4
+                            ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                             ev.NumeroRecibo = ultimoRegistro.numeroRecibo
                             ev.Observacao = "Tabela de Lotações Tributárias"
                             ev.Id = ultimoRegistro.IdESocial
@@ -623,7 +623,7 @@ Public Class S1020Business
                         Else
                             ' An accepted row with no difference from the payroll is shown as
                             ' completed, keeping its stored operation.
-                            If ultimoRegistro.idTipoRetorno = 1 Then
+                            If ultimoRegistro.idTipoRetorno = TipoRetorno.SUCESSO Then
                                 Dim ev As New Evento
                                 ev.Nome = "S1020"
                                 ev.Descricao = "Tabela de Lotações Tributárias"
@@ -635,12 +635,12 @@ Public Class S1020Business
                                 ev.XmlRetorno = ultimoRegistro.mensagemProcessamento
                                 ev.IDOperacao = ultimoRegistro.IDOperacao
                                 ev.SituacaoEnvio = "Concluído"
-                                ev.idTipoRetorno = 1
+                                ev.idTipoRetorno = TipoRetorno.SUCESSO
                                 ev.NumeroRecibo = ultimoRegistro.numeroRecibo
                                 ev.Observacao = "Tabela de Lotações Tributárias"
                                 ev.Id = ultimoRegistro.IdESocial
                                 lista.Add(ev)
-                            ElseIf ultimoRegistro.idTipoRetorno = 2 Then
+                            ElseIf ultimoRegistro.idTipoRetorno = TipoRetorno.REJEITADOS Then
                                 Dim ev As New Evento
                                 ev.Nome = "S1020"
                                 ev.Descricao = "Tabela de Lotações Tributárias"
@@ -652,12 +652,12 @@ Public Class S1020Business
                                 ev.XmlRetorno = ultimoRegistro.mensagemProcessamento
                                 ev.IDOperacao = ultimoRegistro.IDOperacao
                                 ev.SituacaoEnvio = "Rejeitado"
-                                ev.idTipoRetorno = 2
+                                ev.idTipoRetorno = TipoRetorno.REJEITADOS
                                 ev.NumeroRecibo = ultimoRegistro.numeroRecibo
                                 ev.Observacao = "Tabela de Lotações Tributárias"
                                 ev.Id = ultimoRegistro.IdESocial
                                 lista.Add(ev)
-                            ElseIf ultimoRegistro.idTipoRetorno = 3 Then
+                            ElseIf ultimoRegistro.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                                 Dim ev As New Evento
                                 ev.Nome = "S1020"
                                 ev.Descricao = "Tabela de Lotações Tributárias"
@@ -669,7 +669,7 @@ Public Class S1020Business
                                 ev.XmlRetorno = ultimoRegistro.mensagemProcessamento
                                 ev.IDOperacao = ultimoRegistro.IDOperacao
                                 ev.SituacaoEnvio = "Aguardando Processamento"
-                                ev.idTipoRetorno = 3
+                                ev.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                 ev.NumeroRecibo = ultimoRegistro.numeroRecibo
                                 ev.Observacao = "Tabela de Lotações Tributárias"
                                 ev.Id = ultimoRegistro.IdESocial
@@ -680,13 +680,13 @@ Public Class S1020Business
                 Next
                 ' Rejected rows are dropped before the second pass, so a rejected lotação missing
                 ' from the payroll does not appear in the grid.
-                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList
+                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList
                 For Each linhaESocial In listESocial
                     Dim contador As Integer = listFolha.Where(Function(x) x.CodLotacao = linhaESocial.CodLotacao And x.IniValid = linhaESocial.IniValid).Count
                     If contador = 0 Then
                         ' An accepted non-exclusion that the payroll no longer has is offered as
                         ' an exclusion (4). Accepted exclusions are not shown again.
-                        If linhaESocial.idTipoRetorno = 1 And linhaESocial.IDOperacao <> 4 Then
+                        If linhaESocial.idTipoRetorno = TipoRetorno.SUCESSO And linhaESocial.IDOperacao <> 4 Then
                             Dim ev As New Evento
                             ev.Nome = "S1020"
                             ev.Descricao = "Tabela de Lotações Tributárias"
@@ -698,12 +698,12 @@ Public Class S1020Business
                             ev.XmlRetorno = linhaESocial.mensagemProcessamento
                             ev.IDOperacao = 4
                             ev.SituacaoEnvio = "Aguardando Envio"
-                            ev.idTipoRetorno = 4
+                            ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                             ev.NumeroRecibo = linhaESocial.numeroRecibo
                             ev.Observacao = "Tabela de Lotações Tributárias"
                             ev.Id = linhaESocial.IdESocial
                             lista.Add(ev)
-                        ElseIf linhaESocial.idTipoRetorno = 3 Then
+                        ElseIf linhaESocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim ev As New Evento
                             ev.Nome = "S1020"
                             ev.Descricao = "Tabela de Lotações Tributárias"
@@ -715,7 +715,7 @@ Public Class S1020Business
                             ev.XmlRetorno = linhaESocial.mensagemProcessamento
                             ev.IDOperacao = linhaESocial.IDOperacao
                             ev.SituacaoEnvio = "Aguardando Processamento"
-                            ev.idTipoRetorno = 3
+                            ev.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             ev.NumeroRecibo = linhaESocial.numeroRecibo
                             ev.Observacao = "Tabela de Lotações Tributárias"
                             ev.Id = linhaESocial.IdESocial
@@ -793,10 +793,10 @@ Public Class S1020Business
             End If
             'Preenche o retornoProcessamento, idTipoRetorno e mensagemProcessamento de acordo com o XML de recibo
             If Not String.IsNullOrEmpty(S1020BancoNovo.numeroRecibo) Then
-                S1020BancoNovo.idTipoRetorno = 1
+                S1020BancoNovo.idTipoRetorno = TipoRetorno.SUCESSO
                 S1020BancoNovo.mensagemProcessamento = objetoXMLrecibo
             Else
-                S1020BancoNovo.idTipoRetorno = 2
+                S1020BancoNovo.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
             S1020BancoNovo.IDOperacao = 1
 

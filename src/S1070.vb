@@ -41,7 +41,7 @@ Public Class S1070
             Dim rjroList As List(Of S1070Mapping) = RETORNA_DADOS()
             ' RETORNA_DADOS also returns entries with idTipoRetorno 3 (awaiting processing). They
             ' are dropped here, so only states 2 and 4 become events.
-            rjroList = rjroList.Where(Function(x) x.idTipoRetorno = 2 Or x.idTipoRetorno = 4).ToList()
+            rjroList = rjroList.Where(Function(x) x.idTipoRetorno = TipoRetorno.REJEITADOS Or x.idTipoRetorno = TipoRetorno.NAO_GERADO).ToList()
             Dim maxID = New S1070Business().MaxId()
 
             Dim evento = New Evento()
@@ -247,7 +247,7 @@ Public Class S1070
                         .retornoProcessamento = projudPro.retornoProcessamento,
                         .mensagemProcessamento = projudPro.mensagemProcessamento,
                         .SituacaoEnvio = "Aguardando Envio",
-                        .idTipoRetorno = 4,
+                        .idTipoRetorno = TipoRetorno.NAO_GERADO,
                         .numeroRecibo = projudPro.numeroRecibo,
                         .IDOperacao = 1}
                 mappingList.Add(existsMapping)
@@ -273,7 +273,7 @@ Public Class S1070
                     new_projudPro.retornoProcessamento = xProjudPro.retornoProcessamento
                     new_projudPro.mensagemProcessamento = xProjudPro.mensagemProcessamento
                     new_projudPro.SituacaoEnvio = "Aguardando Envio"
-                    new_projudPro.idTipoRetorno = 4
+                    new_projudPro.idTipoRetorno = TipoRetorno.NAO_GERADO
                     new_projudPro.numeroRecibo = xProjudPro.numeroRecibo
                     new_projudPro.IDOperacao = 1
                     mappingList.Add(new_projudPro)
@@ -288,7 +288,7 @@ Public Class S1070
                     projudPro.IDOperacao = New S1070Business().RetornaIDOperacao(projudPro.TpProc, projudPro.NrProc, projudPro.IniValid, projudPro.dataHora)
                     ' An accepted record whose last operation was a deletion, still present in the
                     ' payroll, is sent again as a new inclusion.
-                    If projudPro.idTipoRetorno = 1 And projudPro.IDOperacao = 4 Then  'ja existe e é para excluir 
+                    If projudPro.idTipoRetorno = TipoRetorno.SUCESSO And projudPro.IDOperacao = 4 Then  'ja existe e é para excluir 
                         Dim existsMapping = New S1070Mapping With {
                             .TpProc = xProjudPro.TpProc,
                             .NrProc = xProjudPro.NrProc,
@@ -305,7 +305,7 @@ Public Class S1070
                             .retornoProcessamento = xProjudPro.retornoProcessamento,
                             .mensagemProcessamento = xProjudPro.mensagemProcessamento,
                             .SituacaoEnvio = "Aguardando Envio",
-                            .idTipoRetorno = 4,
+                            .idTipoRetorno = TipoRetorno.NAO_GERADO,
                             .numeroRecibo = xProjudPro.numeroRecibo,
                             .IDOperacao = 1}
                         mappingList.Add(existsMapping)
@@ -324,7 +324,7 @@ Public Class S1070
                         xProjudPro.ufVara <> projudPro.ufVara Or
                         (xProjudPro.CodMunic = projudPro.CodMunic) = False Or
                         (xProjudPro.IdVara = projudPro.IdVara) = False Or
-                        ((xProjudPro.listaInfoSusp.Count > 0 Or projudPro.listaInfoSusp.Count > 0) And (projudPro.IDOperacao = "1" Or projudPro.IDOperacao = "2") And projudPro.idTipoRetorno = 1) Then
+                        ((xProjudPro.listaInfoSusp.Count > 0 Or projudPro.listaInfoSusp.Count > 0) And (projudPro.IDOperacao = "1" Or projudPro.IDOperacao = "2") And projudPro.idTipoRetorno = TipoRetorno.SUCESSO) Then
                             For ix = 0 To xProjudPro.listaInfoSusp.Count - 1
                                 For ip As Integer = 0 To projudPro.listaInfoSusp.Count - 1
                                     ' Suspension entries are paired by IdESocial and code. An
@@ -376,7 +376,7 @@ Public Class S1070
                                     .retornoProcessamento = projudPro.retornoProcessamento,
                                     .mensagemProcessamento = projudPro.mensagemProcessamento,
                                     .SituacaoEnvio = "Aguardando Envio",
-                                    .idTipoRetorno = 4,
+                                    .idTipoRetorno = TipoRetorno.NAO_GERADO,
                                     .numeroRecibo = projudPro.numeroRecibo,
                                     .IDOperacao = 2}
                                 mappingList.Add(existsMapping)
@@ -385,7 +385,7 @@ Public Class S1070
                             ' An unchanged record in state 2 or 3 is carried over with payroll
                             ' data and its state and operation unchanged. Other states produce no
                             ' entry.
-                            If (projudPro.idTipoRetorno = 2) Then 'Aguardando Envio / Rejeitado -> Rejeitado
+                            If (projudPro.idTipoRetorno = TipoRetorno.REJEITADOS) Then 'Aguardando Envio / Rejeitado -> Rejeitado
                                 Dim existsMapping = New S1070Mapping With {
                                     .TpProc = xProjudPro.TpProc,
                                     .NrProc = xProjudPro.NrProc,
@@ -402,11 +402,11 @@ Public Class S1070
                                     .retornoProcessamento = projudPro.retornoProcessamento,
                                     .mensagemProcessamento = projudPro.mensagemProcessamento,
                                     .SituacaoEnvio = "Rejeitado",
-                                    .idTipoRetorno = 2,
+                                    .idTipoRetorno = TipoRetorno.REJEITADOS,
                                     .numeroRecibo = projudPro.numeroRecibo,
                                     .IDOperacao = projudPro.IDOperacao}
                                 mappingList.Add(existsMapping)
-                            ElseIf (projudPro.idTipoRetorno = 3) Then 'Rej/Envio-> Envio
+                            ElseIf (projudPro.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO) Then 'Rej/Envio-> Envio
                                 Dim existsMapping = New S1070Mapping With {
                                     .TpProc = xProjudPro.TpProc,
                                     .NrProc = xProjudPro.NrProc,
@@ -423,7 +423,7 @@ Public Class S1070
                                     .retornoProcessamento = projudPro.retornoProcessamento,
                                     .mensagemProcessamento = projudPro.mensagemProcessamento,
                                     .SituacaoEnvio = "Aguardando Processamento",
-                                    .idTipoRetorno = 3,
+                                    .idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO,
                                     .numeroRecibo = projudPro.numeroRecibo,
                                     .IDOperacao = projudPro.IDOperacao}
                                 mappingList.Add(existsMapping)
@@ -435,14 +435,14 @@ Public Class S1070
 
             ' Only accepted (1) or awaiting-processing (3) sent records are checked for removal
             ' from the payroll.
-            eSocialList = eSocialList.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList()
+            eSocialList = eSocialList.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList()
 
             For Each xProjudPro In eSocialList
                 Dim qtde = loadList.Where(Function(x) x.TpProc = xProjudPro.TpProc And x.NrProc = xProjudPro.NrProc And x.IniValid = xProjudPro.IniValid).Count()
                 If qtde = 0 Then
                     ' Accepted, missing from the payroll and not already a deletion: a deletion
                     ' waiting to be sent.
-                    If (xProjudPro.idTipoRetorno = 1) And (xProjudPro.IDOperacao <> 4) Then 'se msbase existir e origem não, para excluir no cnjt
+                    If (xProjudPro.idTipoRetorno = TipoRetorno.SUCESSO) And (xProjudPro.IDOperacao <> 4) Then 'se msbase existir e origem não, para excluir no cnjt
                         Dim existsMapping = New S1070Mapping With {
                             .TpProc = xProjudPro.TpProc,
                             .NrProc = xProjudPro.NrProc,
@@ -459,11 +459,11 @@ Public Class S1070
                             .retornoProcessamento = xProjudPro.retornoProcessamento,
                             .mensagemProcessamento = xProjudPro.mensagemProcessamento,
                             .SituacaoEnvio = "Aguardando Envio",
-                            .idTipoRetorno = 4,
+                            .idTipoRetorno = TipoRetorno.NAO_GERADO,
                             .numeroRecibo = xProjudPro.numeroRecibo,
                             .IDOperacao = 4}
                         mappingList.Add(existsMapping)
-                    ElseIf xProjudPro.idTipoRetorno = 3 Then '"Aguardando processamento" para excluir
+                    ElseIf xProjudPro.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then '"Aguardando processamento" para excluir
                         Dim existsMapping = New S1070Mapping With {
                             .TpProc = xProjudPro.TpProc,
                             .NrProc = xProjudPro.NrProc,
@@ -480,7 +480,7 @@ Public Class S1070
                             .retornoProcessamento = xProjudPro.retornoProcessamento,
                             .mensagemProcessamento = xProjudPro.mensagemProcessamento,
                             .SituacaoEnvio = "Aguardando Processamento",
-                            .idTipoRetorno = 3,
+                            .idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO,
                             .numeroRecibo = xProjudPro.numeroRecibo,
                             .IDOperacao = xProjudPro.IDOperacao}
                         mappingList.Add(existsMapping)
@@ -556,7 +556,7 @@ Public Class S1070
 
                     ' The mapping is marked as awaiting processing with operation 4 before being
                     ' returned, so the caller stores it as a pending deletion.
-                    projudPro.idTipoRetorno = 3
+                    projudPro.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     evento.IDOperacao = 4
                     projudPro.IDOperacao = 4
 

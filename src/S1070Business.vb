@@ -392,7 +392,7 @@ Public Class S1070Business
                     S1070.XmlRetorno = ""
                     S1070.IDOperacao = 1
                     S1070.SituacaoEnvio = "Aguardando Envio"
-                    S1070.idTipoRetorno = 4
+                    S1070.idTipoRetorno = TipoRetorno.NAO_GERADO
                     S1070.NumeroRecibo = ""
                     S1070.Observacao = item.TpProc & " - " & item.NrProc
                     S1070.Id = ""
@@ -417,7 +417,7 @@ Public Class S1070Business
                         S1070.XmlRetorno = ""
                         S1070.IDOperacao = 1
                         S1070.SituacaoEnvio = "Aguardando Envio"
-                        S1070.idTipoRetorno = 4
+                        S1070.idTipoRetorno = TipoRetorno.NAO_GERADO
                         S1070.NumeroRecibo = ""
                         S1070.Observacao = itemFolha.TpProc & " - " & itemFolha.NrProc
                         S1070.Id = ""
@@ -432,7 +432,7 @@ Public Class S1070Business
 
                     ' A key whose latest accepted row is operation 4 is offered again as a new
                     ' operation 1 event.
-                    If S1070Esocial.idTipoRetorno = 1 And S1070Esocial.IDOperacao = 4 Then
+                    If S1070Esocial.idTipoRetorno = TipoRetorno.SUCESSO And S1070Esocial.IDOperacao = 4 Then
                         Dim S1070 As New Evento
                         S1070.Nome = "S1070"
                         S1070.Descricao = "Tabela de Processos Administrativos / Judiciais"
@@ -444,7 +444,7 @@ Public Class S1070Business
                         S1070.XmlRetorno = ""
                         S1070.IDOperacao = 1
                         S1070.SituacaoEnvio = "Aguardando Envio"
-                        S1070.idTipoRetorno = 4
+                        S1070.idTipoRetorno = TipoRetorno.NAO_GERADO
                         S1070.NumeroRecibo = ""
                         S1070.Observacao = itemFolha.TpProc & " - " & itemFolha.NrProc
                         S1070.Id = ""
@@ -476,7 +476,7 @@ Public Class S1070Business
                     ' A change event (operation 2) is offered only when the latest row was
                     ' accepted as operation 1 or 2 and some header field or suspension differs. It
                     ' keeps the prior protocol, receipt and id.
-                    If (itemFolha.TpProc <> S1070Esocial.TpProc Or itemFolha.NrProc <> S1070Esocial.NrProc Or itemFolha.IndAutoria <> S1070Esocial.IndAutoria Or itemFolha.IndMatProc <> S1070Esocial.IndMatProc Or itemFolha.Observacao <> S1070Esocial.Observacao Or itemFolha.ufVara <> S1070Esocial.ufVara Or itemFolha.CodMunic <> S1070Esocial.CodMunic Or itemFolha.IdVara <> S1070Esocial.IdVara Or countdiferente = 1) And (S1070Esocial.IDOperacao = "1" Or S1070Esocial.IDOperacao = "2") And S1070Esocial.idTipoRetorno = 1 Then
+                    If (itemFolha.TpProc <> S1070Esocial.TpProc Or itemFolha.NrProc <> S1070Esocial.NrProc Or itemFolha.IndAutoria <> S1070Esocial.IndAutoria Or itemFolha.IndMatProc <> S1070Esocial.IndMatProc Or itemFolha.Observacao <> S1070Esocial.Observacao Or itemFolha.ufVara <> S1070Esocial.ufVara Or itemFolha.CodMunic <> S1070Esocial.CodMunic Or itemFolha.IdVara <> S1070Esocial.IdVara Or countdiferente = 1) And (S1070Esocial.IDOperacao = "1" Or S1070Esocial.IDOperacao = "2") And S1070Esocial.idTipoRetorno = TipoRetorno.SUCESSO Then
                         Dim S1070 As New Evento
                         S1070.Nome = "S1070"
                         S1070.Descricao = "Tabela de Processos Administrativos / Judiciais"
@@ -488,12 +488,12 @@ Public Class S1070Business
                         S1070.XmlRetorno = S1070Esocial.mensagemProcessamento
                         S1070.IDOperacao = 2
                         S1070.SituacaoEnvio = "Aguardando Envio"
-                        S1070.idTipoRetorno = 4
+                        S1070.idTipoRetorno = TipoRetorno.NAO_GERADO
                         S1070.NumeroRecibo = S1070Esocial.numeroRecibo
                         S1070.Observacao = itemFolha.TpProc & " - " & itemFolha.NrProc
                         S1070.Id = S1070Esocial.IdESocial
                         listaGridS1070.Add(S1070)
-                    ElseIf S1070Esocial.idTipoRetorno = 1 Then
+                    ElseIf S1070Esocial.idTipoRetorno = TipoRetorno.SUCESSO Then
                         Dim S1070 As New Evento
                         S1070.Nome = "S1070"
                         S1070.Descricao = "Tabela de Processos Administrativos / Judiciais"
@@ -505,12 +505,12 @@ Public Class S1070Business
                         S1070.XmlRetorno = S1070Esocial.mensagemProcessamento
                         S1070.IDOperacao = S1070Esocial.IDOperacao
                         S1070.SituacaoEnvio = "Concluído"
-                        S1070.idTipoRetorno = 1
+                        S1070.idTipoRetorno = TipoRetorno.SUCESSO
                         S1070.NumeroRecibo = S1070Esocial.numeroRecibo
                         S1070.Observacao = itemFolha.TpProc & " - " & itemFolha.NrProc
                         S1070.Id = S1070Esocial.IdESocial
                         listaGridS1070.Add(S1070)
-                    ElseIf S1070Esocial.idTipoRetorno = 2 Then
+                    ElseIf S1070Esocial.idTipoRetorno = TipoRetorno.REJEITADOS Then
                         Dim S1070 As New Evento
                         S1070.Nome = "S1070"
                         S1070.Descricao = "Tabela de Processos Administrativos / Judiciais"
@@ -522,12 +522,12 @@ Public Class S1070Business
                         S1070.XmlRetorno = S1070Esocial.mensagemProcessamento
                         S1070.IDOperacao = S1070Esocial.IDOperacao
                         S1070.SituacaoEnvio = "Rejeitado"
-                        S1070.idTipoRetorno = 2
+                        S1070.idTipoRetorno = TipoRetorno.REJEITADOS
                         S1070.NumeroRecibo = S1070Esocial.numeroRecibo
                         S1070.Observacao = itemFolha.TpProc & " - " & itemFolha.NrProc
                         S1070.Id = S1070Esocial.IdESocial
                         listaGridS1070.Add(S1070)
-                    ElseIf S1070Esocial.idTipoRetorno = 3 Then
+                    ElseIf S1070Esocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                         Dim S1070 As New Evento
                         S1070.Nome = "S1070"
                         S1070.Descricao = "Tabela de Processos Administrativos / Judiciais"
@@ -539,7 +539,7 @@ Public Class S1070Business
                         S1070.XmlRetorno = S1070Esocial.mensagemProcessamento
                         S1070.IDOperacao = S1070Esocial.IDOperacao
                         S1070.SituacaoEnvio = "Aguardando Processamento"
-                        S1070.idTipoRetorno = 3
+                        S1070.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                         S1070.NumeroRecibo = S1070Esocial.numeroRecibo
                         S1070.Observacao = itemFolha.TpProc & " - " & itemFolha.NrProc
                         S1070.Id = S1070Esocial.IdESocial
@@ -550,7 +550,7 @@ Public Class S1070Business
 
                 ' Second pass covers rows accepted or awaiting processing that have no payroll
                 ' process with the same number and period. This match does not compare TpProc.
-                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList
+                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList
                 For Each itemFolha In listESocial
                     Dim count = listFolha.Where(Function(x) x.NrProc = itemFolha.NrProc And x.IniValid = itemFolha.IniValid).Count
 
@@ -558,7 +558,7 @@ Public Class S1070Business
                         ' An accepted row not already operation 4 becomes a pending operation 4
                         ' event carrying the prior protocol, receipt and id. A row awaiting
                         ' processing is listed as it is. An accepted operation 4 row adds nothing.
-                        If itemFolha.idTipoRetorno = 1 And itemFolha.IDOperacao <> 4 Then
+                        If itemFolha.idTipoRetorno = TipoRetorno.SUCESSO And itemFolha.IDOperacao <> 4 Then
                             Dim S1070 As New Evento
                             S1070.Nome = "S1070"
                             S1070.Descricao = "Tabela de Processos Administrativos / Judiciais"
@@ -570,12 +570,12 @@ Public Class S1070Business
                             S1070.XmlRetorno = itemFolha.mensagemProcessamento
                             S1070.IDOperacao = 4
                             S1070.SituacaoEnvio = "Aguardando Envio"
-                            S1070.idTipoRetorno = 4
+                            S1070.idTipoRetorno = TipoRetorno.NAO_GERADO
                             S1070.NumeroRecibo = itemFolha.numeroRecibo
                             S1070.Observacao = itemFolha.TpProc & " - " & itemFolha.NrProc
                             S1070.Id = itemFolha.IdESocial
                             listaGridS1070.Add(S1070)
-                        ElseIf itemFolha.idTipoRetorno = 3 Then
+                        ElseIf itemFolha.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim S1070 As New Evento
                             S1070.Nome = "S1070"
                             S1070.Descricao = "Tabela de Processos Administrativos / Judiciais"
@@ -587,7 +587,7 @@ Public Class S1070Business
                             S1070.XmlRetorno = itemFolha.mensagemProcessamento
                             S1070.IDOperacao = itemFolha.IDOperacao
                             S1070.SituacaoEnvio = "Aguardando Processamento"
-                            S1070.idTipoRetorno = 3
+                            S1070.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             S1070.NumeroRecibo = itemFolha.numeroRecibo
                             S1070.Observacao = itemFolha.TpProc & " - " & itemFolha.NrProc
                             S1070.Id = itemFolha.IdESocial
