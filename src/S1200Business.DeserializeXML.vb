@@ -58,10 +58,10 @@ Partial Public Class S1200Business
             ' A receipt number marks the return as type 1 and keeps the return eSocial XML as the
             ' processing message. Otherwise the type is 2.
             If Not String.IsNullOrEmpty(S1210.numeroRecibo) Then
-                S1210.idTipoRetorno = 1
+                S1210.idTipoRetorno = TipoRetorno.SUCESSO
                 S1210.mensagemProcessamento = eenvstr
             Else
-                S1210.idTipoRetorno = 2
+                S1210.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
 
             S1210.excluido = False

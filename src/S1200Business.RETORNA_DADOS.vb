@@ -321,15 +321,15 @@ Partial Public Class S1200Business
                                 ' period, one that is neither rejected nor excluded is preferred.
                                 ' The count above was at least one, so for indApuracao 1 or 2 a
                                 ' match is always found.
-                                getESocial = listaESocial.Where(Function(t) t.cpf = itemFolha.cpf And t.perApur = itemFolha.perApur).OrderBy(Function(t) (t.idTipoRetorno = 2) Or (t.excluido = True)).FirstOrDefault
+                                getESocial = listaESocial.Where(Function(t) t.cpf = itemFolha.cpf And t.perApur = itemFolha.perApur).OrderBy(Function(t) (t.idTipoRetorno = TipoRetorno.REJEITADOS) Or (t.excluido = True)).FirstOrDefault
                             ElseIf itemFolha.indApuracao = 2 Then
-                                getESocial = listaESocial.Where(Function(t) t.cpf = itemFolha.cpf And t.perApur = IntegerToString(Ano)).OrderBy(Function(t) (t.idTipoRetorno = 2) Or (t.excluido = True)).FirstOrDefault
+                                getESocial = listaESocial.Where(Function(t) t.cpf = itemFolha.cpf And t.perApur = IntegerToString(Ano)).OrderBy(Function(t) (t.idTipoRetorno = TipoRetorno.REJEITADOS) Or (t.excluido = True)).FirstOrDefault
                             End If
 
                             ' A record with idTipoRetorno 2, or one flagged excluido, counts as
                             ' not sent, so a fresh original event is built. Any other existing
                             ' record leaves this worker out of the result.
-                            If (getESocial.idTipoRetorno = 2) Or (getESocial.excluido = True) Then
+                            If (getESocial.idTipoRetorno = TipoRetorno.REJEITADOS) Or (getESocial.excluido = True) Then
 
 
                                 ' Same layout as the other copies; the worker is sent again as an
@@ -481,7 +481,7 @@ Partial Public Class S1200Business
 
                         If Not IsNothing(itemIdeSocial) Then
 
-                            If itemIdeSocial.idTipoRetorno = 1 Then
+                            If itemIdeSocial.idTipoRetorno = TipoRetorno.SUCESSO Then
                                 ' A corrected event is built only for an accepted receipt
                                 ' (idTipoRetorno 1) whose cpf, indApuracao and perApur all match
                                 ' this payroll worker. For yearly items this compares against the

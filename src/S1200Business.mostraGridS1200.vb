@@ -30,7 +30,7 @@ Partial Public Class S1200Business
                     ' protocol, receipt and Id.
                     ev.IDOperacao = 1
                     ev.SituacaoEnvio = "Aguardando Envio"
-                    ev.idTipoRetorno = 4
+                    ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                     ev.NumeroRecibo = ""
                     ev.Observacao = "CPF: " + v.cpf + " - Nome: " + v.nome + " - IndApuracao: " + v.indApuracao.ToString + " - Periodo: " + v.perApur + " - Obs: " + v.observacao
                     ev.Id = ""
@@ -62,7 +62,7 @@ Partial Public Class S1200Business
                         ev1.XmlRetorno = ""
                         ev1.IDOperacao = 1
                         ev1.SituacaoEnvio = "Aguardando Envio"
-                        ev1.idTipoRetorno = 4
+                        ev1.idTipoRetorno = TipoRetorno.NAO_GERADO
                         ev1.NumeroRecibo = ""
                         ev1.Observacao = "CPF: " + v.cpf + " - Nome: " + v.nome + " - IndApuracao: " + v.indApuracao.ToString + " - Periodo: " + v.perApur + " - Obs: " + v.observacao
                         ev1.Id = ""
@@ -72,9 +72,9 @@ Partial Public Class S1200Business
                         If v.indApuracao = 1 Then
                             ' When two eSocial records share the same key, one that is neither
                             ' rejected nor excluded is preferred.
-                            s1200 = listESocial.Where(Function(x) x.cpf = v.cpf AndAlso x.indApuracao = v.indApuracao AndAlso x.perApur = v.perApur).OrderBy(Function(x) (x.idTipoRetorno = 2) Or (x.excluido = True)).FirstOrDefault()
+                            s1200 = listESocial.Where(Function(x) x.cpf = v.cpf AndAlso x.indApuracao = v.indApuracao AndAlso x.perApur = v.perApur).OrderBy(Function(x) (x.idTipoRetorno = TipoRetorno.REJEITADOS) Or (x.excluido = True)).FirstOrDefault()
                         ElseIf v.indApuracao = 2 Then
-                            s1200 = listESocial.Where(Function(x) x.cpf = v.cpf AndAlso x.indApuracao = v.indApuracao AndAlso x.perApur = v.perApur).OrderBy(Function(x) (x.idTipoRetorno = 2) Or (x.excluido = True)).FirstOrDefault()
+                            s1200 = listESocial.Where(Function(x) x.cpf = v.cpf AndAlso x.indApuracao = v.indApuracao AndAlso x.perApur = v.perApur).OrderBy(Function(x) (x.idTipoRetorno = TipoRetorno.REJEITADOS) Or (x.excluido = True)).FirstOrDefault()
                         End If
                         ' The operation id is read again from the database and also filtered on
                         ' dataHora, so the value in listESocial is replaced. The lookup returns 0
@@ -83,7 +83,7 @@ Partial Public Class S1200Business
 
                         ' An accepted event that was later excluded is treated as never sent and
                         ' offered again as a new send.
-                        If (s1200.idTipoRetorno = 1) And (s1200.excluido = True) Then 'excluido evento
+                        If (s1200.idTipoRetorno = TipoRetorno.SUCESSO) And (s1200.excluido = True) Then 'excluido evento
                             Dim ev1 As New Evento()
                             ev1.Nome = "S1200"
                             ev1.Descricao = "Remuneração de Trabalhador vinculado ao Regime Geral de Previd. Social"
@@ -95,7 +95,7 @@ Partial Public Class S1200Business
                             ev1.XmlRetorno = ""
                             ev1.IDOperacao = 1
                             ev1.SituacaoEnvio = "Aguardando Envio"
-                            ev1.idTipoRetorno = 4
+                            ev1.idTipoRetorno = TipoRetorno.NAO_GERADO
                             ev1.NumeroRecibo = ""
                             ev1.Observacao = "CPF: " + v.cpf + " - Nome: " + v.nome + " - IndApuracao: " + v.indApuracao.ToString + " - Periodo: " + v.perApur + " - Obs: " + v.observacao
                             ev1.Id = ""
@@ -103,7 +103,7 @@ Partial Public Class S1200Business
                         Else 'evento normal
                             ' Only idTipoRetorno 1, 2 and 3 produce a row. Any other value leaves
                             ' this payroll record out of the grid.
-                            If s1200.idTipoRetorno = 1 Then
+                            If s1200.idTipoRetorno = TipoRetorno.SUCESSO Then
                                 Dim ev As New Evento()
                                 ev.Nome = "S1200"
                                 ev.Descricao = "Remuneração de Trabalhador vinculado ao Regime Geral de Previd. Social"
@@ -115,12 +115,12 @@ Partial Public Class S1200Business
                                 ev.XmlRetorno = s1200.mensagemProcessamento
                                 ev.IDOperacao = s1200.IDOperacao
                                 ev.SituacaoEnvio = "Concluído"
-                                ev.idTipoRetorno = 1
+                                ev.idTipoRetorno = TipoRetorno.SUCESSO
                                 ev.NumeroRecibo = s1200.numeroRecibo
                                 ev.Observacao = "CPF: " + v.cpf + " - Nome: " + v.nome + " - IndApuracao: " + v.indApuracao.ToString + " - Periodo: " + v.perApur + " - Obs: " + v.observacao
                                 ev.Id = s1200.IdESocial
                                 listGrid.Add(ev)
-                            ElseIf s1200.idTipoRetorno = 2 Then
+                            ElseIf s1200.idTipoRetorno = TipoRetorno.REJEITADOS Then
                                 Dim ev As New Evento()
                                 ev.Nome = "S1200"
                                 ev.Descricao = "Remuneração de Trabalhador vinculado ao Regime Geral de Previd. Social"
@@ -132,12 +132,12 @@ Partial Public Class S1200Business
                                 ev.XmlRetorno = s1200.mensagemProcessamento
                                 ev.IDOperacao = s1200.IDOperacao
                                 ev.SituacaoEnvio = "Rejeitado"
-                                ev.idTipoRetorno = 2
+                                ev.idTipoRetorno = TipoRetorno.REJEITADOS
                                 ev.NumeroRecibo = s1200.numeroRecibo
                                 ev.Observacao = "CPF: " + v.cpf + " - Nome: " + v.nome + " - IndApuracao: " + v.indApuracao.ToString + " - Periodo: " + v.perApur + " - Obs: " + v.observacao
                                 ev.Id = s1200.IdESocial
                                 listGrid.Add(ev)
-                            ElseIf s1200.idTipoRetorno = 3 Then
+                            ElseIf s1200.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                                 Dim ev As New Evento()
                                 ev.Nome = "S1200"
                                 ev.Descricao = "Remuneração de Trabalhador vinculado ao Regime Geral de Previd. Social"
@@ -149,7 +149,7 @@ Partial Public Class S1200Business
                                 ev.XmlRetorno = s1200.mensagemProcessamento
                                 ev.IDOperacao = s1200.IDOperacao
                                 ev.SituacaoEnvio = "Aguardando Processamento"
-                                ev.idTipoRetorno = 3
+                                ev.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                 ev.NumeroRecibo = s1200.numeroRecibo
                                 ev.Observacao = "CPF: " + v.cpf + " - Nome: " + v.nome + " - IndApuracao: " + v.indApuracao.ToString + " - Periodo: " + v.perApur + " - Obs: " + v.observacao
                                 ev.Id = s1200.IdESocial
@@ -163,7 +163,7 @@ Partial Public Class S1200Business
                 Next
                 ' Rejected records are dropped here, so a rejected event with no payroll match
                 ' never reaches the grid.
-                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList()
+                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList()
                 For Each v In listESocial
                     Dim ind1 As Integer
                     If v.indApuracao = 1 Then
@@ -175,7 +175,7 @@ Partial Public Class S1200Business
                         ' An accepted record with no payroll match is not listed. Only records
                         ' still awaiting processing are shown, so they stay visible until a return
                         ' arrives.
-                        If v.idTipoRetorno = 3 Then
+                        If v.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim ev1 As New Evento()
                             ev1.Nome = "S1200"
                             ev1.Descricao = "Remuneração de Trabalhador vinculado ao Regime Geral de Previd. Social"
@@ -187,7 +187,7 @@ Partial Public Class S1200Business
                             ev1.XmlRetorno = v.mensagemProcessamento
                             ev1.IDOperacao = v.IDOperacao
                             ev1.SituacaoEnvio = "Aguardando Processamento"
-                            ev1.idTipoRetorno = 3
+                            ev1.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             ev1.NumeroRecibo = v.numeroRecibo
                             ev1.Observacao = "CPF: " + v.cpf + " - Nome: " + v.nome + " - IndApuracao: " + v.indApuracao.ToString + " - Periodo: " + v.perApur + " - Obs: " + v.observacao
                             ev1.Id = v.IdESocial

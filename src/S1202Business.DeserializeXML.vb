@@ -160,10 +160,10 @@ Partial Public Class S1202Business
             ' A receipt number marks the event as accepted (1). Without one it is stored as type
             ' 2.
             If String.IsNullOrEmpty(m_evento.numeroRecibo) = False Then
-                m_evento.idTipoRetorno = 1
+                m_evento.idTipoRetorno = TipoRetorno.SUCESSO
                 m_evento.mensagemProcessamento = mresult
             Else
-                m_evento.idTipoRetorno = 2
+                m_evento.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
 
             m_evento.excluido = False

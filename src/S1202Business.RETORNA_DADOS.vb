@@ -253,20 +253,20 @@ Partial Public Class S1202Business
                                 ' is neither rejected nor excluded is preferred.
                                 evento = (From i In listaESocial Where i.indApuracao = 1 AndAlso
                                          i.cpf = id_da_look_linq.cpf AndAlso
-                                         i.perApur = retornaPerapur).OrderBy(Function(t) (t.idTipoRetorno = 2) Or (t.excluido = True)).FirstOrDefault
+                                         i.perApur = retornaPerapur).OrderBy(Function(t) (t.idTipoRetorno = TipoRetorno.REJEITADOS) Or (t.excluido = True)).FirstOrDefault
                             ElseIf itemPeriodoBanco.indApuracao = 2 Then
 
                                 ' Same rule as the monthly query.
                                 evento = (From i In listaESocial Where i.indApuracao = 2 AndAlso
                                          i.cpf = id_da_look_linq.cpf AndAlso
-                                         i.perApur = ExtendedMethods.IntegerToString(CInt([Shared].Ano))).OrderBy(Function(t) (t.idTipoRetorno = 2) Or (t.excluido = True)).FirstOrDefault
+                                         i.perApur = ExtendedMethods.IntegerToString(CInt([Shared].Ano))).OrderBy(Function(t) (t.idTipoRetorno = TipoRetorno.REJEITADOS) Or (t.excluido = True)).FirstOrDefault
                             End If
 
                             ' A sent event whose idTipoRetorno is 2, or which is flagged excluido,
                             ' is sent again as a fresh original. A null excluido counts as false
                             ' in the If. Any other match means the worker is already sent for this
                             ' period and no record is added.
-                            Dim Alteracao As Boolean? = evento.idTipoRetorno = 2
+                            Dim Alteracao As Boolean? = evento.idTipoRetorno = TipoRetorno.REJEITADOS
                             Dim Excluido As Boolean? = evento.excluido
                             If Alteracao OrElse Excluido Then
                                 ' Builds the same original event as the other inclusion branches,
@@ -393,7 +393,7 @@ Partial Public Class S1202Business
                             ' indApuracao, cpf and perApur become rectifications. Each qualifying
                             ' receipt adds its own record, so two matching receipts for one worker
                             ' give two rectifications.
-                            If evento.idTipoRetorno = 1 AndAlso evento.indApuracao = itemPeriodoBanco.indApuracao AndAlso evento.cpf = itemPeriodoBanco.cpf AndAlso evento.perApur = itemPeriodoBanco.perApur Then
+                            If evento.idTipoRetorno = TipoRetorno.SUCESSO AndAlso evento.indApuracao = itemPeriodoBanco.indApuracao AndAlso evento.cpf = itemPeriodoBanco.cpf AndAlso evento.perApur = itemPeriodoBanco.perApur Then
                                 ' The record tree matches the inclusion branches. Only indRetif
                                 ' and nrRecibo differ, so keep all three in step.
                                 Dim dadosEvento = New S1202Mapping

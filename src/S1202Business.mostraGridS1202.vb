@@ -55,7 +55,7 @@ Partial Public Class S1202Business
                         .XmlRetorno = ""
                         .IDOperacao = 1
                         .SituacaoEnvio = "Aguardando Envio"
-                        .idTipoRetorno = 4
+                        .idTipoRetorno = TipoRetorno.NAO_GERADO
                         .NumeroRecibo = ""
                         .Observacao = "CPF: " & item.cpf & " - Nome: " & item.nome & " - IndApuracao: " & item.indApuracao & " - Periodo: " & item.perApur
                         .Id = ""
@@ -85,7 +85,7 @@ Partial Public Class S1202Business
                             .XmlRetorno = ""
                             .IDOperacao = 1
                             .SituacaoEnvio = "Aguardando Envio"
-                            .idTipoRetorno = 4
+                            .idTipoRetorno = TipoRetorno.NAO_GERADO
                             .NumeroRecibo = ""
                             .Observacao = "CPF: " & item.cpf & " - Nome: " & item.nome & " - IndApuracao: " & item.indApuracao & " - Periodo: " & item.perApur
                             .Id = ""
@@ -96,9 +96,9 @@ Partial Public Class S1202Business
                         If item.indApuracao = 1 Then
                             ' When two rows share the key, one that is neither rejected nor
                             ' excluded is preferred.
-                            itemESocial = listESocial.Where(Function(x) x.cpf = item.cpf AndAlso x.perApur = item.perApur AndAlso x.indApuracao = 1).OrderBy(Function(x) (x.idTipoRetorno = 2) Or (x.excluido = True)).FirstOrDefault()
+                            itemESocial = listESocial.Where(Function(x) x.cpf = item.cpf AndAlso x.perApur = item.perApur AndAlso x.indApuracao = 1).OrderBy(Function(x) (x.idTipoRetorno = TipoRetorno.REJEITADOS) Or (x.excluido = True)).FirstOrDefault()
                         ElseIf item.indApuracao = 2 Then
-                            itemESocial = listESocial.Where(Function(x) x.cpf = item.cpf AndAlso x.perApur = item.perApur AndAlso x.indApuracao = 2).OrderBy(Function(x) (x.idTipoRetorno = 2) Or (x.excluido = True)).FirstOrDefault()
+                            itemESocial = listESocial.Where(Function(x) x.cpf = item.cpf AndAlso x.perApur = item.perApur AndAlso x.indApuracao = 2).OrderBy(Function(x) (x.idTipoRetorno = TipoRetorno.REJEITADOS) Or (x.excluido = True)).FirstOrDefault()
                         End If
 
                         ' This makes a separate database query for every payroll item that already
@@ -108,7 +108,7 @@ Partial Public Class S1202Business
                         ' A row that was accepted and later marked excluido is treated as never
                         ' sent, so the payroll item goes back to "Aguardando Envio" for a new
                         ' submission.
-                        If itemESocial.idTipoRetorno = 1 And itemESocial.excluido = True Then
+                        If itemESocial.idTipoRetorno = TipoRetorno.SUCESSO And itemESocial.excluido = True Then
                             eventoAdicionar = New Evento
                             With eventoAdicionar
                                 .Nome = "S1202"
@@ -121,14 +121,14 @@ Partial Public Class S1202Business
                                 .XmlRetorno = ""
                                 .IDOperacao = 1
                                 .SituacaoEnvio = "Aguardando Envio"
-                                .idTipoRetorno = 4
+                                .idTipoRetorno = TipoRetorno.NAO_GERADO
                                 .NumeroRecibo = ""
                                 .Observacao = "CPF: " & item.cpf & " - Nome: " & item.nome & " - IndApuracao: " & item.indApuracao & " - Periodo: " & item.perApur
                                 .Id = ""
                                 listaEventos.Add(eventoAdicionar)
                             End With
 
-                        ElseIf itemESocial.idTipoRetorno = 1 Then
+                        ElseIf itemESocial.idTipoRetorno = TipoRetorno.SUCESSO Then
                             ' The idTipoRetorno values map to grid states as follows: 1 is
                             ' "Concluído", 2 is "Rejeitado", 3 is "Aguardando Processamento" and 4
                             ' is "Aguardando Envio". A row with any other value adds no event for
@@ -145,14 +145,14 @@ Partial Public Class S1202Business
                                 .XmlRetorno = itemESocial.mensagemProcessamento
                                 .IDOperacao = itemESocial.IDOperacao
                                 .SituacaoEnvio = "Concluído"
-                                .idTipoRetorno = 1
+                                .idTipoRetorno = TipoRetorno.SUCESSO
                                 .NumeroRecibo = itemESocial.numeroRecibo
                                 .Observacao = "CPF: " & item.cpf & " - Nome: " & item.nome & " - IndApuracao: " & item.indApuracao & " - Periodo: " & item.perApur
                                 .Id = itemESocial.IdESocial
                                 listaEventos.Add(eventoAdicionar)
                             End With
 
-                        ElseIf itemESocial.idTipoRetorno = 2 Then
+                        ElseIf itemESocial.idTipoRetorno = TipoRetorno.REJEITADOS Then
                             eventoAdicionar = New Evento
                             With eventoAdicionar
                                 .Nome = "S1202"
@@ -165,13 +165,13 @@ Partial Public Class S1202Business
                                 .XmlRetorno = itemESocial.mensagemProcessamento
                                 .IDOperacao = itemESocial.IDOperacao
                                 .SituacaoEnvio = "Rejeitado"
-                                .idTipoRetorno = 2
+                                .idTipoRetorno = TipoRetorno.REJEITADOS
                                 .NumeroRecibo = itemESocial.numeroRecibo
                                 .Observacao = "CPF: " & item.cpf & " - Nome: " & item.nome & " - IndApuracao: " & item.indApuracao & " - Periodo: " & item.perApur
                                 .Id = itemESocial.IdESocial
                                 listaEventos.Add(eventoAdicionar)
                             End With
-                        ElseIf itemESocial.idTipoRetorno = 3 Then
+                        ElseIf itemESocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             eventoAdicionar = New Evento
                             With eventoAdicionar
 
@@ -186,7 +186,7 @@ Partial Public Class S1202Business
                                 .IDOperacao = itemESocial.IDOperacao
 
                                 .SituacaoEnvio = "Aguardando Processamento"
-                                .idTipoRetorno = 3
+                                .idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                 .NumeroRecibo = itemESocial.numeroRecibo
                                 .Observacao = "CPF: " & item.cpf & " - Nome: " & item.nome & " - IndApuracao: " & item.indApuracao & " - Periodo: " & item.perApur
                                 .Id = itemESocial.IdESocial
@@ -197,7 +197,7 @@ Partial Public Class S1202Business
                 Next
                 ' The second pass keeps only accepted (1) and processing (3) rows. Reassigning the
                 ' ByVal parameter does not change the caller's list.
-                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList()
+                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList()
                 For Each item As S1202Mapping In listESocial
                     Dim idTabelaExterna As Integer
                     If item.indApuracao = 1 Then
@@ -209,7 +209,7 @@ Partial Public Class S1202Business
                     ' awaiting a return stay visible. Accepted rows with no payroll counterpart
                     ' are left out of the grid.
                     If idTabelaExterna = 0 Then
-                        If item.idTipoRetorno = 3 Then
+                        If item.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             eventoAdicionar = New Evento
                             With eventoAdicionar
 
@@ -224,7 +224,7 @@ Partial Public Class S1202Business
                                 .IDOperacao = item.IDOperacao
 
                                 .SituacaoEnvio = "Aguardando Processamento"
-                                .idTipoRetorno = 3
+                                .idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                 .NumeroRecibo = item.numeroRecibo
                                 .Observacao = "CPF: " & item.cpf & " - Nome: " & item.nome & " - IndApuracao: " & item.indApuracao & " - Periodo: " & item.perApur
                                 .Id = item.IdESocial

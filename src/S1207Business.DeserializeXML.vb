@@ -214,10 +214,10 @@ Partial Public Class S1207Business
             ' idTipoRetorno 1 marks a receipt that carries nrRecibo, and only those rows are
             ' listed by ListESocialSucesso.
             If Not String.IsNullOrEmpty(s1207.numeroRecibo) Then
-                s1207.idTipoRetorno = 1
+                s1207.idTipoRetorno = TipoRetorno.SUCESSO
                 s1207.mensagemProcessamento = strXMLrecibo
             Else
-                s1207.idTipoRetorno = 2
+                s1207.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
 
             s1207.excluido = False

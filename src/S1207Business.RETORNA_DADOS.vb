@@ -240,7 +240,7 @@ Partial Public Class S1207Business
                             End If
 
                             'Apenas para esclarecer: o IdTipoRetorno = 2 é exclusivo para identificar exclusão. Já o campo: excluido, também é utilizado para verificar outras situações.
-                            If IsNothing(vLocalizaEventoAlterar) OrElse (vLocalizaEventoAlterar.idTipoRetorno = 2 Or vLocalizaEventoAlterar.excluido = True) Then
+                            If IsNothing(vLocalizaEventoAlterar) OrElse (vLocalizaEventoAlterar.idTipoRetorno = TipoRetorno.REJEITADOS Or vLocalizaEventoAlterar.excluido = True) Then
                                 ' The earlier event was excluded, or none exists for this indApuracao,
                                 ' so the worker is reported as a new event without a receipt.
                                 Dim i As New S1207Mapping
@@ -348,7 +348,7 @@ Partial Public Class S1207Business
                         If Not IsNothing(Resultradosesocial) Then
 
                             'identificação do evento original:
-                            If Resultradosesocial.idTipoRetorno = 1 Then
+                            If Resultradosesocial.idTipoRetorno = TipoRetorno.SUCESSO Then
 
                                 ' A receipt is matched to a payroll worker by indApuracao, CPF and
                                 ' period together. A receipt listed twice yields two correction

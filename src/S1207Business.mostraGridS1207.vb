@@ -51,7 +51,7 @@ Partial Public Class S1207Business
                     objevento.XmlRetorno = ""
                     objevento.IDOperacao = 1
                     objevento.SituacaoEnvio = "Aguardando Envio"
-                    objevento.idTipoRetorno = 4
+                    objevento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     objevento.NumeroRecibo = ""
                     objevento.Observacao = "CPF: " & fl.Cpf & " - Nome: " & fl.nome & " - IndApuracao: " & fl.indApuracao & " - Periodo: " & fl.perApur
                     objevento.Id = ""
@@ -86,7 +86,7 @@ Partial Public Class S1207Business
                         objevento.XmlRetorno = ""
                         objevento.IDOperacao = 1
                         objevento.SituacaoEnvio = "Aguardando Envio"
-                        objevento.idTipoRetorno = 4
+                        objevento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         objevento.NumeroRecibo = ""
                         objevento.Observacao = "CPF: " & fl.Cpf & " - Nome: " & fl.nome & " - IndApuracao: " & fl.indApuracao & " - Periodo: " & fl.perApur
                         objevento.Id = ""
@@ -120,7 +120,7 @@ Partial Public Class S1207Business
                         ' for sending again. This test must come before the plain idTipoRetorno =
                         ' 1 branch, or deleted records would show as completed. Any idTipoRetorno
                         ' other than 1, 2 or 3 adds no entry for this payroll record.
-                        If e.idTipoRetorno = 1 And e.excluido Then
+                        If e.idTipoRetorno = TipoRetorno.SUCESSO And e.excluido Then
 
                             Dim objevento = New Evento
                             objevento.Nome = "S1207"
@@ -133,14 +133,14 @@ Partial Public Class S1207Business
                             objevento.XmlRetorno = ""
                             objevento.IDOperacao = 1
                             objevento.SituacaoEnvio = "Aguardando Envio"
-                            objevento.idTipoRetorno = 4
+                            objevento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             objevento.NumeroRecibo = ""
                             objevento.Observacao = "CPF: " & fl.Cpf & " - Nome: " & fl.nome & " - IndApuracao: " & fl.indApuracao & " - Periodo: " & fl.perApur
                             objevento.Id = ""
                             lista.Add(objevento)
 
 
-                        ElseIf e.idTipoRetorno = 1 Then
+                        ElseIf e.idTipoRetorno = TipoRetorno.SUCESSO Then
 
                             ' Completed entries carry the protocol, return message, receipt and
                             ' eSocial id from the sent record.
@@ -155,13 +155,13 @@ Partial Public Class S1207Business
                             objevento.XmlRetorno = e.mensagemProcessamento
                             objevento.IDOperacao = e.IDOperacao
                             objevento.SituacaoEnvio = "Concluído"
-                            objevento.idTipoRetorno = 1
+                            objevento.idTipoRetorno = TipoRetorno.SUCESSO
                             objevento.NumeroRecibo = e.numeroRecibo
                             objevento.Observacao = "CPF: " & fl.Cpf & " - Nome: " & fl.nome & " - IndApuracao: " & fl.indApuracao & " - Periodo: " & fl.perApur
                             objevento.Id = e.IdESocial
                             lista.Add(objevento)
 
-                        ElseIf e.idTipoRetorno = 2 Then
+                        ElseIf e.idTipoRetorno = TipoRetorno.REJEITADOS Then
 
 
                             Dim objevento = New Evento
@@ -175,13 +175,13 @@ Partial Public Class S1207Business
                             objevento.XmlRetorno = e.mensagemProcessamento
                             objevento.IDOperacao = e.IDOperacao
                             objevento.SituacaoEnvio = "Rejeitado"
-                            objevento.idTipoRetorno = 2
+                            objevento.idTipoRetorno = TipoRetorno.REJEITADOS
                             objevento.NumeroRecibo = e.numeroRecibo
                             objevento.Observacao = "CPF: " & fl.Cpf & " - Nome: " & fl.nome & " - IndApuracao: " & fl.indApuracao & " - Periodo: " & fl.perApur
                             objevento.Id = e.IdESocial
                             lista.Add(objevento)
 
-                        ElseIf e.idTipoRetorno = 3 Then
+                        ElseIf e.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
 
 
                             Dim objevento = New Evento
@@ -195,7 +195,7 @@ Partial Public Class S1207Business
                             objevento.XmlRetorno = e.mensagemProcessamento
                             objevento.IDOperacao = e.IDOperacao
                             objevento.SituacaoEnvio = "Aguardando Processamento"
-                            objevento.idTipoRetorno = 3
+                            objevento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             objevento.NumeroRecibo = e.numeroRecibo
                             objevento.Observacao = "CPF: " & fl.Cpf & " - Nome: " & fl.nome & " - IndApuracao: " & fl.indApuracao & " - Periodo: " & fl.perApur
                             objevento.Id = e.IdESocial
@@ -208,7 +208,7 @@ Partial Public Class S1207Business
 
                 ' The second pass looks only at sent records that are completed or awaiting
                 ' processing. Rejected ones are dropped here.
-                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList
+                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList
 
                 For Each fl In listESocial
 
@@ -229,7 +229,7 @@ Partial Public Class S1207Business
                         ' processing. Completed ones without a payroll record are left out. Its
                         ' IDOperacao is the value returned by the query, not one read through
                         ' RetornaIDOperacao.
-                        If fl.idTipoRetorno = 3 Then
+                        If fl.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim objevento = New Evento
                             objevento.Nome = "S1207"
                             objevento.Descricao = "Benefícios - Entes Públicos"
@@ -241,7 +241,7 @@ Partial Public Class S1207Business
                             objevento.XmlRetorno = fl.mensagemProcessamento
                             objevento.IDOperacao = fl.IDOperacao
                             objevento.SituacaoEnvio = "Aguardando Processamento"
-                            objevento.idTipoRetorno = 3
+                            objevento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             objevento.NumeroRecibo = fl.numeroRecibo
                             objevento.Observacao = "CPF: " & fl.Cpf & " - Nome: " & fl.nome & " - IndApuracao: " & fl.indApuracao & " - Periodo: " & fl.perApur
                             objevento.Id = fl.IdESocial

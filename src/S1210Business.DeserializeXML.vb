@@ -228,10 +228,10 @@ Partial Public Class S1210Business
             ' A receipt number marks the event as accepted (1), and only then is the receipt XML
             ' kept. Otherwise it is stored as type 2.
             If Not String.IsNullOrEmpty(mapping.numeroRecibo) Then
-                mapping.idTipoRetorno = 1
+                mapping.idTipoRetorno = TipoRetorno.SUCESSO
                 mapping.mensagemProcessamento = xmlRecibo
             Else
-                mapping.idTipoRetorno = 2
+                mapping.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
 
             mapping.excluido = False

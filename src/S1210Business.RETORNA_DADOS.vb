@@ -119,7 +119,7 @@ Partial Public Class S1210Business
                             ' SingleOrDefault throws when ListESocial returned two rows for this
                             ' CPF. The catch below then makes the whole method return Nothing.
                             EveCadastrados = dadosESocial.Where(Function(p) p.Cpf = folha.Cpf).SingleOrDefault
-                            Dim modelVerificaExcluido As Boolean? = EveCadastrados.idTipoRetorno = 2
+                            Dim modelVerificaExcluido As Boolean? = EveCadastrados.idTipoRetorno = TipoRetorno.REJEITADOS
                             Dim mostraExcluido As Boolean? = EveCadastrados.excluido
                             ' Only a latest event with idTipoRetorno 2 or marked excluded is sent
                             ' again as a first report. Any other stored event counts as already

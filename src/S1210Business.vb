@@ -216,7 +216,7 @@ Partial Public Class S1210Business
                     obj.XmlRetorno = ""
                     obj.IDOperacao = 1
                     obj.SituacaoEnvio = "Aguardando Envio"
-                    obj.idTipoRetorno = 4
+                    obj.idTipoRetorno = TipoRetorno.NAO_GERADO
                     obj.NumeroRecibo = ""
                     obj.Observacao = "CPF: " & item.Cpf & " - Nome: " & item.nome & " - Periodo: " & item.perApur
 
@@ -238,7 +238,7 @@ Partial Public Class S1210Business
                         obj.XmlRetorno = ""
                         obj.IDOperacao = 1
                         obj.SituacaoEnvio = "Aguardando Envio"
-                        obj.idTipoRetorno = 4
+                        obj.idTipoRetorno = TipoRetorno.NAO_GERADO
                         obj.NumeroRecibo = ""
                         obj.Observacao = "CPF: " & itemFolha.Cpf & " - Nome: " & itemFolha.nome & " - Periodo: " & itemFolha.perApur
                         obj.Id = ""
@@ -249,7 +249,7 @@ Partial Public Class S1210Business
                         ' nome. The catch then returns an empty grid for the whole call.
                         eventoESocial = listESocial.Where(Function(x) x.perApur = itemFolha.perApur And x.Cpf = itemFolha.Cpf And x.nome = itemFolha.nome).SingleOrDefault
                         eventoESocial.IDOperacao = (New S1210Business).RetornaIDOperacao(eventoESocial.Cpf, eventoESocial.perApur, eventoESocial.dataHora)
-                        Dim retorno As Boolean? = eventoESocial.idTipoRetorno = 1
+                        Dim retorno As Boolean? = eventoESocial.idTipoRetorno = TipoRetorno.SUCESSO
                         Dim excluido As Boolean? = eventoESocial.excluido
                         ' An accepted event that was later marked excluido has been replaced, so
                         ' its payroll record is offered for sending again. If excluido is Nothing,
@@ -266,7 +266,7 @@ Partial Public Class S1210Business
                             obj.XmlRetorno = ""
                             obj.IDOperacao = 1
                             obj.SituacaoEnvio = "Aguardando Envio"
-                            obj.idTipoRetorno = 4
+                            obj.idTipoRetorno = TipoRetorno.NAO_GERADO
                             obj.NumeroRecibo = ""
                             obj.Observacao = "CPF: " & itemFolha.Cpf & " - Nome: " & itemFolha.nome & " - Periodo: " & itemFolha.perApur
                             obj.Id = ""
@@ -274,7 +274,7 @@ Partial Public Class S1210Business
                         Else
                             ' A matched event whose idTipoRetorno is not 1, 2 or 3 adds no row for
                             ' this payroll record.
-                            If eventoESocial.idTipoRetorno = 1 Then
+                            If eventoESocial.idTipoRetorno = TipoRetorno.SUCESSO Then
                                 Dim obj As New Evento
                                 obj.Nome = "S1210"
                                 obj.Descricao = " Pagamentos de Rendimentos do Trabalho"
@@ -286,13 +286,13 @@ Partial Public Class S1210Business
                                 obj.XmlRetorno = eventoESocial.mensagemProcessamento
                                 obj.IDOperacao = eventoESocial.IDOperacao
                                 obj.SituacaoEnvio = "Concluído"
-                                obj.idTipoRetorno = 1
+                                obj.idTipoRetorno = TipoRetorno.SUCESSO
                                 obj.NumeroRecibo = eventoESocial.numeroRecibo
                                 obj.Observacao = "CPF: " & itemFolha.Cpf & " - Nome: " & itemFolha.nome & " - Periodo: " & itemFolha.perApur
                                 obj.Id = eventoESocial.IdESocial
 
                                 listEventos.Add(obj)
-                            ElseIf eventoESocial.idTipoRetorno = 2 Then
+                            ElseIf eventoESocial.idTipoRetorno = TipoRetorno.REJEITADOS Then
                                 Dim obj As New Evento
                                 obj.Nome = "S1210"
                                 obj.Descricao = " Pagamentos de Rendimentos do Trabalho"
@@ -304,12 +304,12 @@ Partial Public Class S1210Business
                                 obj.XmlRetorno = eventoESocial.mensagemProcessamento
                                 obj.IDOperacao = eventoESocial.IDOperacao
                                 obj.SituacaoEnvio = "Rejeitado"
-                                obj.idTipoRetorno = 2
+                                obj.idTipoRetorno = TipoRetorno.REJEITADOS
                                 obj.NumeroRecibo = eventoESocial.numeroRecibo
                                 obj.Observacao = "CPF: " & itemFolha.Cpf & " - Nome: " & itemFolha.nome & " - Periodo: " & itemFolha.perApur
                                 obj.Id = eventoESocial.IdESocial
                                 listEventos.Add(obj)
-                            ElseIf eventoESocial.idTipoRetorno = 3 Then
+                            ElseIf eventoESocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                                 Dim obj As New Evento
                                 obj.Nome = "S1210"
                                 obj.Descricao = " Pagamentos de Rendimentos do Trabalho"
@@ -321,7 +321,7 @@ Partial Public Class S1210Business
                                 obj.XmlRetorno = eventoESocial.mensagemProcessamento
                                 obj.IDOperacao = eventoESocial.IDOperacao
                                 obj.SituacaoEnvio = "Aguardando Processamento"
-                                obj.idTipoRetorno = 3
+                                obj.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                 obj.NumeroRecibo = eventoESocial.numeroRecibo
                                 obj.Observacao = "CPF: " & itemFolha.Cpf & " - Nome: " & itemFolha.nome & " - Periodo: " & itemFolha.perApur
                                 obj.Id = eventoESocial.IdESocial
@@ -335,11 +335,11 @@ Partial Public Class S1210Business
                 ' This Where builds a new list, so the caller's list is not filtered. Events with
                 ' no payroll record are listed only while awaiting processing (3). Rejected events
                 ' without a payroll record never appear.
-                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList
+                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList
                 For Each itemESocial In listESocial
                     Dim listAux = listFolha.Where(Function(x) x.perApur = itemESocial.perApur And x.Cpf = itemESocial.Cpf And x.nome = itemESocial.nome).Count
                     If listAux = 0 Then
-                        If itemESocial.idTipoRetorno = 3 Then
+                        If itemESocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim obj As New Evento
                             obj.Nome = "S1210"
                             obj.Descricao = " Pagamentos de Rendimentos do Trabalho"
@@ -351,7 +351,7 @@ Partial Public Class S1210Business
                             obj.XmlRetorno = itemESocial.mensagemProcessamento
                             obj.IDOperacao = itemESocial.IDOperacao
                             obj.SituacaoEnvio = "Aguardando Processamento"
-                            obj.idTipoRetorno = 3
+                            obj.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             obj.NumeroRecibo = itemESocial.numeroRecibo
                             obj.Observacao = "CPF: " & itemESocial.Cpf & " - Nome: " & itemESocial.nome & " - Periodo: " & itemESocial.perApur
                             obj.Id = itemESocial.IdESocial

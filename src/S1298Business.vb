@@ -133,7 +133,7 @@ Public Class S1298Business
                     eve.XmlRetorno = ""
                     eve.IDOperacao = 1
                     eve.SituacaoEnvio = "Aguardando Envio"
-                    eve.idTipoRetorno = 4
+                    eve.idTipoRetorno = TipoRetorno.NAO_GERADO
                     eve.NumeroRecibo = ""
                     eve.Observacao = "indApuracao: " & item.indApuracao & " perApur: " & item.perApur
                     eve.Id = ""
@@ -160,7 +160,7 @@ Public Class S1298Business
                         eve.XmlRetorno = ""
                         eve.IDOperacao = 1
                         eve.SituacaoEnvio = "Aguardando Envio"
-                        eve.idTipoRetorno = 4
+                        eve.idTipoRetorno = TipoRetorno.NAO_GERADO
                         eve.NumeroRecibo = ""
                         eve.Observacao = "indApuracao: " & total.indApuracao & " perApur: " & total.perApur
                         eve.Id = ""
@@ -179,7 +179,7 @@ Public Class S1298Business
                         'Se estiver excluído, compara para criá-lo.
                         'Se não estive excluido, compara se o total está correto.
 
-                        If (eSocial.idTipoRetorno = 1 And eSocial.excluido) Then
+                        If (eSocial.idTipoRetorno = TipoRetorno.SUCESSO And eSocial.excluido) Then
 
                             Dim eve As New Evento
                             eve.Nome = "S1298"
@@ -192,14 +192,14 @@ Public Class S1298Business
                             eve.XmlRetorno = ""
                             eve.IDOperacao = 1
                             eve.SituacaoEnvio = "Aguardando Envio"
-                            eve.idTipoRetorno = 4
+                            eve.idTipoRetorno = TipoRetorno.NAO_GERADO
                             eve.NumeroRecibo = ""
                             eve.Observacao = "indApuracao: " & total.indApuracao & " perApur: " & total.perApur
                             eve.Id = ""
 
                             lista.Add(eve)
 
-                        ElseIf eSocial.idTipoRetorno = 1 Then
+                        ElseIf eSocial.idTipoRetorno = TipoRetorno.SUCESSO Then
 
 
                             Dim eve As New Evento
@@ -214,14 +214,14 @@ Public Class S1298Business
                             eve.XmlRetorno = eSocial.mensagemProcessamento
                             eve.IDOperacao = eSocial.IDOperacao
                             eve.SituacaoEnvio = "Concluído"
-                            eve.idTipoRetorno = 1
+                            eve.idTipoRetorno = TipoRetorno.SUCESSO
                             eve.NumeroRecibo = eSocial.numeroRecibo
                             eve.Observacao = "indApuracao: " & total.indApuracao & " perApur: " & total.perApur
 
                             eve.Id = eSocial.IdESocial
                             lista.Add(eve)
 
-                        ElseIf eSocial.idTipoRetorno = 2 Then
+                        ElseIf eSocial.idTipoRetorno = TipoRetorno.REJEITADOS Then
 
                             Dim eve As New Evento
 
@@ -235,14 +235,14 @@ Public Class S1298Business
                             eve.XmlRetorno = eSocial.mensagemProcessamento
                             eve.IDOperacao = eSocial.IDOperacao
                             eve.SituacaoEnvio = "Rejeitado"
-                            eve.idTipoRetorno = 2
+                            eve.idTipoRetorno = TipoRetorno.REJEITADOS
                             eve.NumeroRecibo = eSocial.numeroRecibo
                             eve.Observacao = "indApuracao: " & total.indApuracao & " perApur: " & total.perApur
 
                             eve.Id = eSocial.IdESocial
                             lista.Add(eve)
 
-                        ElseIf eSocial.idTipoRetorno = 3 Then
+                        ElseIf eSocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
 
                             Dim eve As New Evento
                             eve.Nome = "S1298"
@@ -255,7 +255,7 @@ Public Class S1298Business
                             eve.XmlRetorno = eSocial.mensagemProcessamento
                             eve.IDOperacao = eSocial.IDOperacao
                             eve.SituacaoEnvio = "Aguardando Processamento"
-                            eve.idTipoRetorno = 3
+                            eve.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             eve.NumeroRecibo = eSocial.numeroRecibo
                             eve.Observacao = "indApuracao: " & total.indApuracao & " perApur: " & total.perApur
 
@@ -271,7 +271,7 @@ Public Class S1298Business
                 ' This second pass covers sent records whose period is no longer open in the ERP.
                 ' Only those still awaiting processing (3) are listed, so their return can still
                 ' be read. Accepted ones without an open period are left out of the grid.
-                Dim listaTotalExclusao = listESocial.Where(Function(x) (x.idTipoRetorno = 1 Or x.idTipoRetorno = 3)).ToList
+                Dim listaTotalExclusao = listESocial.Where(Function(x) (x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO)).ToList
 
                 For Each excluir In listaTotalExclusao
 
@@ -279,7 +279,7 @@ Public Class S1298Business
 
                     If totalGrid = 0 Then
 
-                        If excluir.idTipoRetorno = 3 Then
+                        If excluir.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
 
                             Dim eve As New Evento
                             eve.Nome = "S1298"
@@ -292,7 +292,7 @@ Public Class S1298Business
                             eve.XmlRetorno = excluir.mensagemProcessamento
                             eve.IDOperacao = excluir.IDOperacao
                             eve.SituacaoEnvio = "Aguardando Processamento"
-                            eve.idTipoRetorno = 3
+                            eve.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             eve.NumeroRecibo = excluir.numeroRecibo
                             eve.Observacao = "indApuracao: " & excluir.indApuracao & " perApur: " & excluir.perApur
 
@@ -607,7 +607,7 @@ Public Class S1298Business
                         ' A rejected (2) or superseded (excluido) record is rebuilt for sending,
                         ' but only when a matching S1299 closing exists. An accepted or pending
                         ' record is left as it is.
-                        If image.idTipoRetorno = 2 Or image.excluido Then
+                        If image.idTipoRetorno = TipoRetorno.REJEITADOS Or image.excluido Then
 
                             Dim CanChange = fechamento.Where(Function(z)
                                                                  Return z.indApuracao = item.indApuracao And z.perApur = item.perApur
@@ -800,10 +800,10 @@ Public Class S1298Business
             ' mensagemProcessamento. Without one the event is recorded as rejected (2) and the
             ' message stays empty.
             If Not String.IsNullOrEmpty(retorno.numeroRecibo) Then
-                retorno.idTipoRetorno = 1
+                retorno.idTipoRetorno = TipoRetorno.SUCESSO
                 retorno.mensagemProcessamento = informacoesReciboSemCabecalho
             Else
-                retorno.idTipoRetorno = 2
+                retorno.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
 
             retorno.excluido = False

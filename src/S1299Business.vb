@@ -273,7 +273,7 @@ Public Class S1299Business
                         ' (2) or excluded, or has status 5 while at least one S1298 record exists.
                         ' Any other case, such as a non-excluded 1 or a 3, yields nothing for that
                         ' period.
-                        If If(VerificaStatus.idTipoRetorno = 2 Or VerificaStatus.excluido = True, True, False) OrElse If(VerificaStatus.idTipoRetorno = 5 AndAlso listEsocialS1298.Count > 0, True, False) Then
+                        If If(VerificaStatus.idTipoRetorno = TipoRetorno.REJEITADOS Or VerificaStatus.excluido = True, True, False) OrElse If(VerificaStatus.idTipoRetorno = 5 AndAlso listEsocialS1298.Count > 0, True, False) Then
 
                             evento = New S1299Mapping
                             evento.Usuario = UsuarioBanco
@@ -400,7 +400,7 @@ Public Class S1299Business
                     eventoView.XmlRetorno = ""
                     eventoView.IDOperacao = 1
                     eventoView.SituacaoEnvio = "Aguardando Envio"
-                    eventoView.idTipoRetorno = 4
+                    eventoView.idTipoRetorno = TipoRetorno.NAO_GERADO
                     eventoView.NumeroRecibo = ""
                     eventoView.Observacao = "indApuracao: " & folha.indApuracao & " perApur: " & folha.perApur
                     eventoView.Id = ""
@@ -429,7 +429,7 @@ Public Class S1299Business
                         eventoView.XmlRetorno = ""
                         eventoView.IDOperacao = 1
                         eventoView.SituacaoEnvio = "Aguardando Envio"
-                        eventoView.idTipoRetorno = 4
+                        eventoView.idTipoRetorno = TipoRetorno.NAO_GERADO
                         eventoView.NumeroRecibo = ""
                         eventoView.Observacao = "indApuracao: " & folha.indApuracao & " perApur: " & folha.perApur
                         eventoView.Id = ""
@@ -460,13 +460,13 @@ Public Class S1299Business
                                     eventoView.XmlRetorno = ""
                                     eventoView.IDOperacao = 1
                                     eventoView.SituacaoEnvio = "Aguardando Envio"
-                                    eventoView.idTipoRetorno = 4
+                                    eventoView.idTipoRetorno = TipoRetorno.NAO_GERADO
                                     eventoView.NumeroRecibo = ""
                                     eventoView.Observacao = "indApuracao: " & folha.indApuracao & " perApur: " & folha.perApur
                                     eventoView.Id = ""
                                     eventos.Add(eventoView)
 
-                                ElseIf VerificaStatus.idTipoRetorno = 1 Then
+                                ElseIf VerificaStatus.idTipoRetorno = TipoRetorno.SUCESSO Then
 
                                     eventoView = New Evento
                                     eventoView.Nome = "S1299"
@@ -479,7 +479,7 @@ Public Class S1299Business
                                     eventoView.XmlRetorno = VerificaStatus.mensagemProcessamento
                                     eventoView.IDOperacao = VerificaStatus.IDOperacao
                                     eventoView.SituacaoEnvio = "Concluído"
-                                    eventoView.idTipoRetorno = 1
+                                    eventoView.idTipoRetorno = TipoRetorno.SUCESSO
                                     eventoView.NumeroRecibo = VerificaStatus.numeroRecibo
                                     eventoView.Observacao = "indApuracao: " & folha.indApuracao & " perApur: " & folha.perApur
                                     eventoView.Id = VerificaStatus.IdESocial
@@ -501,7 +501,7 @@ Public Class S1299Business
                                 eventoView.XmlRetorno = VerificaStatus.mensagemProcessamento
                                 eventoView.IDOperacao = VerificaStatus.IDOperacao
                                 eventoView.SituacaoEnvio = "Rejeitado"
-                                eventoView.idTipoRetorno = 2
+                                eventoView.idTipoRetorno = TipoRetorno.REJEITADOS
                                 eventoView.NumeroRecibo = VerificaStatus.numeroRecibo
                                 eventoView.Observacao = "indApuracao: " & folha.indApuracao & " perApur: " & folha.perApur
                                 eventoView.Id = VerificaStatus.IdESocial
@@ -520,7 +520,7 @@ Public Class S1299Business
                                 eventoView.XmlRetorno = VerificaStatus.mensagemProcessamento
                                 eventoView.IDOperacao = VerificaStatus.IDOperacao
                                 eventoView.SituacaoEnvio = "Aguardando Processamento"
-                                eventoView.idTipoRetorno = 3
+                                eventoView.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                 eventoView.NumeroRecibo = VerificaStatus.numeroRecibo
                                 eventoView.Observacao = "indApuracao: " & folha.indApuracao & " perApur: " & folha.perApur
                                 eventoView.Id = VerificaStatus.IdESocial
@@ -556,7 +556,7 @@ Public Class S1299Business
                 ' This second pass covers stored closings whose period no longer appears in the
                 ' payroll list. Of the statuses kept, only 3 adds a row, so a send awaiting
                 ' processing stays visible after its period leaves the payroll list.
-                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 OrElse x.idTipoRetorno = 3 OrElse x.idTipoRetorno = 5).ToList
+                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO OrElse x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO OrElse x.idTipoRetorno = 5).ToList
 
                 For Each e In listESocial
 
@@ -566,7 +566,7 @@ Public Class S1299Business
 
                     If existeFolha = 0 Then
 
-                        If e.idTipoRetorno = 3 Then
+                        If e.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
 
                             eventoView = New Evento
                             eventoView.Nome = "S1299"
@@ -579,7 +579,7 @@ Public Class S1299Business
                             eventoView.XmlRetorno = e.mensagemProcessamento
                             eventoView.IDOperacao = e.IDOperacao
                             eventoView.SituacaoEnvio = "Aguardando Processamento"
-                            eventoView.idTipoRetorno = 3
+                            eventoView.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             eventoView.NumeroRecibo = e.numeroRecibo
                             eventoView.Observacao = "indApuracao: " & e.indApuracao & " perApur: " & e.perApur
                             eventoView.Id = e.IdESocial
@@ -997,10 +997,10 @@ Public Class S1299Business
             ' Success is decided only by the presence of nrRecibo. A rejection gets idTipoRetorno
             ' 2 and leaves mensagemProcessamento unset.
             If String.IsNullOrEmpty(EstruturaXML.numeroRecibo) = False Then
-                EstruturaXML.idTipoRetorno = 1
+                EstruturaXML.idTipoRetorno = TipoRetorno.SUCESSO
                 EstruturaXML.mensagemProcessamento = reciboXmlRecibo
             Else
-                EstruturaXML.idTipoRetorno = 2
+                EstruturaXML.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
 
             EstruturaXML.excluido = False
