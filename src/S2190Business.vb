@@ -426,7 +426,7 @@ Public Class S2190Business
                         ' Only a latest record that was rejected (2) or marked excluido is sent
                         ' again. Records accepted (1), pending (3) or with any other code produce
                         ' nothing here.
-                        If eSocial.idTipoRetorno = 2 Or eSocial.excluido Then
+                        If eSocial.idTipoRetorno = TipoRetorno.REJEITADOS Or eSocial.excluido Then
                             Dim s2190 As New S2190Mapping
                             s2190.indRetif = 1
                             s2190.tpAmb = [Shared].TipoAmbiente
@@ -524,7 +524,7 @@ Public Class S2190Business
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Aguardando Envio"
                     ' 4 is the code this grid uses for a row not yet sent.
-                    evento.idTipoRetorno = 4
+                    evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
                     evento.Observacao = presente.IDTrabalhador & " - " & presente.Cpf & " - " & presente.nmTrab
                     evento.Id = ""
@@ -547,7 +547,7 @@ Public Class S2190Business
                         evento.XmlRetorno = ""
                         evento.IDOperacao = 1
                         evento.SituacaoEnvio = "Aguardando Envio"
-                        evento.idTipoRetorno = 4
+                        evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         evento.NumeroRecibo = ""
                         evento.Observacao = trabalhador.IDTrabalhador & " - " & trabalhador.Cpf & " - " & trabalhador.nmTrab
                         evento.Id = ""
@@ -561,7 +561,7 @@ Public Class S2190Business
 
                         ' An accepted record later marked excluido is shown as awaiting send
                         ' again, with no protocol or receipt.
-                        If eSocial.idTipoRetorno = 1 And eSocial.excluido = True Then
+                        If eSocial.idTipoRetorno = TipoRetorno.SUCESSO And eSocial.excluido = True Then
                             Dim evento As New Evento
                             evento.Nome = "S2190"
                             evento.Descricao = "Registro Preliminar de Trabalhador"
@@ -573,7 +573,7 @@ Public Class S2190Business
                             evento.XmlRetorno = ""
                             evento.IDOperacao = 1
                             evento.SituacaoEnvio = "Aguardando Envio"
-                            evento.idTipoRetorno = 4
+                            evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = ""
                             evento.Observacao = trabalhador.IDTrabalhador & " - " & trabalhador.Cpf & " - " & trabalhador.nmTrab
                             evento.Id = ""
@@ -581,7 +581,7 @@ Public Class S2190Business
                         Else
                             ' Codes 1 to 3 show the stored protocol and receipt. Any other code,
                             ' including 4, gives that worker no row at all.
-                            If eSocial.idTipoRetorno = 1 Then 'Sucesso
+                            If eSocial.idTipoRetorno = TipoRetorno.SUCESSO Then 'Sucesso
                                 Dim evento As New Evento
                                 evento.Nome = "S2190"
                                 evento.Descricao = "Registro Preliminar de Trabalhador"
@@ -593,12 +593,12 @@ Public Class S2190Business
                                 evento.XmlRetorno = eSocial.mensagemProcessamento
                                 evento.IDOperacao = eSocial.IDOperacao
                                 evento.SituacaoEnvio = "Concluído"
-                                evento.idTipoRetorno = 1
+                                evento.idTipoRetorno = TipoRetorno.SUCESSO
                                 evento.NumeroRecibo = eSocial.numeroRecibo
                                 evento.Observacao = trabalhador.IDTrabalhador & " - " & trabalhador.Cpf & " - " & trabalhador.nmTrab
                                 evento.Id = eSocial.IdESocial
                                 retorno.Add(evento)
-                            ElseIf eSocial.idTipoRetorno = 2 Then 'Rejeitado
+                            ElseIf eSocial.idTipoRetorno = TipoRetorno.REJEITADOS Then 'Rejeitado
                                 Dim evento As New Evento
                                 evento.Nome = "S2190"
                                 evento.Descricao = "Registro Preliminar de Trabalhador"
@@ -610,12 +610,12 @@ Public Class S2190Business
                                 evento.XmlRetorno = eSocial.mensagemProcessamento
                                 evento.IDOperacao = eSocial.IDOperacao
                                 evento.SituacaoEnvio = "Rejeitado"
-                                evento.idTipoRetorno = 2
+                                evento.idTipoRetorno = TipoRetorno.REJEITADOS
                                 evento.NumeroRecibo = eSocial.numeroRecibo
                                 evento.Observacao = trabalhador.IDTrabalhador & " - " & trabalhador.Cpf & " - " & trabalhador.nmTrab
                                 evento.Id = eSocial.IdESocial
                                 retorno.Add(evento)
-                            ElseIf eSocial.idTipoRetorno = 3 Then
+                            ElseIf eSocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                                 Dim evento As New Evento
                                 evento.Nome = "S2190"
                                 evento.Descricao = "Registro Preliminar de Trabalhador"
@@ -627,7 +627,7 @@ Public Class S2190Business
                                 evento.XmlRetorno = eSocial.mensagemProcessamento
                                 evento.IDOperacao = eSocial.IDOperacao
                                 evento.SituacaoEnvio = "Aguardando Processamento"
-                                evento.idTipoRetorno = 3
+                                evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                 evento.NumeroRecibo = eSocial.numeroRecibo
                                 evento.Observacao = trabalhador.IDTrabalhador & " - " & trabalhador.Cpf & " - " & trabalhador.nmTrab
                                 evento.Id = eSocial.IdESocial
@@ -641,12 +641,12 @@ Public Class S2190Business
                 ' Second pass: pending records (3) whose worker has left the payroll list still
                 ' get a row, so sent events stay visible until processed. Accepted records pass
                 ' this filter but add no row. Only the local reference is replaced.
-                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList()
+                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList()
                 For Each lote In listESocial
                     Dim qteList As Integer = (From c In listFolha
                                                  Where c.IDTrabalhador = lote.IDTrabalhador Select c).Count()
                     If qteList = 0 Then
-                        If lote.idTipoRetorno = 3 Then
+                        If lote.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim evento As New Evento
                             evento.Nome = "S2190"
                             evento.Descricao = "Registro Preliminar de Trabalhador"
@@ -658,7 +658,7 @@ Public Class S2190Business
                             evento.XmlRetorno = lote.mensagemProcessamento
                             evento.IDOperacao = lote.IDOperacao
                             evento.SituacaoEnvio = "Aguardando Processamento"
-                            evento.idTipoRetorno = 3
+                            evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             evento.NumeroRecibo = lote.numeroRecibo
                             evento.Observacao = lote.IDTrabalhador & " - " & lote.Cpf & " - " & lote.nmTrab
                             evento.Id = lote.IdESocial

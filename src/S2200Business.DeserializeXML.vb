@@ -100,10 +100,10 @@ Partial Public Class S2200Business
             'agora sim podemos setar a variavel e fazer o restante dos dados
 
             If Not String.IsNullOrEmpty(S2200Mapping.numeroRecibo) Then
-                S2200Mapping.idTipoRetorno = 1
+                S2200Mapping.idTipoRetorno = TipoRetorno.SUCESSO
                 S2200Mapping.mensagemProcessamento = xmlstrFile2Recibo
             Else
-                S2200Mapping.idTipoRetorno = 2
+                S2200Mapping.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
 
             S2200Mapping.excluido = False

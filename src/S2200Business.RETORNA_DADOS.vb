@@ -644,7 +644,7 @@ Partial Public Class S2200Business
                             ' or is flagged as excluded is sent again. A CPF already in eSocial
                             ' with any other status produces no record here, so payroll changes to
                             ' those workers never reach the return list from this branch.
-                            If (trabalhador.idTipoRetorno = 2 Or trabalhador.excluido = True) Then ' Foi excluído , marcado como masterBLOCK,  no banco 
+                            If (trabalhador.idTipoRetorno = TipoRetorno.REJEITADOS Or trabalhador.excluido = True) Then ' Foi excluído , marcado como masterBLOCK,  no banco 
 
                                 Dim excluir As New S2200Mapping
 

@@ -33,7 +33,7 @@ Partial Public Class S2200Business
                     ' Protocolo and NumeroRecibo.
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Aguardando Envio"
-                    evento.idTipoRetorno = 4
+                    evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
                     ' For example, worker 12 with matricula 77 shows as "12 - <cpf> - 77 -
                     ' <name>".
@@ -58,7 +58,7 @@ Partial Public Class S2200Business
                         evento.XmlRetorno = ""
                         evento.IDOperacao = 1
                         evento.SituacaoEnvio = "Aguardando Envio"
-                        evento.idTipoRetorno = 4
+                        evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         evento.NumeroRecibo = ""
                         evento.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.matricula & " - " & item.nmTrab
                         evento.Id = ""
@@ -74,7 +74,7 @@ Partial Public Class S2200Business
                         ' uf2 is nullable, and a Nothing value makes the AndAlso result Nothing,
                         ' which If treats as False. Only an accepted record flagged excluido is
                         ' offered again as a new pending row with a blank protocol and receipt.
-                        Dim uf As Boolean? = (esocial.idTipoRetorno = 1)
+                        Dim uf As Boolean? = (esocial.idTipoRetorno = TipoRetorno.SUCESSO)
                         Dim uf2 As Boolean? = esocial.excluido
 
                         If (uf AndAlso uf2) Then
@@ -89,7 +89,7 @@ Partial Public Class S2200Business
                             evento.XmlRetorno = ""
                             evento.IDOperacao = 1
                             evento.SituacaoEnvio = "Aguardando Envio"
-                            evento.idTipoRetorno = 4
+                            evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = ""
                             evento.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.matricula & " - " & item.nmTrab
                             evento.Id = ""
@@ -100,7 +100,7 @@ Partial Public Class S2200Business
                             ' Return codes map to labels as 1 = "Concluído", 2 = "Rejeitado" and 3
                             ' = "Aguardando Processamento". Any other code adds no row for this
                             ' worker.
-                            If (esocial.idTipoRetorno = 1) Then
+                            If (esocial.idTipoRetorno = TipoRetorno.SUCESSO) Then
 
                                 Dim evento As New Evento
                                 evento.Nome = "S2200"
@@ -112,13 +112,13 @@ Partial Public Class S2200Business
                                 evento.XmlRetorno = esocial.mensagemProcessamento
                                 evento.IDOperacao = esocial.IDOperacao
                                 evento.SituacaoEnvio = "Concluído"
-                                evento.idTipoRetorno = 1
+                                evento.idTipoRetorno = TipoRetorno.SUCESSO
                                 evento.NumeroRecibo = esocial.numeroRecibo
                                 evento.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.matricula & " - " & item.nmTrab
                                 evento.Id = esocial.idEsocial
                                 listEventos.Add(evento)
 
-                            ElseIf (esocial.idTipoRetorno = 2) Then
+                            ElseIf (esocial.idTipoRetorno = TipoRetorno.REJEITADOS) Then
                                 Dim evento As New Evento
                                 evento.Nome = "S2200"
                                 evento.Descricao = "Cadastramento Inicial do Vínculo e Admissão/Ingresso de Trabalhador"
@@ -129,13 +129,13 @@ Partial Public Class S2200Business
                                 evento.XmlRetorno = esocial.mensagemProcessamento
                                 evento.IDOperacao = esocial.IDOperacao
                                 evento.SituacaoEnvio = "Rejeitado"
-                                evento.idTipoRetorno = 2
+                                evento.idTipoRetorno = TipoRetorno.REJEITADOS
                                 evento.NumeroRecibo = esocial.numeroRecibo
                                 evento.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.matricula & " - " & item.nmTrab
                                 evento.Id = esocial.idEsocial
                                 listEventos.Add(evento)
 
-                            ElseIf (esocial.idTipoRetorno = 3) Then
+                            ElseIf (esocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO) Then
 
                                 Dim evento As New Evento
                                 evento.Nome = "S2200"
@@ -147,7 +147,7 @@ Partial Public Class S2200Business
                                 evento.XmlRetorno = esocial.mensagemProcessamento
                                 evento.IDOperacao = esocial.IDOperacao
                                 evento.SituacaoEnvio = "Aguardando Processamento"
-                                evento.idTipoRetorno = 3
+                                evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                 evento.NumeroRecibo = esocial.numeroRecibo
                                 evento.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.matricula & " - " & item.nmTrab
                                 evento.Id = esocial.idEsocial
@@ -164,7 +164,7 @@ Partial Public Class S2200Business
 
                 ' Rejected records are dropped here, and only code 3 is used below. So accepted
                 ' records for workers no longer in the payroll do not appear.
-                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 OrElse x.idTipoRetorno = 3).ToList()
+                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO OrElse x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList()
 
                 For Each item In listESocial
 
@@ -172,7 +172,7 @@ Partial Public Class S2200Business
                     ' their pending status stays visible.
                     Dim cont As Integer = listFolha.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).Count
                     If (cont = 0) Then
-                        If (item.idTipoRetorno = 3) Then
+                        If (item.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO) Then
 
                             Dim evento As New Evento
                             evento.Nome = "S2200"
@@ -184,7 +184,7 @@ Partial Public Class S2200Business
                             evento.XmlRetorno = item.mensagemProcessamento
                             evento.IDOperacao = item.IDOperacao
                             evento.SituacaoEnvio = "Aguardando Processamento"
-                            evento.idTipoRetorno = 3
+                            evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             evento.NumeroRecibo = item.numeroRecibo
                             evento.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.matricula & " - " & item.nmTrab
                             ' VB names are case-insensitive, so IdESocial is the same member as

@@ -48,7 +48,7 @@ Partial Public Class S2205Business
                     If IsNothing(match) = True And IsNothing(matchAllS2200Retorno) = False Then
                         ' Only an accepted (idTipoRetorno 1), not excluded S2200 return serves as
                         ' a baseline. Any other state queues nothing for this worker in this case.
-                        If (matchAllS2200Retorno.idTipoRetorno = 1 And matchAllS2200Retorno.excluido <> True) = True Then
+                        If (matchAllS2200Retorno.idTipoRetorno = TipoRetorno.SUCESSO And matchAllS2200Retorno.excluido <> True) = True Then
                             ' Text fields pass through StringOrNothing on both sides, so both are
                             ' compared in the same form; estCiv and codMunic_brasil are compared
                             ' as they are. sexo, racaCor, tpRegTrab, infoCota and observacao are
@@ -194,7 +194,7 @@ Partial Public Class S2205Business
                             ' Second case: an S2205 exists and is newer than the S2200 return for
                             ' the same IDTrabalhador, so the S2205 is the baseline. When it is not
                             ' newer, or the ids differ, this worker gets nothing in this loop.
-                            If match.idTipoRetorno = 1 And match.excluido <> True Then
+                            If match.idTipoRetorno = TipoRetorno.SUCESSO And match.excluido <> True Then
 
                                 ' This is the same comparison as in the first case, made against
                                 ' the accepted S2205. The S2205 side names the nationality field
@@ -318,7 +318,7 @@ Partial Public Class S2205Business
                                     listaS2205.Add(s2205Family)
                                 End If
 
-                            ElseIf match.idTipoRetorno = 2 Then
+                            ElseIf match.idTipoRetorno = TipoRetorno.REJEITADOS Then
                                 ' A rejected S2205 is compared with the data that were rejected. A
                                 ' record that has not changed since the rejection is therefore not
                                 ' queued by this branch.
@@ -452,7 +452,7 @@ Partial Public Class S2205Business
 
                                 End If
 
-                            ElseIf match.idTipoRetorno = 1 And match.excluido = True Then
+                            ElseIf match.idTipoRetorno = TipoRetorno.SUCESSO And match.excluido = True Then
                                 ' Third case: the S2205 was accepted but is marked excluido, so
                                 ' the latest record that BuscaUltimoRegistro returns for the
                                 ' worker's IDTrabalhador becomes the candidate baseline.
@@ -587,7 +587,7 @@ Partial Public Class S2205Business
                                     End If
                                 ElseIf IsNothing(matchAllS2200Retorno) = False And IsNothing(aux.IDTrabalhador) Then
                                     'Verifica se existe algum retorno sucesso para esse trabalhador----------------------------
-                                    If matchAllS2200Retorno.idTipoRetorno = 1 And matchAllS2200Retorno.excluido <> True Then
+                                    If matchAllS2200Retorno.idTipoRetorno = TipoRetorno.SUCESSO And matchAllS2200Retorno.excluido <> True Then
 
                                         ' When BuscaUltimoRegistro returns no IDTrabalhador, the
                                         ' baseline falls back to the S2200 return, under the same
@@ -734,7 +734,7 @@ Partial Public Class S2205Business
                     If IsNothing(match) = False Then
                         ' The worker stays in this pass on every run for as long as its record in
                         ' allS2205 is rejected.
-                        If match.idTipoRetorno = 2 Then
+                        If match.idTipoRetorno = TipoRetorno.REJEITADOS Then
                             ' OrElse stops before Contains when the message is Nothing or empty; a
                             ' rejection with no message counts as one to resend.
                             If String.IsNullOrEmpty(match.mensagemProcessamento) = True OrElse match.mensagemProcessamento.Contains("Foi localizado no sistema um evento em duplicidade com o evento a ser enviado, " &

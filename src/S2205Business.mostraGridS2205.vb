@@ -25,7 +25,7 @@ Partial Public Class S2205Business
                 If IsNothing(ESocial) And Not IsNothing(ESocialPrimario) Then
                     ' The S2200 is only used as a baseline when it was accepted (idTipoRetorno 1)
                     ' and is not marked as excluded.
-                    Dim ativo = ESocialPrimario.idTipoRetorno = 1 And ESocialPrimario.excluido = False
+                    Dim ativo = ESocialPrimario.idTipoRetorno = TipoRetorno.SUCESSO And ESocialPrimario.excluido = False
                     If ativo Then
                         ' A difference in any one field is enough to send an event. estCiv and
                         ' codMunic_brasil are compared directly, and every other field goes
@@ -81,7 +81,7 @@ Partial Public Class S2205Business
                           .XmlRetorno = "",
                           .IDOperacao = 1,
                           .SituacaoEnvio = "Aguardando Envio",
-                          .idTipoRetorno = 4,
+                          .idTipoRetorno = TipoRetorno.NAO_GERADO,
                           .NumeroRecibo = "",
                           .Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & ESocialPrimario.matricula & " - " & item.nmTrab,
                           .Id = ""
@@ -96,7 +96,7 @@ Partial Public Class S2205Business
                     If ESocial.dataHora > ESocialPrimario.dataHora And ESocial.IDTrabalhador = ESocialPrimario.IDTrabalhador Then
                         ' An accepted, non-excluded S2205 is the most recent data the government
                         ' side holds, so the payroll data is compared against it.
-                        If ESocial.idTipoRetorno = 1 And ESocial.excluido = False Then
+                        If ESocial.idTipoRetorno = TipoRetorno.SUCESSO And ESocial.excluido = False Then
                             ' On the S2205 record the country field is paisNac, while the payroll
                             ' side keeps using paisNac_Trab.
                             If item.estCiv <> ESocial.estCiv Or StringOrNothing(item.Cpf) <> StringOrNothing(ESocial.Cpf) Or StringOrNothing(item.nmTrab) <> StringOrNothing(ESocial.nmTrab) Or StringOrNothing(item.grauInstr) <> StringOrNothing(ESocial.grauInstr) _
@@ -140,7 +140,7 @@ Partial Public Class S2205Business
                               .XmlRetorno = "",
                               .IDOperacao = 1,
                               .SituacaoEnvio = "Aguardando Envio",
-                              .idTipoRetorno = 4,
+                              .idTipoRetorno = TipoRetorno.NAO_GERADO,
                               .NumeroRecibo = "",
                               .Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & ESocialPrimario.matricula & " - " & item.nmTrab,
                               .Id = ""
@@ -150,7 +150,7 @@ Partial Public Class S2205Business
                         Else
                             ' A rejected S2205 (idTipoRetorno 2) is compared against the data that
                             ' was rejected, not against the S2200.
-                            If ESocial.idTipoRetorno = 2 Then
+                            If ESocial.idTipoRetorno = TipoRetorno.REJEITADOS Then
                                 If item.estCiv <> ESocial.estCiv Or StringOrNothing(item.Cpf) <> StringOrNothing(ESocial.Cpf) Or StringOrNothing(item.nmTrab) <> StringOrNothing(ESocial.nmTrab) Or StringOrNothing(item.grauInstr) <> StringOrNothing(ESocial.grauInstr) _
                                 Or StringOrNothing(item.nmSoc) <> StringOrNothing(ESocial.nmSoc) Or StringOrNothing(item.paisNac_Trab) <> StringOrNothing(ESocial.paisNac) Or StringOrNothing(item.tpLograd_brasil) <> StringOrNothing(ESocial.tpLograd_brasil) _
                                 Or StringOrNothing(item.dscLograd_brasil) <> StringOrNothing(ESocial.dscLograd_brasil) Or StringOrNothing(item.nrLograd_brasil) <> StringOrNothing(ESocial.nrLograd_brasil) Or StringOrNothing(item.complemento_brasil) <> StringOrNothing(ESocial.complemento_brasil) _
@@ -194,7 +194,7 @@ Partial Public Class S2205Business
                               .XmlRetorno = "",
                               .IDOperacao = 1,
                               .SituacaoEnvio = "Aguardando Envio",
-                              .idTipoRetorno = 4,
+                              .idTipoRetorno = TipoRetorno.NAO_GERADO,
                               .NumeroRecibo = "",
                               .Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & ESocialPrimario.matricula & " - " & item.nmTrab & "- Mudança",
                               .Id = ""
@@ -206,7 +206,7 @@ Partial Public Class S2205Business
                                 ' The S2205 was accepted but then excluded, so the record returned
                                 ' by BuscaUltimoRegistro for the S2200's IDTrabalhador becomes the
                                 ' candidate baseline.
-                                If ESocial.idTipoRetorno = 1 And ESocial.excluido = True Then
+                                If ESocial.idTipoRetorno = TipoRetorno.SUCESSO And ESocial.excluido = True Then
                                     Dim BuscaUltimoRegistro As New S2205Business
                                     Dim ultimoRegistro As S2205Mapping
                                     ultimoRegistro = BuscaUltimoRegistro.BuscaUltimoRegistro(ESocialPrimario.IDTrabalhador)
@@ -257,7 +257,7 @@ Partial Public Class S2205Business
                                               .XmlRetorno = "",
                                               .IDOperacao = 1,
                                               .SituacaoEnvio = "Aguardando Envio",
-                                              .idTipoRetorno = 4,
+                                              .idTipoRetorno = TipoRetorno.NAO_GERADO,
                                               .NumeroRecibo = "",
                                               .Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & ESocialPrimario.matricula & " - " & item.nmTrab,
                                               .Id = ""
@@ -270,7 +270,7 @@ Partial Public Class S2205Business
                                         ' IDTrabalhador. It falls back to the S2200 as the
                                         ' baseline, with the same accepted, non-excluded rule as
                                         ' the no-S2205 branch.
-                                        If ESocialPrimario.idTipoRetorno = 1 And ESocialPrimario.excluido = False Then
+                                        If ESocialPrimario.idTipoRetorno = TipoRetorno.SUCESSO And ESocialPrimario.excluido = False Then
                                             If item.estCiv <> ESocialPrimario.estCiv Or StringOrNothing(item.Cpf) <> StringOrNothing(ESocialPrimario.Cpf) Or StringOrNothing(item.nmTrab) <> StringOrNothing(ESocialPrimario.nmTrab) Or StringOrNothing(item.grauInstr) <> StringOrNothing(ESocialPrimario.grauInstr) _
                                             Or StringOrNothing(item.nmSoc) <> StringOrNothing(ESocialPrimario.nmSoc) Or StringOrNothing(item.paisNac_Trab) <> StringOrNothing(ESocialPrimario.paisNac_Trab) Or StringOrNothing(item.tpLograd_brasil) <> StringOrNothing(ESocialPrimario.tpLograd_brasil) _
                                             Or StringOrNothing(item.dscLograd_brasil) <> StringOrNothing(ESocialPrimario.dscLograd_brasil) Or StringOrNothing(item.nrLograd_brasil) <> StringOrNothing(ESocialPrimario.nrLograd_brasil) Or StringOrNothing(item.complemento_brasil) <> StringOrNothing(ESocialPrimario.complemento_brasil) _
@@ -308,7 +308,7 @@ Partial Public Class S2205Business
                                               .XmlRetorno = "",
                                               .IDOperacao = 1,
                                               .SituacaoEnvio = "Aguardando Envio",
-                                              .idTipoRetorno = 4,
+                                              .idTipoRetorno = TipoRetorno.NAO_GERADO,
                                               .NumeroRecibo = "",
                                               .Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & ESocialPrimario.matricula & " - " & item.nmTrab,
                                               .Id = ""
@@ -330,7 +330,7 @@ Partial Public Class S2205Business
                 ' This uses the same rule by CPF as the first pass: the most recent record wins.
                 Dim ESocial As S2205Mapping = listESocial.Where(Function(f) f.CPF = item.Cpf).OrderByDescending(Function(f) f.dataHora).FirstOrDefault
                 If Not IsNothing(ESocial) Then
-                    If ESocial.idTipoRetorno = 2 Then
+                    If ESocial.idTipoRetorno = TipoRetorno.REJEITADOS Then
                         ' Duplicate-event rejections are deliberately left out here, because the
                         ' first pass decides whether they are resent. That keeps a rejected worker
                         ' from appearing twice.
@@ -351,14 +351,14 @@ Partial Public Class S2205Business
                               .XmlRetorno = ESocial.mensagemProcessamento,
                               .IDOperacao = ESocial.IDOperacao,
                               .SituacaoEnvio = "Rejeitado",
-                              .idTipoRetorno = 2,
+                              .idTipoRetorno = TipoRetorno.REJEITADOS,
                               .NumeroRecibo = ESocial.numeroRecibo,
                               .Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.matricula & " - " & item.nmTrab,
                               .Id = ESocial.idESocial
                           }
                             listEvent.Add(ev)
                         End If
-                    ElseIf ESocial.idTipoRetorno = 3 Then
+                    ElseIf ESocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                         ' Still awaiting processing (idTipoRetorno 3). The first pass never
                         ' produces an event for this state, so this is the only place it is
                         ' listed.
@@ -372,7 +372,7 @@ Partial Public Class S2205Business
                             .XmlRetorno = ESocial.mensagemProcessamento,
                             .IDOperacao = ESocial.IDOperacao,
                             .SituacaoEnvio = "Aguardando Processamento",
-                            .idTipoRetorno = 3,
+                            .idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO,
                             .NumeroRecibo = ESocial.numeroRecibo,
                             .Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.matricula & " - " & item.nmTrab,
                             .Id = ESocial.idESocial

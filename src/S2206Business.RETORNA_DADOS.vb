@@ -43,7 +43,7 @@ Partial Public Class S2206Business
                 ' correction mode and simply returns an empty list.
                 If IsNothing(listaNumeroRecibo) Then
 
-                    If listaCargoESocial.Count = 0 AndAlso listaCargoESocial.Where(Function(x) x.idTipoRetorno = 1).Count >= 1 Then
+                    If listaCargoESocial.Count = 0 AndAlso listaCargoESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO).Count >= 1 Then
 
                         Return listaRetorno
                     End If
@@ -62,7 +62,7 @@ Partial Public Class S2206Business
                             Dim itemCargoEsocial = listaCargoESocial.Where(Function(x) x.IDTrabalhador = funcionarioFolha.IDTrabalhador).LastOrDefault()
                             If Not IsNothing(itemCargoEsocial) Then
 
-                                If itemCargoEsocial.idTipoRetorno = 1 And Not itemCargoEsocial.excluido Then
+                                If itemCargoEsocial.idTipoRetorno = TipoRetorno.SUCESSO And Not itemCargoEsocial.excluido Then
                                     ' The flag only ever moves from 0 to 1. One differing group is
                                     ' enough, and the checks below can be reordered without
                                     ' changing the result.
@@ -283,7 +283,7 @@ Partial Public Class S2206Business
                                 Dim itemCargoEsocial = listaCargoESocial.Where(Function(x) x.IDTrabalhador = funcionarioFolha.IDTrabalhador).LastOrDefault()
                                 If Not IsNothing(itemCargoEsocial) Then
 
-                                    If itemCargoEsocial.idTipoRetorno = 1 And Not itemCargoEsocial.excluido Then
+                                    If itemCargoEsocial.idTipoRetorno = TipoRetorno.SUCESSO And Not itemCargoEsocial.excluido Then
 
                                         Dim haAlteracao As Integer = 0
 
@@ -447,7 +447,7 @@ Partial Public Class S2206Business
                                 Dim itemCargoEsocial = listaEsocial.Where(Function(x) x.IDTrabalhador = funcionarioFolha.IDTrabalhador).LastOrDefault()
                                 If Not IsNothing(itemCargoEsocial) Then
 
-                                    If itemCargoEsocial.IDTipoRetorno = 1 And Not itemCargoEsocial.excluido Then
+                                    If itemCargoEsocial.IDTipoRetorno = TipoRetorno.SUCESSO And Not itemCargoEsocial.excluido Then
 
                                         Dim haAlteracao As Integer = 0
 
@@ -614,12 +614,12 @@ Partial Public Class S2206Business
                                         ' The last S2206 was accepted but is excluido, so the
                                         ' worker is compared against the S2200 record instead, as
                                         ' if no S2206 existed.
-                                        If itemCargoEsocial.IDTipoRetorno = 1 And itemCargoEsocial.excluido Then
+                                        If itemCargoEsocial.IDTipoRetorno = TipoRetorno.SUCESSO And itemCargoEsocial.excluido Then
                                             Dim itemEsocialRetorno = listaCargoESocial.Where(Function(x) x.IDTrabalhador = funcionarioFolha.IDTrabalhador).LastOrDefault()
 
                                             If Not IsNothing(itemEsocialRetorno) Then
 
-                                                If itemEsocialRetorno.idTipoRetorno = 1 And Not itemEsocialRetorno.excluido Then
+                                                If itemEsocialRetorno.idTipoRetorno = TipoRetorno.SUCESSO And Not itemEsocialRetorno.excluido Then
 
                                                     Dim haAlteracao As Integer = 0
 
@@ -795,7 +795,7 @@ Partial Public Class S2206Business
 
                         If Not IsNothing(itemCargoEsocial) Then
 
-                            If itemCargoEsocial.IDTipoRetorno = 2 Then
+                            If itemCargoEsocial.IDTipoRetorno = TipoRetorno.REJEITADOS Then
 
                                 Dim novo As New S2206Mapping
 

@@ -243,13 +243,13 @@ Partial Public Class S2206Business
                     ' Once the worker has any S2206 record, the latest accepted one is the
                     ' baseline. When the worker has several accepted S2206 records in
                     ' listESocial, the last one in the list is used.
-                    Dim tbESocial = listESocial.LastOrDefault(Function(x) x.IDTrabalhador = folha.IDTrabalhador AndAlso x.IDTipoRetorno = 1)
+                    Dim tbESocial = listESocial.LastOrDefault(Function(x) x.IDTrabalhador = folha.IDTrabalhador AndAlso x.IDTipoRetorno = TipoRetorno.SUCESSO)
 
                     If Not (IsNothing(tbESocial)) Then
 
                         ' Only a record with return code 1 that is not excluded is compared field
                         ' by field. Any other return code raises no change event in this pass.
-                        If tbESocial.IDTipoRetorno = 1 AndAlso Not tbESocial.excluido Then
+                        If tbESocial.IDTipoRetorno = TipoRetorno.SUCESSO AndAlso Not tbESocial.excluido Then
 
                             Dim operacao As Integer = 0
                             If Not folha.tpRegPrev = tbESocial.tpRegPrev _
@@ -338,16 +338,16 @@ Partial Public Class S2206Business
 
                             End If
 
-                        ElseIf tbESocial.IDTipoRetorno = 1 AndAlso tbESocial.excluido = True Then
+                        ElseIf tbESocial.IDTipoRetorno = TipoRetorno.SUCESSO AndAlso tbESocial.excluido = True Then
 
                             ' The latest S2206 is accepted but excluded, so the comparison falls
                             ' back to the accepted S2200 baseline. The event is still raised as an
                             ' alteration.
-                            Dim tbESocialS2200 = listESocialPrimario.LastOrDefault(Function(x) x.idTipoRetorno = 1 AndAlso Not x.excluido AndAlso x.IDTrabalhador = folha.IDTrabalhador)
+                            Dim tbESocialS2200 = listESocialPrimario.LastOrDefault(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO AndAlso Not x.excluido AndAlso x.IDTrabalhador = folha.IDTrabalhador)
 
                             If Not (IsNothing(tbESocialS2200)) Then
 
-                                If tbESocialS2200.idTipoRetorno = 1 AndAlso Not tbESocialS2200.excluido Then
+                                If tbESocialS2200.idTipoRetorno = TipoRetorno.SUCESSO AndAlso Not tbESocialS2200.excluido Then
                                     Dim operacao As Integer = 0
 
                                     If Not folha.tpRegPrev = tbESocialS2200.tpRegPrev _

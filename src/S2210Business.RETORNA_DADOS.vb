@@ -368,7 +368,7 @@ Partial Public Class S2210Business
                             ' Only a match with idTipoRetorno 2 or flagged excluido is rebuilt.
                             ' Any other matched accident is left out, so it is not sent a second
                             ' time.
-                            If RetornoESocial.idTipoRetorno = 2 Or RetornoESocial.excluido = True Then
+                            If RetornoESocial.idTipoRetorno = TipoRetorno.REJEITADOS Or RetornoESocial.excluido = True Then
 
                                 Dim Mapping2210 As New S2210Mapping
                                 Mapping2210.IDTrabalhador = Mapping2210DB.IDTrabalhador

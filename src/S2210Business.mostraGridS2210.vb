@@ -48,7 +48,7 @@ Partial Public Class S2210Business
                     ' 1 (accepted), 2 (rejected) or 3 (processing).
                     eventoRetorno.IDOperacao = 1
                     eventoRetorno.SituacaoEnvio = "Aguardando Envio"
-                    eventoRetorno.idTipoRetorno = 4
+                    eventoRetorno.idTipoRetorno = TipoRetorno.NAO_GERADO
                     eventoRetorno.NumeroRecibo = ""
                     eventoRetorno.Observacao = "IDTrabalahdor: " & S2210.IDTrabalhador & " - CPF:" & S2210.cpf & " - CHAPA: " & S2210.matricula & " - Nome: " & S2210.nome & "- IDAcidente: " & S2210.IDAcidente
                     eventoRetorno.Id = ""
@@ -71,7 +71,7 @@ Partial Public Class S2210Business
                         eventoRetorno.XmlRetorno = ""
                         eventoRetorno.IDOperacao = 1
                         eventoRetorno.SituacaoEnvio = "Aguardando Envio"
-                        eventoRetorno.idTipoRetorno = 4
+                        eventoRetorno.idTipoRetorno = TipoRetorno.NAO_GERADO
                         eventoRetorno.NumeroRecibo = ""
                         eventoRetorno.Observacao = "IDTrabalahdor: " & S2210.IDTrabalhador & " - CPF:" & S2210.cpf & " - CHAPA: " & S2210.matricula & " - Nome: " & S2210.nome & "- IDAcidente: " & S2210.IDAcidente
                         eventoRetorno.Id = ""
@@ -88,7 +88,7 @@ Partial Public Class S2210Business
                         eSocial.IDOperacao = New S2210Business().RetornaIDOperacao(eSocial.IDTrabalhador, S2210.IDAcidente, eSocial.dataHora)
 
                         Dim flagaceito, flagdivergente As Boolean?
-                        flagaceito = eSocial.idTipoRetorno = 1
+                        flagaceito = eSocial.idTipoRetorno = TipoRetorno.SUCESSO
                         ' Nullable flags: in AndAlso a Nothing value counts as not true, so only
                         ' an accepted row whose excluido is True is resubmitted.
                         flagdivergente = eSocial.excluido
@@ -106,7 +106,7 @@ Partial Public Class S2210Business
                             eventoRetorno.XmlRetorno = ""
                             eventoRetorno.IDOperacao = 1
                             eventoRetorno.SituacaoEnvio = "Aguardando Envio"
-                            eventoRetorno.idTipoRetorno = 4
+                            eventoRetorno.idTipoRetorno = TipoRetorno.NAO_GERADO
                             eventoRetorno.NumeroRecibo = ""
                             eventoRetorno.Observacao = "IDTrabalahdor: " & S2210.IDTrabalhador & " - CPF:" & S2210.cpf & " - CHAPA: " & S2210.matricula & " - Nome: " & S2210.nome & "- IDAcidente: " & S2210.IDAcidente
                             eventoRetorno.Id = ""
@@ -116,7 +116,7 @@ Partial Public Class S2210Business
 
                         ' A log row with an idTipoRetorno other than 1, 2 or 3 adds no grid row
                         ' for that payroll record.
-                        If eSocial.idTipoRetorno = 1 Then
+                        If eSocial.idTipoRetorno = TipoRetorno.SUCESSO Then
                             Dim eventoRetorno As New Evento
                             eventoRetorno.Nome = "S2210"
                             eventoRetorno.Descricao = "Comunicação de Acidente de Trabalho"
@@ -127,13 +127,13 @@ Partial Public Class S2210Business
                             eventoRetorno.XmlRetorno = eSocial.mensagemProcessamento
                             eventoRetorno.IDOperacao = eSocial.IDOperacao
                             eventoRetorno.SituacaoEnvio = "Concluído"
-                            eventoRetorno.idTipoRetorno = 1 '"Aceito"
+                            eventoRetorno.idTipoRetorno = TipoRetorno.SUCESSO '"Aceito"
                             eventoRetorno.NumeroRecibo = eSocial.numeroRecibo
                             eventoRetorno.Observacao = "IDTrabalahdor: " & S2210.IDTrabalhador & " - CPF:" & S2210.cpf & " - CHAPA: " & S2210.matricula & " - Nome: " & S2210.nome & "- IDAcidente: " & S2210.IDAcidente
                             eventoRetorno.Id = eSocial.IdESocial
                             ListEventos.Add(eventoRetorno)
 
-                        ElseIf eSocial.idTipoRetorno = 2 Then
+                        ElseIf eSocial.idTipoRetorno = TipoRetorno.REJEITADOS Then
                             Dim eventoRetorno As New Evento
                             eventoRetorno.Nome = "S2210"
                             eventoRetorno.Descricao = "Comunicação de Acidente de Trabalho"
@@ -144,13 +144,13 @@ Partial Public Class S2210Business
                             eventoRetorno.XmlRetorno = eSocial.mensagemProcessamento
                             eventoRetorno.IDOperacao = eSocial.IDOperacao
                             eventoRetorno.SituacaoEnvio = "Rejeitado"
-                            eventoRetorno.idTipoRetorno = 2 '"Rejeitado"
+                            eventoRetorno.idTipoRetorno = TipoRetorno.REJEITADOS '"Rejeitado"
                             eventoRetorno.NumeroRecibo = eSocial.numeroRecibo
                             eventoRetorno.Observacao = "IDTrabalahdor: " & S2210.IDTrabalhador & " - CPF:" & S2210.cpf & " - CHAPA: " & S2210.matricula & " - Nome: " & S2210.nome & "- IDAcidente: " & S2210.IDAcidente
                             eventoRetorno.Id = eSocial.IdESocial
                             ListEventos.Add(eventoRetorno)
 
-                        ElseIf eSocial.idTipoRetorno = 3 Then
+                        ElseIf eSocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim eventoRetorno As New Evento
                             eventoRetorno.Nome = "S2210"
                             eventoRetorno.Descricao = "Comunicação de Acidente de Trabalho"
@@ -161,7 +161,7 @@ Partial Public Class S2210Business
                             eventoRetorno.XmlRetorno = eSocial.mensagemProcessamento
                             eventoRetorno.IDOperacao = eSocial.IDOperacao
                             eventoRetorno.SituacaoEnvio = "Aguardando Processamento"
-                            eventoRetorno.idTipoRetorno = 3 '"Processamento"
+                            eventoRetorno.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO '"Processamento"
                             eventoRetorno.NumeroRecibo = eSocial.numeroRecibo
                             eventoRetorno.Observacao = "IDTrabalahdor: " & S2210.IDTrabalhador & " - CPF:" & S2210.cpf & " - CHAPA: " & S2210.matricula & " - Nome: " & S2210.nome & "- IDAcidente: " & S2210.IDAcidente
                             eventoRetorno.Id = eSocial.IdESocial
@@ -173,7 +173,7 @@ Partial Public Class S2210Business
                 Next
                 'verificando os empregados com retorno no eSocial New, mas bloqueados no Sistema
                 listESocial = (From reg In listESocial
-                               Where (reg.idTipoRetorno = 1 OrElse reg.idTipoRetorno = 3)).ToList()
+                               Where (reg.idTipoRetorno = TipoRetorno.SUCESSO OrElse reg.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO)).ToList()
                 ' Second pass over log rows that are accepted (1) or processing (3). Reassigning
                 ' listESocial does not change the caller's list, because the parameter is passed
                 ' ByVal.
@@ -182,7 +182,7 @@ Partial Public Class S2210Business
                     ' A log row with no payroll record is shown only while it is still processing.
                     ' An accepted one is left out of the grid.
                     If count = 0 Then
-                        If ESocial.idTipoRetorno = 3 Then
+                        If ESocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim eventoRetorno As New Evento
                             eventoRetorno.Nome = "S2210"
                             eventoRetorno.Descricao = "Comunicação de Acidente de Trabalho"
@@ -193,7 +193,7 @@ Partial Public Class S2210Business
                             eventoRetorno.XmlRetorno = ESocial.mensagemProcessamento
                             eventoRetorno.IDOperacao = ESocial.IDOperacao
                             eventoRetorno.SituacaoEnvio = "Aguardando Processamento"
-                            eventoRetorno.idTipoRetorno = 3 '"Processamento"
+                            eventoRetorno.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO '"Processamento"
                             eventoRetorno.NumeroRecibo = ESocial.numeroRecibo
                             eventoRetorno.Observacao = "IDTrabalahdor: " & ESocial.IDTrabalhador & " - CPF:" & ESocial.cpf & " - CHAPA: " & ESocial.matricula & " - Nome: " & ESocial.nome & "- IDAcidente: " & ESocial.IDAcidente
                             eventoRetorno.Id = ESocial.IdESocial

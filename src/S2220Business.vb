@@ -491,7 +491,7 @@ Public Class S2220Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Aguardando Envio"
-                    evento.idTipoRetorno = 4
+                    evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
                     evento.Observacao = "IDTrabalhador: " & dt.IDTrabalhador & " - Cpf:" & dt.Cpf & " - Matricula:" & dt.matricula & " - Nome:" & dt.nome & " - IDExame:" & dt.IDExame
                     evento.Id = ""
@@ -520,7 +520,7 @@ Public Class S2220Business
                         evento.XmlRetorno = ""
                         evento.IDOperacao = 1
                         evento.SituacaoEnvio = "Aguardando Envio"
-                        evento.idTipoRetorno = 4
+                        evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         evento.NumeroRecibo = ""
                         evento.Observacao = "IDTrabalhador: " & dtRJ.IDTrabalhador & " - Cpf:" & dtRJ.Cpf & " - Matricula:" & dtRJ.matricula & " - Nome:" & dtRJ.nome & " - IDExame:" & dtRJ.IDExame
                         evento.Id = ""
@@ -535,7 +535,7 @@ Public Class S2220Business
                         ' Overwrites IDOperacao on the object held in listESocial with the value
                         ' S2200Business returns for this worker and the row's dataHora.
                         o.IDOperacao = New S2200Business().RetornaIDOperacao(o.IDTrabalhador, o.dataHora)
-                        Dim ok = (o.idTipoRetorno = 1)
+                        Dim ok = (o.idTipoRetorno = TipoRetorno.SUCESSO)
                         Dim cancelado = o.excluido
                         ' This test must stay before the idTipoRetorno = 1 branch. Otherwise an
                         ' accepted event that was excluded would be shown as Concluído instead of
@@ -553,13 +553,13 @@ Public Class S2220Business
                             evento.XmlRetorno = ""
                             evento.IDOperacao = 1
                             evento.SituacaoEnvio = "Aguardando Envio"
-                            evento.idTipoRetorno = 4
+                            evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = ""
                             evento.Observacao = "IDTrabalhador: " & dtRJ.IDTrabalhador & " - Cpf:" & dtRJ.Cpf & " - Matricula:" & dtRJ.matricula & " - Nome:" & dtRJ.nome & " - IDExame:" & dtRJ.IDExame
                             evento.Id = ""
                             lista.Add(evento)
 
-                        ElseIf o.idTipoRetorno = 1 Then
+                        ElseIf o.idTipoRetorno = TipoRetorno.SUCESSO Then
 
                             Dim evento As New Evento
                             evento.Nome = "S2220"
@@ -571,13 +571,13 @@ Public Class S2220Business
                             evento.XmlRetorno = o.mensagemProcessamento
                             evento.IDOperacao = o.IDOperacao
                             evento.SituacaoEnvio = "Concluído"
-                            evento.idTipoRetorno = 1
+                            evento.idTipoRetorno = TipoRetorno.SUCESSO
                             evento.NumeroRecibo = o.numeroRecibo
                             evento.Observacao = "IDTrabalhador: " & dtRJ.IDTrabalhador & " - Cpf:" & dtRJ.Cpf & " - Matricula:" & dtRJ.matricula & " - Nome:" & dtRJ.nome & " - IDExame:" & dtRJ.IDExame
                             evento.Id = o.IdESocial
                             lista.Add(evento)
 
-                        ElseIf o.idTipoRetorno = 2 Then
+                        ElseIf o.idTipoRetorno = TipoRetorno.REJEITADOS Then
 
                             Dim evento As New Evento
                             evento.Nome = "S2220"
@@ -589,13 +589,13 @@ Public Class S2220Business
                             evento.XmlRetorno = o.mensagemProcessamento
                             evento.IDOperacao = o.IDOperacao
                             evento.SituacaoEnvio = "Rejeitado"
-                            evento.idTipoRetorno = 2
+                            evento.idTipoRetorno = TipoRetorno.REJEITADOS
                             evento.NumeroRecibo = o.numeroRecibo
                             evento.Observacao = "IDTrabalhador: " & dtRJ.IDTrabalhador & " - Cpf:" & dtRJ.Cpf & " - Matricula:" & dtRJ.matricula & " - Nome:" & dtRJ.nome & " - IDExame:" & dtRJ.IDExame
                             evento.Id = o.IdESocial
                             lista.Add(evento)
 
-                        ElseIf o.idTipoRetorno = 3 Then
+                        ElseIf o.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
 
                             Dim evento As New Evento
                             evento.Nome = "S2220"
@@ -607,7 +607,7 @@ Public Class S2220Business
                             evento.XmlRetorno = o.mensagemProcessamento
                             evento.IDOperacao = o.IDOperacao
                             evento.SituacaoEnvio = "Aguardando Processamento"
-                            evento.idTipoRetorno = 3
+                            evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             evento.NumeroRecibo = o.numeroRecibo
                             evento.Observacao = "IDTrabalhador: " & dtRJ.IDTrabalhador & " - Cpf:" & dtRJ.Cpf & " - Matricula:" & dtRJ.matricula & " - Nome:" & dtRJ.nome & " - IDExame:" & dtRJ.IDExame
                             evento.Id = o.IdESocial
@@ -622,7 +622,7 @@ Public Class S2220Business
 
                 ' Reassigning the parameter changes only the local reference; the caller's list
                 ' keeps all its rows.
-                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList
+                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList
                 For Each dtES In listESocial
                     Dim qtdjaExistente As Integer = (From x In listFolha Where x.IDTrabalhador = dtES.IDTrabalhador And x.IDExame = dtES.IDExame).Count
                     If qtdjaExistente = 0 Then
@@ -630,7 +630,7 @@ Public Class S2220Business
                         ' Only pending events missing from the payroll month are listed, so an
                         ' unprocessed send stays visible. Accepted ones absent from the month are
                         ' not shown.
-                        If dtES.idTipoRetorno = 3 Then
+                        If dtES.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
 
                             Dim evento As New Evento
                             evento.Nome = "S2220"
@@ -642,7 +642,7 @@ Public Class S2220Business
                             evento.XmlRetorno = dtES.mensagemProcessamento
                             evento.IDOperacao = dtES.IDOperacao
                             evento.SituacaoEnvio = "Aguardando Processamento"
-                            evento.idTipoRetorno = 3
+                            evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             evento.NumeroRecibo = dtES.numeroRecibo
                             evento.Observacao = "IDTrabalhador: " & dtES.IDTrabalhador & " - Cpf:" & dtES.Cpf & " - Matricula:" & dtES.matricula & " - Nome:" & dtES.nome & " - IDExame:" & dtES.IDExame
                             evento.Id = dtES.IdESocial
@@ -813,7 +813,7 @@ Public Class S2220Business
 
                             Dim dtES As S2220Mapping = (From x In listESocial Where x.IDTrabalhador = dtRJ.IDTrabalhador And x.IDExame = dtRJ.IDExame).SingleOrDefault
 
-                            Dim ok = dtES.idTipoRetorno = 2
+                            Dim ok = dtES.idTipoRetorno = TipoRetorno.REJEITADOS
                             Dim cancelado = dtES.excluido
                             ' Only a rejected (2) or excluded event is prepared again as a new
                             ' inclusion. Accepted, pending or any other status yields nothing for

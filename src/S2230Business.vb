@@ -473,7 +473,7 @@ Public Class S2230Business
                     objEvento.XmlRetorno = ""
                     objEvento.IDOperacao = 1
                     objEvento.SituacaoEnvio = "Aguardando Envio"
-                    objEvento.idTipoRetorno = 4
+                    objEvento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     objEvento.NumeroRecibo = ""
                     If Not IsNothing(registroFolha.IDAfastamento) Then
                         objEvento.Observacao = "IDTrabalhador: " & registroFolha.IDTrabalhador & " | Nome: " & registroFolha.nmTrab & " | CPF:" & registroFolha.Cpf & " | Matricula: " & registroFolha.matricula & " | IDAfastamento: " & registroFolha.IDAfastamento
@@ -516,7 +516,7 @@ Public Class S2230Business
                         objEvento.XmlRetorno = ""
                         objEvento.IDOperacao = 1
                         objEvento.SituacaoEnvio = "Aguardando Envio"
-                        objEvento.idTipoRetorno = 4
+                        objEvento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         objEvento.NumeroRecibo = ""
                         If Not IsNothing(registroFolha.IDAfastamento) Then
                             objEvento.Observacao = "IDTrabalhador: " & registroFolha.IDTrabalhador & " | Nome: " & registroFolha.nmTrab & " | CPF:" & registroFolha.Cpf & " | Matricula: " & registroFolha.matricula & " | IDAfastamento: " & registroFolha.IDAfastamento
@@ -549,7 +549,7 @@ Public Class S2230Business
                         'Popular Grid com dados do eSocial
 
                         'Evento excluido
-                        Dim retornoIDTipo = dadosESocial.idTipoRetorno = 1
+                        Dim retornoIDTipo = dadosESocial.idTipoRetorno = TipoRetorno.SUCESSO
                         Dim excluido = dadosESocial.excluido
 
                         If retornoIDTipo AndAlso excluido Then
@@ -565,7 +565,7 @@ Public Class S2230Business
                             objEvento.XmlRetorno = ""
                             objEvento.IDOperacao = 1
                             objEvento.SituacaoEnvio = "Aguardando Envio"
-                            objEvento.idTipoRetorno = 4
+                            objEvento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             objEvento.NumeroRecibo = ""
                             If Not IsNothing(registroFolha.IDAfastamento) Then
                                 objEvento.Observacao = "IDTrabalhador: " & registroFolha.IDTrabalhador & " | Nome: " & registroFolha.nmTrab & " | CPF:" & registroFolha.Cpf & " | Matricula: " & registroFolha.matricula & " | IDAfastamento: " & registroFolha.IDAfastamento
@@ -582,7 +582,7 @@ Public Class S2230Business
                         ' The status code decides the grid text: 1 is Concluído, 2 is Rejeitado, 3
                         ' is Aguardando Processamento. A stored record with any other
                         ' idTipoRetorno, such as 4, adds no grid row for that payroll item.
-                        If dadosESocial.idTipoRetorno = 1 Then
+                        If dadosESocial.idTipoRetorno = TipoRetorno.SUCESSO Then
 
                             Dim objEvento = New Evento
                             objEvento.Nome = "S2230"
@@ -594,7 +594,7 @@ Public Class S2230Business
                             objEvento.XmlRetorno = dadosESocial.mensagemProcessamento
                             objEvento.IDOperacao = dadosESocial.IDOperacao
                             objEvento.SituacaoEnvio = "Concluído"
-                            objEvento.idTipoRetorno = 1
+                            objEvento.idTipoRetorno = TipoRetorno.SUCESSO
                             objEvento.NumeroRecibo = dadosESocial.numeroRecibo
 
                             If Not IsNothing(registroFolha.IDAfastamento) Then
@@ -607,7 +607,7 @@ Public Class S2230Business
 
 
                             lista.Add(objEvento)
-                        ElseIf dadosESocial.idTipoRetorno = 2 Then
+                        ElseIf dadosESocial.idTipoRetorno = TipoRetorno.REJEITADOS Then
 
                             Dim objEvento = New Evento
                             objEvento.Nome = "S2230"
@@ -619,7 +619,7 @@ Public Class S2230Business
                             objEvento.XmlRetorno = dadosESocial.mensagemProcessamento
                             objEvento.IDOperacao = dadosESocial.IDOperacao
                             objEvento.SituacaoEnvio = "Rejeitado"
-                            objEvento.idTipoRetorno = 2
+                            objEvento.idTipoRetorno = TipoRetorno.REJEITADOS
                             objEvento.NumeroRecibo = dadosESocial.numeroRecibo
                             If Not IsNothing(registroFolha.IDAfastamento) Then
                                 objEvento.Observacao = "IDTrabalhador: " & registroFolha.IDTrabalhador & " | Nome: " & registroFolha.nmTrab & " | CPF:" & registroFolha.Cpf & " | Matricula: " & registroFolha.matricula & " | IDAfastamento: " & registroFolha.IDAfastamento
@@ -629,7 +629,7 @@ Public Class S2230Business
 
                             objEvento.Id = dadosESocial.idESocial
                             lista.Add(objEvento)
-                        ElseIf dadosESocial.idTipoRetorno = 3 Then
+                        ElseIf dadosESocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
 
                             Dim objEvento = New Evento
                             objEvento.Nome = "S2230"
@@ -641,7 +641,7 @@ Public Class S2230Business
                             objEvento.XmlRetorno = dadosESocial.mensagemProcessamento
                             objEvento.IDOperacao = dadosESocial.IDOperacao
                             objEvento.SituacaoEnvio = "Aguardando Processamento"
-                            objEvento.idTipoRetorno = 3
+                            objEvento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             objEvento.NumeroRecibo = dadosESocial.numeroRecibo
                             If Not IsNothing(registroFolha.IDAfastamento) Then
                                 objEvento.Observacao = "IDTrabalhador: " & registroFolha.IDTrabalhador & " | Nome: " & registroFolha.nmTrab & " | CPF:" & registroFolha.Cpf & " | Matricula: " & registroFolha.matricula & " | IDAfastamento: " & registroFolha.IDAfastamento
@@ -658,7 +658,7 @@ Public Class S2230Business
                 Next
 
                 'Eventos aguardando processamento que não existem mais na folha
-                Dim removeEventoNovo = listESocial.Where(Function(x) (x.idTipoRetorno = 1) Or x.idTipoRetorno = 3).ToList
+                Dim removeEventoNovo = listESocial.Where(Function(x) (x.idTipoRetorno = TipoRetorno.SUCESSO) Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList
 
                 ' These are stored events, accepted (1) or pending (3), that no longer match any
                 ' payroll item this month. Only the pending ones get a grid row. Accepted ones
@@ -683,7 +683,7 @@ Public Class S2230Business
 
                     If existeAfast = 0 Then
 
-                        If registroESocial.idTipoRetorno = 3 Then
+                        If registroESocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
 
                             Dim objEvento = New Evento
                             objEvento.Nome = "S2230"
@@ -695,7 +695,7 @@ Public Class S2230Business
                             objEvento.XmlRetorno = registroESocial.mensagemProcessamento
                             objEvento.IDOperacao = registroESocial.IDOperacao
                             objEvento.SituacaoEnvio = "Aguardando Processamento"
-                            objEvento.idTipoRetorno = 3
+                            objEvento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             objEvento.NumeroRecibo = registroESocial.numeroRecibo
 
                             If Not IsNothing(registroESocial.IDAfastamento) Then
@@ -963,7 +963,7 @@ Public Class S2230Business
                             ' status 1 or 3 produces nothing, so an accepted or pending event is
                             ' not sent twice. Or on nullable values yields Nothing when both sides
                             ' are Nothing, and If treats that as False.
-                            Dim excluido = obj.idTipoRetorno = 2 Or obj.excluido
+                            Dim excluido = obj.idTipoRetorno = TipoRetorno.REJEITADOS Or obj.excluido
 
                             If excluido Then
 
@@ -1378,10 +1378,10 @@ Public Class S2230Business
             ' in mensagemProcessamento. Without one the event is stored as rejected (2) and
             ' mensagemProcessamento stays Nothing.
             If Not String.IsNullOrEmpty(s2230.numeroRecibo) Then
-                s2230.idTipoRetorno = 1
+                s2230.idTipoRetorno = TipoRetorno.SUCESSO
                 s2230.mensagemProcessamento = stringReciboQ2
             Else
-                s2230.idTipoRetorno = 2
+                s2230.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
 
             ' Every event read from a returned XML is stored as not excluded, operation 1, with

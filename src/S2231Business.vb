@@ -202,7 +202,7 @@ Public Class S2231Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Aguardando Envio"
-                    evento.idTipoRetorno = 4
+                    evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
                     evento.Observacao = item.IDTrabalhador & " - " & item.nmTrab & " - " & item.cpf
                     evento.Id = ""
@@ -227,7 +227,7 @@ Public Class S2231Business
                         evento.XmlRetorno = ""
                         evento.IDOperacao = 1
                         evento.SituacaoEnvio = "Aguardando Envio"
-                        evento.idTipoRetorno = 4
+                        evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         evento.NumeroRecibo = ""
                         ' In this branch Observacao lists ID, CPF and then name. The other
                         ' branches put the name before the CPF.
@@ -249,7 +249,7 @@ Public Class S2231Business
 
                         ' An accepted record that was later marked excluded counts as never sent,
                         ' so the worker is offered again as a new send with operation 1.
-                        If itemESocial.idTipoRetorno = 1 And itemESocial.excluido = True Then
+                        If itemESocial.idTipoRetorno = TipoRetorno.SUCESSO And itemESocial.excluido = True Then
 
                             Dim evento = New Evento()
                             evento.Nome = "S2231"
@@ -262,7 +262,7 @@ Public Class S2231Business
                             evento.XmlRetorno = ""
                             evento.IDOperacao = 1
                             evento.SituacaoEnvio = "Aguardando Envio"
-                            evento.idTipoRetorno = 4
+                            evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = ""
                             evento.Observacao = item.IDTrabalhador & " - " & item.nmTrab & " - " & item.cpf
                             evento.Id = ""
@@ -271,7 +271,7 @@ Public Class S2231Business
                         Else
                             ' Only idTipoRetorno 1, 2 and 3 produce a grid line. Any other stored
                             ' value, such as 4, leaves this worker out of the grid altogether.
-                            If itemESocial.idTipoRetorno = 1 Then
+                            If itemESocial.idTipoRetorno = TipoRetorno.SUCESSO Then
                                 Dim evento = New Evento()
                                 evento.Nome = "S2231"
                                 evento.Descricao = "Cessão/Exercício em outro Órgão"
@@ -282,14 +282,14 @@ Public Class S2231Business
                                 evento.XmlRetorno = itemESocial.mensagemProcessamento
                                 evento.IDOperacao = itemESocial.IDOperacao
                                 evento.SituacaoEnvio = "Concluído"
-                                evento.idTipoRetorno = 1
+                                evento.idTipoRetorno = TipoRetorno.SUCESSO
                                 evento.NumeroRecibo = itemESocial.numeroRecibo
                                 evento.Observacao = item.IDTrabalhador & " - " & item.nmTrab & " - " & item.cpf
                                 evento.Id = itemESocial.IdESocial
                                 listaEventos.Add(evento)
                             End If
 
-                            If itemESocial.idTipoRetorno = 2 Then
+                            If itemESocial.idTipoRetorno = TipoRetorno.REJEITADOS Then
                                 Dim evento = New Evento()
                                 evento.Nome = "S2231"
                                 evento.Descricao = "Cessão/Exercício em outro Órgão"
@@ -300,14 +300,14 @@ Public Class S2231Business
                                 evento.XmlRetorno = itemESocial.mensagemProcessamento
                                 evento.IDOperacao = itemESocial.IDOperacao
                                 evento.SituacaoEnvio = "Rejeitado"
-                                evento.idTipoRetorno = 2
+                                evento.idTipoRetorno = TipoRetorno.REJEITADOS
                                 evento.NumeroRecibo = itemESocial.numeroRecibo
                                 evento.Observacao = item.IDTrabalhador & " - " & item.nmTrab & " - " & item.cpf
                                 evento.Id = itemESocial.IdESocial
                                 listaEventos.Add(evento)
                             End If
 
-                            If itemESocial.idTipoRetorno = 3 Then
+                            If itemESocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                                 Dim evento = New Evento()
                                 evento.Nome = "S2231"
                                 evento.Descricao = "Cessão/Exercício em outro Órgão"
@@ -318,7 +318,7 @@ Public Class S2231Business
                                 evento.XmlRetorno = itemESocial.mensagemProcessamento
                                 evento.IDOperacao = itemESocial.IDOperacao
                                 evento.SituacaoEnvio = "Aguardando Processamento"
-                                evento.idTipoRetorno = 3
+                                evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                 evento.NumeroRecibo = itemESocial.numeroRecibo
                                 evento.Observacao = item.IDTrabalhador & " - " & item.nmTrab & " - " & item.cpf
                                 evento.Id = itemESocial.IdESocial
@@ -332,7 +332,7 @@ Public Class S2231Business
                 ' a row only when it is still awaiting processing (3) and the worker is missing
                 ' from this month's payroll, so pending sends stay visible.
                 listESocial = listESocial.Where(Function(x)
-                                                    Return x.idTipoRetorno = 1 Or x.idTipoRetorno = 3
+                                                    Return x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                                 End Function).ToList()
 
                 For Each item In listESocial
@@ -342,7 +342,7 @@ Public Class S2231Business
                     If qtdeRegistro = 0 Then
                         ' Accepted rows (1) pass the filter above but add no line here once the
                         ' worker leaves the payroll.
-                        If item.idTipoRetorno = 3 Then
+                        If item.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim evento = New Evento()
                             evento.Nome = "S2231"
                             evento.Descricao = "Cessão/Exercício em outro Órgão"
@@ -353,7 +353,7 @@ Public Class S2231Business
                             evento.XmlRetorno = item.mensagemProcessamento
                             evento.IDOperacao = item.IDOperacao
                             evento.SituacaoEnvio = "Aguardando Processamento"
-                            evento.idTipoRetorno = 3
+                            evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             evento.NumeroRecibo = item.numeroRecibo
                             evento.Observacao = item.IDTrabalhador & " - " & item.nmTrab & " - " & item.cpf
                             evento.Id = item.IdESocial
@@ -476,7 +476,7 @@ Public Class S2231Business
                             ' A worker whose latest record was rejected (2) or marked excluded is
                             ' prepared again as a new send. Accepted or pending records that are
                             ' not excluded are skipped, so the same event is not sent twice.
-                            If x.idTipoRetorno = 2 Or x.excluido = True Then
+                            If x.idTipoRetorno = TipoRetorno.REJEITADOS Or x.excluido = True Then
                                 Dim s2231 As S2231Mapping = New S2231Mapping()
                                 'VALORES FIXOS
                                 s2231.IDOperacao = 1

@@ -452,7 +452,7 @@ Partial Public Class S2240Business
                             ' rebuilt only if every sent record for the pair has return type 2 or
                             ' is marked excluded. Any
                             ' other pair that was already sent is left out of the result.
-                            If itemEnviado.All(Function(env) If(env.idTipoRetorno = 2 OrElse
+                            If itemEnviado.All(Function(env) If(env.idTipoRetorno = TipoRetorno.REJEITADOS OrElse
                                 (env.excluido = True), True, False)) Then
 
                                 ' A rejected or excluded record is rebuilt from current payroll

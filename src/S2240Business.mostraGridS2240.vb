@@ -39,7 +39,7 @@ Partial Public Class S2240Business
                     ev.SituacaoEnvio = "Aguardando Envio"
                     ' Return type 4 marks an event not yet sent. The Id and receipt number stay
                     ' empty until a return is stored.
-                    ev.idTipoRetorno = 4
+                    ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                     ev.NumeroRecibo = ""
                     ev.Observacao = "IDTrabalhador: " & s.IDTrabalhador & " - Cpf: " & s.cpf & " - Matricula: " & s.matricula & " - Nome: " & s.nmTrab & " IDRisco: " & s.IDRisco
                     ev.Id = ""
@@ -61,7 +61,7 @@ Partial Public Class S2240Business
                         ev2.XmlRetorno = ""
                         ev2.IDOperacao = 1
                         ev2.SituacaoEnvio = "Aguardando Envio"
-                        ev2.idTipoRetorno = 4
+                        ev2.idTipoRetorno = TipoRetorno.NAO_GERADO
                         ev2.NumeroRecibo = ""
                         ev2.Observacao = "IDTrabalhador: " & s.IDTrabalhador & " - Cpf: " & s.cpf & " - Matricula: " & s.matricula & " - Nome: " & s.nmTrab & " IDRisco: " & s.IDRisco
                         ev2.Id = ""
@@ -76,7 +76,7 @@ Partial Public Class S2240Business
                         ' rows added below take this fresh value rather than the stored one.
                         folhaLinq.IDOperacao = New S2240Business().RetornaIDOperacao(folhaLinq.IDTrabalhador, folhaLinq.IDRisco, folhaLinq.dataHora)
 
-                        Dim sucesso = If(folhaLinq.idTipoRetorno = 1, True, False)
+                        Dim sucesso = If(folhaLinq.idTipoRetorno = TipoRetorno.SUCESSO, True, False)
                         Dim excluido = If(folhaLinq.excluido IsNot Nothing, folhaLinq.excluido, Nothing)
 
                         ' A record that was accepted and then marked excluded is offered again as
@@ -96,7 +96,7 @@ Partial Public Class S2240Business
 
                             ev5.IDOperacao = 1
                             ev5.SituacaoEnvio = "Aguardando Envio"
-                            ev5.idTipoRetorno = 4
+                            ev5.idTipoRetorno = TipoRetorno.NAO_GERADO
                             ev5.NumeroRecibo = ""
                             ev5.Observacao = "IDTrabalhador: " & s.IDTrabalhador & " - Cpf: " & s.cpf & " - Matricula: " & s.matricula & " - Nome: " & s.nmTrab & " IDRisco: " & s.IDRisco
                             ev5.Id = ""
@@ -106,7 +106,7 @@ Partial Public Class S2240Business
                             ' Return type 1 means done, 2 rejected and 3 processing. Any other
                             ' value adds nothing, so that payroll worker silently disappears from
                             ' the grid.
-                            If folhaLinq.idTipoRetorno = 1 Then
+                            If folhaLinq.idTipoRetorno = TipoRetorno.SUCESSO Then
                                 Dim ev2 As New Evento
 
                                 ev2.Nome = "S2240"
@@ -118,12 +118,12 @@ Partial Public Class S2240Business
                                 ev2.XmlRetorno = folhaLinq.mensagemProcessamento
                                 ev2.IDOperacao = folhaLinq.IDOperacao
                                 ev2.SituacaoEnvio = "Concluído"
-                                ev2.idTipoRetorno = 1
+                                ev2.idTipoRetorno = TipoRetorno.SUCESSO
                                 ev2.NumeroRecibo = folhaLinq.numeroRecibo
                                 ev2.Observacao = "IDTrabalhador: " & s.IDTrabalhador & " - Cpf: " & s.cpf & " - Matricula: " & s.matricula & " - Nome: " & s.nmTrab & " IDRisco: " & s.IDRisco
                                 ev2.Id = folhaLinq.IdESocial
                                 eventos.Add(ev2)
-                            ElseIf folhaLinq.idTipoRetorno = 2 Then
+                            ElseIf folhaLinq.idTipoRetorno = TipoRetorno.REJEITADOS Then
                                 Dim ev3 As New Evento
 
                                 ev3.Nome = "S2240"
@@ -135,12 +135,12 @@ Partial Public Class S2240Business
                                 ev3.XmlRetorno = folhaLinq.mensagemProcessamento
                                 ev3.IDOperacao = folhaLinq.IDOperacao
                                 ev3.SituacaoEnvio = "Rejeitado"
-                                ev3.idTipoRetorno = 2
+                                ev3.idTipoRetorno = TipoRetorno.REJEITADOS
                                 ev3.NumeroRecibo = folhaLinq.numeroRecibo
                                 ev3.Observacao = "IDTrabalhador: " & s.IDTrabalhador & " - Cpf: " & s.cpf & " - Matricula: " & s.matricula & " - Nome: " & s.nmTrab & " IDRisco: " & s.IDRisco
                                 ev3.Id = folhaLinq.IdESocial
                                 eventos.Add(ev3)
-                            ElseIf folhaLinq.idTipoRetorno = 3 Then
+                            ElseIf folhaLinq.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                                 Dim ev4 As New Evento
 
                                 ev4.Nome = "S2240"
@@ -152,7 +152,7 @@ Partial Public Class S2240Business
                                 ev4.XmlRetorno = folhaLinq.mensagemProcessamento
                                 ev4.IDOperacao = folhaLinq.IDOperacao
                                 ev4.SituacaoEnvio = "Aguardando Processamento"
-                                ev4.idTipoRetorno = 3
+                                ev4.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                 ev4.NumeroRecibo = folhaLinq.numeroRecibo
                                 ev4.Observacao = "IDTrabalhador: " & s.IDTrabalhador & " - Cpf: " & s.cpf & " - Matricula: " & s.matricula & " - Nome: " & s.nmTrab & " IDRisco: " & s.IDRisco
                                 ev4.Id = folhaLinq.IdESocial
@@ -165,14 +165,14 @@ Partial Public Class S2240Business
 
                 ' From here on, rejected records are dropped. A worker who left the payroll after
                 ' a rejection is no longer listed.
-                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList()
+                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList()
 
                 For Each s As S2240Mapping In listESocial
                     Dim continua = listFolha.Where(Function(x) x.cpf = s.cpf).Count
                     If continua = 0 Then
                         ' Of the sent records with no payroll match, only those still processing
                         ' are shown. Accepted ones pass the filter above but are never added.
-                        If s.idTipoRetorno = 3 Then
+                        If s.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim ev1 = New Evento
                             ev1.Nome = "S2240"
                             ev1.Descricao = "Condições Ambientais do Trabalho - Agentes Nocivos"
@@ -183,7 +183,7 @@ Partial Public Class S2240Business
                             ev1.XmlRetorno = s.mensagemProcessamento
                             ev1.IDOperacao = s.IDOperacao
                             ev1.SituacaoEnvio = "Aguardando Processamento"
-                            ev1.idTipoRetorno = 3
+                            ev1.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             ev1.NumeroRecibo = s.numeroRecibo
                             ev1.Observacao = "IDTrabalhador: " & s.IDTrabalhador & " - Cpf: " & s.cpf & " - Matricula: " & s.matricula & " - Nome: " & s.nmTrab & " IDRisco: " & s.IDRisco
                             ev1.Id = s.IdESocial

@@ -200,7 +200,7 @@ Public Class S2298Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Aguardando Envio"
-                    evento.idTipoRetorno = 4
+                    evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
                     evento.Observacao = reg.IDTrabalhador & " - " & reg.Cpf & " - " & reg.nmTrab
                     evento.Id = ""
@@ -225,7 +225,7 @@ Public Class S2298Business
                         evento.XmlRetorno = ""
                         evento.IDOperacao = 1
                         evento.SituacaoEnvio = "Aguardando Envio"
-                        evento.idTipoRetorno = 4
+                        evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         evento.NumeroRecibo = ""
                         evento.Observacao = reg.IDTrabalhador & " - " & reg.Cpf & " - " & reg.nmTrab
                         evento.Id = ""
@@ -239,7 +239,7 @@ Public Class S2298Business
                         ' returns 1, the latest row has idTipoRetorno 1, and it is marked
                         ' excluido. RETORNA_DADOS applies the same excluido test, so the grid and
                         ' the data list agree for the same worker.
-                        Dim bGeraAlteracao = (ultimoEstadoEsocial = 1 AndAlso (regEsocial.idTipoRetorno = 1) AndAlso regEsocial.excluido)
+                        Dim bGeraAlteracao = (ultimoEstadoEsocial = 1 AndAlso (regEsocial.idTipoRetorno = TipoRetorno.SUCESSO) AndAlso regEsocial.excluido)
 
                         If bGeraAlteracao Then
                             Dim evento = New Evento()
@@ -253,7 +253,7 @@ Public Class S2298Business
                             evento.XmlRetorno = ""
                             evento.IDOperacao = 1
                             evento.SituacaoEnvio = "Aguardando Envio"
-                            evento.idTipoRetorno = 4
+                            evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = ""
                             evento.Observacao = reg.IDTrabalhador & " - " & reg.Cpf & " - " & reg.nmTrab
                             evento.Id = ""
@@ -272,7 +272,7 @@ Public Class S2298Business
 
                 If Not IsNothing(registroRet) Then
 
-                    If registroRet.idTipoRetorno = 2 Then
+                    If registroRet.idTipoRetorno = TipoRetorno.REJEITADOS Then
                         Dim evento = New Evento()
                         evento.Nome = "S2298"
                         evento.Descricao = "Reintegração/Outros Provimentos"
@@ -283,12 +283,12 @@ Public Class S2298Business
                         evento.XmlRetorno = registroRet.mensagemProcessamento
                         evento.IDOperacao = registroRet.IDOperacao
                         evento.SituacaoEnvio = "Rejeitado"
-                        evento.idTipoRetorno = 2
+                        evento.idTipoRetorno = TipoRetorno.REJEITADOS
                         evento.NumeroRecibo = registroRet.numeroRecibo
                         evento.Observacao = reg.IDTrabalhador & " - " & reg.Cpf & " - " & reg.nmTrab
                         evento.Id = registroRet.IdESocial
                         eventos.Add(evento)
-                    ElseIf registroRet.idTipoRetorno = 3 Then
+                    ElseIf registroRet.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                         Dim evento = New Evento()
                         evento.Nome = "S2298"
                         evento.Descricao = "Reintegração/Outros Provimentos"
@@ -299,7 +299,7 @@ Public Class S2298Business
                         evento.XmlRetorno = registroRet.mensagemProcessamento
                         evento.IDOperacao = registroRet.IDOperacao
                         evento.SituacaoEnvio = "Aguardando Processamento"
-                        evento.idTipoRetorno = 3
+                        evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                         evento.NumeroRecibo = registroRet.numeroRecibo
                         evento.Observacao = reg.IDTrabalhador & " - " & reg.Cpf & " - " & reg.nmTrab
                         evento.Id = registroRet.IdESocial
@@ -389,7 +389,7 @@ Public Class S2298Business
                                               Where _regEsocial.IDTrabalhador = reg.IDTrabalhador).SingleOrDefault()
                             ' These conditions are mutually exclusive with the idTipoRetorno 2
                             ' branch below, so no worker is added twice.
-                            Dim bGeraAlteracao = (ultimoEstadoEsocial = 1 AndAlso (regEsocial.idTipoRetorno = 1) AndAlso regEsocial.excluido)
+                            Dim bGeraAlteracao = (ultimoEstadoEsocial = 1 AndAlso (regEsocial.idTipoRetorno = TipoRetorno.SUCESSO) AndAlso regEsocial.excluido)
 
                             If bGeraAlteracao Then
                                 Dim item = New S2298Mapping()
@@ -424,7 +424,7 @@ Public Class S2298Business
 
                     If Not IsNothing(regEsocial) Then
 
-                        If regEsocial.idTipoRetorno = 2 Then
+                        If regEsocial.idTipoRetorno = TipoRetorno.REJEITADOS Then
                             Dim item = New S2298Mapping()
                             item.indRetif = 1
                             item.tpAmb = [Shared].TipoAmbiente

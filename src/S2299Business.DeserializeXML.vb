@@ -109,10 +109,10 @@ Partial Public Class S2299Business
             ' A receipt number marks the event as accepted (1), and only then is the receipt XML
             ' kept as the processing message. Without a receipt number the return type is 2.
             If Not String.IsNullOrEmpty(mapping.numeroRecibo) Then
-                mapping.idTipoRetorno = 1
+                mapping.idTipoRetorno = TipoRetorno.SUCESSO
                 mapping.mensagemProcessamento = xmlString4
             Else
-                mapping.idTipoRetorno = 2
+                mapping.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
 
             mapping.IDOperacao = 1

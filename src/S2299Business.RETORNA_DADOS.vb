@@ -25,7 +25,7 @@ Partial Public Class S2299Business
             ' corrections, and an empty list gives an empty result.
             If IsNothing(listaNumeroRecibo) Then
 
-                If listaS2200Esocial.Count = 0 AndAlso listaS2200Esocial.Where(Function(x) x.idTipoRetorno = 1).Count >= 1 Then
+                If listaS2200Esocial.Count = 0 AndAlso listaS2200Esocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO).Count >= 1 Then
                     Return esocialList
                 End If
 
@@ -41,7 +41,7 @@ Partial Public Class S2299Business
 
                         If IsNothing(s2200) = False Then
 
-                            Dim retorno = s2200.idTipoRetorno = 1
+                            Dim retorno = s2200.idTipoRetorno = TipoRetorno.SUCESSO
                             Dim lex = s2200.excluido = False
                             ' A termination is generated only from an S-2200 with idTipoRetorno =
                             ' 1 that is not marked excluido. Any other S-2200 is skipped without
@@ -254,7 +254,7 @@ Partial Public Class S2299Business
 
                             If IsNothing(s2200) = False Then
 
-                                Dim retorno = s2200.idTipoRetorno = 1
+                                Dim retorno = s2200.idTipoRetorno = TipoRetorno.SUCESSO
                                 Dim lex = s2200.excluido = False
                                 ' As above, only an accepted (idTipoRetorno = 1), non-excluded
                                 ' S-2200 can lead to an event.
@@ -437,7 +437,7 @@ Partial Public Class S2299Business
                             Dim s2299Existe = listaS2299Esocial.SingleOrDefault(Function(x) x.cpf = Folha.cpf And x.IDTrabalhador = Folha.IDTrabalhador)
                             If IsNothing(s2299Existe) = False Then
 
-                                Dim retorno = s2299Existe.idTipoRetorno = 1
+                                Dim retorno = s2299Existe.idTipoRetorno = TipoRetorno.SUCESSO
                                 Dim lex = s2299Existe.excluido = False
                                 ' Only a sent event that came back with idTipoRetorno = 1 and is
                                 ' not excluded is compared here.
@@ -617,14 +617,14 @@ Partial Public Class S2299Business
 
                                 End If
                             Else
-                                Dim retorno = s2299Existe.idTipoRetorno = 1
+                                Dim retorno = s2299Existe.idTipoRetorno = TipoRetorno.SUCESSO
                                 Dim lex = s2299Existe.excluido = True
                                 If retorno = True AndAlso lex = True Then
                                     Dim s2200 = listaS2200Esocial.SingleOrDefault(Function(x) x.Cpf = Folha.cpf And x.IDTrabalhador = Folha.IDTrabalhador)
 
                                     If IsNothing(s2200) = False Then
 
-                                        Dim retorno2 = s2200.idTipoRetorno = 1
+                                        Dim retorno2 = s2200.idTipoRetorno = TipoRetorno.SUCESSO
                                         Dim lex2 = s2200.excluido = False
                                         If retorno2 = True AndAlso lex2 = True Then
                                             Dim ativo = 0
@@ -812,7 +812,7 @@ Partial Public Class S2299Business
                     Dim s2299 = listaS2299Esocial.SingleOrDefault(Function(x) x.cpf = Esocial.cpf And x.IDTrabalhador = Esocial.IDTrabalhador)
 
                     If IsNothing(s2299) = False Then
-                        Dim retorno = s2299.idTipoRetorno = 2
+                        Dim retorno = s2299.idTipoRetorno = TipoRetorno.REJEITADOS
                         Dim lex = s2299.excluido = True
                         ' OrElse means either condition alone is enough, unlike the AndAlso tests
                         ' of the first pass.

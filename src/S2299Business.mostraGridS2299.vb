@@ -13,7 +13,7 @@ Partial Public Class S2299Business
             Dim listEventos As New List(Of Evento)
             Dim dtPrimeiroDiaMes As String = [Shared].Ano & "-" & [Shared].Mes & "-01"
 
-            If listEsocialPrimario.Count = 0 And listEsocialPrimario.Where(Function(x) x.idTipoRetorno = 1).Count >= 1 Then
+            If listEsocialPrimario.Count = 0 And listEsocialPrimario.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO).Count >= 1 Then
                 Return listEventos
             End If
 
@@ -32,7 +32,7 @@ Partial Public Class S2299Business
                     'Verifica se eSocial possuí evento inicial 
                     If Not IsNothing(eventoInicialEsocial) Then
 
-                        Dim situacaoEsocial = eventoInicialEsocial.idTipoRetorno = 1
+                        Dim situacaoEsocial = eventoInicialEsocial.idTipoRetorno = TipoRetorno.SUCESSO
                         Dim situacaoExcluido = Not eventoInicialEsocial.excluido
 
 
@@ -83,7 +83,7 @@ Partial Public Class S2299Business
                                 ev.SituacaoEnvio = "Aguardando Envio"
                                 ' Status 4 marks an event that is queued but not yet sent. The
                                 ' second pass uses 2 for rejected and 3 for awaiting processing.
-                                ev.idTipoRetorno = 4 'Aguardando Envio esocial
+                                ev.idTipoRetorno = TipoRetorno.NAO_GERADO 'Aguardando Envio esocial
                                 ev.NumeroRecibo = ""
                                 ' The text has the form "IDTrabalhador - CPF - matricula - nmTrab"
                                 ' and is the only place on the row that identifies the worker,
@@ -112,7 +112,7 @@ Partial Public Class S2299Business
                         'Verifica se eSocial possuí evento inicial 
                         If Not IsNothing(eventoInicialEsocial) Then
 
-                            Dim situacaoEsocial = eventoInicialEsocial.idTipoRetorno = 1
+                            Dim situacaoEsocial = eventoInicialEsocial.idTipoRetorno = TipoRetorno.SUCESSO
                             Dim situacaoExcluido = Not eventoInicialEsocial.excluido
 
                             If situacaoEsocial = True AndAlso situacaoExcluido = True Then
@@ -154,7 +154,7 @@ Partial Public Class S2299Business
                                     ev.XmlRetorno = ""
                                     ev.IDOperacao = 1
                                     ev.SituacaoEnvio = "Aguardando Envio"
-                                    ev.idTipoRetorno = 4 'Aguardando Envio esocial
+                                    ev.idTipoRetorno = TipoRetorno.NAO_GERADO 'Aguardando Envio esocial
                                     ev.NumeroRecibo = ""
                                     ev.Observacao = registroFolha.IDTrabalhador & " - " & registroFolha.cpf & " - " & registroFolha.matricula & " - " & registroFolha.nmTrab
                                     ev.Id = ""
@@ -177,7 +177,7 @@ Partial Public Class S2299Business
                             'Existe a necessidade de criar um novo evento de alteração
                             'Os dados que verificamos estão indicando uma necessidade de retificação 
 
-                            Dim tipoRetorno = existeESocialAlteracao.idTipoRetorno = 1
+                            Dim tipoRetorno = existeESocialAlteracao.idTipoRetorno = Utils.TipoRetorno.SUCESSO
                             Dim esocialExcluido = Not existeESocialAlteracao.excluido
 
                             ' Only a sent S2299 with status 1 that is not deleted can produce a
@@ -225,7 +225,7 @@ Partial Public Class S2299Business
                                     ev.XmlRetorno = ""
                                     ev.IDOperacao = 2
                                     ev.SituacaoEnvio = "Alterarção"
-                                    ev.idTipoRetorno = 4 'Alteração esocial
+                                    ev.idTipoRetorno = Utils.TipoRetorno.NAO_GERADO 'Alteração esocial
                                     ev.NumeroRecibo = ""
                                     ev.Observacao = registroFolha.IDTrabalhador & " - " & registroFolha.cpf & " - " & registroFolha.matricula & " - " & registroFolha.nmTrab
                                     ev.Id = ""
@@ -236,7 +236,7 @@ Partial Public Class S2299Business
 
                             Else
 
-                                tipoRetorno = existeESocialAlteracao.idTipoRetorno = 1
+                                tipoRetorno = existeESocialAlteracao.idTipoRetorno = Utils.TipoRetorno.SUCESSO
                                 esocialExcluido = existeESocialAlteracao.excluido
 
                                 If tipoRetorno = True AndAlso esocialExcluido = True Then
@@ -245,7 +245,7 @@ Partial Public Class S2299Business
 
                                     If Not IsNothing(eventoCriacao) Then
 
-                                        Dim tipoRetornoCriacao = eventoCriacao.idTipoRetorno = 1
+                                        Dim tipoRetornoCriacao = eventoCriacao.idTipoRetorno = Utils.TipoRetorno.SUCESSO
                                         Dim esocialExcluidoCriacao = Not eventoCriacao.excluido
 
                                         If tipoRetornoCriacao = True AndAlso esocialExcluidoCriacao = True Then
@@ -286,7 +286,7 @@ Partial Public Class S2299Business
                                                 ev.XmlRetorno = ""
                                                 ev.IDOperacao = 2
                                                 ev.SituacaoEnvio = "Alterarção"
-                                                ev.idTipoRetorno = 4 'Aguardando Envio esocial
+                                                ev.idTipoRetorno = Utils.TipoRetorno.NAO_GERADO 'Aguardando Envio esocial
                                                 ev.NumeroRecibo = ""
                                                 ev.Observacao = registroFolha.IDTrabalhador & " - " & registroFolha.cpf & " - " & registroFolha.matricula & " - " & registroFolha.nmTrab
                                                 ev.Id = ""
@@ -325,7 +325,7 @@ Partial Public Class S2299Business
 
                 If Not IsNothing(existeESocial) Then
 
-                    If existeESocial.idTipoRetorno = 2 Then
+                    If existeESocial.idTipoRetorno = TipoRetorno.REJEITADOS Then
 
                         gridList = New Evento
                         gridList.Nome = "S2299"
@@ -339,7 +339,7 @@ Partial Public Class S2299Business
                         gridList.XmlRetorno = existeESocial.mensagemProcessamento
                         gridList.IDOperacao = existeESocial.IDOperacao
                         gridList.SituacaoEnvio = "Rejeitado"
-                        gridList.idTipoRetorno = 2 'Rejeitado
+                        gridList.idTipoRetorno = TipoRetorno.REJEITADOS 'Rejeitado
                         gridList.NumeroRecibo = existeESocial.numeroRecibo
                         gridList.Observacao = esocial.IDTrabalhador & " - " & esocial.cpf & " - " & esocial.matricula & " - " & esocial.nmTrab
                         ' Unlike queued rows, these carry the stored IdESocial, which ties the row
@@ -347,7 +347,7 @@ Partial Public Class S2299Business
                         gridList.Id = existeESocial.IdESocial
                         listEventos.Add(gridList)
 
-                    ElseIf existeESocial.idTipoRetorno = 3 Then
+                    ElseIf existeESocial.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                         gridList = New Evento
                         gridList.Nome = "S2299"
                         gridList.Descricao = "Desligamento"
@@ -358,7 +358,7 @@ Partial Public Class S2299Business
                         gridList.XmlRetorno = existeESocial.mensagemProcessamento
                         gridList.IDOperacao = existeESocial.IDOperacao
                         gridList.SituacaoEnvio = "Aguardando Processamento"
-                        gridList.idTipoRetorno = 3 'Aguardando Processamento
+                        gridList.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO 'Aguardando Processamento
                         gridList.NumeroRecibo = existeESocial.numeroRecibo
                         gridList.Observacao = esocial.IDTrabalhador & " - " & esocial.cpf & " - " & esocial.matricula & " - " & esocial.nmTrab
                         gridList.Id = existeESocial.IdESocial

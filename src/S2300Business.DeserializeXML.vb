@@ -73,10 +73,10 @@ Partial Public Class S2300Business
             ' Type 1 marks a reply carrying a receipt number; only then is the receipt XML kept as
             ' the processing message. Any other reply is type 2.
             If Not String.IsNullOrEmpty(_mapping.numeroRecibo) Then
-                _mapping.IDTipoRetorno = 1
+                _mapping.IDTipoRetorno = TipoRetorno.SUCESSO
                 _mapping.mensagemProcessamento = outerXml4
             Else
-                _mapping.IDTipoRetorno = 2
+                _mapping.IDTipoRetorno = TipoRetorno.REJEITADOS
             End If
 
             ' These values are the same for every record built from a reply.

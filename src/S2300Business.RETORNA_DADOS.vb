@@ -289,7 +289,7 @@ Partial Public Class S2300Business
                             ' entry whose report is in any other state produces no row at all. It
                             ' is neither resent nor rectified from this branch, because
                             ' rectifications are driven only by the receipts passed in.
-                            If linha.IDTipoRetorno = 2 Or linha.excluido = True Then
+                            If linha.IDTipoRetorno = TipoRetorno.REJEITADOS Or linha.excluido = True Then
                                 ' novaLinha is built from scratch rather than reusing linha. As a
                                 ' result none of the stored report's receipt, return type or
                                 ' excluido flag end up in the resubmission. Only the listed

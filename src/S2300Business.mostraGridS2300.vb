@@ -31,7 +31,7 @@ Partial Public Class S2300Business
                     ' apart from the returned statuses 1 to 3 handled below.
                     ev.IDOperacao = 1
                     ev.SituacaoEnvio = "Aguardando Envio"
-                    ev.idTipoRetorno = 4
+                    ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                     ev.NumeroRecibo = ""
                     ' A null id concatenates as an empty string, so only the id the worker has
                     ' shows a value.
@@ -75,7 +75,7 @@ Partial Public Class S2300Business
                         ev.XmlRetorno = ""
                         ev.IDOperacao = 1
                         ev.SituacaoEnvio = "Aguardando Envio"
-                        ev.idTipoRetorno = 4
+                        ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                         ev.NumeroRecibo = ""
                         ev.Observacao = "IDTrabalhador: " & dados.IDTrabalhador & " IDAutonomo: " & dados.IDAutonomo & " - " & dados.Cpf & " - " & dados.matricula & " - " & dados.nmTrab
                         ev.Id = ""
@@ -107,7 +107,7 @@ Partial Public Class S2300Business
 
 
                         'verifica se existe lançamento.
-                        If (dadosESocial.IDTipoRetorno = 1 AndAlso dadosESocial.excluido) OrElse (dadosESocial.IDTipoRetorno = 1 AndAlso dadosESocial.excluido = 1) Then
+                        If (dadosESocial.IDTipoRetorno = TipoRetorno.SUCESSO AndAlso dadosESocial.excluido) OrElse (dadosESocial.IDTipoRetorno = TipoRetorno.SUCESSO AndAlso dadosESocial.excluido = 1) Then
                             ' A concluded record that is marked excluded is listed again as
                             ' awaiting send, so the event can be sent once more.
                             ev = New Evento
@@ -121,7 +121,7 @@ Partial Public Class S2300Business
                             ev.XmlRetorno = ""
                             ev.IDOperacao = 1
                             ev.SituacaoEnvio = "Aguardando Envio"
-                            ev.idTipoRetorno = 4
+                            ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                             ev.NumeroRecibo = ""
                             ev.Observacao = "IDTrabalhador: " & dados.IDTrabalhador & " IDAutonomo: " & dados.IDAutonomo & " - " & dados.Cpf & " - " & dados.matricula & " - " & dados.nmTrab
                             ev.Id = ""
@@ -131,7 +131,7 @@ Partial Public Class S2300Business
 
                             ' Return types 1, 2 and 3 become Concluído, Rejeitado and Aguardando
                             ' Processamento. Any other type adds no row for this worker.
-                            If dadosESocial.IDTipoRetorno = 1 Then
+                            If dadosESocial.IDTipoRetorno = TipoRetorno.SUCESSO Then
                                 Dim cConcluido As New Evento
                                 cConcluido.Nome = "S2300"
                                 cConcluido.Descricao = "Trabalhador Sem Vínculo de Emprego/Estatutário - Início"
@@ -144,7 +144,7 @@ Partial Public Class S2300Business
                                 ' non-null Integer above.
                                 cConcluido.IDOperacao = dadosESocial.IDOperacao.Value
                                 cConcluido.SituacaoEnvio = "Concluído"
-                                cConcluido.idTipoRetorno = 1
+                                cConcluido.idTipoRetorno = TipoRetorno.SUCESSO
                                 cConcluido.NumeroRecibo = dadosESocial.numeroRecibo
                                 cConcluido.Observacao = "IDTrabalhador: " & dados.IDTrabalhador & " IDAutonomo: " & dados.IDAutonomo & " - " & dados.Cpf & " - " & dados.matricula & " - " & dados.nmTrab
                                 cConcluido.Id = dadosESocial.IdESocial
@@ -152,7 +152,7 @@ Partial Public Class S2300Business
 
                             Else
 
-                                If dadosESocial.IDTipoRetorno = 2 Then
+                                If dadosESocial.IDTipoRetorno = TipoRetorno.REJEITADOS Then
 
                                     Dim cErroEnvio As New Evento
                                     cErroEnvio.Nome = "S2300"
@@ -164,7 +164,7 @@ Partial Public Class S2300Business
                                     cErroEnvio.XmlRetorno = dadosESocial.mensagemProcessamento
                                     cErroEnvio.IDOperacao = dadosESocial.IDOperacao.Value
                                     cErroEnvio.SituacaoEnvio = "Rejeitado"
-                                    cErroEnvio.idTipoRetorno = 2
+                                    cErroEnvio.idTipoRetorno = TipoRetorno.REJEITADOS
                                     cErroEnvio.NumeroRecibo = dadosESocial.numeroRecibo
                                     cErroEnvio.Observacao = "IDTrabalhador: " & dados.IDTrabalhador & " IDAutonomo: " & dados.IDAutonomo & " - " & dados.Cpf & " - " & dados.matricula & " - " & dados.nmTrab
                                     cErroEnvio.Id = dadosESocial.IdESocial
@@ -172,7 +172,7 @@ Partial Public Class S2300Business
 
                                 Else
 
-                                    If dadosESocial.IDTipoRetorno = 3 Then
+                                    If dadosESocial.IDTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
 
                                         Dim cAguardandoProcessamento As New Evento
                                         cAguardandoProcessamento.Nome = "S2300"
@@ -184,7 +184,7 @@ Partial Public Class S2300Business
                                         cAguardandoProcessamento.XmlRetorno = dadosESocial.mensagemProcessamento
                                         cAguardandoProcessamento.IDOperacao = dadosESocial.IDOperacao.Value
                                         cAguardandoProcessamento.SituacaoEnvio = "Aguardando Processamento"
-                                        cAguardandoProcessamento.idTipoRetorno = 3
+                                        cAguardandoProcessamento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                                         cAguardandoProcessamento.NumeroRecibo = dadosESocial.numeroRecibo
                                         cAguardandoProcessamento.Observacao = "IDTrabalhador: " & dados.IDTrabalhador & " IDAutonomo: " & dados.IDAutonomo & " - " & dados.Cpf & " - " & dados.matricula & " - " & dados.nmTrab
                                         cAguardandoProcessamento.Id = dadosESocial.IdESocial
@@ -206,8 +206,8 @@ Partial Public Class S2300Business
                 ' payroll list. Only concluded and pending records are kept, and only the pending
                 ' ones produce a row below.
                 listESocial = (From s2300Mapping In listESocial
-                               Where s2300Mapping.IDTipoRetorno = 1 OrElse
-                                   s2300Mapping.IDTipoRetorno = 3).ToList()
+                               Where s2300Mapping.IDTipoRetorno = TipoRetorno.SUCESSO OrElse
+                                   s2300Mapping.IDTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList()
 
                 For Each dado In listESocial
                     Dim n = 0
@@ -225,7 +225,7 @@ Partial Public Class S2300Business
                     ' n = 0 means the payroll list no longer has this worker. A pending record
                     ' would otherwise vanish from the grid.
                     If n = 0 Then
-                        If dado.IDTipoRetorno = 3 Then
+                        If dado.IDTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
 
                             Dim cAguardandoProcessamento As New Evento
                             cAguardandoProcessamento.Nome = "S2300"
@@ -241,7 +241,7 @@ Partial Public Class S2300Business
                             ' .Value throws.
                             cAguardandoProcessamento.IDOperacao = dado.IDOperacao.Value
                             cAguardandoProcessamento.SituacaoEnvio = "Aguardando Processamento"
-                            cAguardandoProcessamento.idTipoRetorno = 3
+                            cAguardandoProcessamento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             cAguardandoProcessamento.NumeroRecibo = dado.numeroRecibo
                             cAguardandoProcessamento.Observacao = "IDTrabalhador: " & dado.IDTrabalhador & " IDAutonomo: " & dado.IDAutonomo & " - " & dado.Cpf & " - " & dado.matricula & " - " & dado.nmTrab
                             cAguardandoProcessamento.Id = dado.IdESocial

@@ -35,7 +35,7 @@ Partial Public Class S2306Business
                 ' be altered. An empty list is returned here, and callers must treat that
                 ' differently from the Nothing returned on error. This also skips the re-send pass
                 ' below.
-                If listaS2300.Count = 0 OrElse listaS2300.Where(Function(x) x.IDTipoRetorno = 1).Count < 1 Then
+                If listaS2300.Count = 0 OrElse listaS2300.Where(Function(x) x.IDTipoRetorno = TipoRetorno.SUCESSO).Count < 1 Then
                     Return listagem
                 End If
                 For Each item In lista
@@ -53,7 +53,7 @@ Partial Public Class S2306Business
                             ' Only a registration with IDTipoRetorno = 1 that is not marked
                             ' excluded is compared. Any other registration produces no event for
                             ' this worker.
-                            itemExistenteIniciaAlteracao = itemExistente.IDTipoRetorno = 1
+                            itemExistenteIniciaAlteracao = itemExistente.IDTipoRetorno = TipoRetorno.SUCESSO
                             moveu = itemExistente.excluido <> True
                             If itemExistenteIniciaAlteracao = True And moveu = True Then
                                 ' Any single difference sets the flag, and the event then carries
@@ -145,7 +145,7 @@ Partial Public Class S2306Business
                         If existeNesseMes = 0 Then
                             itemExistente = listaS2300.Where(Function(x) x.matricula = item.matricula And x.Cpf = item.Cpf).SingleOrDefault
                             If Not IsNothing(itemExistente) Then
-                                itemExistenteIniciaAlteracao = itemExistente.IDTipoRetorno = 1
+                                itemExistenteIniciaAlteracao = itemExistente.IDTipoRetorno = TipoRetorno.SUCESSO
                                 moveu = itemExistente.excluido <> True
                                 If itemExistenteIniciaAlteracao = True And moveu = True Then
                                     Dim fazAlteracao As Integer = 0
@@ -221,7 +221,7 @@ Partial Public Class S2306Business
                             ' S-2306 produce a new one.
                             Dim itemJaIniciado = listaESocial.Where(Function(x) x.matricula = item.matricula And x.Cpf = item.Cpf).SingleOrDefault
                             If Not IsNothing(itemJaIniciado) Then
-                                itemExistenteIniciaAlteracao = itemJaIniciado.IDTipoRetorno = 1
+                                itemExistenteIniciaAlteracao = itemJaIniciado.IDTipoRetorno = TipoRetorno.SUCESSO
                                 moveu = itemJaIniciado.excluido <> True
                                 If itemExistenteIniciaAlteracao = True And moveu = True Then
                                     Dim fazAlteracao As Integer = 0
@@ -293,14 +293,14 @@ Partial Public Class S2306Business
                                     ' excluded-with-return-1 case falls back to comparing with the
                                     ' S-2300 registration. Events with return type 2 are left to
                                     ' the second loop, and other return types produce nothing.
-                                    Dim iniciaExclusao = itemJaIniciado.IDTipoRetorno = 1
+                                    Dim iniciaExclusao = itemJaIniciado.IDTipoRetorno = TipoRetorno.SUCESSO
                                     Dim excluiu = itemJaIniciado.excluido
                                     If iniciaExclusao = True And excluiu = True Then
                                         ' Same single-match rule as the other S-2300 lookups:
                                         ' duplicates throw and end the run in the Catch.
                                         Dim existeInclusaoS2300 = listaS2300.Where(Function(x) x.matricula = item.matricula And x.Cpf = item.Cpf).SingleOrDefault
                                         If Not IsNothing(existeInclusaoS2300) Then
-                                            Dim inciaInclusaoS2300 = existeInclusaoS2300.IDTipoRetorno = 1
+                                            Dim inciaInclusaoS2300 = existeInclusaoS2300.IDTipoRetorno = TipoRetorno.SUCESSO
                                             Dim moveuS2300 = existeInclusaoS2300.excluido <> True
                                             ' The registration must itself have return type 1 and
                                             ' not be excluded. Otherwise the excluded S-2306
@@ -390,7 +390,7 @@ Partial Public Class S2306Business
                     ' stops at the count for workers it routes to S-2300.
                     Dim movimento = listaESocial.Where(Function(x) x.matricula = item.matricula And x.Cpf = item.Cpf).SingleOrDefault
                     If Not IsNothing(movimento) Then
-                        If movimento.IDTipoRetorno = 2 Then
+                        If movimento.IDTipoRetorno = TipoRetorno.REJEITADOS Then
                             Dim mapping As New S2306Mapping
                             mapping.IDTrabalhador = item.IDTrabalhador
                             mapping.IDOperacao = 1
@@ -460,7 +460,7 @@ Partial Public Class S2306Business
                         ' A rectification carries the receipt of the event it corrects and
                         ' indRetif = 2. The data comes from the current payroll row, not from the
                         ' stored event.
-                        mapping.IDTipoRetorno = 1
+                        mapping.IDTipoRetorno = TipoRetorno.SUCESSO
                         mapping.indRetif = 2
                         mapping.nrRecibo = movimento.numeroRecibo
                         mapping.procEmi = 1

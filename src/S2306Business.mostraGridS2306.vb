@@ -27,7 +27,7 @@ Partial Public Class S2306Business
 
             Dim periodo As String = [Shared].Ano & "-" & [Shared].Mes & "-" & "01"
 
-            If listESocialPrimario.Count = 0 AndAlso listESocialPrimario.Where(Function(x) x.IDTipoRetorno = 1).Count >= 1 Then
+            If listESocialPrimario.Count = 0 AndAlso listESocialPrimario.Where(Function(x) x.IDTipoRetorno = TipoRetorno.SUCESSO).Count >= 1 Then
                 Return lista
             End If
 
@@ -48,7 +48,7 @@ Partial Public Class S2306Business
                         ' If a comparison on these Boolean? values yields Nothing, the If below
                         ' treats it as false. The worker is compared only when the record has
                         ' return code 1 and is not marked deleted.
-                        Dim tipo As Boolean? = x.IDTipoRetorno = 1
+                        Dim tipo As Boolean? = x.IDTipoRetorno = TipoRetorno.SUCESSO
                         Dim excluido As Boolean? = Not x.excluido
                         Dim valido As Boolean? = tipo AndAlso excluido
 
@@ -126,7 +126,7 @@ Partial Public Class S2306Business
                                                .XmlRetorno = "",
                                                .IDOperacao = 1,
                                                .SituacaoEnvio = "Aguardando Envio",
-                                               .idTipoRetorno = 4,
+                                               .idTipoRetorno = TipoRetorno.NAO_GERADO,
                                                .NumeroRecibo = ""}
 
                                 ' Observacao is built from the payroll record, so the row
@@ -148,7 +148,7 @@ Partial Public Class S2306Business
 
                         If Not IsNothing(x) Then
 
-                            Dim tipo As Boolean? = x.IDTipoRetorno = 1
+                            Dim tipo As Boolean? = x.IDTipoRetorno = TipoRetorno.SUCESSO
                             Dim excluido As Boolean? = Not x.excluido
                             Dim valido As Boolean? = tipo AndAlso excluido
 
@@ -217,7 +217,7 @@ Partial Public Class S2306Business
                                                .XmlRetorno = "",
                                                .IDOperacao = 1,
                                                .SituacaoEnvio = "Aguardando Envio",
-                                               .idTipoRetorno = 4,
+                                               .idTipoRetorno = TipoRetorno.NAO_GERADO,
                                                .NumeroRecibo = ""}
 
                                     Evt.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.nmTrab
@@ -237,7 +237,7 @@ Partial Public Class S2306Business
 
                         If Not IsNothing(x) Then
 
-                            Dim tipo As Boolean? = x.IDTipoRetorno = 1
+                            Dim tipo As Boolean? = x.IDTipoRetorno = TipoRetorno.SUCESSO
                             Dim excluido As Boolean? = Not x.excluido
                             Dim valido As Boolean? = tipo AndAlso excluido
 
@@ -309,7 +309,7 @@ Partial Public Class S2306Business
                                                                .XmlRetorno = "",
                                                                .IDOperacao = 2,
                                                                .SituacaoEnvio = "Alterarção",
-                                                               .idTipoRetorno = 4,
+                                                               .idTipoRetorno = TipoRetorno.NAO_GERADO,
                                                                .NumeroRecibo = ""}
 
                                     Evt.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.nmTrab
@@ -323,7 +323,7 @@ Partial Public Class S2306Business
                                 ' therefore runs only for an S2306 with return code 1 that is
                                 ' marked deleted. Such a record no longer serves as a baseline, so
                                 ' the worker is compared against its S2300 record instead.
-                                tipo = x.IDTipoRetorno = 1
+                                tipo = x.IDTipoRetorno = TipoRetorno.SUCESSO
                                 excluido = x.excluido
 
                                 ' GetValueOrDefault(False) turns a Nothing comparison result into
@@ -336,7 +336,7 @@ Partial Public Class S2306Business
 
                                     If Not IsNothing(x5) Then
 
-                                        tipo = x5.IDTipoRetorno = 1
+                                        tipo = x5.IDTipoRetorno = TipoRetorno.SUCESSO
                                         excluido = Not x5.excluido
                                         Dim valido5 As Boolean? = tipo AndAlso excluido
 
@@ -407,7 +407,7 @@ Partial Public Class S2306Business
                                                .XmlRetorno = "",
                                                .IDOperacao = 1,
                                                .SituacaoEnvio = "Aguardando Envio",
-                                               .idTipoRetorno = 4,
+                                               .idTipoRetorno = TipoRetorno.NAO_GERADO,
                                                .NumeroRecibo = ""}
 
                                                 Evt.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.nmTrab
@@ -444,7 +444,7 @@ Partial Public Class S2306Business
 
                 If Not IsNothing(x) Then
 
-                    If x.IDTipoRetorno = 2 Then
+                    If x.IDTipoRetorno = TipoRetorno.REJEITADOS Then
 
                         ' The row keeps the stored Protocolo, receipt, processing message and
                         ' original IDOperacao, and its Id is set to IdESocial. This ties the row
@@ -458,14 +458,14 @@ Partial Public Class S2306Business
                                .XmlRetorno = x.mensagemProcessamento,
                                .IDOperacao = x.IDOperacao,
                                .SituacaoEnvio = "Rejeitado",
-                               .idTipoRetorno = 2,
+                               .idTipoRetorno = TipoRetorno.REJEITADOS,
                                .NumeroRecibo = x.numeroRecibo}
 
                         Evt.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.nmTrab
                         Evt.Id = x.IdESocial
                         lista.Add(Evt)
 
-                    ElseIf x.IDTipoRetorno = 3 Then
+                    ElseIf x.IDTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
 
                         Dim Evt = New Evento With {.Nome = "S2306",
                                                .Descricao = "Trabalhador Sem Vínculo de Emprego/Estatutário - Alteração Contratual",
@@ -476,7 +476,7 @@ Partial Public Class S2306Business
                                                .XmlRetorno = x.mensagemProcessamento,
                                                .IDOperacao = x.IDOperacao,
                                                .SituacaoEnvio = "Aguardando Processamento",
-                                               .idTipoRetorno = 3,
+                                               .idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO,
                                                .NumeroRecibo = x.numeroRecibo}
 
                         Evt.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.nmTrab

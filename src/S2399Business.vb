@@ -319,7 +319,7 @@ Public Class S2399Business
         Try
             Dim listaRetorno As New List(Of Evento)
 
-            If (listEsocialPrimario.Count = 0) And (listEsocialPrimario.Where(Function(x) x.IDTipoRetorno = 1).Count >= 1) Then Return listaRetorno
+            If (listEsocialPrimario.Count = 0) And (listEsocialPrimario.Where(Function(x) x.IDTipoRetorno = TipoRetorno.SUCESSO).Count >= 1) Then Return listaRetorno
 
             'Verifica Inclusão
             For Each item As S2399Mapping In listFolha
@@ -328,7 +328,7 @@ Public Class S2399Business
                     'item Inclusão
                     Dim registro As S2300Mapping = listEsocialPrimario.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).SingleOrDefault
                     If Not IsNothing(registro) Then
-                        If (registro.IDTipoRetorno = 1 And registro.excluido <> True) Then
+                        If (registro.IDTipoRetorno = TipoRetorno.SUCESSO And registro.excluido <> True) Then
                             Dim temDesligamento As Integer = 0
 
                             ' Cpf and matricula must both match the S2300 record; a worker whose
@@ -353,7 +353,7 @@ Public Class S2399Business
                                 evento.SituacaoEnvio = "Aguardando Envio"
                                 ' 4 marks an event not yet sent, so Id, Protocolo and NumeroRecibo
                                 ' stay empty.
-                                evento.idTipoRetorno = 4
+                                evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                                 evento.NumeroRecibo = String.Empty
                                 evento.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.matricula & " - " & item.nmTrab
                                 evento.Id = String.Empty
@@ -368,7 +368,7 @@ Public Class S2399Business
                         Dim registro As S2300Mapping = listEsocialPrimario.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).SingleOrDefault
                         If Not IsNothing(registro) Then
 
-                            If (registro.IDTipoRetorno = 1 And registro.excluido <> True) Then
+                            If (registro.IDTipoRetorno = TipoRetorno.SUCESSO And registro.excluido <> True) Then
                                 Dim temDesligamento As Integer = 0
 
                                 If (registro.Cpf = item.Cpf And registro.matricula = item.matricula) Then
@@ -389,7 +389,7 @@ Public Class S2399Business
                                     evento.XmlRetorno = String.Empty
                                     evento.IDOperacao = 1
                                     evento.SituacaoEnvio = "Aguardando Envio"
-                                    evento.idTipoRetorno = 4
+                                    evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                                     evento.NumeroRecibo = String.Empty
                                     evento.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.matricula & " - " & item.nmTrab
                                     evento.Id = String.Empty
@@ -401,7 +401,7 @@ Public Class S2399Business
                         Dim item2 = listESocial.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).SingleOrDefault
                         If Not IsNothing(item2) Then
 
-                            If (item2.IDTipoRetorno = 1 And item2.excluido <> True) Then
+                            If (item2.IDTipoRetorno = TipoRetorno.SUCESSO And item2.excluido <> True) Then
 
                                 Dim seraAlterado As Integer = 0
 
@@ -427,18 +427,18 @@ Public Class S2399Business
                                     evento.XmlRetorno = String.Empty
                                     evento.IDOperacao = 2
                                     evento.SituacaoEnvio = "Alterarção"
-                                    evento.idTipoRetorno = 4
+                                    evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                                     evento.NumeroRecibo = String.Empty
                                     evento.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.matricula & " - " & item.nmTrab
                                     evento.Id = String.Empty
                                     listaRetorno.Add(evento)
                                 End If
                             Else
-                                If (item2.IDTipoRetorno = 1 And item2.excluido = True) Then
+                                If (item2.IDTipoRetorno = TipoRetorno.SUCESSO And item2.excluido = True) Then
                                     Dim registro As S2300Mapping = listEsocialPrimario.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).SingleOrDefault
                                     If Not IsNothing(registro) Then
 
-                                        If (registro.IDTipoRetorno = 1 And registro.excluido <> True) Then
+                                        If (registro.IDTipoRetorno = TipoRetorno.SUCESSO And registro.excluido <> True) Then
                                             Dim seraAlterado As Integer = 0
 
                                             If (item2.Cpf = item.Cpf And item2.matricula = item.matricula) Then
@@ -461,7 +461,7 @@ Public Class S2399Business
                                                 evento.XmlRetorno = String.Empty
                                                 evento.IDOperacao = 2
                                                 evento.SituacaoEnvio = "Alterarção"
-                                                evento.idTipoRetorno = 4
+                                                evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                                                 evento.NumeroRecibo = String.Empty
                                                 evento.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.matricula & " - " & item.nmTrab
                                                 evento.Id = String.Empty
@@ -482,7 +482,7 @@ Public Class S2399Business
                 ' so the grid can show them.
                 Dim item2 = listESocial.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).SingleOrDefault
                 If Not IsNothing(item2) Then
-                    If item2.IDTipoRetorno = 2 Then
+                    If item2.IDTipoRetorno = TipoRetorno.REJEITADOS Then
                         'Rejeitado
                         Dim evento As New Evento()
                         evento.Nome = "S2399"
@@ -494,12 +494,12 @@ Public Class S2399Business
                         evento.XmlRetorno = item2.mensagemProcessamento
                         evento.IDOperacao = item2.IDOperacao
                         evento.SituacaoEnvio = "Rejeitado"
-                        evento.idTipoRetorno = 2
+                        evento.idTipoRetorno = TipoRetorno.REJEITADOS
                         evento.NumeroRecibo = item2.numeroRecibo
                         evento.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.matricula & " - " & item.nmTrab
                         evento.Id = item2.IdESocial
                         listaRetorno.Add(evento)
-                    ElseIf item2.IDTipoRetorno = 3 Then
+                    ElseIf item2.IDTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                         'Enviado aguardando Processamento
                         Dim evento As New Evento()
                         evento.Nome = "S2399"
@@ -511,7 +511,7 @@ Public Class S2399Business
                         evento.XmlRetorno = item2.mensagemProcessamento
                         evento.IDOperacao = item2.IDOperacao
                         evento.SituacaoEnvio = "Aguardando Processamento"
-                        evento.idTipoRetorno = 3
+                        evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                         evento.NumeroRecibo = item2.numeroRecibo
                         evento.Observacao = item.IDTrabalhador & " - " & item.Cpf & " - " & item.matricula & " - " & item.nmTrab
                         evento.Id = item2.IdESocial
@@ -543,7 +543,7 @@ Public Class S2399Business
             Dim listaFolha As List(Of S2399Mapping) = New S2399Business().ListFolha
 
             If IsNothing(listaNumeroRecibo) Then
-                If (listEsocialPrimario.Count = 0) And (listEsocialPrimario.Where(Function(x) x.IDTipoRetorno = 1).Count >= 1) Then Return listaRetorno
+                If (listEsocialPrimario.Count = 0) And (listEsocialPrimario.Where(Function(x) x.IDTipoRetorno = TipoRetorno.SUCESSO).Count >= 1) Then Return listaRetorno
 
                 'Verifica Inclusão
 
@@ -556,7 +556,7 @@ Public Class S2399Business
 
                         bl = listEsocialPrimario.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).SingleOrDefault
                         If Not IsNothing(bl) Then
-                            If (bl.IDTipoRetorno = 1) And (bl.excluido <> True) Then
+                            If (bl.IDTipoRetorno = TipoRetorno.SUCESSO) And (bl.excluido <> True) Then
 
 
                                 Dim temDesligamento As Integer = 0
@@ -612,7 +612,7 @@ Public Class S2399Business
                         bl = listEsocialPrimario.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).SingleOrDefault
                         If Not IsNothing(bl) Then
 
-                            If (bl.IDTipoRetorno = 1) And bl.excluido <> True Then
+                            If (bl.IDTipoRetorno = TipoRetorno.SUCESSO) And bl.excluido <> True Then
 
 
                                 Dim temDesligamento As Integer = 0
@@ -665,7 +665,7 @@ Public Class S2399Business
 
                             ' A rejected newest row is sent again as a new inclusion, not as a
                             ' rectification.
-                            If (item2.IDTipoRetorno = 2) And (item2.excluido <> True) Then
+                            If (item2.IDTipoRetorno = TipoRetorno.REJEITADOS) And (item2.excluido <> True) Then
                                 Dim seraAlterado As Integer = 0
                                 If (item2.Cpf = item.Cpf And item2.matricula = item.matricula) Then
                                     If Not IsNothing(item.dtTerm) Then
@@ -707,10 +707,10 @@ Public Class S2399Business
                                     listaRetorno.Add(S2399)
                                 End If
                             Else
-                                If (item2.IDTipoRetorno = 1 And item2.excluido = True) Then
+                                If (item2.IDTipoRetorno = TipoRetorno.SUCESSO And item2.excluido = True) Then
                                     Dim registro As S2300Mapping = listEsocialPrimario.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador).SingleOrDefault
                                     If Not IsNothing(registro) Then
-                                        If (registro.IDTipoRetorno = 1) And (registro.excluido <> True) Then
+                                        If (registro.IDTipoRetorno = TipoRetorno.SUCESSO) And (registro.excluido <> True) Then
                                             Dim seraAlterado As Integer = 0
 
                                             If (item2.Cpf = item.Cpf And item2.matricula = item.matricula) Then
@@ -909,10 +909,10 @@ Public Class S2399Business
             ' A receipt number marks the event accepted (1). Without one it is stored as rejected
             ' (2), and mensagemProcessamento stays empty.
             If Not String.IsNullOrEmpty(s2399.numeroRecibo) Then
-                s2399.IDTipoRetorno = 1
+                s2399.IDTipoRetorno = TipoRetorno.SUCESSO
                 s2399.mensagemProcessamento = xml5
             Else
-                s2399.IDTipoRetorno = 2
+                s2399.IDTipoRetorno = TipoRetorno.REJEITADOS
             End If
 
             s2399.IDOperacao = 1

@@ -651,7 +651,7 @@ Public Class S2400Business
 
             ' Reassigning the ByVal parameter changes only the local reference; the caller's list
             ' is unchanged. Only return types 1 and 3 take part in the second pass.
-            listESocial = (From item In listESocial Where item.IDTipoRetorno = 1 OrElse item.IDTipoRetorno = 3).ToList
+            listESocial = (From item In listESocial Where item.IDTipoRetorno = TipoRetorno.SUCESSO OrElse item.IDTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList
 
             For Each itemES In listESocial
                 Dim _cpf = itemES.Cpf
@@ -1088,10 +1088,10 @@ Public Class S2400Business
             ' A receipt number marks the event as processed (1) and stores the receipt XML.
             ' Without one the type is 2 and no message is kept.
             If Not String.IsNullOrEmpty(item.numeroRecibo) Then
-                item.IDTipoRetorno = 1
+                item.IDTipoRetorno = TipoRetorno.SUCESSO
                 item.mensagemProcessamento = eSocialContentStringRECIBO
             Else
-                item.IDTipoRetorno = 2
+                item.IDTipoRetorno = TipoRetorno.REJEITADOS
             End If
 
             item.excluido = False

@@ -360,7 +360,7 @@ Public Class S2405Business
                     ' With no S2405 sent yet, the baseline is the S2400 record, and only if its
                     ' IDTipoRetorno is 1 and it is not excluded. Any other S2400 state proposes
                     ' nothing.
-                    If sePrimario.IDTipoRetorno = 1 And sePrimario.excluido = False Then
+                    If sePrimario.IDTipoRetorno = TipoRetorno.SUCESSO And sePrimario.excluido = False Then
 
                         ' VB string comparison treats Nothing and "" as equal. A NULL column on
                         ' one side and an empty string on the other therefore do not count as a
@@ -414,7 +414,7 @@ Public Class S2405Business
                     ' nothing for the CPF.
                     If seSE.DataHora > sePrimario.DataHora Then
                         If seSE.Cpf = sePrimario.Cpf Then
-                            If seSE.IDTipoRetorno = 1 And seSE.excluido = False Then
+                            If seSE.IDTipoRetorno = TipoRetorno.SUCESSO And seSE.excluido = False Then
                                 If seSE.racaCor <> folha.racaCor Or seSE.Cpf <> folha.Cpf Or seSE.nmBenefic <> folha.nmBenefic Or seSE.sexo <> folha.sexo Or seSE.estCiv <> folha.estCiv Or seSE.incFisMen <> folha.incFisMen Or seSE.tpLograd_brasil <> folha.tpLograd_brasil Or seSE.dscLograd_brasil <> folha.dscLograd_brasil Or seSE.nrLograd_brasil <> folha.nrLograd_brasil Or seSE.complemento_brasil <> folha.complemento_brasil Or seSE.bairro_brasil <> folha.bairro_brasil Or seSE.cep_brasil <> folha.cep_brasil Or seSE.codMunic_brasil <> folha.codMunic_brasil Or seSE.uf_brasil <> folha.uf_brasil Then
                                     alteraExclui = 1
                                 End If
@@ -446,7 +446,7 @@ Public Class S2405Business
                                 End If
 
 
-                            ElseIf seSE.IDTipoRetorno = 2 Then
+                            ElseIf seSE.IDTipoRetorno = TipoRetorno.REJEITADOS Then
                                 ' A rejected latest record (IDTipoRetorno 2) is still compared
                                 ' field by field against the current payroll data.
                                 If seSE.racaCor <> folha.racaCor Or seSE.Cpf <> folha.Cpf Or seSE.nmBenefic <> folha.nmBenefic Or seSE.sexo <> folha.sexo Or seSE.estCiv <> folha.estCiv Or seSE.incFisMen <> folha.incFisMen Or seSE.tpLograd_brasil <> folha.tpLograd_brasil Or seSE.dscLograd_brasil <> folha.dscLograd_brasil Or seSE.nrLograd_brasil <> folha.nrLograd_brasil Or seSE.complemento_brasil <> folha.complemento_brasil Or seSE.bairro_brasil <> folha.bairro_brasil Or seSE.cep_brasil <> folha.cep_brasil Or seSE.codMunic_brasil <> folha.codMunic_brasil Or seSE.uf_brasil <> folha.uf_brasil Then
@@ -479,7 +479,7 @@ Public Class S2405Business
                                     Next
                                 End If
                             Else
-                                If seSE.IDTipoRetorno = 1 And seSE.excluido = True Then
+                                If seSE.IDTipoRetorno = TipoRetorno.SUCESSO And seSE.excluido = True Then
                                     Dim se0 = New S2405Business().BuscaUltimoRegistro(seSE.Cpf)
 
                                     If Not IsNothing(se0) And Not IsNothing(sePrimario.DataHora) And se0.Cpf = folha.Cpf Then
@@ -516,7 +516,7 @@ Public Class S2405Business
                                             End If
                                         End If
                                     ElseIf Not IsNothing(sePrimario) And IsNothing(se0.Cpf) Then
-                                        If sePrimario.IDTipoRetorno = 1 And sePrimario.excluido = False Then
+                                        If sePrimario.IDTipoRetorno = TipoRetorno.SUCESSO And sePrimario.excluido = False Then
 
                                             If sePrimario.racaCor <> folha.racaCor Or sePrimario.Cpf <> folha.Cpf Or sePrimario.nmBenefic <> folha.nmBenefic Or sePrimario.sexo <> folha.sexo Or sePrimario.estCiv <> folha.estCiv Or sePrimario.incFisMen <> folha.incFisMen Or sePrimario.tpLograd_brasil <> folha.tpLograd_brasil Or sePrimario.dscLograd_brasil <> folha.dscLograd_brasil Or sePrimario.nrLograd_brasil <> folha.nrLograd_brasil Or sePrimario.complemento_brasil <> folha.complemento_brasil Or sePrimario.bairro_brasil <> folha.bairro_brasil Or sePrimario.cep_brasil <> folha.cep_brasil Or sePrimario.codMunic_brasil <> folha.codMunic_brasil Or sePrimario.uf_brasil <> folha.uf_brasil Then
                                                 alteraExclui = 1
@@ -574,7 +574,7 @@ Public Class S2405Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Aguardando Envio"
-                    evento.idTipoRetorno = 4
+                    evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
                     ' The observation shows the CPF and name joined by " - ", for example
                     ' "12345678909 - nome teste".
@@ -593,7 +593,7 @@ Public Class S2405Business
 
                 If Not IsNothing(seSE) Then
 
-                    If seSE.IDTipoRetorno = 2 Then
+                    If seSE.IDTipoRetorno = TipoRetorno.REJEITADOS Then
                         Dim evento As Evento = New Evento()
                         evento.Nome = "S2405"
                         evento.Descricao = "Cadastro de Beneficiário - Entes Públicos - Alteração"
@@ -609,13 +609,13 @@ Public Class S2405Business
                         evento.SituacaoEnvio = "Rejeitado"
                         ' idTipoRetorno 2 is shown as "Rejeitado" and 3 as "Aguardando
                         ' Processamento". Any other value adds no row in this pass.
-                        evento.idTipoRetorno = 2
+                        evento.idTipoRetorno = TipoRetorno.REJEITADOS
                         evento.NumeroRecibo = seSE.numeroRecibo
                         evento.Observacao = folha.Cpf & " - " & folha.nmBenefic
                         evento.Id = seSE.IdESocial
                         listEvento.Add(evento)
                     Else
-                        If seSE.IDTipoRetorno = 3 Then
+                        If seSE.IDTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim evento As Evento = New Evento()
                             evento.Nome = "S2405"
                             evento.Descricao = "Cadastro de Beneficiário - Entes Públicos - Alteração"
@@ -627,7 +627,7 @@ Public Class S2405Business
                             evento.XmlRetorno = seSE.mensagemProcessamento
                             evento.IDOperacao = seSE.IDOperacao
                             evento.SituacaoEnvio = "Aguardando Processamento"
-                            evento.idTipoRetorno = 3
+                            evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             evento.NumeroRecibo = seSE.numeroRecibo
                             evento.Observacao = folha.Cpf & " - " & folha.nmBenefic
                             evento.Id = seSE.IdESocial
@@ -681,7 +681,7 @@ Public Class S2405Business
 
                     If IsNothing(seSE) And Not IsNothing(sePrimario) Then
 
-                        If sePrimario.IDTipoRetorno = 1 And sePrimario.excluido = False Then
+                        If sePrimario.IDTipoRetorno = TipoRetorno.SUCESSO And sePrimario.excluido = False Then
 
                             If sePrimario.racaCor <> folha.racaCor Or sePrimario.Cpf <> folha.Cpf Or sePrimario.nmBenefic <> folha.nmBenefic Or sePrimario.sexo <> folha.sexo Or sePrimario.estCiv <> folha.estCiv Or sePrimario.incFisMen <> folha.incFisMen Or sePrimario.tpLograd_brasil <> folha.tpLograd_brasil Or sePrimario.dscLograd_brasil <> folha.dscLograd_brasil Or sePrimario.nrLograd_brasil <> folha.nrLograd_brasil Or sePrimario.complemento_brasil <> folha.complemento_brasil Or sePrimario.bairro_brasil <> folha.bairro_brasil Or sePrimario.cep_brasil <> folha.cep_brasil Or sePrimario.codMunic_brasil <> folha.codMunic_brasil Or sePrimario.uf_brasil <> folha.uf_brasil Then
                                 alteraExclui = 1
@@ -767,7 +767,7 @@ Public Class S2405Business
 
                         If seSE.DataHora > sePrimario.DataHora Then
                             If seSE.Cpf = sePrimario.Cpf Then
-                                If seSE.IDTipoRetorno = 1 And seSE.excluido = False Then
+                                If seSE.IDTipoRetorno = TipoRetorno.SUCESSO And seSE.excluido = False Then
                                     If seSE.racaCor <> folha.racaCor Or seSE.Cpf <> folha.Cpf Or seSE.nmBenefic <> folha.nmBenefic Or seSE.sexo <> folha.sexo Or seSE.estCiv <> folha.estCiv Or seSE.incFisMen <> folha.incFisMen Or seSE.tpLograd_brasil <> folha.tpLograd_brasil Or seSE.dscLograd_brasil <> folha.dscLograd_brasil Or seSE.nrLograd_brasil <> folha.nrLograd_brasil Or seSE.complemento_brasil <> folha.complemento_brasil Or seSE.bairro_brasil <> folha.bairro_brasil Or seSE.cep_brasil <> folha.cep_brasil Or seSE.codMunic_brasil <> folha.codMunic_brasil Or seSE.uf_brasil <> folha.uf_brasil Then
                                         alteraExclui = 1
                                     End If
@@ -833,7 +833,7 @@ Public Class S2405Business
                                         listMapping.Add(s2405)
                                     End If
 
-                                ElseIf seSE.IDTipoRetorno = 2 Then
+                                ElseIf seSE.IDTipoRetorno = TipoRetorno.REJEITADOS Then
                                     If seSE.racaCor <> folha.racaCor Or seSE.Cpf <> folha.Cpf Or seSE.nmBenefic <> folha.nmBenefic Or seSE.sexo <> folha.sexo Or seSE.estCiv <> folha.estCiv Or seSE.incFisMen <> folha.incFisMen Or seSE.tpLograd_brasil <> folha.tpLograd_brasil Or seSE.dscLograd_brasil <> folha.dscLograd_brasil Or seSE.nrLograd_brasil <> folha.nrLograd_brasil Or seSE.complemento_brasil <> folha.complemento_brasil Or seSE.bairro_brasil <> folha.bairro_brasil Or seSE.cep_brasil <> folha.cep_brasil Or seSE.codMunic_brasil <> folha.codMunic_brasil Or seSE.uf_brasil <> folha.uf_brasil Then
                                         alteraExclui = 1
                                     End If
@@ -899,7 +899,7 @@ Public Class S2405Business
                                         listMapping.Add(s2405)
                                     End If
                                 Else
-                                    If seSE.IDTipoRetorno = 1 And seSE.excluido = True Then
+                                    If seSE.IDTipoRetorno = TipoRetorno.SUCESSO And seSE.excluido = True Then
                                         Dim se0 = New S2405Business().BuscaUltimoRegistro(seSE.Cpf)
 
                                         If Not IsNothing(se0) And Not IsNothing(sePrimario.DataHora) And se0.Cpf = folha.Cpf Then
@@ -971,7 +971,7 @@ Public Class S2405Business
                                                 End If
                                             End If
                                         ElseIf Not IsNothing(sePrimario) And IsNothing(se0.Cpf) Then
-                                            If sePrimario.IDTipoRetorno = 1 And sePrimario.excluido = False Then
+                                            If sePrimario.IDTipoRetorno = TipoRetorno.SUCESSO And sePrimario.excluido = False Then
 
                                                 If sePrimario.racaCor <> folha.racaCor Or sePrimario.Cpf <> folha.Cpf Or sePrimario.nmBenefic <> folha.nmBenefic Or sePrimario.sexo <> folha.sexo Or sePrimario.estCiv <> folha.estCiv Or sePrimario.incFisMen <> folha.incFisMen Or sePrimario.tpLograd_brasil <> folha.tpLograd_brasil Or sePrimario.dscLograd_brasil <> folha.dscLograd_brasil Or sePrimario.nrLograd_brasil <> folha.nrLograd_brasil Or sePrimario.complemento_brasil <> folha.complemento_brasil Or sePrimario.bairro_brasil <> folha.bairro_brasil Or sePrimario.cep_brasil <> folha.cep_brasil Or sePrimario.codMunic_brasil <> folha.codMunic_brasil Or sePrimario.uf_brasil <> folha.uf_brasil Then
                                                     alteraExclui = 1
@@ -1055,7 +1055,7 @@ Public Class S2405Business
 
 
                     If Not IsNothing(seSE) Then
-                        If seSE.IDTipoRetorno = 2 Then
+                        If seSE.IDTipoRetorno = TipoRetorno.REJEITADOS Then
 
                             Dim s2405 = New S2405Mapping
                             s2405.IDOperacao = 1

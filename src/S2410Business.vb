@@ -473,7 +473,7 @@ Public Class S2410Business
                     item.XmlRetorno = ""
                     item.IDOperacao = 1
                     item.SituacaoEnvio = "Aguardando Envio"
-                    item.idTipoRetorno = 4
+                    item.idTipoRetorno = TipoRetorno.NAO_GERADO
                     item.NumeroRecibo = ""
                     ' The grid identifies the worker and benefit only through this text, built as
                     ' "IDTrabalhador: <id> - CPF: <cpf> - NomeBeneficiario: <nome> -
@@ -497,7 +497,7 @@ Public Class S2410Business
                         item.XmlRetorno = ""
                         item.IDOperacao = 1
                         item.SituacaoEnvio = "Aguardando Envio"
-                        item.idTipoRetorno = 4
+                        item.idTipoRetorno = TipoRetorno.NAO_GERADO
                         item.NumeroRecibo = ""
                         item.Observacao = "IDTrabalhador: " & itemFolha.IDTrabalhador & " - CPF: " & itemFolha.Cpf & " - NomeBeneficiario: " & itemFolha.nmBeneficiario & " - NumeroBeneficiario: " & itemFolha.nrBeneficio
                         item.Id = ""
@@ -512,7 +512,7 @@ Public Class S2410Business
 
                         ' An accepted event flagged excluido counts as gone. The pair is offered
                         ' again as a new submission, exactly like one never sent.
-                        If existe.idTipoRetorno = 1 And existe.excluido Then
+                        If existe.idTipoRetorno = TipoRetorno.SUCESSO And existe.excluido Then
                             Dim item As New Evento
                             item.Nome = "S2410"
                             item.Descricao = "Cadastro de Benefício - Entes Públicos - Início"
@@ -524,12 +524,12 @@ Public Class S2410Business
                             item.XmlRetorno = ""
                             item.IDOperacao = 1
                             item.SituacaoEnvio = "Aguardando Envio"
-                            item.idTipoRetorno = 4
+                            item.idTipoRetorno = TipoRetorno.NAO_GERADO
                             item.NumeroRecibo = ""
                             item.Observacao = "IDTrabalhador: " & itemFolha.IDTrabalhador & " - CPF: " & itemFolha.Cpf & " - NomeBeneficiario: " & itemFolha.nmBeneficiario & " - NumeroBeneficiario: " & itemFolha.nrBeneficio
                             item.Id = ""
                             eventos.Add(item)
-                        ElseIf existe.idTipoRetorno = 1 Then
+                        ElseIf existe.idTipoRetorno = TipoRetorno.SUCESSO Then
                             Dim item As New Evento
                             item.Nome = "S2410"
                             item.Descricao = "Cadastro de Benefício - Entes Públicos - Início"
@@ -540,12 +540,12 @@ Public Class S2410Business
                             item.XmlRetorno = existe.mensagemProcessamento
                             item.IDOperacao = existe.IDOperacao
                             item.SituacaoEnvio = "Concluído"
-                            item.idTipoRetorno = 1
+                            item.idTipoRetorno = TipoRetorno.SUCESSO
                             item.NumeroRecibo = existe.numeroRecibo
                             item.Observacao = "IDTrabalhador: " & itemFolha.IDTrabalhador & " - CPF: " & itemFolha.Cpf & " - NomeBeneficiario: " & itemFolha.nmBeneficiario & " - NumeroBeneficiario: " & itemFolha.nrBeneficio
                             item.Id = existe.IdESocial
                             eventos.Add(item)
-                        ElseIf existe.idTipoRetorno = 2 Then
+                        ElseIf existe.idTipoRetorno = TipoRetorno.REJEITADOS Then
                             Dim item As New Evento
                             item.Nome = "S2410"
                             item.Descricao = "Cadastro de Benefício - Entes Públicos - Início"
@@ -556,12 +556,12 @@ Public Class S2410Business
                             item.XmlRetorno = existe.mensagemProcessamento
                             item.IDOperacao = existe.IDOperacao
                             item.SituacaoEnvio = "Rejeitado"
-                            item.idTipoRetorno = 2
+                            item.idTipoRetorno = TipoRetorno.REJEITADOS
                             item.NumeroRecibo = existe.numeroRecibo
                             item.Observacao = "IDTrabalhador: " & itemFolha.IDTrabalhador & " - CPF: " & itemFolha.Cpf & " - NomeBeneficiario: " & itemFolha.nmBeneficiario & " - NumeroBeneficiario: " & itemFolha.nrBeneficio
                             item.Id = existe.IdESocial
                             eventos.Add(item)
-                        ElseIf existe.idTipoRetorno = 3 Then
+                        ElseIf existe.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim item As New Evento
                             item.Nome = "S2410"
                             item.Descricao = "Cadastro de Benefício - Entes Públicos - Início"
@@ -572,7 +572,7 @@ Public Class S2410Business
                             item.XmlRetorno = existe.mensagemProcessamento
                             item.IDOperacao = existe.IDOperacao
                             item.SituacaoEnvio = "Aguardando Processamento"
-                            item.idTipoRetorno = 3
+                            item.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             item.NumeroRecibo = existe.numeroRecibo
                             item.Observacao = "IDTrabalhador: " & itemFolha.IDTrabalhador & " - CPF: " & itemFolha.Cpf & " - NomeBeneficiario: " & itemFolha.nmBeneficiario & " - NumeroBeneficiario: " & itemFolha.nrBeneficio
                             item.Id = existe.IdESocial
@@ -581,7 +581,7 @@ Public Class S2410Business
                     End If
                 Next
                 'RETORNOS NAO PROCESSADOS
-                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = 1 Or x.idTipoRetorno = 3).ToList()
+                listESocial = listESocial.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO Or x.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO).ToList()
                 ' Stored events with no payroll pair this month are still listed while awaiting
                 ' processing (3), so pending returns stay visible. Accepted ones without a payroll
                 ' pair are not listed. Reassigning listESocial above does not change the caller's
@@ -589,7 +589,7 @@ Public Class S2410Business
                 For Each item In listESocial
                     Dim qtd As Integer = listFolha.Where(Function(x) x.IDTrabalhador = item.IDTrabalhador And x.nrBeneficio = item.nrBeneficio).Count
                     If qtd = 0 Then
-                        If item.idTipoRetorno = 3 Then
+                        If item.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                             Dim novoEvento As New Evento
                             novoEvento.Nome = "S2410"
                             novoEvento.Descricao = "Cadastro de Benefício - Entes Públicos - Início"
@@ -600,7 +600,7 @@ Public Class S2410Business
                             novoEvento.XmlRetorno = item.mensagemProcessamento
                             novoEvento.IDOperacao = item.IDOperacao
                             novoEvento.SituacaoEnvio = "Aguardando Processamento"
-                            novoEvento.idTipoRetorno = 3
+                            novoEvento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                             novoEvento.NumeroRecibo = item.numeroRecibo
                             novoEvento.Observacao = "IDTrabalhador: " & item.IDTrabalhador & " - CPF: " & item.Cpf & " - NomeBeneficiario: " & item.nmBeneficiario & " - NumeroBeneficiario: " & item.nrBeneficio
                             novoEvento.Id = item.IdESocial
@@ -824,7 +824,7 @@ Public Class S2410Business
                             ' Only a latest stored row that was rejected (2) or flagged excluido
                             ' gets a fresh original event. Accepted (1) and awaiting (3) pairs
                             ' produce nothing in this branch.
-                            If existe.idTipoRetorno = 2 Or existe.excluido Then
+                            If existe.idTipoRetorno = TipoRetorno.REJEITADOS Or existe.excluido Then
                                 Dim item As New S2410Mapping
 
                                 item.IDOperacao = 1
@@ -1083,10 +1083,10 @@ Public Class S2410Business
             ' A receipt number means accepted (1), and the return XML is kept as the message.
             ' Without one the event is stored as rejected (2) with no message.
             If Not String.IsNullOrEmpty(S2410.numeroRecibo) Then
-                S2410.idTipoRetorno = 1
+                S2410.idTipoRetorno = TipoRetorno.SUCESSO
                 S2410.mensagemProcessamento = xmlEsocialRecibo
             Else
-                S2410.idTipoRetorno = 2
+                S2410.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
             S2410.excluido = False
 

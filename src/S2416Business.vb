@@ -272,7 +272,7 @@ Public Class S2416Business
                 ' Nothing is generated until at least one listESocialPrimario record has
                 ' idTipoRetorno 1. If any of the three lists came back Nothing, this .Count or the
                 ' loops below throw and the error is passed on to the caller.
-                If listESocialPrimario.Count = 0 OrElse listESocialPrimario.Where(Function(x) x.idTipoRetorno = 1).Count < 1 Then
+                If listESocialPrimario.Count = 0 OrElse listESocialPrimario.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO).Count < 1 Then
                     Return RETORNO
                 End If
 
@@ -285,7 +285,7 @@ Public Class S2416Business
                             ' A compared record counts only when it has idTipoRetorno 1 and is not
                             ' excluido. Otherwise this beneficiary yields no event in this pass.
                             ' And evaluates both sides.
-                            Dim auxiliar = y.idTipoRetorno = 1 And Not y.excluido
+                            Dim auxiliar = y.idTipoRetorno = TipoRetorno.SUCESSO And Not y.excluido
                             If auxiliar Then
                                 Dim alt As Integer = 0
                                 ' Only tpPlanRP, Cpf, nrBeneficio, tpBeneficio, dsc and tpPenMorte
@@ -345,7 +345,7 @@ Public Class S2416Business
                         If listESocial.Where(Function(x) x.IDTrabalhador = benef.IDTrabalhador And x.nrBeneficio = benef.nrBeneficio).Count = 0 Then
                             Dim xy = listESocialPrimario.Where(Function(x) x.IDTrabalhador = benef.IDTrabalhador And x.nrBeneficio = benef.nrBeneficio).SingleOrDefault
                             If Not IsNothing(xy) Then
-                                Dim auxiliar = xy.idTipoRetorno = 1 And Not xy.excluido
+                                Dim auxiliar = xy.idTipoRetorno = TipoRetorno.SUCESSO And Not xy.excluido
                                 If auxiliar Then
                                     Dim alt As Integer = 0
                                     If benef.tpPlanRP <> xy.tpPlanRP Or
@@ -393,7 +393,7 @@ Public Class S2416Business
                             ' SingleOrDefault throw.
                             Dim y = listESocial.Where(Function(x) x.IDTrabalhador = benef.IDTrabalhador And x.nrBeneficio = benef.nrBeneficio).SingleOrDefault
                             If Not IsNothing(y) Then
-                                Dim auxiliar = y.idTipoRetorno = 1 And Not y.excluido
+                                Dim auxiliar = y.idTipoRetorno = TipoRetorno.SUCESSO And Not y.excluido
                                 If auxiliar Then
                                     Dim alt As Integer = 0
                                     If benef.tpPlanRP <> y.tpPlanRP Or
@@ -434,11 +434,11 @@ Public Class S2416Business
                                         RETORNO.Add(alteracao)
                                     End If
                                 Else
-                                    Dim auxiliar2 = y.idTipoRetorno = 1 And Not y.excluido
+                                    Dim auxiliar2 = y.idTipoRetorno = TipoRetorno.SUCESSO And Not y.excluido
                                     If auxiliar2 Then
                                         Dim z = listESocialPrimario.Where(Function(x) x.IDTrabalhador = benef.IDTrabalhador And x.nrBeneficio = benef.nrBeneficio).SingleOrDefault
                                         If Not IsNothing(z) Then
-                                            Dim y2 = z.idTipoRetorno = 1 And Not z.excluido
+                                            Dim y2 = z.idTipoRetorno = TipoRetorno.SUCESSO And Not z.excluido
                                             If y2 Then
                                                 Dim alt2 As Integer = 0
                                                 If benef.tpPlanRP <> y.tpPlanRP Or
@@ -494,7 +494,7 @@ Public Class S2416Business
                 For Each benef In listFolha
                     Dim esoc = listESocial.Where(Function(x) x.IDTrabalhador = benef.IDTrabalhador And x.nrBeneficio = benef.nrBeneficio).SingleOrDefault
                     If Not IsNothing(esoc) Then
-                        If esoc.idTipoRetorno = 2 Then
+                        If esoc.idTipoRetorno = TipoRetorno.REJEITADOS Then
                             Dim alteracao As New S2416Mapping
                             alteracao.IDOperacao = 1
                             alteracao.indRetif = 1
@@ -612,7 +612,7 @@ Public Class S2416Business
         Try
             Dim eventos As New List(Of Evento)
             Dim dataReferencia As String = Ano & "-" & Mes & "-01"
-            If listESocialPrimario.Count = 0 OrElse listESocialPrimario.Where(Function(x) x.idTipoRetorno = 1).Count < 1 Then
+            If listESocialPrimario.Count = 0 OrElse listESocialPrimario.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO).Count < 1 Then
                 Return eventos
             End If
 
@@ -620,7 +620,7 @@ Public Class S2416Business
                 If listESocial.Count = 0 Then
                     Dim y = listESocialPrimario.Where(Function(x) x.IDTrabalhador = benef.IDTrabalhador And x.nrBeneficio = benef.nrBeneficio).SingleOrDefault
                     If Not IsNothing(y) Then
-                        Dim auxiliar = y.idTipoRetorno = 1 And Not y.excluido
+                        Dim auxiliar = y.idTipoRetorno = TipoRetorno.SUCESSO And Not y.excluido
                         If auxiliar Then
                             Dim alt As Integer = 0
                             If benef.tpPlanRP <> y.tpPlanRP Or
@@ -645,7 +645,7 @@ Public Class S2416Business
                                 value.SituacaoEnvio = "Aguardando Envio"
                                 ' Code 4 marks rows not yet sent. Codes 2 and 3 come only from
                                 ' stored rows in the second pass.
-                                value.idTipoRetorno = 4
+                                value.idTipoRetorno = TipoRetorno.NAO_GERADO
                                 value.NumeroRecibo = ""
                                 value.Observacao = benef.IDTrabalhador & " - " & benef.Cpf & " - " & benef.nmBeneficiario & " - " & benef.nrBeneficio
                                 value.Id = ""
@@ -657,7 +657,7 @@ Public Class S2416Business
                     If listESocial.Where(Function(x) x.IDTrabalhador = benef.IDTrabalhador And x.nrBeneficio = benef.nrBeneficio).Count = 0 Then
                         Dim y = listESocialPrimario.Where(Function(x) x.IDTrabalhador = benef.IDTrabalhador And x.nrBeneficio = benef.nrBeneficio).SingleOrDefault
                         If Not IsNothing(y) Then
-                            Dim auxiliar = y.idTipoRetorno = 1 And Not y.excluido
+                            Dim auxiliar = y.idTipoRetorno = TipoRetorno.SUCESSO And Not y.excluido
                             If auxiliar Then
                                 Dim alt As Integer = 0
                                 If benef.tpPlanRP <> y.tpPlanRP Or
@@ -680,7 +680,7 @@ Public Class S2416Business
                                     value.XmlRetorno = ""
                                     value.IDOperacao = 1
                                     value.SituacaoEnvio = "Aguardando Envio"
-                                    value.idTipoRetorno = 4
+                                    value.idTipoRetorno = TipoRetorno.NAO_GERADO
                                     value.NumeroRecibo = ""
                                     value.Observacao = benef.IDTrabalhador & " - " & benef.Cpf & " - " & benef.nmBeneficiario & " - " & benef.nrBeneficio
                                     value.Id = ""
@@ -691,7 +691,7 @@ Public Class S2416Business
                     Else
                         Dim y = listESocial.Where(Function(x) x.IDTrabalhador = benef.IDTrabalhador And x.nrBeneficio = benef.nrBeneficio).SingleOrDefault
                         If Not IsNothing(y) Then
-                            Dim auxiliar = y.idTipoRetorno = 1 And Not y.excluido
+                            Dim auxiliar = y.idTipoRetorno = TipoRetorno.SUCESSO And Not y.excluido
                             If auxiliar Then
                                 Dim alt As Integer = 0
                                 If benef.tpPlanRP <> y.tpPlanRP Or
@@ -717,18 +717,18 @@ Public Class S2416Business
                                     ' record use IDOperacao 1.
                                     value.IDOperacao = 2
                                     value.SituacaoEnvio = "Alterarção"
-                                    value.idTipoRetorno = 4
+                                    value.idTipoRetorno = TipoRetorno.NAO_GERADO
                                     value.NumeroRecibo = ""
                                     value.Observacao = benef.IDTrabalhador & " - " & benef.Cpf & " - " & benef.nmBeneficiario & " - " & benef.nrBeneficio
                                     value.Id = ""
                                     eventos.Add(value)
                                 End If
                             Else
-                                Dim auxiliar2 = y.idTipoRetorno = 1 And Not y.excluido
+                                Dim auxiliar2 = y.idTipoRetorno = TipoRetorno.SUCESSO And Not y.excluido
                                 If auxiliar2 Then
                                     Dim z = listESocialPrimario.Where(Function(x) x.IDTrabalhador = benef.IDTrabalhador And x.nrBeneficio = benef.nrBeneficio).SingleOrDefault
                                     If Not IsNothing(z) Then
-                                        Dim y2 = z.idTipoRetorno = 1 And Not z.excluido
+                                        Dim y2 = z.idTipoRetorno = TipoRetorno.SUCESSO And Not z.excluido
                                         If y2 Then
                                             Dim alt2 As Integer = 0
                                             If benef.tpPlanRP <> z.tpPlanRP Or
@@ -751,7 +751,7 @@ Public Class S2416Business
                                                 value.XmlRetorno = ""
                                                 value.IDOperacao = 2
                                                 value.SituacaoEnvio = "Alterarção"
-                                                value.idTipoRetorno = 4
+                                                value.idTipoRetorno = TipoRetorno.NAO_GERADO
                                                 value.NumeroRecibo = ""
                                                 value.Observacao = benef.IDTrabalhador & " - " & benef.Cpf & " - " & benef.nmBeneficiario & " - " & benef.nrBeneficio
                                                 value.Id = ""
@@ -772,7 +772,7 @@ Public Class S2416Business
             For Each benef In listFolha
                 Dim esoc = listESocial.Where(Function(x) x.IDTrabalhador = benef.IDTrabalhador And x.nrBeneficio = benef.nrBeneficio).SingleOrDefault
                 If Not IsNothing(esoc) Then
-                    If esoc.idTipoRetorno = 2 Then
+                    If esoc.idTipoRetorno = TipoRetorno.REJEITADOS Then
                         Dim value As New Evento
                         value.Nome = "S2416"
                         value.Descricao = "Cadastro de Beneficiário - Entes Públicos - Alteração"
@@ -784,14 +784,14 @@ Public Class S2416Business
                         value.XmlRetorno = esoc.mensagemProcessamento
                         value.IDOperacao = esoc.IDOperacao
                         value.SituacaoEnvio = "Rejeitado"
-                        value.idTipoRetorno = 2
+                        value.idTipoRetorno = TipoRetorno.REJEITADOS
                         value.NumeroRecibo = esoc.numeroRecibo
                         value.Observacao = benef.IDTrabalhador & " - " & benef.Cpf & " - " & benef.nmBeneficiario & " - " & benef.nrBeneficio
                         ' Id carries IdESocial, the key UpdateEventoProcessado filters on and the
                         ' key RETORNA_DADOS matches listaNumeroRecibo against.
                         value.Id = esoc.IdESocial
                         eventos.Add(value)
-                    ElseIf esoc.idTipoRetorno = 3 Then
+                    ElseIf esoc.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                         Dim value As New Evento
                         value.Nome = "S2416"
                         value.Descricao = "Cadastro de Beneficiário - Entes Públicos - Alteração"
@@ -803,7 +803,7 @@ Public Class S2416Business
                         value.XmlRetorno = esoc.mensagemProcessamento
                         value.IDOperacao = esoc.IDOperacao
                         value.SituacaoEnvio = "Aguardando Processamento"
-                        value.idTipoRetorno = 3
+                        value.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                         value.NumeroRecibo = esoc.numeroRecibo
                         value.Observacao = benef.IDTrabalhador & " - " & benef.Cpf & " - " & benef.nmBeneficiario & " - " & benef.nrBeneficio
                         value.Id = esoc.IdESocial

@@ -224,7 +224,7 @@ Public Class S2420Business
             Dim mes = [Shared].Ano & "-" & [Shared].Mes & "-01"
 
 
-            If listEsocialPrimario.Count = 0 OrElse listEsocialPrimario.Where(Function(x) x.idTipoRetorno = 1).Count = 0 Then
+            If listEsocialPrimario.Count = 0 OrElse listEsocialPrimario.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO).Count = 0 Then
                 Return listEvento
 
             End If
@@ -239,7 +239,7 @@ Public Class S2420Business
                     'VERIFICA SE ACHOU REGISTRO DA S2420 DA FOLHA, E VERIFICA SE TEM REGISTRO DE S2410
                     If Not IsNothing(s2410) Then
                         'OU NÃO É UM EVENTO EXCLUIDO
-                        If (If(s2410.idTipoRetorno = 1, True, False)) AndAlso (s2410.excluido = False) Then
+                        If (If(s2410.idTipoRetorno = TipoRetorno.SUCESSO, True, False)) AndAlso (s2410.excluido = False) Then
 
                             Dim validaCampos As Integer = New Integer
                             validaCampos = 0
@@ -265,7 +265,7 @@ Public Class S2420Business
                                 ' come back only after sending, through DeserializeXML.
                                 evt.IDOperacao = 1 ' 1-inclusão,2-alteração 3-exclusão
                                 evt.SituacaoEnvio = "Aguardando Envio"
-                                evt.idTipoRetorno = 4 ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
+                                evt.idTipoRetorno = TipoRetorno.NAO_GERADO ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                                 evt.NumeroRecibo = ""
                                 evt.Observacao = "" & s2420Folha.IDTrabalhador & " - " & s2420Folha.Cpf & " - " & s2420Folha.nmBeneficiario & " - " & s2420Folha.nrBeneficio
                                 evt.Id = ""
@@ -288,7 +288,7 @@ Public Class S2420Business
                         'VERIFICA SE ACHOU REGISTRO DA S2420 DA FOLHA, E VERIFICA SE TEM REGISTRO DE S2410
                         If Not IsNothing(s2410) Then
                             'OU NÃO É UM EVENTO EXCLUIDO
-                            If (If(s2410.idTipoRetorno = 1, True, False)) AndAlso (s2410.excluido = False) Then
+                            If (If(s2410.idTipoRetorno = TipoRetorno.SUCESSO, True, False)) AndAlso (s2410.excluido = False) Then
 
                                 Dim validaCampos As Integer = New Integer
                                 validaCampos = 0
@@ -310,7 +310,7 @@ Public Class S2420Business
                                     evt.XmlRetorno = ""
                                     evt.IDOperacao = 1 ' 1-inclusão,2-alteração 3-exclusão
                                     evt.SituacaoEnvio = "Aguardando Envio"
-                                    evt.idTipoRetorno = 4 ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
+                                    evt.idTipoRetorno = TipoRetorno.NAO_GERADO ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                                     evt.NumeroRecibo = ""
                                     evt.Observacao = "" & s2420Folha.IDTrabalhador & " - " & s2420Folha.Cpf & " - " & s2420Folha.nmBeneficiario & " - " & s2420Folha.nrBeneficio
                                     evt.Id = ""
@@ -328,7 +328,7 @@ Public Class S2420Business
                         If Not IsNothing(s2420) Then
 
                             'SE FOR UM EVENTO INCLUSÃO
-                            If (If(s2420.idTipoRetorno = 1, True, False)) AndAlso (s2420.excluido = False) Then
+                            If (If(s2420.idTipoRetorno = TipoRetorno.SUCESSO, True, False)) AndAlso (s2420.excluido = False) Then
 
                                 Dim validaCampos As Integer = New Integer
                                 validaCampos = 0
@@ -350,7 +350,7 @@ Public Class S2420Business
                                     evt.XmlRetorno = ""
                                     evt.IDOperacao = 2 ' 1-inclusão,2-alteração 3-exclusão
                                     evt.SituacaoEnvio = "Alterarção"
-                                    evt.idTipoRetorno = 4 ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
+                                    evt.idTipoRetorno = TipoRetorno.NAO_GERADO ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                                     evt.NumeroRecibo = ""
                                     evt.Observacao = "" & s2420Folha.IDTrabalhador & " - " & s2420Folha.Cpf & " - " & s2420Folha.nmBeneficiario & " - " & s2420Folha.nrBeneficio
                                     evt.Id = ""
@@ -358,7 +358,7 @@ Public Class S2420Business
 
                                 End If
                                 'SE FOR EVENTO EXCLUIDO
-                            ElseIf (If(s2420.idTipoRetorno = 1, True, False)) AndAlso (s2420.excluido = True) Then
+                            ElseIf (If(s2420.idTipoRetorno = TipoRetorno.SUCESSO, True, False)) AndAlso (s2420.excluido = True) Then
 
                                 ' A stored S2420 marked excluido can be proposed again, but only
                                 ' while the matching S2410 is still accepted and not excluded.
@@ -367,7 +367,7 @@ Public Class S2420Business
                                 'VERIFICA SE ACHOU REGISTRO DA S2420 DA FOLHA, E VERIFICA SE TEM REGISTRO DE S2410
                                 If Not IsNothing(s2410) Then
                                     'OU NÃO É UM EVENTO EXCLUIDO
-                                    If (If(s2410.idTipoRetorno = 1, True, False)) AndAlso (s2410.excluido = False) Then
+                                    If (If(s2410.idTipoRetorno = TipoRetorno.SUCESSO, True, False)) AndAlso (s2410.excluido = False) Then
 
                                         Dim validaCampos As Integer = New Integer
                                         validaCampos = 0
@@ -389,7 +389,7 @@ Public Class S2420Business
                                             evt.XmlRetorno = ""
                                             evt.IDOperacao = 2 ' 1-inclusão,2-alteração 3-exclusão
                                             evt.SituacaoEnvio = "Alterarção"
-                                            evt.idTipoRetorno = 4 ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
+                                            evt.idTipoRetorno = TipoRetorno.NAO_GERADO ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                                             evt.NumeroRecibo = ""
                                             evt.Observacao = "" & s2420Folha.IDTrabalhador & " - " & s2420Folha.Cpf & " - " & s2420Folha.nmBeneficiario & " - " & s2420Folha.nrBeneficio
                                             evt.Id = ""
@@ -418,7 +418,7 @@ Public Class S2420Business
                 If Not IsNothing(s2420) Then
 
                     'SE FOR UM EVENTO INCLUSÃO
-                    If (If(s2420.idTipoRetorno = 2, True, False)) Then
+                    If (If(s2420.idTipoRetorno = TipoRetorno.REJEITADOS, True, False)) Then
                         Dim evt As New Evento
                         evt.Nome = "S2420"
                         evt.Descricao = "Cadastro de Benefício - Entes Públicos - Término"
@@ -432,12 +432,12 @@ Public Class S2420Business
                         evt.XmlRetorno = s2420.mensagemProcessamento
                         evt.IDOperacao = s2420.IDOperacao
                         evt.SituacaoEnvio = "Rejeitado"
-                        evt.idTipoRetorno = 2 ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
+                        evt.idTipoRetorno = TipoRetorno.REJEITADOS ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                         evt.NumeroRecibo = s2420.numeroRecibo
                         evt.Observacao = "" & s2420Folha.IDTrabalhador & " - " & s2420Folha.Cpf & " - " & s2420Folha.nmBeneficiario & " - " & s2420Folha.nrBeneficio
                         evt.Id = s2420.IdESocial
                         listEvento.Add(evt)
-                    ElseIf (If(s2420.idTipoRetorno = 3, True, False)) Then
+                    ElseIf (If(s2420.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO, True, False)) Then
                         Dim evt As New Evento
                         evt.Nome = "S2420"
                         evt.Descricao = "Cadastro de Benefício - Entes Públicos - Término"
@@ -449,7 +449,7 @@ Public Class S2420Business
                         evt.XmlRetorno = s2420.mensagemProcessamento
                         evt.IDOperacao = s2420.IDOperacao
                         evt.SituacaoEnvio = "Aguardando Processamento"
-                        evt.idTipoRetorno = 3 ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
+                        evt.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                         evt.NumeroRecibo = s2420.numeroRecibo
                         evt.Observacao = "" & s2420Folha.IDTrabalhador & " - " & s2420Folha.Cpf & " - " & s2420Folha.nmBeneficiario & " - " & s2420Folha.nrBeneficio
                         evt.Id = s2420.IdESocial
@@ -493,7 +493,7 @@ Public Class S2420Business
             If IsNothing(listaNumeroRecibo) Then
 
                 ' Nothing is built unless at least one S2410 has been accepted.
-                If Not listEsocialPrimario.Count = 0 AndAlso listEsocialPrimario.Where(Function(x) x.idTipoRetorno = 1).Count >= 1 Then
+                If Not listEsocialPrimario.Count = 0 AndAlso listEsocialPrimario.Where(Function(x) x.idTipoRetorno = TipoRetorno.SUCESSO).Count >= 1 Then
 
                     For Each s2420Folha In listFolha
 
@@ -503,7 +503,7 @@ Public Class S2420Business
                             'VERIFICA SE ACHOU REGISTRO DA S2420 DA FOLHA, E VERIFICA SE TEM REGISTRO DE S2410
                             If Not IsNothing(s2410) Then
                                 'OU NÃO É UM EVENTO EXCLUIDO
-                                If (If(s2410.idTipoRetorno = 1, True, False)) AndAlso (s2410.excluido = False) Then
+                                If (If(s2410.idTipoRetorno = TipoRetorno.SUCESSO, True, False)) AndAlso (s2410.excluido = False) Then
 
                                     Dim validaCampos As Integer = New Integer
                                     validaCampos = 0
@@ -566,7 +566,7 @@ Public Class S2420Business
                                 'VERIFICA SE ACHOU REGISTRO DA S2420 DA FOLHA, E VERIFICA SE TEM REGISTRO DE S2410
                                 If Not IsNothing(s2410) Then
                                     'OU NÃO É UM EVENTO EXCLUIDO
-                                    If (If(s2410.idTipoRetorno = 1, True, False)) AndAlso (s2410.excluido = False) Then
+                                    If (If(s2410.idTipoRetorno = TipoRetorno.SUCESSO, True, False)) AndAlso (s2410.excluido = False) Then
 
                                         Dim validaCampos As Integer = New Integer
                                         validaCampos = 0
@@ -620,14 +620,14 @@ Public Class S2420Business
                                     ' An accepted event that is not excluded needs nothing. An accepted, excluded one is
                                     ' rebuilt only while its S2410 is accepted and not excluded, the grid's rule.
                                     'SE FOR EVENTO EXCLUIDO
-                                    If (If(s2420.idTipoRetorno = 1, True, False)) AndAlso (s2420.excluido = True) Then
+                                    If (If(s2420.idTipoRetorno = TipoRetorno.SUCESSO, True, False)) AndAlso (s2420.excluido = True) Then
 
                                         Dim s2410 = listEsocialPrimario.Where(Function(x) x.IDTrabalhador = s2420Folha.IDTrabalhador AndAlso x.nrBeneficio = s2420Folha.nrBeneficio).SingleOrDefault
 
                                         'VERIFICA SE ACHOU REGISTRO DA S2420 DA FOLHA, E VERIFICA SE TEM REGISTRO DE S2410
                                         If Not IsNothing(s2410) Then
                                             'OU NÃO É UM EVENTO EXCLUIDO
-                                            If (If(s2410.idTipoRetorno = 1, True, False)) AndAlso (s2410.excluido = False) Then
+                                            If (If(s2410.idTipoRetorno = TipoRetorno.SUCESSO, True, False)) AndAlso (s2410.excluido = False) Then
 
                                                 Dim validaCampos As Integer = New Integer
                                                 validaCampos = 0
@@ -692,7 +692,7 @@ Public Class S2420Business
                         If Not IsNothing(s2420) Then
 
                             'SE FOR UM EVENTO INCLUSÃO
-                            If (If(s2420.idTipoRetorno = 2, True, False)) Then
+                            If (If(s2420.idTipoRetorno = TipoRetorno.REJEITADOS, True, False)) Then
                                 Dim evt As New S2420Mapping
                                 evt.IDOperacao = 1
                                 evt.indRetif = 1
@@ -905,10 +905,10 @@ Public Class S2420Business
             ' A receipt number marks the event as accepted (1). Without it the event is stored as
             ' rejected (2) and no message is kept.
             If Not String.IsNullOrEmpty(item.numeroRecibo) Then
-                item.idTipoRetorno = 1
+                item.idTipoRetorno = TipoRetorno.SUCESSO
                 item.mensagemProcessamento = ReceiptXML
             Else
-                item.idTipoRetorno = 2
+                item.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
 
             item.excluido = False

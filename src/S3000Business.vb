@@ -358,7 +358,7 @@ Public Class S3000Business
         Try
             Dim listaNova As New List(Of Evento)
             For Each item In lista
-                If item.idTipoRetorno = 1 Then
+                If item.idTipoRetorno = TipoRetorno.SUCESSO Then
                     Dim evento As Evento = New Evento
                     evento.Nome = "S3000"
                     evento.Descricao = "Exclusão de Eventos"
@@ -370,7 +370,7 @@ Public Class S3000Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Enviado com Sucesso"
-                    evento.idTipoRetorno = 1
+                    evento.idTipoRetorno = TipoRetorno.SUCESSO
                     evento.NumeroRecibo = ""
                     ' Shows the cancelled event's type and receipt number so each grid row can be
                     ' matched to the event it removes.
@@ -379,7 +379,7 @@ Public Class S3000Business
                     listaNova.Add(evento)
                 End If
 
-                If item.idTipoRetorno = 2 Then
+                If item.idTipoRetorno = TipoRetorno.REJEITADOS Then
                     Dim evento As Evento = New Evento
                     evento.Nome = "S3000"
                     evento.Descricao = "Exclusão de Eventos"
@@ -391,14 +391,14 @@ Public Class S3000Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Rejeitado"
-                    evento.idTipoRetorno = 2
+                    evento.idTipoRetorno = TipoRetorno.REJEITADOS
                     evento.NumeroRecibo = ""
                     evento.Observacao = item.tpEvento & " - " & item.nrRecEvt
                     evento.Id = item.IdESocial
                     listaNova.Add(evento)
                 End If
 
-                If item.idTipoRetorno = 3 Then
+                If item.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                     Dim evento As Evento = New Evento
                     evento.Nome = "S3000"
                     evento.Descricao = "Exclusão de Eventos"
@@ -410,7 +410,7 @@ Public Class S3000Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Aguardando Envio"
-                    evento.idTipoRetorno = 3
+                    evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     evento.NumeroRecibo = ""
                     evento.Observacao = item.tpEvento & " - " & item.nrRecEvt
                     evento.Id = item.IdESocial
