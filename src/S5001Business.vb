@@ -288,7 +288,7 @@ Partial Public Class S5001Business
                 ' 1 is shown as sent, 2 as rejected and 3 as awaiting sending. The three blocks
                 ' differ only in SituacaoEnvio and idTipoRetorno, so a change to one block must be
                 ' repeated in the other two.
-                If item.idTipoRetorno = 1 Then
+                If item.idTipoRetorno = TipoRetorno.SUCESSO Then
                     Dim eve As New Evento
                     eve.Nome = "S5001"
                     eve.Descricao = "Informações das Contribuições Sociais por Trabalhador"
@@ -302,13 +302,13 @@ Partial Public Class S5001Business
                     eve.XmlRetorno = ""
                     eve.IDOperacao = 1
                     eve.SituacaoEnvio = "Enviado com Sucesso"
-                    eve.idTipoRetorno = 1
+                    eve.idTipoRetorno = TipoRetorno.SUCESSO
                     eve.NumeroRecibo = ""
                     eve.Observacao = "Nome: " & item.nome & " - CPF: " & item.Cpf
                     eve.Id = item.IdESocial
                     listaEvento.Add(eve)
                 End If
-                If item.idTipoRetorno = 2 Then
+                If item.idTipoRetorno = TipoRetorno.REJEITADOS Then
                     Dim eve As New Evento
                     eve.Nome = "S5001"
                     eve.Descricao = "Informações das Contribuições Sociais por Trabalhador"
@@ -320,13 +320,13 @@ Partial Public Class S5001Business
                     eve.XmlRetorno = ""
                     eve.IDOperacao = 1
                     eve.SituacaoEnvio = "Rejeitado"
-                    eve.idTipoRetorno = 2
+                    eve.idTipoRetorno = TipoRetorno.REJEITADOS
                     eve.NumeroRecibo = ""
                     eve.Observacao = "Nome: " & item.nome & " - CPF: " & item.Cpf
                     eve.Id = item.IdESocial
                     listaEvento.Add(eve)
                 End If
-                If item.idTipoRetorno = 3 Then
+                If item.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                     Dim eve As New Evento
                     eve.Nome = "S5001"
                     eve.Descricao = "Informações das Contribuições Sociais por Trabalhador"
@@ -338,7 +338,7 @@ Partial Public Class S5001Business
                     eve.XmlRetorno = ""
                     eve.IDOperacao = 1
                     eve.SituacaoEnvio = "Aguardando Envio"
-                    eve.idTipoRetorno = 3
+                    eve.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     eve.NumeroRecibo = ""
                     eve.Observacao = "Nome: " & item.nome & " - CPF: " & item.Cpf
                     eve.Id = item.IdESocial

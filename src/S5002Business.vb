@@ -234,7 +234,7 @@ Public Class S5002Business
             ' A Nothing list throws here, and the catch shows it and returns an empty list.
             For Each evt In listESocial
 
-                If evt.idTipoRetorno = 1 Then
+                If evt.idTipoRetorno = TipoRetorno.SUCESSO Then
 
                     Dim eventoGrid As New Evento
                     eventoGrid.Nome = "S5002"
@@ -247,14 +247,14 @@ Public Class S5002Business
                     eventoGrid.XmlRetorno = ""
                     eventoGrid.IDOperacao = 1
                     eventoGrid.SituacaoEnvio = "Enviado com Sucesso"
-                    eventoGrid.idTipoRetorno = 1
+                    eventoGrid.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoGrid.NumeroRecibo = ""
                     eventoGrid.Observacao = "Nome: " & evt.nome & " - CPF: " & evt.cpf
                     eventoGrid.Id = evt.IdESocial
                     lista.Add(eventoGrid)
                 End If
 
-                If evt.idTipoRetorno = 2 Then
+                If evt.idTipoRetorno = TipoRetorno.REJEITADOS Then
                     Dim eventoGrid As New Evento
                     eventoGrid.Nome = "S5002"
                     eventoGrid.Descricao = "Imposto de Renda Retido na Fonte por Trabalhador"
@@ -266,14 +266,14 @@ Public Class S5002Business
                     eventoGrid.XmlRetorno = ""
                     eventoGrid.IDOperacao = 1
                     eventoGrid.SituacaoEnvio = "Rejeitado"
-                    eventoGrid.idTipoRetorno = 2
+                    eventoGrid.idTipoRetorno = TipoRetorno.REJEITADOS
                     eventoGrid.NumeroRecibo = ""
                     eventoGrid.Observacao = "Nome: " & evt.nome & " - CPF: " & evt.cpf
                     eventoGrid.Id = evt.IdESocial
                     lista.Add(eventoGrid)
                 End If
 
-                If evt.idTipoRetorno = 3 Then
+                If evt.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                     Dim eventoGrid As New Evento
                     eventoGrid.Nome = "S5002"
                     eventoGrid.Descricao = "Imposto de Renda Retido na Fonte por Trabalhador"
@@ -285,7 +285,7 @@ Public Class S5002Business
                     eventoGrid.XmlRetorno = ""
                     eventoGrid.IDOperacao = 1
                     eventoGrid.SituacaoEnvio = "Aguardando Envio"
-                    eventoGrid.idTipoRetorno = 3
+                    eventoGrid.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     eventoGrid.NumeroRecibo = ""
                     eventoGrid.Observacao = "Nome: " & evt.nome & " - CPF: " & evt.cpf
                     eventoGrid.Id = evt.IdESocial

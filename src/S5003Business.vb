@@ -334,7 +334,7 @@ Public Class S5003Business
 
             For Each s5003 In listESocial
 
-                If s5003.idTipoRetorno = 1 Then
+                If s5003.idTipoRetorno = TipoRetorno.SUCESSO Then
 
                     Dim evento = New Evento()
                     evento.Nome = "S5003"
@@ -350,7 +350,7 @@ Public Class S5003Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Enviado com Sucesso"
-                    evento.idTipoRetorno = 1
+                    evento.idTipoRetorno = TipoRetorno.SUCESSO
                     ' The grid leaves the receipt number empty even for records that have one
                     ' stored.
                     evento.NumeroRecibo = ""
@@ -362,7 +362,7 @@ Public Class S5003Business
 
                 End If
                 ''Rejeição
-                If s5003.idTipoRetorno = 2 Then
+                If s5003.idTipoRetorno = TipoRetorno.REJEITADOS Then
 
                     Dim evento = New Evento()
                     evento.Nome = "S5003"
@@ -375,7 +375,7 @@ Public Class S5003Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Rejeitado"
-                    evento.idTipoRetorno = 2
+                    evento.idTipoRetorno = TipoRetorno.REJEITADOS
                     evento.NumeroRecibo = ""
                     evento.Observacao = "Nome: " & s5003.nome & " - CPF: " & s5003.Cpf
                     evento.Id = s5003.IdESocial
@@ -384,7 +384,7 @@ Public Class S5003Business
                 End If
 
                 ''Erro aguardando envio
-                If s5003.idTipoRetorno = 3 Then
+                If s5003.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
 
                     Dim evento = New Evento()
                     evento.Nome = "S5003"
@@ -397,7 +397,7 @@ Public Class S5003Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Aguardando Envio"
-                    evento.idTipoRetorno = 3
+                    evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     evento.NumeroRecibo = ""
                     evento.Observacao = "Nome: " & s5003.nome & " - CPF: " & s5003.Cpf
                     evento.Id = s5003.IdESocial

@@ -520,7 +520,7 @@ Public Class S5011Business
             For Each listaS5011 In listESocial
                 ' The three branches differ only in SituacaoEnvio and idTipoRetorno: 1 is "Enviado
                 ' com Sucesso", 2 "Rejeitado", 3 "Aguardando Envio".
-                If listaS5011.idTipoRetorno = 1 Then
+                If listaS5011.idTipoRetorno = TipoRetorno.SUCESSO Then
                     Dim e As New Evento
                     e.Nome = "S5011"
                     e.Descricao = "Informações das Contribuições Sociais Consolidadas por Contribuinte"
@@ -534,14 +534,14 @@ Public Class S5011Business
                     e.XmlRetorno = ""
                     e.IDOperacao = 1
                     e.SituacaoEnvio = "Enviado com Sucesso"
-                    e.idTipoRetorno = 1
+                    e.idTipoRetorno = TipoRetorno.SUCESSO
                     e.NumeroRecibo = ""
                     e.Observacao = "Periodo: " + listaS5011.perApur + " - CNPJ: " + listaS5011.nrInsc
                     e.Id = listaS5011.IdESocial
                     eventoList.Add(e)
                 End If
 
-                If listaS5011.idTipoRetorno = 2 Then
+                If listaS5011.idTipoRetorno = TipoRetorno.REJEITADOS Then
                     Dim e As New Evento
                     e.Nome = "S5011"
                     e.Descricao = "Informações das Contribuições Sociais Consolidadas por Contribuinte"
@@ -553,14 +553,14 @@ Public Class S5011Business
                     e.XmlRetorno = ""
                     e.IDOperacao = 1
                     e.SituacaoEnvio = "Rejeitado"
-                    e.idTipoRetorno = 2
+                    e.idTipoRetorno = TipoRetorno.REJEITADOS
                     e.NumeroRecibo = ""
                     e.Observacao = "Periodo: " + listaS5011.perApur + " - CNPJ: " + listaS5011.nrInsc
                     e.Id = listaS5011.IdESocial
                     eventoList.Add(e)
                 End If
 
-                If listaS5011.idTipoRetorno = 3 Then
+                If listaS5011.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                     Dim e As New Evento
                     e.Nome = "S5011"
                     e.Descricao = "Informações das Contribuições Sociais Consolidadas por Contribuinte"
@@ -572,7 +572,7 @@ Public Class S5011Business
                     e.XmlRetorno = ""
                     e.IDOperacao = 1
                     e.SituacaoEnvio = "Aguardando Envio"
-                    e.idTipoRetorno = 3
+                    e.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     e.NumeroRecibo = ""
                     e.Observacao = "Periodo: " + listaS5011.perApur + " - CNPJ: " + listaS5011.nrInsc
                     e.Id = listaS5011.IdESocial

@@ -285,7 +285,7 @@ Public Class S5012Business
 
             For Each item In listESocial
 
-                If item.idTipoRetorno = 1 Then
+                If item.idTipoRetorno = TipoRetorno.SUCESSO Then
                     Dim evento = New Evento()
                     evento.Nome = "S5012"
                     evento.Descricao = "Imposto de Renda Retido na Fonte Consolidado por Contribuinte"
@@ -299,7 +299,7 @@ Public Class S5012Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Enviado com Sucesso"
-                    evento.idTipoRetorno = 1
+                    evento.idTipoRetorno = TipoRetorno.SUCESSO
                     evento.NumeroRecibo = ""
                     evento.Observacao = "Periodo: " & item.perApur & " - CNPJ: " & item.nrInsc
                     evento.Id = item.IdESocial
@@ -307,7 +307,7 @@ Public Class S5012Business
 
                 End If
 
-                If item.idTipoRetorno = 2 Then
+                If item.idTipoRetorno = TipoRetorno.REJEITADOS Then
                     Dim evento = New Evento()
                     evento.Nome = "S5012"
                     evento.Descricao = "Imposto de Renda Retido na Fonte Consolidado por Contribuinte"
@@ -319,14 +319,14 @@ Public Class S5012Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Rejeitado"
-                    evento.idTipoRetorno = 2
+                    evento.idTipoRetorno = TipoRetorno.REJEITADOS
                     evento.NumeroRecibo = ""
                     evento.Observacao = "Periodo: " & item.perApur & " - CNPJ: " & item.nrInsc
                     evento.Id = item.IdESocial
                     listaFinal.Add(evento)
                 End If
 
-                If item.idTipoRetorno = 3 Then
+                If item.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                     Dim evento = New Evento()
                     evento.Nome = "S5012"
                     evento.Descricao = "Imposto de Renda Retido na Fonte Consolidado por Contribuinte"
@@ -338,7 +338,7 @@ Public Class S5012Business
                     evento.XmlRetorno = ""
                     evento.IDOperacao = 1
                     evento.SituacaoEnvio = "Aguardando Envio"
-                    evento.idTipoRetorno = 3
+                    evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     evento.NumeroRecibo = ""
                     evento.Observacao = "Periodo: " & item.perApur & " - CNPJ: " & item.nrInsc
                     evento.Id = item.IdESocial

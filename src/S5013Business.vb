@@ -190,7 +190,7 @@ Public Class S5013Business
         Try
             Dim listEvento As New List(Of Evento)
             For Each itemXML In listESocial
-                If itemXML.idTipoRetorno = 1 Then
+                If itemXML.idTipoRetorno = TipoRetorno.SUCESSO Then
                     Dim novoEvento As New Evento
                     novoEvento.Nome = "S5013"
                     novoEvento.Descricao = "Informações do FGTS Consolidadas por Contribuinte"
@@ -202,14 +202,14 @@ Public Class S5013Business
                     novoEvento.XmlRetorno = ""
                     novoEvento.IDOperacao = 1
                     novoEvento.SituacaoEnvio = "Enviado com Sucesso"
-                    novoEvento.idTipoRetorno = 1
+                    novoEvento.idTipoRetorno = TipoRetorno.SUCESSO
                     novoEvento.NumeroRecibo = ""
                     novoEvento.Observacao = "Periodo: " + itemXML.perApur & " - CNPJ: " & itemXML.nrInsc
                     novoEvento.Id = itemXML.IdESocial
                     listEvento.Add(novoEvento)
                 End If
 
-                If itemXML.idTipoRetorno = 2 Then
+                If itemXML.idTipoRetorno = TipoRetorno.REJEITADOS Then
                     Dim novoEvento As New Evento
                     novoEvento.Nome = "S5013"
                     novoEvento.Descricao = "Informações do FGTS Consolidadas por Contribuinte"
@@ -221,14 +221,14 @@ Public Class S5013Business
                     novoEvento.XmlRetorno = ""
                     novoEvento.IDOperacao = 1
                     novoEvento.SituacaoEnvio = "Rejeitado"
-                    novoEvento.idTipoRetorno = 2
+                    novoEvento.idTipoRetorno = TipoRetorno.REJEITADOS
                     novoEvento.NumeroRecibo = ""
                     novoEvento.Observacao = "Periodo: " + itemXML.perApur & " - CNPJ: " & itemXML.nrInsc
                     novoEvento.Id = itemXML.IdESocial
                     listEvento.Add(novoEvento)
                 End If
 
-                If itemXML.idTipoRetorno = 3 Then
+                If itemXML.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO Then
                     Dim novoEvento As New Evento
                     novoEvento.Nome = "S5013"
                     novoEvento.Descricao = "Informações do FGTS Consolidadas por Contribuinte"
@@ -240,7 +240,7 @@ Public Class S5013Business
                     novoEvento.XmlRetorno = ""
                     novoEvento.IDOperacao = 1
                     novoEvento.SituacaoEnvio = "Aguardando Envio"
-                    novoEvento.idTipoRetorno = 3
+                    novoEvento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     novoEvento.NumeroRecibo = ""
                     novoEvento.Observacao = "Periodo: " + itemXML.perApur & " - CNPJ: " & itemXML.nrInsc
                     novoEvento.Id = itemXML.IdESocial
