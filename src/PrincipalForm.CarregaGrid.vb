@@ -149,11 +149,11 @@ Partial Public Class PrincipalForm
 
                 obj.Evento = lista(count).Nome
                 ' Operacao stays unset for IDOperacao values outside 1 to 4.
-                If lista(count).IDOperacao = 1 Then
+                If lista(count).IDOperacao = OperacaoEvento.INCLUSAO Then
                     obj.Operacao = "Inclusão"
                 End If
 
-                If lista(count).IDOperacao = 2 Then
+                If lista(count).IDOperacao = OperacaoEvento.ALTERACAO Then
                     obj.Operacao = "Alteração"
                 End If
 
