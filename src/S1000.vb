@@ -124,8 +124,8 @@ Public Class S1000
         registro.dataHora = DateTime.Now
 
         Dim operacao = ""
-        If registro.IDOperacao = 1 Then operacao = "inclusao"
-        If registro.IDOperacao = 2 Then operacao = "alteracao"
+        If registro.IDOperacao = OperacaoEvento.INCLUSAO Then operacao = "inclusao"
+        If registro.IDOperacao = OperacaoEvento.ALTERACAO Then operacao = "alteracao"
         If registro.IDOperacao = 4 Then operacao = "exclusao"
         Dim v2_5 As Boolean = [Shared].VersaoEsocial = "Versão 2.5"
 
@@ -155,7 +155,7 @@ Public Class S1000
             writer.WriteElementString("iniValid", registro.IniValid)
             writer.WriteEndElement()
 
-            If registro.IDOperacao = 1 Or registro.IDOperacao = 2 Then
+            If registro.IDOperacao = OperacaoEvento.INCLUSAO Or registro.IDOperacao = OperacaoEvento.ALTERACAO Then
                 ' Optional fields are left out when empty, in the order DeserializeXML reads them.
                 writer.WriteStartElement("infoCadastro")
                 writer.WriteElementString("classTrib", registro.classTrib)

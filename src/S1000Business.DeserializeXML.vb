@@ -83,7 +83,7 @@ Partial Public Class S1000Business
 
       ' Defaults to inclusion. The blocks below overwrite it in order, so exclusao (4) wins over
       ' alteracao (2), and alteracao wins over inclusao (1).
-      objEntity.IDOperacao = 1
+      objEntity.IDOperacao = OperacaoEvento.INCLUSAO
 
       objEntity.retornoProcessamento = True
 
@@ -116,7 +116,7 @@ Partial Public Class S1000Business
       Dim tbInclusao As DataTable = rwsS1000Evento.Tables("inclusao")
       If Not IsNothing(tbInclusao) Then
         For Each row As DataRow In tbInclusao.Rows
-          objEntity.IDOperacao = 1
+          objEntity.IDOperacao = OperacaoEvento.INCLUSAO
           Dim tbIdePeriodoS1000 As DataTable = rwsS1000Evento.Tables("idePeriodo")
           If Not IsNothing(tbIdePeriodoS1000) Then
             For Each rowPeriodo As DataRow In tbIdePeriodoS1000.Rows
@@ -188,7 +188,7 @@ Partial Public Class S1000Business
       ' Here the operation is set as soon as the table exists, even with no rows. In the inclusao
       ' and exclusao blocks it is set per row.
       If Not IsNothing(tbAlteracao) Then
-        objEntity.IDOperacao = 2
+        objEntity.IDOperacao = OperacaoEvento.ALTERACAO
         For Each row As DataRow In tbAlteracao.Rows
           Dim tbIdePeriodoS1000 As DataTable = rwsS1000Evento.Tables("idePeriodo")
           If Not IsNothing(tbIdePeriodoS1000) Then

@@ -58,7 +58,7 @@ Partial Public Class S1000Business
                 obj.SituacaoEnvio = "Aguardando Envio"
                 obj.idTipoRetorno = TipoRetorno.NAO_GERADO
                 obj.numeroRecibo = item.numeroRecibo
-                obj.IDOperacao = 1
+                obj.IDOperacao = OperacaoEvento.INCLUSAO
                 Lista.Add(obj)
             Next
         Else
@@ -102,7 +102,7 @@ Partial Public Class S1000Business
                     obj.SituacaoEnvio = "Aguardando Envio"
                     obj.idTipoRetorno = TipoRetorno.NAO_GERADO
                     obj.numeroRecibo = item.numeroRecibo
-                    obj.IDOperacao = 1
+                    obj.IDOperacao = OperacaoEvento.INCLUSAO
                     Lista.Add(obj)
                 Else 'Verifica Alteracao
                     ' SingleOrDefault throws if two eSocial records share this CNPJ, so that list
@@ -153,7 +153,7 @@ Partial Public Class S1000Business
                         obj.SituacaoEnvio = "Aguardando Envio"
                         obj.idTipoRetorno = TipoRetorno.NAO_GERADO
                         obj.numeroRecibo = item.numeroRecibo
-                        obj.IDOperacao = 1
+                        obj.IDOperacao = OperacaoEvento.INCLUSAO
                         Lista.Add(obj)
                     Else
                         ' The field comparison is tested before the return type. A changed record
@@ -205,7 +205,7 @@ Partial Public Class S1000Business
                             obj.numeroRecibo = objseraAlterado.numeroRecibo
                             ' The record is queued as IDOperacao 2 (update) with status
                             ' "Aguardando Envio" and idTipoRetorno 4.
-                            obj.IDOperacao = 2
+                            obj.IDOperacao = OperacaoEvento.ALTERACAO
                             Lista.Add(obj)
                         ElseIf objseraAlterado.idTipoRetorno = TipoRetorno.REJEITADOS Then
                             Dim obj As New S1000Mapping

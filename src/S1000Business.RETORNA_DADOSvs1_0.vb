@@ -64,7 +64,7 @@ Partial Public Class S1000Business
                 novoeSocial.SituacaoEnvio = "Aguardando Envio"
                 novoeSocial.idTipoRetorno = TipoRetorno.NAO_GERADO
                 novoeSocial.numeroRecibo = item.numeroRecibo
-                novoeSocial.IDOperacao = 1
+                novoeSocial.IDOperacao = OperacaoEvento.INCLUSAO
 
                 lista.Add(novoeSocial)
             Next
@@ -91,7 +91,7 @@ Partial Public Class S1000Business
                 novoesocial.SituacaoEnvio = "Aguardando Envio"
                 novoesocial.idTipoRetorno = TipoRetorno.NAO_GERADO
                 novoesocial.numeroRecibo = itemfolha.numeroRecibo
-                novoesocial.IDOperacao = 1
+                novoesocial.IDOperacao = OperacaoEvento.INCLUSAO
 
 
                 lista.Add(novoesocial)
@@ -123,7 +123,7 @@ Partial Public Class S1000Business
                     novoesocial.SituacaoEnvio = "Aguardando Envio"
                     novoesocial.idTipoRetorno = TipoRetorno.NAO_GERADO
                     novoesocial.numeroRecibo = itemfolha.numeroRecibo
-                    novoesocial.IDOperacao = 1
+                    novoesocial.IDOperacao = OperacaoEvento.INCLUSAO
 
                     lista.Add(novoesocial)
                 ElseIf ((itemfolha.indOptRegEletron <> retorno.indOptRegEletron) Or
@@ -156,7 +156,7 @@ Partial Public Class S1000Business
                     novoesocial.SituacaoEnvio = "Aguardando Envio"
                     novoesocial.idTipoRetorno = TipoRetorno.NAO_GERADO
                     novoesocial.numeroRecibo = retorno.numeroRecibo
-                    novoesocial.IDOperacao = 2
+                    novoesocial.IDOperacao = OperacaoEvento.ALTERACAO
 
                     lista.Add(novoesocial)
 

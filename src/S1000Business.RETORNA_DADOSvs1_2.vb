@@ -41,7 +41,7 @@ Partial Public Class S1000Business
                     ' "Aguardando Processamento".
                     c.idTipoRetorno = TipoRetorno.NAO_GERADO
                     c.numeroRecibo = folha.numeroRecibo
-                    c.IDOperacao = 1
+                    c.IDOperacao = OperacaoEvento.INCLUSAO
                     S1000ReturnList.Add(c)
                 Next
 
@@ -69,7 +69,7 @@ Partial Public Class S1000Business
                         c.SituacaoEnvio = "Aguardando Envio"
                         c.idTipoRetorno = TipoRetorno.NAO_GERADO
                         c.numeroRecibo = folha.numeroRecibo
-                        c.IDOperacao = 1
+                        c.IDOperacao = OperacaoEvento.INCLUSAO
                         S1000ReturnList.Add(c)
                     Else
 
@@ -109,7 +109,7 @@ Partial Public Class S1000Business
                             c.SituacaoEnvio = "Aguardando Envio"
                             c.idTipoRetorno = TipoRetorno.NAO_GERADO
                             c.numeroRecibo = folha.numeroRecibo
-                            c.IDOperacao = 1
+                            c.IDOperacao = OperacaoEvento.INCLUSAO
                             S1000ReturnList.Add(c)
 
                         Else
@@ -148,7 +148,7 @@ Partial Public Class S1000Business
                                 c.SituacaoEnvio = "Aguardando Envio"
                                 c.idTipoRetorno = TipoRetorno.NAO_GERADO
                                 c.numeroRecibo = s.numeroRecibo
-                                c.IDOperacao = 2
+                                c.IDOperacao = OperacaoEvento.ALTERACAO
                                 S1000ReturnList.Add(c)
                             Else
                                 ' Reached when nothing differs, or the last operation was not 1 or

@@ -33,7 +33,7 @@ Partial Public Class S1000Business
                 evento.XSD = Utils.eventoXml(evento.Nome)
                 evento.Protocolo = ""
                 evento.XmlRetorno = ""
-                evento.IDOperacao = 1
+                evento.IDOperacao = OperacaoEvento.INCLUSAO
                 evento.SituacaoEnvio = "Aguardando Envio"
                 evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                 evento.NumeroRecibo = ""
@@ -65,7 +65,7 @@ Partial Public Class S1000Business
                 evento.XSD = Utils.eventoXml(evento.Nome)
                 evento.Protocolo = ""
                 evento.XmlRetorno = ""
-                evento.IDOperacao = 1
+                evento.IDOperacao = OperacaoEvento.INCLUSAO
                 evento.SituacaoEnvio = "Aguardando Envio"
                 evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                 evento.NumeroRecibo = ""
@@ -104,7 +104,7 @@ Partial Public Class S1000Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = ""
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Aguardando Envio"
                     evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
@@ -168,7 +168,7 @@ Partial Public Class S1000Business
                     evento.Protocolo = itemESocial.Protocolo
                     evento.XmlRetorno = itemESocial.mensagemProcessamento
                     ' 2 is the change operation. Status 4 puts the row back to awaiting sending.
-                    evento.IDOperacao = 2
+                    evento.IDOperacao = OperacaoEvento.ALTERACAO
                     evento.SituacaoEnvio = "Aguardando Envio"
                     evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = itemESocial.numeroRecibo

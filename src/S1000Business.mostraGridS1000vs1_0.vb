@@ -29,7 +29,7 @@ Partial Public Class S1000Business
                     eve.XSD = Utils.eventoXml(eve.Nome)
                     eve.Protocolo = ""
                     eve.XmlRetorno = ""
-                    eve.IDOperacao = 1
+                    eve.IDOperacao = OperacaoEvento.INCLUSAO
                     eve.SituacaoEnvio = "Aguardando Envio"
                     ' Throughout this method, return type 4 pairs with "Aguardando Envio", 1 with
                     ' "Concluído", 2 with "Rejeitado" and 3 with "Aguardando Processamento".
@@ -54,7 +54,7 @@ Partial Public Class S1000Business
                         eve.XSD = Utils.eventoXml(eve.Nome)
                         eve.Protocolo = ""
                         eve.XmlRetorno = ""
-                        eve.IDOperacao = 1
+                        eve.IDOperacao = OperacaoEvento.INCLUSAO
                         eve.SituacaoEnvio = "Aguardando Envio"
                         eve.idTipoRetorno = TipoRetorno.NAO_GERADO
                         eve.NumeroRecibo = ""
@@ -83,7 +83,7 @@ Partial Public Class S1000Business
                             eve.XSD = Utils.eventoXml(eve.Nome)
                             eve.Protocolo = ""
                             eve.XmlRetorno = ""
-                            eve.IDOperacao = 1
+                            eve.IDOperacao = OperacaoEvento.INCLUSAO
                             eve.SituacaoEnvio = "Aguardando Envio"
                             eve.idTipoRetorno = TipoRetorno.NAO_GERADO
                             eve.NumeroRecibo = ""
@@ -113,7 +113,7 @@ Partial Public Class S1000Business
                                 eve.XSD = Utils.eventoXml(eve.Nome)
                                 eve.Protocolo = rowFolha.Protocolo
                                 eve.XmlRetorno = rowFolha.mensagemProcessamento
-                                eve.IDOperacao = 2
+                                eve.IDOperacao = OperacaoEvento.ALTERACAO
                                 eve.SituacaoEnvio = "Aguardando Envio"
                                 eve.idTipoRetorno = TipoRetorno.NAO_GERADO
                                 eve.NumeroRecibo = rowFolha.numeroRecibo

@@ -33,7 +33,7 @@ Partial Public Class S1000Business
                     objEvento.XSD = Utils.eventoXml(objEvento.Nome)
                     objEvento.Protocolo = ""
                     objEvento.XmlRetorno = ""
-                    objEvento.IDOperacao = 1
+                    objEvento.IDOperacao = OperacaoEvento.INCLUSAO
                     objEvento.SituacaoEnvio = "Aguardando Envio"
                     ' idTipoRetorno 4 always goes with "Aguardando Envio"; values 1, 2 and 3 are
                     ' only copied from a sent record's return.
@@ -64,7 +64,7 @@ Partial Public Class S1000Business
                         objEvento.XSD = Utils.eventoXml(objEvento.Nome)
                         objEvento.Protocolo = ""
                         objEvento.XmlRetorno = ""
-                        objEvento.IDOperacao = 1
+                        objEvento.IDOperacao = OperacaoEvento.INCLUSAO
                         objEvento.SituacaoEnvio = "Aguardando Envio"
                         objEvento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         objEvento.NumeroRecibo = ""
@@ -98,7 +98,7 @@ Partial Public Class S1000Business
                             objEvento.XSD = Utils.eventoXml(objEvento.Nome)
                             objEvento.Protocolo = ""
                             objEvento.XmlRetorno = ""
-                            objEvento.IDOperacao = 1
+                            objEvento.IDOperacao = OperacaoEvento.INCLUSAO
                             objEvento.SituacaoEnvio = "Aguardando Envio"
                             objEvento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             objEvento.NumeroRecibo = ""
@@ -131,7 +131,7 @@ Partial Public Class S1000Business
                                 objEvento.XSD = Utils.eventoXml(objEvento.Nome)
                                 objEvento.Protocolo = itemESocial.Protocolo
                                 objEvento.XmlRetorno = itemESocial.mensagemProcessamento
-                                objEvento.IDOperacao = 2
+                                objEvento.IDOperacao = OperacaoEvento.ALTERACAO
                                 objEvento.SituacaoEnvio = "Aguardando Envio"
                                 objEvento.idTipoRetorno = TipoRetorno.NAO_GERADO
                                 objEvento.NumeroRecibo = itemESocial.numeroRecibo

@@ -99,10 +99,10 @@ Public Class S1005
                     xmlDoc.WriteStartElement("infoEstab")
 
                     Dim operacao = ""
-                    If registro.IDOperacao = 1 Then
+                    If registro.IDOperacao = OperacaoEvento.INCLUSAO Then
                         operacao = "inclusao"
                     End If
-                    If registro.IDOperacao = 2 Then
+                    If registro.IDOperacao = OperacaoEvento.ALTERACAO Then
                         operacao = "alteracao"
                     End If
                     If registro.IDOperacao = 4 Then
@@ -124,7 +124,7 @@ Public Class S1005
                     End If
                     xmlDoc.WriteEndElement()
 
-                    If registro.IDOperacao = 1 Or registro.IDOperacao = 2 Then
+                    If registro.IDOperacao = OperacaoEvento.INCLUSAO Or registro.IDOperacao = OperacaoEvento.ALTERACAO Then
                         xmlDoc.WriteStartElement("dadosEstab")
 
                         xmlDoc.WriteElementString("cnaePrep", registro.CnaePrep)
@@ -374,10 +374,10 @@ Public Class S1005
                     xmlDoc.WriteStartElement("infoEstab")
 
                     Dim operacao = ""
-                    If registro.IDOperacao = 1 Then
+                    If registro.IDOperacao = OperacaoEvento.INCLUSAO Then
                         operacao = "inclusao"
                     End If
-                    If registro.IDOperacao = 2 Then
+                    If registro.IDOperacao = OperacaoEvento.ALTERACAO Then
                         operacao = "alteracao"
                     End If
                     If registro.IDOperacao = 4 Then
@@ -392,7 +392,7 @@ Public Class S1005
                     xmlDoc.WriteElementString("iniValid", evento.IniValid)
                     xmlDoc.WriteEndElement()
 
-                    If registro.IDOperacao = 1 Or registro.IDOperacao = 2 Then
+                    If registro.IDOperacao = OperacaoEvento.INCLUSAO Or registro.IDOperacao = OperacaoEvento.ALTERACAO Then
                         xmlDoc.WriteStartElement("dadosEstab")
                         xmlDoc.WriteElementString("cnaePrep", registro.CnaePrep)
 

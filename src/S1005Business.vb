@@ -272,7 +272,7 @@ Public Class S1005Business
                 mapping.SituacaoEnvio = "Aguardando Envio"
                 mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                 mapping.numeroRecibo = Linha.numeroRecibo
-                mapping.IDOperacao = 1
+                mapping.IDOperacao = OperacaoEvento.INCLUSAO
                 tabelaCargos.Add(mapping)
             Next
         Else
@@ -298,7 +298,7 @@ Public Class S1005Business
                     mapping.SituacaoEnvio = "Aguardando Envio"
                     mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                     mapping.numeroRecibo = linhaFolha.numeroRecibo
-                    mapping.IDOperacao = 1
+                    mapping.IDOperacao = OperacaoEvento.INCLUSAO
                     tabelaCargos.Add(mapping)
                 Else
                     ' SingleOrDefault relies on ListESocialVs1_0 giving one latest row per CNPJ
@@ -325,7 +325,7 @@ Public Class S1005Business
                         mapping.SituacaoEnvio = "Aguardando Envio"
                         mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                         mapping.numeroRecibo = linhaFolha.numeroRecibo
-                        mapping.IDOperacao = 1
+                        mapping.IDOperacao = OperacaoEvento.INCLUSAO
                         tabelaCargos.Add(mapping)
                     ElseIf (linhaFolha.AliqRat <> linhaS1005.AliqRat Or linhaFolha.CNPJ <> linhaS1005.CNPJ Or linhaFolha.CnaePrep <> linhaS1005.CnaePrep Or linhaFolha.Fap <> linhaS1005.Fap) And (linhaS1005.IDOperacao = "1" Or linhaS1005.IDOperacao = "2") And linhaS1005.idTipoRetorno = TipoRetorno.SUCESSO Then
                         Dim mapping As New S1005Mapping()
@@ -342,7 +342,7 @@ Public Class S1005Business
                         mapping.SituacaoEnvio = "Aguardando Envio"
                         mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                         mapping.numeroRecibo = linhaS1005.numeroRecibo
-                        mapping.IDOperacao = 2
+                        mapping.IDOperacao = OperacaoEvento.ALTERACAO
                         tabelaCargos.Add(mapping)
                     ElseIf linhaS1005.idTipoRetorno = TipoRetorno.REJEITADOS Then
                         Dim mapping As New S1005Mapping()
@@ -470,7 +470,7 @@ Public Class S1005Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = ""
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Aguardando Envio"
                     evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
@@ -493,7 +493,7 @@ Public Class S1005Business
                         evento.XSD = Utils.eventoXml(evento.Nome)
                         evento.Protocolo = ""
                         evento.XmlRetorno = ""
-                        evento.IDOperacao = 1
+                        evento.IDOperacao = OperacaoEvento.INCLUSAO
                         evento.SituacaoEnvio = "Aguardando Envio"
                         evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         evento.NumeroRecibo = ""
@@ -515,7 +515,7 @@ Public Class S1005Business
                             evento.XSD = Utils.eventoXml(evento.Nome)
                             evento.Protocolo = ""
                             evento.XmlRetorno = ""
-                            evento.IDOperacao = 1
+                            evento.IDOperacao = OperacaoEvento.INCLUSAO
                             evento.SituacaoEnvio = "Aguardando Envio"
                             evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = ""
@@ -532,7 +532,7 @@ Public Class S1005Business
                             evento.XSD = Utils.eventoXml(evento.Nome)
                             evento.Protocolo = linha.Protocolo
                             evento.XmlRetorno = linha.mensagemProcessamento
-                            evento.IDOperacao = 2
+                            evento.IDOperacao = OperacaoEvento.ALTERACAO
                             evento.SituacaoEnvio = "Aguardando Envio"
                             evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = linha.numeroRecibo
@@ -710,7 +710,7 @@ Public Class S1005Business
                 mapping.SituacaoEnvio = "Aguardando Envio"
                 mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                 mapping.numeroRecibo = Linha.numeroRecibo
-                mapping.IDOperacao = 1
+                mapping.IDOperacao = OperacaoEvento.INCLUSAO
                 tabelaCargos.Add(mapping)
             Next
         Else
@@ -733,7 +733,7 @@ Public Class S1005Business
                     mapping.SituacaoEnvio = "Aguardando Envio"
                     mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                     mapping.numeroRecibo = linhaFolha.numeroRecibo
-                    mapping.IDOperacao = 1
+                    mapping.IDOperacao = OperacaoEvento.INCLUSAO
                     tabelaCargos.Add(mapping)
                 Else
                     ' A tie on the max dataHora throws here without a Try, as in
@@ -756,7 +756,7 @@ Public Class S1005Business
                         mapping.SituacaoEnvio = "Aguardando Envio"
                         mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                         mapping.numeroRecibo = linhaFolha.numeroRecibo
-                        mapping.IDOperacao = 1
+                        mapping.IDOperacao = OperacaoEvento.INCLUSAO
                         tabelaCargos.Add(mapping)
                     ElseIf (linhaFolha.AliqRat <> linhaS1005.AliqRat Or linhaFolha.CNPJ <> linhaS1005.CNPJ Or linhaFolha.CnaePrep <> linhaS1005.CnaePrep Or linhaFolha.Fap <> linhaS1005.Fap) And (linhaS1005.IDOperacao = "1" Or linhaS1005.IDOperacao = "2") And linhaS1005.idTipoRetorno = TipoRetorno.SUCESSO Then
                         Dim mapping As New S1005Mapping()
@@ -773,7 +773,7 @@ Public Class S1005Business
                         mapping.SituacaoEnvio = "Aguardando Envio"
                         mapping.idTipoRetorno = TipoRetorno.NAO_GERADO
                         mapping.numeroRecibo = linhaS1005.numeroRecibo
-                        mapping.IDOperacao = 2
+                        mapping.IDOperacao = OperacaoEvento.ALTERACAO
                         tabelaCargos.Add(mapping)
                     ElseIf linhaS1005.idTipoRetorno = TipoRetorno.REJEITADOS Then
                         Dim mapping As New S1005Mapping()
@@ -956,7 +956,7 @@ Public Class S1005Business
             End If
             ' Defaults to inclusion. The inclusao, alteracao and exclusao checks below replace it,
             ' and when several groups are present the later check wins, exclusion last.
-            obj.IDOperacao = 1
+            obj.IDOperacao = OperacaoEvento.INCLUSAO
             obj.retornoProcessamento = True
 
             Dim dtEvento As DataTable = dsEvento.Tables("evtTabEstab")
@@ -988,7 +988,7 @@ Public Class S1005Business
 
                 Dim dtS1005Inclusao As DataTable = dsEvento.Tables("inclusao")
                 If Not IsNothing(dtS1005Inclusao) Then
-                    obj.IDOperacao = 1
+                    obj.IDOperacao = OperacaoEvento.INCLUSAO
                     For Each r As DataRow In dtS1005Inclusao.Rows
                         Dim ideEstab As DataTable = dsEvento.Tables("ideEstab")
                         For Each a As DataRow In ideEstab.Rows
@@ -1025,7 +1025,7 @@ Public Class S1005Business
 
                 Dim dtS1005Alteracao As DataTable = dsEvento.Tables("alteracao")
                 If Not IsNothing(dtS1005Alteracao) Then
-                    obj.IDOperacao = 2
+                    obj.IDOperacao = OperacaoEvento.ALTERACAO
                     For Each r As DataRow In dtS1005Alteracao.Rows
                         Dim ideEstab As DataTable = dsEvento.Tables("ideEstab")
                         For Each a As DataRow In ideEstab.Rows

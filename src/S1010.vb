@@ -84,8 +84,8 @@ Public Class S1010
                     ' leaves the name empty, which the writer rejects, so the run ends with
                     ' Nothing.
                     Dim tpEvento As String = ""
-                    If item.IDOperacao = 1 Then tpEvento = "inclusao"
-                    If item.IDOperacao = 2 Then tpEvento = "alteracao"
+                    If item.IDOperacao = OperacaoEvento.INCLUSAO Then tpEvento = "inclusao"
+                    If item.IDOperacao = OperacaoEvento.ALTERACAO Then tpEvento = "alteracao"
                     If item.IDOperacao = 4 Then tpEvento = "exclusao"
 
                     xml.WriteStartElement(tpEvento)
@@ -97,7 +97,7 @@ Public Class S1010
 
                     ' Only inclusion and change carry dadosRubrica. Exclusion sends just
                     ' ideRubrica.
-                    If item.IDOperacao = 1 Or item.IDOperacao = 2 Then
+                    If item.IDOperacao = OperacaoEvento.INCLUSAO Or item.IDOperacao = OperacaoEvento.ALTERACAO Then
                         xml.WriteStartElement("dadosRubrica")
                         xml.WriteElementString("dscRubr", item.dscRubr)
                         xml.WriteElementString("natRubr", item.natRubr.IntegerToString)

@@ -458,7 +458,7 @@ Public Class S1010Business
                 S1010.SituacaoEnvio = "Aguardando Envio"
                 S1010.idTipoRetorno = TipoRetorno.NAO_GERADO
                 S1010.numeroRecibo = registro.numeroRecibo
-                S1010.IDOperacao = 1
+                S1010.IDOperacao = OperacaoEvento.INCLUSAO
                 grid.Add(S1010)
             Next
         Else
@@ -491,7 +491,7 @@ Public Class S1010Business
                     S1010.SituacaoEnvio = "Aguardando Envio"
                     S1010.idTipoRetorno = TipoRetorno.NAO_GERADO
                     S1010.numeroRecibo = registro.numeroRecibo
-                    S1010.IDOperacao = 1
+                    S1010.IDOperacao = OperacaoEvento.INCLUSAO
                     grid.Add(S1010)
                 Else
                     ' Only rows that ListESocial returned for this period are searched.
@@ -536,7 +536,7 @@ Public Class S1010Business
                         S1010.SituacaoEnvio = "Aguardando Envio"
                         S1010.idTipoRetorno = TipoRetorno.NAO_GERADO
                         S1010.numeroRecibo = registro.numeroRecibo
-                        S1010.IDOperacao = 1
+                        S1010.IDOperacao = OperacaoEvento.INCLUSAO
                         grid.Add(S1010)
                     Else
                         ' div is set to 1 when any linked suspension process differs. Entries are
@@ -621,7 +621,7 @@ Public Class S1010Business
                             S1010.SituacaoEnvio = "Aguardando Envio"
                             S1010.idTipoRetorno = TipoRetorno.NAO_GERADO
                             S1010.numeroRecibo = registroESOCIAL.numeroRecibo
-                            S1010.IDOperacao = 2
+                            S1010.IDOperacao = OperacaoEvento.ALTERACAO
                             grid.Add(S1010)
                         ElseIf registroESOCIAL.idTipoRetorno = TipoRetorno.REJEITADOS Then
                             If registroESOCIAL.mensagemProcessamento.Contains("<codigo>1505</codigo>") Then
@@ -848,7 +848,7 @@ Public Class S1010Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = ""
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Aguardando Envio"
                     evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
@@ -869,7 +869,7 @@ Public Class S1010Business
                         evento.XSD = Utils.eventoXml(evento.Nome)
                         evento.Protocolo = ""
                         evento.XmlRetorno = ""
-                        evento.IDOperacao = 1
+                        evento.IDOperacao = OperacaoEvento.INCLUSAO
                         evento.SituacaoEnvio = "Aguardando Envio"
                         evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         evento.NumeroRecibo = ""
@@ -896,7 +896,7 @@ Public Class S1010Business
                                 evento.XSD = Utils.eventoXml(evento.Nome)
                                 evento.Protocolo = ""
                                 evento.XmlRetorno = ""
-                                evento.IDOperacao = 1
+                                evento.IDOperacao = OperacaoEvento.INCLUSAO
                                 evento.SituacaoEnvio = "Aguardando Envio"
                                 evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                                 evento.NumeroRecibo = ""
@@ -958,7 +958,7 @@ Public Class S1010Business
                                 evento.XSD = Utils.eventoXml(evento.Nome)
                                 evento.Protocolo = registroESOCIAL.Protocolo
                                 evento.XmlRetorno = registroESOCIAL.mensagemProcessamento
-                                evento.IDOperacao = 2
+                                evento.IDOperacao = OperacaoEvento.ALTERACAO
                                 evento.SituacaoEnvio = "Aguardando Envio"
                                 evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                                 evento.NumeroRecibo = registroESOCIAL.numeroRecibo
@@ -1142,7 +1142,7 @@ Public Class S1010Business
             Else
                 eventoS1010.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
-            eventoS1010.IDOperacao = 1
+            eventoS1010.IDOperacao = OperacaoEvento.INCLUSAO
             eventoS1010.retornoProcessamento = True
             ' The event id is the id attribute of evtTabRubrica. With no id the whole block below
             ' is skipped, nothing is stored, and the function returns Nothing.
@@ -1171,7 +1171,7 @@ Public Class S1010Business
                 Dim incluir As DataTable = dataSetWs.Tables("inclusao")
                 If Not IsNothing(incluir) Then
                     For Each rows As DataRow In incluir.Rows
-                        eventoS1010.IDOperacao = 1
+                        eventoS1010.IDOperacao = OperacaoEvento.INCLUSAO
                         Dim ideRubrica As DataTable = dataSetWs.Tables("ideRubrica")
                         For Each row As DataRow In ideRubrica.Rows
                             eventoS1010.CodRubr = row("CodRubr").ToString()
@@ -1209,7 +1209,7 @@ Public Class S1010Business
                 Dim alterar As DataTable = dataSetWs.Tables("alteracao")
                 If Not IsNothing(alterar) Then
                     For Each rows As DataRow In alterar.Rows
-                        eventoS1010.IDOperacao = 2
+                        eventoS1010.IDOperacao = OperacaoEvento.ALTERACAO
                         Dim ideRubrica As DataTable = dataSetWs.Tables("ideRubrica")
                         For Each row As DataRow In ideRubrica.Rows
                             eventoS1010.CodRubr = row("CodRubr").ToString()

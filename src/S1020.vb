@@ -100,8 +100,8 @@ Public Class S1020
                     ' IDOperacao 1, 2 and 4 select the operation element. Any other value leaves
                     ' the name empty, and the writer throws.
                     Dim TipoEvento As String = ""
-                    If item.IDOperacao = 1 Then TipoEvento = "inclusao"
-                    If item.IDOperacao = 2 Then TipoEvento = "alteracao"
+                    If item.IDOperacao = OperacaoEvento.INCLUSAO Then TipoEvento = "inclusao"
+                    If item.IDOperacao = OperacaoEvento.ALTERACAO Then TipoEvento = "alteracao"
                     If item.IDOperacao = 4 Then TipoEvento = "exclusao"
                     xml.WriteStartElement(TipoEvento)
                     xml.WriteStartElement("ideLotacao")
@@ -113,7 +113,7 @@ Public Class S1020
 
                     ' Exclusion sends only ideLotacao. dadosLotacao is written only for inclusion
                     ' and change.
-                    If item.IDOperacao = 1 Or item.IDOperacao = 2 Then
+                    If item.IDOperacao = OperacaoEvento.INCLUSAO Or item.IDOperacao = OperacaoEvento.ALTERACAO Then
                         xml.WriteStartElement("dadosLotacao")
                         xml.WriteElementString("tpLotacao", item.TpLotacao)
                         xml.WriteStartElement("fpasLotacao")

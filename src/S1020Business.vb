@@ -49,7 +49,7 @@ Public Class S1020Business
                             S1020Incluir.NrInscContrat = ListaFolha(i).NrInscContrat
                             S1020Incluir.TpInscProp = ListaFolha(i).TpInscProp
                             S1020Incluir.NrInscProp = ListaFolha(i).NrInscProp
-                            S1020Incluir.IDOperacao = 1
+                            S1020Incluir.IDOperacao = OperacaoEvento.INCLUSAO
 
                             S1020.Add(S1020Incluir)
                         Next
@@ -77,14 +77,14 @@ Public Class S1020Business
                                         ' gives 2, 2 gives 2, and 4 gives 1 (a new inclusion after
                                         ' an exclusion). Any other value leaves IDOperacao
                                         ' unassigned.
-                                        If listaESocial(i).IDOperacao = 1 Then
-                                            S1020Incluir.IDOperacao = 2
+                                        If listaESocial(i).IDOperacao = OperacaoEvento.INCLUSAO Then
+                                            S1020Incluir.IDOperacao = OperacaoEvento.ALTERACAO
                                         End If
                                         If listaESocial(i).IDOperacao = 4 Then
-                                            S1020Incluir.IDOperacao = 1
+                                            S1020Incluir.IDOperacao = OperacaoEvento.INCLUSAO
                                         End If
-                                        If listaESocial(i).IDOperacao = 2 Then
-                                            S1020Incluir.IDOperacao = 2
+                                        If listaESocial(i).IDOperacao = OperacaoEvento.ALTERACAO Then
+                                            S1020Incluir.IDOperacao = OperacaoEvento.ALTERACAO
                                         End If
                                         S1020.Add(S1020Incluir)
                                     End If
@@ -358,7 +358,7 @@ Public Class S1020Business
                 S1020Incluir.SituacaoEnvio = "Aguardando Envio"
                 S1020Incluir.idTipoRetorno = TipoRetorno.NAO_GERADO
                 S1020Incluir.numeroRecibo = linha.numeroRecibo
-                S1020Incluir.IDOperacao = 1
+                S1020Incluir.IDOperacao = OperacaoEvento.INCLUSAO
                 listaRETORNO.Add(S1020Incluir)
             Next
         Else
@@ -381,7 +381,7 @@ Public Class S1020Business
                     S1020Incluir.SituacaoEnvio = "Aguardando Envio"
                     S1020Incluir.idTipoRetorno = TipoRetorno.NAO_GERADO
                     S1020Incluir.numeroRecibo = linha.numeroRecibo
-                    S1020Incluir.IDOperacao = 1
+                    S1020Incluir.IDOperacao = OperacaoEvento.INCLUSAO
                     listaRETORNO.Add(S1020Incluir)
                 Else
                     Dim ultimoRegistro As S1020Mapping = listaESocial.Where(Function(x) x.CodLotacao = linha.CodLotacao And x.IniValid = linha.IniValid).SingleOrDefault
@@ -405,7 +405,7 @@ Public Class S1020Business
                         S1020Incluir.SituacaoEnvio = "Aguardando Envio"
                         S1020Incluir.idTipoRetorno = TipoRetorno.NAO_GERADO
                         S1020Incluir.numeroRecibo = linha.numeroRecibo
-                        S1020Incluir.IDOperacao = 1
+                        S1020Incluir.IDOperacao = OperacaoEvento.INCLUSAO
                         listaRETORNO.Add(S1020Incluir)
                     ElseIf (linha.Fpas <> ultimoRegistro.Fpas Or linha.CodLotacao <> ultimoRegistro.CodLotacao Or linha.TpLotacao <> ultimoRegistro.TpLotacao Or linha.CodTercs <> ultimoRegistro.CodTercs) And (ultimoRegistro.IDOperacao = "1" Or ultimoRegistro.IDOperacao = "2") And ultimoRegistro.idTipoRetorno = TipoRetorno.SUCESSO Then
                         Dim S1020Incluir As New S1020Mapping
@@ -421,7 +421,7 @@ Public Class S1020Business
                         S1020Incluir.SituacaoEnvio = "Aguardando Envio"
                         S1020Incluir.idTipoRetorno = TipoRetorno.NAO_GERADO
                         S1020Incluir.numeroRecibo = ultimoRegistro.numeroRecibo
-                        S1020Incluir.IDOperacao = 2
+                        S1020Incluir.IDOperacao = OperacaoEvento.ALTERACAO
                         listaRETORNO.Add(S1020Incluir)
                     Else
                         ' RETORNA_DADOS has no branch for an accepted and unchanged row, so that
@@ -551,7 +551,7 @@ Public Class S1020Business
                     ev.XSD = Utils.eventoXml(ev.Nome)
                     ev.Protocolo = ""
                     ev.XmlRetorno = ""
-                    ev.IDOperacao = 1
+                    ev.IDOperacao = OperacaoEvento.INCLUSAO
                     ev.SituacaoEnvio = "Aguardando Envio"
                     ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                     ev.NumeroRecibo = ""
@@ -573,7 +573,7 @@ Public Class S1020Business
                         ev.XSD = Utils.eventoXml(ev.Nome)
                         ev.Protocolo = ""
                         ev.XmlRetorno = ""
-                        ev.IDOperacao = 1
+                        ev.IDOperacao = OperacaoEvento.INCLUSAO
                         ev.SituacaoEnvio = "Aguardando Envio"
                         ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                         ev.NumeroRecibo = ""
@@ -594,7 +594,7 @@ Public Class S1020Business
                             ev.XSD = Utils.eventoXml(ev.Nome)
                             ev.Protocolo = ""
                             ev.XmlRetorno = ""
-                            ev.IDOperacao = 1
+                            ev.IDOperacao = OperacaoEvento.INCLUSAO
                             ev.SituacaoEnvio = "Aguardando Envio"
                             ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                             ev.NumeroRecibo = ""
@@ -613,7 +613,7 @@ Public Class S1020Business
                             ' For accepted events mensagemProcessamento holds the recibo XML (set
                             ' in DeserializeXML), so that is what XmlRetorno shows.
                             ev.XmlRetorno = ultimoRegistro.mensagemProcessamento
-                            ev.IDOperacao = 2
+                            ev.IDOperacao = OperacaoEvento.ALTERACAO
                             ev.SituacaoEnvio = "Aguardando Envio"
                             ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                             ev.NumeroRecibo = ultimoRegistro.numeroRecibo
@@ -798,7 +798,7 @@ Public Class S1020Business
             Else
                 S1020BancoNovo.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
-            S1020BancoNovo.IDOperacao = 1
+            S1020BancoNovo.IDOperacao = OperacaoEvento.INCLUSAO
 
             ' Set to True whether the event was accepted or rejected.
             S1020BancoNovo.retornoProcessamento = True
@@ -835,7 +835,7 @@ Public Class S1020Business
             Dim tabDadosInclusao As DataTable = doc2Ret.Tables("inclusao")
 
             If Not IsNothing(tabDadosInclusao) Then
-                S1020BancoNovo.IDOperacao = 1
+                S1020BancoNovo.IDOperacao = OperacaoEvento.INCLUSAO
                 For Each rowInclusao As DataRow In tabDadosInclusao.Rows
                     Dim tabLotacao As DataTable = doc2Ret.Tables("ideLotacao")
                     For Each row As DataRow In tabLotacao.Rows
@@ -866,7 +866,7 @@ Public Class S1020Business
             End If
             Dim tabDadosAlteracao As DataTable = doc2Ret.Tables("alteracao")
             If Not IsNothing(tabDadosAlteracao) Then
-                S1020BancoNovo.IDOperacao = 2
+                S1020BancoNovo.IDOperacao = OperacaoEvento.ALTERACAO
                 For Each rowInclusao As DataRow In tabDadosAlteracao.Rows
                     Dim tabLotacao As DataTable = doc2Ret.Tables("ideLotacao")
                     For Each row As DataRow In tabLotacao.Rows

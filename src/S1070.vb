@@ -99,11 +99,11 @@ Public Class S1070
 
                     writer.WriteStartElement("infoProcesso")
                     Dim stnode As String = ""
-                    If projudPro.IDOperacao = 1 Then
+                    If projudPro.IDOperacao = OperacaoEvento.INCLUSAO Then
                         stnode = "inclusao"
                     End If
 
-                    If projudPro.IDOperacao = 2 Then
+                    If projudPro.IDOperacao = OperacaoEvento.ALTERACAO Then
                         stnode = "alteracao"
                     End If
 
@@ -122,7 +122,7 @@ Public Class S1070
 
                     ' Exclusion carries only ideProcesso; dadosProc goes only with inclusion or
                     ' alteration.
-                    If projudPro.IDOperacao = 1 Or projudPro.IDOperacao = 2 Then
+                    If projudPro.IDOperacao = OperacaoEvento.INCLUSAO Or projudPro.IDOperacao = OperacaoEvento.ALTERACAO Then
                         writer.WriteStartElement("dadosProc")
                         If (String.IsNullOrEmpty(projudPro.IndAutoria) = False) Or projudPro.IndAutoria = "2" Then
                             writer.WriteElementString("indAutoria", projudPro.IndAutoria)
@@ -249,7 +249,7 @@ Public Class S1070
                         .SituacaoEnvio = "Aguardando Envio",
                         .idTipoRetorno = TipoRetorno.NAO_GERADO,
                         .numeroRecibo = projudPro.numeroRecibo,
-                        .IDOperacao = 1}
+                        .IDOperacao = OperacaoEvento.INCLUSAO}
                 mappingList.Add(existsMapping)
             Next
         Else
@@ -275,7 +275,7 @@ Public Class S1070
                     new_projudPro.SituacaoEnvio = "Aguardando Envio"
                     new_projudPro.idTipoRetorno = TipoRetorno.NAO_GERADO
                     new_projudPro.numeroRecibo = xProjudPro.numeroRecibo
-                    new_projudPro.IDOperacao = 1
+                    new_projudPro.IDOperacao = OperacaoEvento.INCLUSAO
                     mappingList.Add(new_projudPro)
                 Else
 
@@ -307,7 +307,7 @@ Public Class S1070
                             .SituacaoEnvio = "Aguardando Envio",
                             .idTipoRetorno = TipoRetorno.NAO_GERADO,
                             .numeroRecibo = xProjudPro.numeroRecibo,
-                            .IDOperacao = 1}
+                            .IDOperacao = OperacaoEvento.INCLUSAO}
                         mappingList.Add(existsMapping)
                     Else
                         Dim processado As Integer = 0
@@ -378,7 +378,7 @@ Public Class S1070
                                     .SituacaoEnvio = "Aguardando Envio",
                                     .idTipoRetorno = TipoRetorno.NAO_GERADO,
                                     .numeroRecibo = projudPro.numeroRecibo,
-                                    .IDOperacao = 2}
+                                    .IDOperacao = OperacaoEvento.ALTERACAO}
                                 mappingList.Add(existsMapping)
                             End If
                         Else

@@ -390,7 +390,7 @@ Public Class S1070Business
                     S1070.XSD = Utils.eventoXml(S1070.Nome)
                     S1070.Protocolo = ""
                     S1070.XmlRetorno = ""
-                    S1070.IDOperacao = 1
+                    S1070.IDOperacao = OperacaoEvento.INCLUSAO
                     S1070.SituacaoEnvio = "Aguardando Envio"
                     S1070.idTipoRetorno = TipoRetorno.NAO_GERADO
                     S1070.NumeroRecibo = ""
@@ -415,7 +415,7 @@ Public Class S1070Business
                         S1070.XSD = Utils.eventoXml(S1070.Nome)
                         S1070.Protocolo = ""
                         S1070.XmlRetorno = ""
-                        S1070.IDOperacao = 1
+                        S1070.IDOperacao = OperacaoEvento.INCLUSAO
                         S1070.SituacaoEnvio = "Aguardando Envio"
                         S1070.idTipoRetorno = TipoRetorno.NAO_GERADO
                         S1070.NumeroRecibo = ""
@@ -442,7 +442,7 @@ Public Class S1070Business
                         S1070.XSD = Utils.eventoXml(S1070.Nome)
                         S1070.Protocolo = ""
                         S1070.XmlRetorno = ""
-                        S1070.IDOperacao = 1
+                        S1070.IDOperacao = OperacaoEvento.INCLUSAO
                         S1070.SituacaoEnvio = "Aguardando Envio"
                         S1070.idTipoRetorno = TipoRetorno.NAO_GERADO
                         S1070.NumeroRecibo = ""
@@ -486,7 +486,7 @@ Public Class S1070Business
                         S1070.XSD = Utils.eventoXml(S1070.Nome)
                         S1070.Protocolo = S1070Esocial.Protocolo
                         S1070.XmlRetorno = S1070Esocial.mensagemProcessamento
-                        S1070.IDOperacao = 2
+                        S1070.IDOperacao = OperacaoEvento.ALTERACAO
                         S1070.SituacaoEnvio = "Aguardando Envio"
                         S1070.idTipoRetorno = TipoRetorno.NAO_GERADO
                         S1070.NumeroRecibo = S1070Esocial.numeroRecibo
