@@ -65,7 +65,7 @@ Partial Public Class S1200Business
             End If
 
             S1210.excluido = False
-            S1210.IDOperacao = 1
+            S1210.IDOperacao = OperacaoEvento.INCLUSAO
             S1210.retornoProcessamento = True
 
             'pegar o id do evento

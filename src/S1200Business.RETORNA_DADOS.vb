@@ -51,7 +51,7 @@ Partial Public Class S1200Business
                         ' Stamped with local time in 24-hour form, once per event, so events built
                         ' in the same run can differ by a second.
                         itemESocial.dataHora = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")
-                        itemESocial.IDOperacao = 1
+                        itemESocial.IDOperacao = OperacaoEvento.INCLUSAO
                         itemESocial.Usuario = UsuarioBanco
                         itemESocial.Maquina = Environment.MachineName
                         itemESocial.tpInsc = 1
@@ -210,7 +210,7 @@ Partial Public Class S1200Business
                             itemESocial.procEmi = 1
                             itemESocial.verProc = VersaoAplicativoEsocial
                             itemESocial.dataHora = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")
-                            itemESocial.IDOperacao = 1
+                            itemESocial.IDOperacao = OperacaoEvento.INCLUSAO
                             itemESocial.Usuario = UsuarioBanco
                             itemESocial.Maquina = Environment.MachineName
                             itemESocial.tpInsc = 1
@@ -348,7 +348,7 @@ Partial Public Class S1200Business
                                 itemESocial.procEmi = 1
                                 itemESocial.verProc = VersaoAplicativoEsocial
                                 itemESocial.dataHora = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")
-                                itemESocial.IDOperacao = 1
+                                itemESocial.IDOperacao = OperacaoEvento.INCLUSAO
                                 itemESocial.Usuario = UsuarioBanco
                                 itemESocial.Maquina = Environment.MachineName
                                 itemESocial.tpInsc = 1
@@ -509,7 +509,7 @@ Partial Public Class S1200Business
                                     itemESocial.procEmi = 1
                                     itemESocial.verProc = VersaoAplicativoEsocial
                                     itemESocial.dataHora = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")
-                                    itemESocial.IDOperacao = 1
+                                    itemESocial.IDOperacao = OperacaoEvento.INCLUSAO
                                     itemESocial.Usuario = UsuarioBanco
                                     itemESocial.Maquina = Environment.MachineName
                                     itemESocial.tpInsc = 1

@@ -28,7 +28,7 @@ Partial Public Class S1200Business
                     ev.XmlRetorno = ""
                     ' Rows not yet sent always get IDOperacao 1 and idTipoRetorno 4, with empty
                     ' protocol, receipt and Id.
-                    ev.IDOperacao = 1
+                    ev.IDOperacao = OperacaoEvento.INCLUSAO
                     ev.SituacaoEnvio = "Aguardando Envio"
                     ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                     ev.NumeroRecibo = ""
@@ -60,7 +60,7 @@ Partial Public Class S1200Business
                         ev1.XSD = Utils.eventoXml(ev1.Nome)
                         ev1.Protocolo = ""
                         ev1.XmlRetorno = ""
-                        ev1.IDOperacao = 1
+                        ev1.IDOperacao = OperacaoEvento.INCLUSAO
                         ev1.SituacaoEnvio = "Aguardando Envio"
                         ev1.idTipoRetorno = TipoRetorno.NAO_GERADO
                         ev1.NumeroRecibo = ""
@@ -93,7 +93,7 @@ Partial Public Class S1200Business
                             ev1.XSD = Utils.eventoXml(ev1.Nome)
                             ev1.Protocolo = ""
                             ev1.XmlRetorno = ""
-                            ev1.IDOperacao = 1
+                            ev1.IDOperacao = OperacaoEvento.INCLUSAO
                             ev1.SituacaoEnvio = "Aguardando Envio"
                             ev1.idTipoRetorno = TipoRetorno.NAO_GERADO
                             ev1.NumeroRecibo = ""

@@ -167,7 +167,7 @@ Partial Public Class S1202Business
             End If
 
             m_evento.excluido = False
-            m_evento.IDOperacao = 1
+            m_evento.IDOperacao = OperacaoEvento.INCLUSAO
             m_evento.retornoProcessamento = True
 
 

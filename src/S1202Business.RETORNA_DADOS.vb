@@ -37,7 +37,7 @@ Partial Public Class S1202Business
                         dadosEvento.tpAmb = [Shared].TipoAmbiente
                         dadosEvento.procEmi = 1
                         dadosEvento.verProc = [Shared].VersaoAplicativoEsocial
-                        dadosEvento.IDOperacao = 1
+                        dadosEvento.IDOperacao = OperacaoEvento.INCLUSAO
                         dadosEvento.Usuario = [Shared].UsuarioBanco
                         dadosEvento.Maquina = System.Environment.MachineName
                         ' The time is local and in 24-hour format, taken when each record is
@@ -166,7 +166,7 @@ Partial Public Class S1202Business
                             dadosEvento.tpAmb = [Shared].TipoAmbiente
                             dadosEvento.procEmi = 1
                             dadosEvento.verProc = [Shared].VersaoAplicativoEsocial
-                            dadosEvento.IDOperacao = 1
+                            dadosEvento.IDOperacao = OperacaoEvento.INCLUSAO
                             dadosEvento.Usuario = [Shared].UsuarioBanco
                             dadosEvento.Maquina = System.Environment.MachineName
                             dadosEvento.dataHora = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")
@@ -283,7 +283,7 @@ Partial Public Class S1202Business
                                 dadosEvento.tpAmb = [Shared].TipoAmbiente
                                 dadosEvento.procEmi = 1
                                 dadosEvento.verProc = [Shared].VersaoAplicativoEsocial
-                                dadosEvento.IDOperacao = 1
+                                dadosEvento.IDOperacao = OperacaoEvento.INCLUSAO
                                 dadosEvento.Usuario = [Shared].UsuarioBanco
                                 dadosEvento.Maquina = System.Environment.MachineName
                                 dadosEvento.dataHora = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")
@@ -414,7 +414,7 @@ Partial Public Class S1202Business
                                 dadosEvento.tpAmb = [Shared].TipoAmbiente
                                 dadosEvento.procEmi = 1
                                 dadosEvento.verProc = [Shared].VersaoAplicativoEsocial
-                                dadosEvento.IDOperacao = 1
+                                dadosEvento.IDOperacao = OperacaoEvento.INCLUSAO
                                 dadosEvento.Usuario = [Shared].UsuarioBanco
                                 dadosEvento.Maquina = System.Environment.MachineName
                                 dadosEvento.tpInsc = 1

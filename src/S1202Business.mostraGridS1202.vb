@@ -53,7 +53,7 @@ Partial Public Class S1202Business
                         .XSD = Utils.eventoXml(eventoAdicionar.Nome)
                         .Protocolo = ""
                         .XmlRetorno = ""
-                        .IDOperacao = 1
+                        .IDOperacao = OperacaoEvento.INCLUSAO
                         .SituacaoEnvio = "Aguardando Envio"
                         .idTipoRetorno = TipoRetorno.NAO_GERADO
                         .NumeroRecibo = ""
@@ -83,7 +83,7 @@ Partial Public Class S1202Business
                             .XSD = Utils.eventoXml(eventoAdicionar.Nome)
                             .Protocolo = ""
                             .XmlRetorno = ""
-                            .IDOperacao = 1
+                            .IDOperacao = OperacaoEvento.INCLUSAO
                             .SituacaoEnvio = "Aguardando Envio"
                             .idTipoRetorno = TipoRetorno.NAO_GERADO
                             .NumeroRecibo = ""
@@ -119,7 +119,7 @@ Partial Public Class S1202Business
                                 .XSD = Utils.eventoXml(eventoAdicionar.Nome)
                                 .Protocolo = ""
                                 .XmlRetorno = ""
-                                .IDOperacao = 1
+                                .IDOperacao = OperacaoEvento.INCLUSAO
                                 .SituacaoEnvio = "Aguardando Envio"
                                 .idTipoRetorno = TipoRetorno.NAO_GERADO
                                 .NumeroRecibo = ""

@@ -221,7 +221,7 @@ Partial Public Class S1207Business
             End If
 
             s1207.excluido = False
-            s1207.IDOperacao = 1
+            s1207.IDOperacao = OperacaoEvento.INCLUSAO
             s1207.retornoProcessamento = True
 
             Dim evtBefPR = dataEvento.Tables("evtBenPrRP")

@@ -51,7 +51,7 @@ Partial Public Class S1207Business
 
                         'Trabalhador
                         i.IDTrabalhador = e.IDTrabalhador
-                        i.IDOperacao = 1
+                        i.IDOperacao = OperacaoEvento.INCLUSAO
                         'controle
                         i.Usuario = [Shared].UsuarioBanco
                         ' Control fields record who generated the event and on which machine.
@@ -156,7 +156,7 @@ Partial Public Class S1207Business
 
                             'Trabalhador
                             i.IDTrabalhador = e.IDTrabalhador
-                            i.IDOperacao = 1
+                            i.IDOperacao = OperacaoEvento.INCLUSAO
                             'controle
                             i.Usuario = [Shared].UsuarioBanco
                             i.Maquina = Environment.MachineName
@@ -260,7 +260,7 @@ Partial Public Class S1207Business
 
                                 'Trabalhador
                                 i.IDTrabalhador = e.IDTrabalhador
-                                i.IDOperacao = 1
+                                i.IDOperacao = OperacaoEvento.INCLUSAO
                                 'controle
                                 i.Usuario = [Shared].UsuarioBanco
                                 i.Maquina = Environment.MachineName
@@ -377,7 +377,7 @@ Partial Public Class S1207Business
 
                                     'Trabalhador
                                     i.IDTrabalhador = e.IDTrabalhador
-                                    i.IDOperacao = 1
+                                    i.IDOperacao = OperacaoEvento.INCLUSAO
                                     'controle
                                     i.Usuario = [Shared].UsuarioBanco
                                     i.Maquina = Environment.MachineName

@@ -49,7 +49,7 @@ Partial Public Class S1207Business
                     objevento.XSD = Utils.eventoXml(objevento.Nome)
                     objevento.Protocolo = ""
                     objevento.XmlRetorno = ""
-                    objevento.IDOperacao = 1
+                    objevento.IDOperacao = OperacaoEvento.INCLUSAO
                     objevento.SituacaoEnvio = "Aguardando Envio"
                     objevento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     objevento.NumeroRecibo = ""
@@ -84,7 +84,7 @@ Partial Public Class S1207Business
                         objevento.XSD = Utils.eventoXml(objevento.Nome)
                         objevento.Protocolo = ""
                         objevento.XmlRetorno = ""
-                        objevento.IDOperacao = 1
+                        objevento.IDOperacao = OperacaoEvento.INCLUSAO
                         objevento.SituacaoEnvio = "Aguardando Envio"
                         objevento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         objevento.NumeroRecibo = ""
@@ -131,7 +131,7 @@ Partial Public Class S1207Business
                             objevento.XSD = Utils.eventoXml(objevento.Nome)
                             objevento.Protocolo = ""
                             objevento.XmlRetorno = ""
-                            objevento.IDOperacao = 1
+                            objevento.IDOperacao = OperacaoEvento.INCLUSAO
                             objevento.SituacaoEnvio = "Aguardando Envio"
                             objevento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             objevento.NumeroRecibo = ""

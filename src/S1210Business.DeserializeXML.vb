@@ -235,7 +235,7 @@ Partial Public Class S1210Business
             End If
 
             mapping.excluido = False
-            mapping.IDOperacao = 1
+            mapping.IDOperacao = OperacaoEvento.INCLUSAO
             mapping.retornoProcessamento = True
 
             Dim TabelaEvtPgtos As DataTable = dsEvento.Tables("evtPgtos")

@@ -41,7 +41,7 @@ Partial Public Class S1210Business
                         model.tpAmb = [Shared].TipoAmbiente
                         model.procEmi = 1
                         model.verProc = [Shared].VersaoAplicativoEsocial
-                        model.IDOperacao = 1
+                        model.IDOperacao = OperacaoEvento.INCLUSAO
                         model.Usuario = [Shared].UsuarioBanco
                         model.Maquina = Environment.MachineName
                         model.tpInsc = 1
@@ -87,7 +87,7 @@ Partial Public Class S1210Business
                             model.tpAmb = [Shared].TipoAmbiente
                             model.procEmi = 1
                             model.verProc = [Shared].VersaoAplicativoEsocial
-                            model.IDOperacao = 1
+                            model.IDOperacao = OperacaoEvento.INCLUSAO
                             model.Usuario = [Shared].UsuarioBanco
                             model.Maquina = Environment.MachineName
                             model.dataHora = CDate(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"))
@@ -134,7 +134,7 @@ Partial Public Class S1210Business
                                 model.tpAmb = [Shared].TipoAmbiente
                                 model.procEmi = 1
                                 model.verProc = [Shared].VersaoAplicativoEsocial
-                                model.IDOperacao = 1
+                                model.IDOperacao = OperacaoEvento.INCLUSAO
                                 model.Usuario = [Shared].UsuarioBanco
                                 model.Maquina = Environment.MachineName
                                 model.dataHora = CDate(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"))
@@ -195,7 +195,7 @@ Partial Public Class S1210Business
                                     model.tpAmb = [Shared].TipoAmbiente
                                     model.procEmi = 1
                                     model.verProc = [Shared].VersaoAplicativoEsocial
-                                    model.IDOperacao = 1
+                                    model.IDOperacao = OperacaoEvento.INCLUSAO
                                     model.Usuario = [Shared].UsuarioBanco
                                     model.Maquina = Environment.MachineName
                                     model.tpInsc = 1

@@ -214,7 +214,7 @@ Partial Public Class S1210Business
                     obj.XSD = Utils.eventoXml(obj.Nome)
                     obj.Protocolo = ""
                     obj.XmlRetorno = ""
-                    obj.IDOperacao = 1
+                    obj.IDOperacao = OperacaoEvento.INCLUSAO
                     obj.SituacaoEnvio = "Aguardando Envio"
                     obj.idTipoRetorno = TipoRetorno.NAO_GERADO
                     obj.NumeroRecibo = ""
@@ -236,7 +236,7 @@ Partial Public Class S1210Business
                         obj.XSD = Utils.eventoXml(obj.Nome)
                         obj.Protocolo = ""
                         obj.XmlRetorno = ""
-                        obj.IDOperacao = 1
+                        obj.IDOperacao = OperacaoEvento.INCLUSAO
                         obj.SituacaoEnvio = "Aguardando Envio"
                         obj.idTipoRetorno = TipoRetorno.NAO_GERADO
                         obj.NumeroRecibo = ""
@@ -264,7 +264,7 @@ Partial Public Class S1210Business
                             obj.XSD = Utils.eventoXml(obj.Nome)
                             obj.Protocolo = ""
                             obj.XmlRetorno = ""
-                            obj.IDOperacao = 1
+                            obj.IDOperacao = OperacaoEvento.INCLUSAO
                             obj.SituacaoEnvio = "Aguardando Envio"
                             obj.idTipoRetorno = TipoRetorno.NAO_GERADO
                             obj.NumeroRecibo = ""

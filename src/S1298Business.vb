@@ -131,7 +131,7 @@ Public Class S1298Business
                     eve.XSD = Utils.eventoXml(eve.Nome)
                     eve.Protocolo = ""
                     eve.XmlRetorno = ""
-                    eve.IDOperacao = 1
+                    eve.IDOperacao = OperacaoEvento.INCLUSAO
                     eve.SituacaoEnvio = "Aguardando Envio"
                     eve.idTipoRetorno = TipoRetorno.NAO_GERADO
                     eve.NumeroRecibo = ""
@@ -158,7 +158,7 @@ Public Class S1298Business
                         eve.XSD = Utils.eventoXml(eve.Nome)
                         eve.Protocolo = ""
                         eve.XmlRetorno = ""
-                        eve.IDOperacao = 1
+                        eve.IDOperacao = OperacaoEvento.INCLUSAO
                         eve.SituacaoEnvio = "Aguardando Envio"
                         eve.idTipoRetorno = TipoRetorno.NAO_GERADO
                         eve.NumeroRecibo = ""
@@ -190,7 +190,7 @@ Public Class S1298Business
                             eve.XSD = Utils.eventoXml(eve.Nome)
                             eve.Protocolo = ""
                             eve.XmlRetorno = ""
-                            eve.IDOperacao = 1
+                            eve.IDOperacao = OperacaoEvento.INCLUSAO
                             eve.SituacaoEnvio = "Aguardando Envio"
                             eve.idTipoRetorno = TipoRetorno.NAO_GERADO
                             eve.NumeroRecibo = ""
@@ -522,7 +522,7 @@ Public Class S1298Business
                         s1298.tpAmb = TipoAmbiente
                         s1298.procEmi = 1
                         s1298.verProc = VersaoAplicativoEsocial
-                        s1298.IDOperacao = 1
+                        s1298.IDOperacao = OperacaoEvento.INCLUSAO
                         s1298.tpInsc = 1
                         s1298.nrInsc = [Shared].CNPJEmpregador.Substring(0, 8)
                         s1298.IDEsocialEvento = fechamentoResult.IdESocial
@@ -577,7 +577,7 @@ Public Class S1298Business
                             s1298.tpAmb = TipoAmbiente
                             s1298.procEmi = 1
                             s1298.verProc = VersaoAplicativoEsocial
-                            s1298.IDOperacao = 1
+                            s1298.IDOperacao = OperacaoEvento.INCLUSAO
                             s1298.tpInsc = 1
                             s1298.nrInsc = [Shared].CNPJEmpregador.Substring(0, 8)
                             s1298.IDEsocialEvento = FechamentoResult.IdESocial
@@ -624,7 +624,7 @@ Public Class S1298Business
                                 s1298.tpAmb = TipoAmbiente
                                 s1298.procEmi = 1
                                 s1298.verProc = VersaoAplicativoEsocial
-                                s1298.IDOperacao = 1
+                                s1298.IDOperacao = OperacaoEvento.INCLUSAO
                                 s1298.tpInsc = 1
                                 s1298.nrInsc = [Shared].CNPJEmpregador.Substring(0, 8)
                                 s1298.IDEsocialEvento = CanChange.IdESocial
@@ -808,7 +808,7 @@ Public Class S1298Business
 
             retorno.excluido = False
 
-            retorno.IDOperacao = 1
+            retorno.IDOperacao = OperacaoEvento.INCLUSAO
             retorno.retornoProcessamento = True
 
             ' The id of evtReabreEvPer becomes IdESocial, the key used by every update and lookup

@@ -215,7 +215,7 @@ Public Class S1299Business
                     evento.tpAmb = TipoAmbiente
                     evento.procEmi = 1
                     evento.verProc = VersaoAplicativoEsocial
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.tpInsc = 1
                     ' Keeps the first 8 characters, e.g. "11222333000181" becomes "11222333". A
                     ' shorter value throws, and the method returns Nothing.
@@ -251,7 +251,7 @@ Public Class S1299Business
                         evento.tpAmb = TipoAmbiente
                         evento.procEmi = 1
                         evento.verProc = VersaoAplicativoEsocial
-                        evento.IDOperacao = 1
+                        evento.IDOperacao = OperacaoEvento.INCLUSAO
                         evento.tpInsc = 1
                         evento.nrInsc = CNPJEmpregador.Substring(0, 8)
                         evento.dataHora = (CDate(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")))
@@ -284,7 +284,7 @@ Public Class S1299Business
                             evento.tpAmb = TipoAmbiente
                             evento.procEmi = 1
                             evento.verProc = VersaoAplicativoEsocial
-                            evento.IDOperacao = 1
+                            evento.IDOperacao = OperacaoEvento.INCLUSAO
                             evento.dataHora = (CDate(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")))
                             evento.tpInsc = 1
                             evento.nrInsc = CNPJEmpregador.Substring(0, 8)
@@ -398,7 +398,7 @@ Public Class S1299Business
                     eventoView.XSD = Utils.eventoXml(eventoView.Nome)
                     eventoView.Protocolo = ""
                     eventoView.XmlRetorno = ""
-                    eventoView.IDOperacao = 1
+                    eventoView.IDOperacao = OperacaoEvento.INCLUSAO
                     eventoView.SituacaoEnvio = "Aguardando Envio"
                     eventoView.idTipoRetorno = TipoRetorno.NAO_GERADO
                     eventoView.NumeroRecibo = ""
@@ -427,7 +427,7 @@ Public Class S1299Business
                         eventoView.XSD = Utils.eventoXml(eventoView.Nome)
                         eventoView.Protocolo = ""
                         eventoView.XmlRetorno = ""
-                        eventoView.IDOperacao = 1
+                        eventoView.IDOperacao = OperacaoEvento.INCLUSAO
                         eventoView.SituacaoEnvio = "Aguardando Envio"
                         eventoView.idTipoRetorno = TipoRetorno.NAO_GERADO
                         eventoView.NumeroRecibo = ""
@@ -458,7 +458,7 @@ Public Class S1299Business
                                     eventoView.XSD = Utils.eventoXml(eventoView.Nome)
                                     eventoView.Protocolo = ""
                                     eventoView.XmlRetorno = ""
-                                    eventoView.IDOperacao = 1
+                                    eventoView.IDOperacao = OperacaoEvento.INCLUSAO
                                     eventoView.SituacaoEnvio = "Aguardando Envio"
                                     eventoView.idTipoRetorno = TipoRetorno.NAO_GERADO
                                     eventoView.NumeroRecibo = ""
@@ -539,7 +539,7 @@ Public Class S1299Business
                                 eventoView.XSD = Utils.eventoXml(eventoView.Nome)
                                 eventoView.Protocolo = ""
                                 eventoView.XmlRetorno = ""
-                                eventoView.IDOperacao = 1
+                                eventoView.IDOperacao = OperacaoEvento.INCLUSAO
                                 eventoView.SituacaoEnvio = "Aguardando Envio"
                                 eventoView.idTipoRetorno = 5
                                 eventoView.NumeroRecibo = ""
@@ -1004,7 +1004,7 @@ Public Class S1299Business
             End If
 
             EstruturaXML.excluido = False
-            EstruturaXML.IDOperacao = 1
+            EstruturaXML.IDOperacao = OperacaoEvento.INCLUSAO
             ' Set to True for rejections as well.
             EstruturaXML.retornoProcessamento = True
 
