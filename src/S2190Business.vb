@@ -273,7 +273,7 @@ Public Class S2190Business
                     Dim s2190 As New S2190Mapping
                     ' versaoEsocial and excluido are left unset here. RETORNA_DADOS copies these
                     ' fields into new objects and sets versaoEsocial itself.
-                    s2190.IDOperacao = 1
+                    s2190.IDOperacao = OperacaoEvento.INCLUSAO
                     s2190.indRetif = 1
                     s2190.nrRecibo = Nothing
                     s2190.tpAmb = [Shared].TipoAmbiente
@@ -364,7 +364,7 @@ Public Class S2190Business
                     s2190.verProc = [Shared].VersaoAplicativoEsocial
                     s2190.versaoEsocial = [Shared].VersaoEsocial
                     s2190.excluido = False
-                    s2190.IDOperacao = 1
+                    s2190.IDOperacao = OperacaoEvento.INCLUSAO
                     s2190.Usuario = [Shared].UsuarioBanco
                     s2190.Maquina = Environment.MachineName
                     s2190.tpInsc = 1
@@ -397,7 +397,7 @@ Public Class S2190Business
                         s2190.procEmi = 1
                         s2190.verProc = [Shared].VersaoAplicativoEsocial
                         s2190.versaoEsocial = [Shared].VersaoEsocial
-                        s2190.IDOperacao = 1
+                        s2190.IDOperacao = OperacaoEvento.INCLUSAO
                         s2190.Usuario = [Shared].UsuarioBanco
                         s2190.Maquina = Environment.MachineName
                         s2190.tpInsc = 1
@@ -433,7 +433,7 @@ Public Class S2190Business
                             s2190.procEmi = 1
                             s2190.verProc = [Shared].VersaoAplicativoEsocial
                             s2190.versaoEsocial = [Shared].VersaoEsocial
-                            s2190.IDOperacao = 1
+                            s2190.IDOperacao = OperacaoEvento.INCLUSAO
                             s2190.Usuario = [Shared].UsuarioBanco
                             s2190.Maquina = Environment.MachineName
                             s2190.tpInsc = 1
@@ -475,7 +475,7 @@ Public Class S2190Business
                     s2190.procEmi = 1
                     s2190.verProc = [Shared].VersaoAplicativoEsocial
                     s2190.versaoEsocial = [Shared].VersaoEsocial
-                    s2190.IDOperacao = 1
+                    s2190.IDOperacao = OperacaoEvento.INCLUSAO
                     s2190.Usuario = [Shared].UsuarioBanco
                     s2190.Maquina = Environment.MachineName
                     s2190.tpInsc = 1
@@ -521,7 +521,7 @@ Public Class S2190Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = ""
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Aguardando Envio"
                     ' 4 is the code this grid uses for a row not yet sent.
                     evento.idTipoRetorno = TipoRetorno.NAO_GERADO
@@ -545,7 +545,7 @@ Public Class S2190Business
                         evento.XSD = Utils.eventoXml(evento.Nome)
                         evento.Protocolo = ""
                         evento.XmlRetorno = ""
-                        evento.IDOperacao = 1
+                        evento.IDOperacao = OperacaoEvento.INCLUSAO
                         evento.SituacaoEnvio = "Aguardando Envio"
                         evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         evento.NumeroRecibo = ""
@@ -571,7 +571,7 @@ Public Class S2190Business
                             evento.XSD = Utils.eventoXml(evento.Nome)
                             evento.Protocolo = ""
                             evento.XmlRetorno = ""
-                            evento.IDOperacao = 1
+                            evento.IDOperacao = OperacaoEvento.INCLUSAO
                             evento.SituacaoEnvio = "Aguardando Envio"
                             evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = ""

@@ -108,7 +108,7 @@ Partial Public Class S2200Business
 
             S2200Mapping.excluido = False
 
-            S2200Mapping.IDOperacao = 1
+            S2200Mapping.IDOperacao = OperacaoEvento.INCLUSAO
 
             S2200Mapping.retornoProcessamento = True 'tem retorno
 

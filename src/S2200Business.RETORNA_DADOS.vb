@@ -41,7 +41,7 @@ Partial Public Class S2200Business
                         Dim trabalhador As New S2200Mapping
 
                         trabalhador.IDTrabalhador = objFolha.IDTrabalhador
-                        trabalhador.IDOperacao = 1 'Inclusão
+                        trabalhador.IDOperacao = OperacaoEvento.INCLUSAO 'Inclusão
                         trabalhador.versaoEsocial = VersaoEsocial
                         trabalhador.Usuario = UsuarioBanco
                         ' Usuario and Maquina record the database user and the machine that
@@ -370,7 +370,7 @@ Partial Public Class S2200Business
                             trabalhador.IDTrabalhador = objFolha.IDTrabalhador
                             ' A CPF not yet in eSocial is treated exactly as in the empty-history
                             ' branch above, as a first submission with no receipt.
-                            trabalhador.IDOperacao = 1 'Novo CPF considera a operação como Inclusão
+                            trabalhador.IDOperacao = OperacaoEvento.INCLUSAO 'Novo CPF considera a operação como Inclusão
                             trabalhador.versaoEsocial = VersaoEsocial
                             trabalhador.Usuario = UsuarioBanco
                             trabalhador.Maquina = System.Environment.MachineName
@@ -670,7 +670,7 @@ Partial Public Class S2200Business
                                 excluir.IDTrabalhador = objFolha.IDTrabalhador
                                 ' IDOperacao stays 1, as in a first submission. Only indRetif and
                                 ' nrRecibo tell this record apart as a rectification.
-                                excluir.IDOperacao = 1
+                                excluir.IDOperacao = OperacaoEvento.INCLUSAO
                                 excluir.Usuario = UsuarioBanco
                                 excluir.Maquina = System.Environment.MachineName
 
@@ -970,7 +970,7 @@ Partial Public Class S2200Business
                         trabalhador2.procEmi = 1
                         trabalhador2.verProc = VersaoAplicativoEsocial
                         trabalhador2.IDTrabalhador = funcionario.IDTrabalhador
-                        trabalhador2.IDOperacao = 1
+                        trabalhador2.IDOperacao = OperacaoEvento.INCLUSAO
                         trabalhador2.Usuario = UsuarioBanco
                         trabalhador2.Maquina = System.Environment.MachineName
 

@@ -31,7 +31,7 @@ Partial Public Class S2200Business
                     evento.XmlRetorno = ""
                     ' Unsent rows always carry IDOperacao 1 and idTipoRetorno 4, with blank Id,
                     ' Protocolo and NumeroRecibo.
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Aguardando Envio"
                     evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
@@ -56,7 +56,7 @@ Partial Public Class S2200Business
                         evento.XSD = Utils.eventoXml(evento.Nome)
                         evento.Protocolo = ""
                         evento.XmlRetorno = ""
-                        evento.IDOperacao = 1
+                        evento.IDOperacao = OperacaoEvento.INCLUSAO
                         evento.SituacaoEnvio = "Aguardando Envio"
                         evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         evento.NumeroRecibo = ""
@@ -87,7 +87,7 @@ Partial Public Class S2200Business
                             evento.XSD = Utils.eventoXml(evento.Nome)
                             evento.Protocolo = ""
                             evento.XmlRetorno = ""
-                            evento.IDOperacao = 1
+                            evento.IDOperacao = OperacaoEvento.INCLUSAO
                             evento.SituacaoEnvio = "Aguardando Envio"
                             evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = ""

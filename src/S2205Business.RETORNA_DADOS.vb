@@ -120,7 +120,7 @@ Partial Public Class S2205Business
                                 s2205Family.IDTrabalhador = item.IDTrabalhador
                                 ' indRetif 1 with nrRecibo Nothing sends the event as an original,
                                 ' not as a rectification tied to an earlier receipt.
-                                s2205Family.IDOperacao = 1
+                                s2205Family.IDOperacao = OperacaoEvento.INCLUSAO
                                 s2205Family.Usuario = UsuarioBanco
                                 s2205Family.Maquina = Environment.MachineName
                                 s2205Family.indRetif = 1
@@ -258,7 +258,7 @@ Partial Public Class S2205Business
                                 If precisaEnviar = 1 Then
                                     Dim s2205Family As New S2205Mapping
                                     s2205Family.IDTrabalhador = item.IDTrabalhador
-                                    s2205Family.IDOperacao = 1
+                                    s2205Family.IDOperacao = OperacaoEvento.INCLUSAO
                                     s2205Family.Usuario = UsuarioBanco
                                     s2205Family.Maquina = Environment.MachineName
                                     s2205Family.indRetif = 1
@@ -390,7 +390,7 @@ Partial Public Class S2205Business
                                         ' rejected event.
                                         Dim s2205Family As New S2205Mapping
                                         s2205Family.IDTrabalhador = item.IDTrabalhador
-                                        s2205Family.IDOperacao = 1
+                                        s2205Family.IDOperacao = OperacaoEvento.INCLUSAO
                                         s2205Family.Usuario = UsuarioBanco
                                         s2205Family.Maquina = Environment.MachineName
                                         s2205Family.indRetif = 1
@@ -524,7 +524,7 @@ Partial Public Class S2205Business
                                         If precisaEnviar = 1 Then
                                             Dim s2205Family As New S2205Mapping
                                             s2205Family.IDTrabalhador = item.IDTrabalhador
-                                            s2205Family.IDOperacao = 1
+                                            s2205Family.IDOperacao = OperacaoEvento.INCLUSAO
                                             s2205Family.Usuario = UsuarioBanco
                                             s2205Family.Maquina = Environment.MachineName
                                             s2205Family.indRetif = 1
@@ -649,7 +649,7 @@ Partial Public Class S2205Business
                                         If precisaEnviar = 1 Then
                                             Dim s2205Family As New S2205Mapping
                                             s2205Family.IDTrabalhador = item.IDTrabalhador
-                                            s2205Family.IDOperacao = 1
+                                            s2205Family.IDOperacao = OperacaoEvento.INCLUSAO
                                             s2205Family.Usuario = UsuarioBanco
                                             s2205Family.Maquina = Environment.MachineName
                                             s2205Family.indRetif = 1
@@ -743,7 +743,7 @@ Partial Public Class S2205Business
                                 ' fixed header values as in the first loop.
                                 Dim s2205Family As New S2205Mapping
                                 s2205Family.IDTrabalhador = item.IDTrabalhador
-                                s2205Family.IDOperacao = 1
+                                s2205Family.IDOperacao = OperacaoEvento.INCLUSAO
                                 s2205Family.Usuario = UsuarioBanco
                                 s2205Family.Maquina = Environment.MachineName
                                 s2205Family.indRetif = 1

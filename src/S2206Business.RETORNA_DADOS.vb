@@ -141,7 +141,7 @@ Partial Public Class S2206Business
                                         Dim novo As New S2206Mapping
 
                                         novo.IDTrabalhador = funcionarioFolha.IDTrabalhador
-                                        novo.IDOperacao = 1
+                                        novo.IDOperacao = OperacaoEvento.INCLUSAO
                                         ' usuario and maquina record who generated the event and
                                         ' on which machine: UsuarioBanco and the local machine
                                         ' name, not data from the payroll row.
@@ -340,7 +340,7 @@ Partial Public Class S2206Business
                                             Dim novo As New S2206Mapping
 
                                             novo.IDTrabalhador = funcionarioFolha.IDTrabalhador
-                                            novo.IDOperacao = 1
+                                            novo.IDOperacao = OperacaoEvento.INCLUSAO
                                             novo.usuario = UsuarioBanco
                                             novo.maquina = System.Environment.MachineName
                                             novo.versaoEsocial = VersaoEsocial
@@ -511,7 +511,7 @@ Partial Public Class S2206Business
                                             Dim novo As New S2206Mapping
 
                                             novo.IDTrabalhador = funcionarioFolha.IDTrabalhador
-                                            novo.IDOperacao = 1
+                                            novo.IDOperacao = OperacaoEvento.INCLUSAO
                                             novo.usuario = UsuarioBanco
                                             novo.maquina = System.Environment.MachineName
                                             novo.versaoEsocial = VersaoEsocial
@@ -676,7 +676,7 @@ Partial Public Class S2206Business
                                                         Dim novo As New S2206Mapping
 
                                                         novo.IDTrabalhador = funcionarioFolha.IDTrabalhador
-                                                        novo.IDOperacao = 1
+                                                        novo.IDOperacao = OperacaoEvento.INCLUSAO
                                                         novo.usuario = UsuarioBanco
                                                         novo.maquina = System.Environment.MachineName
                                                         novo.versaoEsocial = VersaoEsocial
@@ -805,7 +805,7 @@ Partial Public Class S2206Business
                                 novo.verProc = VersaoAplicativoEsocial
                                 novo.versaoEsocial = VersaoEsocial
                                 novo.IDTrabalhador = funcionarioFolha.IDTrabalhador
-                                novo.IDOperacao = 1
+                                novo.IDOperacao = OperacaoEvento.INCLUSAO
                                 novo.usuario = UsuarioBanco
                                 novo.maquina = System.Environment.MachineName
                                 novo.tpInsc = 1
@@ -930,7 +930,7 @@ Partial Public Class S2206Business
                             novo.verProc = VersaoAplicativoEsocial
                             novo.versaoEsocial = VersaoEsocial
                             novo.IDTrabalhador = registroEsocial.IDTrabalhador
-                            novo.IDOperacao = 1
+                            novo.IDOperacao = OperacaoEvento.INCLUSAO
                             novo.usuario = UsuarioBanco
                             novo.maquina = System.Environment.MachineName
                             novo.tpInsc = 1

@@ -31,7 +31,7 @@ Partial Public Class S2210Business
                         Mapping2210.IDTrabalhador = Mapping2210DB.IDTrabalhador
                         Mapping2210.IDAcidente = Mapping2210DB.IDAcidente
                         Mapping2210.nome = Mapping2210DB.nome
-                        Mapping2210.IDOperacao = 1
+                        Mapping2210.IDOperacao = OperacaoEvento.INCLUSAO
                         ' Usuario and Maquina come from the current session and machine, not from
                         ' the payroll row. A rebuilt record carries whoever runs this call.
                         Mapping2210.versaoEsocial = [Shared].VersaoEsocial
@@ -219,7 +219,7 @@ Partial Public Class S2210Business
                             Mapping2210.IDTrabalhador = Mapping2210DB.IDTrabalhador
                             Mapping2210.IDAcidente = Mapping2210DB.IDAcidente
                             Mapping2210.nome = Mapping2210DB.nome
-                            Mapping2210.IDOperacao = 1
+                            Mapping2210.IDOperacao = OperacaoEvento.INCLUSAO
                             Mapping2210.versaoEsocial = [Shared].VersaoEsocial
                             Mapping2210.Usuario = [Shared].UsuarioBanco
                             Mapping2210.Maquina = Environment.MachineName
@@ -374,7 +374,7 @@ Partial Public Class S2210Business
                                 Mapping2210.IDTrabalhador = Mapping2210DB.IDTrabalhador
                                 Mapping2210.IDAcidente = Mapping2210DB.IDAcidente
                                 Mapping2210.nome = Mapping2210DB.nome
-                                Mapping2210.IDOperacao = 1
+                                Mapping2210.IDOperacao = OperacaoEvento.INCLUSAO
                                 Mapping2210.versaoEsocial = [Shared].VersaoEsocial
                                 Mapping2210.Usuario = [Shared].UsuarioBanco
                                 Mapping2210.Maquina = Environment.MachineName
@@ -536,7 +536,7 @@ Partial Public Class S2210Business
                         Mapping2210.IDTrabalhador = Mapping2210DB.IDTrabalhador
                         Mapping2210.IDAcidente = Mapping2210DB.IDAcidente
                         Mapping2210.nome = Mapping2210DB.nome
-                        Mapping2210.IDOperacao = 1
+                        Mapping2210.IDOperacao = OperacaoEvento.INCLUSAO
                         Mapping2210.versaoEsocial = [Shared].VersaoEsocial
                         Mapping2210.Usuario = [Shared].UsuarioBanco
                         Mapping2210.Maquina = Environment.MachineName

@@ -46,7 +46,7 @@ Partial Public Class S2210Business
                     eventoRetorno.XmlRetorno = ""
                     ' Rows not yet sent always get IDOperacao 1 and idTipoRetorno 4. Sent rows use
                     ' 1 (accepted), 2 (rejected) or 3 (processing).
-                    eventoRetorno.IDOperacao = 1
+                    eventoRetorno.IDOperacao = OperacaoEvento.INCLUSAO
                     eventoRetorno.SituacaoEnvio = "Aguardando Envio"
                     eventoRetorno.idTipoRetorno = TipoRetorno.NAO_GERADO
                     eventoRetorno.NumeroRecibo = ""
@@ -69,7 +69,7 @@ Partial Public Class S2210Business
                         eventoRetorno.XSD = Utils.eventoXml(eventoRetorno.Nome)
                         eventoRetorno.Protocolo = ""
                         eventoRetorno.XmlRetorno = ""
-                        eventoRetorno.IDOperacao = 1
+                        eventoRetorno.IDOperacao = OperacaoEvento.INCLUSAO
                         eventoRetorno.SituacaoEnvio = "Aguardando Envio"
                         eventoRetorno.idTipoRetorno = TipoRetorno.NAO_GERADO
                         eventoRetorno.NumeroRecibo = ""
@@ -104,7 +104,7 @@ Partial Public Class S2210Business
                             eventoRetorno.XSD = Utils.eventoXml(eventoRetorno.Nome)
                             eventoRetorno.Protocolo = ""
                             eventoRetorno.XmlRetorno = ""
-                            eventoRetorno.IDOperacao = 1
+                            eventoRetorno.IDOperacao = OperacaoEvento.INCLUSAO
                             eventoRetorno.SituacaoEnvio = "Aguardando Envio"
                             eventoRetorno.idTipoRetorno = TipoRetorno.NAO_GERADO
                             eventoRetorno.NumeroRecibo = ""

@@ -489,7 +489,7 @@ Public Class S2220Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = ""
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Aguardando Envio"
                     evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
@@ -518,7 +518,7 @@ Public Class S2220Business
                         evento.XSD = Utils.eventoXml(evento.Nome)
                         evento.Protocolo = ""
                         evento.XmlRetorno = ""
-                        evento.IDOperacao = 1
+                        evento.IDOperacao = OperacaoEvento.INCLUSAO
                         evento.SituacaoEnvio = "Aguardando Envio"
                         evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         evento.NumeroRecibo = ""
@@ -551,7 +551,7 @@ Public Class S2220Business
                             evento.XSD = Utils.eventoXml(evento.Nome)
                             evento.Protocolo = ""
                             evento.XmlRetorno = ""
-                            evento.IDOperacao = 1
+                            evento.IDOperacao = OperacaoEvento.INCLUSAO
                             evento.SituacaoEnvio = "Aguardando Envio"
                             evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = ""
@@ -689,7 +689,7 @@ Public Class S2220Business
                         s2220.IDExame = dtRj.IDExame
                         s2220.nome = dtRj.nome
                         'aba eventos
-                        s2220.IDOperacao = 1 'incluir
+                        s2220.IDOperacao = OperacaoEvento.INCLUSAO 'incluir
                         'aba xml
                         s2220.versaoEsocial = VersaoEsocial
                         ' Usuario and Maquina are stored with the event by Insert.
@@ -761,7 +761,7 @@ Public Class S2220Business
                             s2220.IDExame = dtRJ.IDExame
                             s2220.nome = dtRJ.nome
                             'aba eventos
-                            s2220.IDOperacao = 1 'incluir
+                            s2220.IDOperacao = OperacaoEvento.INCLUSAO 'incluir
                             'aba xml
                             s2220.versaoEsocial = VersaoEsocial
                             s2220.Usuario = UsuarioBanco
@@ -826,7 +826,7 @@ Public Class S2220Business
                                 s2220.IDExame = dtRJ.IDExame
                                 s2220.nome = dtRJ.nome
                                 'aba eventos
-                                s2220.IDOperacao = 1 'incluir
+                                s2220.IDOperacao = OperacaoEvento.INCLUSAO 'incluir
                                 'aba xml
                                 s2220.versaoEsocial = VersaoEsocial
                                 s2220.Usuario = UsuarioBanco
@@ -903,7 +903,7 @@ Public Class S2220Business
                         s2220.IDExame = dtRJ.IDExame
                         s2220.nome = dtRJ.nome
                         'aba eventos
-                        s2220.IDOperacao = 1 'incluir
+                        s2220.IDOperacao = OperacaoEvento.INCLUSAO 'incluir
                         'aba xml
                         s2220.versaoEsocial = VersaoEsocial
                         s2220.Usuario = UsuarioBanco

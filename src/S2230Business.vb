@@ -471,7 +471,7 @@ Public Class S2230Business
                     objEvento.XSD = Utils.eventoXml(objEvento.Nome)
                     objEvento.Protocolo = ""
                     objEvento.XmlRetorno = ""
-                    objEvento.IDOperacao = 1
+                    objEvento.IDOperacao = OperacaoEvento.INCLUSAO
                     objEvento.SituacaoEnvio = "Aguardando Envio"
                     objEvento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     objEvento.NumeroRecibo = ""
@@ -514,7 +514,7 @@ Public Class S2230Business
                         objEvento.XSD = Utils.eventoXml(objEvento.Nome)
                         objEvento.Protocolo = ""
                         objEvento.XmlRetorno = ""
-                        objEvento.IDOperacao = 1
+                        objEvento.IDOperacao = OperacaoEvento.INCLUSAO
                         objEvento.SituacaoEnvio = "Aguardando Envio"
                         objEvento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         objEvento.NumeroRecibo = ""
@@ -563,7 +563,7 @@ Public Class S2230Business
                             objEvento.XSD = Utils.eventoXml(objEvento.Nome)
                             objEvento.Protocolo = ""
                             objEvento.XmlRetorno = ""
-                            objEvento.IDOperacao = 1
+                            objEvento.IDOperacao = OperacaoEvento.INCLUSAO
                             objEvento.SituacaoEnvio = "Aguardando Envio"
                             objEvento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             objEvento.NumeroRecibo = ""
@@ -754,7 +754,7 @@ Public Class S2230Business
 
                         objs.Usuario = [Shared].UsuarioBanco
                         objs.Maquina = System.Environment.MachineName
-                        objs.IDOperacao = 1
+                        objs.IDOperacao = OperacaoEvento.INCLUSAO
                         objs.indRetif = 1
                         objs.nrRecibo = Nothing
                         objs.tpAmb = TipoAmbiente
@@ -870,7 +870,7 @@ Public Class S2230Business
 
                             objs.Usuario = [Shared].UsuarioBanco
                             objs.Maquina = System.Environment.MachineName
-                            objs.IDOperacao = 1
+                            objs.IDOperacao = OperacaoEvento.INCLUSAO
                             objs.indRetif = 1
                             objs.nrRecibo = Nothing
                             objs.tpAmb = TipoAmbiente
@@ -971,7 +971,7 @@ Public Class S2230Business
 
                                 objs.Usuario = [Shared].UsuarioBanco
                                 objs.Maquina = System.Environment.MachineName
-                                objs.IDOperacao = 1
+                                objs.IDOperacao = OperacaoEvento.INCLUSAO
                                 objs.indRetif = 1
                                 objs.nrRecibo = Nothing
                                 objs.tpAmb = TipoAmbiente
@@ -1085,7 +1085,7 @@ Public Class S2230Business
                     If Not IsNothing(registroFolha) Then
 
                         Dim objs As New S2230Mapping()
-                        objs.IDOperacao = 1
+                        objs.IDOperacao = OperacaoEvento.INCLUSAO
                         ' indRetif 2, together with the stored receipt number in nrRecibo, makes
                         ' this a rectification of that earlier event rather than a new one. All
                         ' other fields are rebuilt from the current payroll data.
@@ -1387,7 +1387,7 @@ Public Class S2230Business
             ' Every event read from a returned XML is stored as not excluded, operation 1, with
             ' retornoProcessamento set.
             s2230.excluido = False
-            s2230.IDOperacao = 1
+            s2230.IDOperacao = OperacaoEvento.INCLUSAO
             s2230.retornoProcessamento = True
 
             For Each row As DataRow In ler.Tables("evtAfastTemp").Rows

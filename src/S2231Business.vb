@@ -120,7 +120,7 @@ Public Class S2231Business
                 For Each res In FOLHAS
                     Dim s2231 As S2231Mapping = New S2231Mapping()
                     'VALORES FIXOS
-                    s2231.IDOperacao = 1
+                    s2231.IDOperacao = OperacaoEvento.INCLUSAO
                     s2231.indRetif = 1
                     s2231.nrRecibo = Nothing
                     s2231.tpAmb = [Shared].TipoAmbiente
@@ -200,7 +200,7 @@ Public Class S2231Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = ""
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Aguardando Envio"
                     evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
@@ -225,7 +225,7 @@ Public Class S2231Business
                         evento.XSD = Utils.eventoXml(evento.Nome)
                         evento.Protocolo = ""
                         evento.XmlRetorno = ""
-                        evento.IDOperacao = 1
+                        evento.IDOperacao = OperacaoEvento.INCLUSAO
                         evento.SituacaoEnvio = "Aguardando Envio"
                         evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         evento.NumeroRecibo = ""
@@ -260,7 +260,7 @@ Public Class S2231Business
                             evento.XSD = Utils.eventoXml(evento.Nome)
                             evento.Protocolo = ""
                             evento.XmlRetorno = ""
-                            evento.IDOperacao = 1
+                            evento.IDOperacao = OperacaoEvento.INCLUSAO
                             evento.SituacaoEnvio = "Aguardando Envio"
                             evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = ""
@@ -392,7 +392,7 @@ Public Class S2231Business
                     For Each item In FOLHAS
                         Dim s2231 As S2231Mapping = New S2231Mapping()
                         'VALORES FIXOS
-                        s2231.IDOperacao = 1
+                        s2231.IDOperacao = OperacaoEvento.INCLUSAO
                         s2231.indRetif = 1
                         s2231.nrRecibo = Nothing
                         s2231.tpAmb = [Shared].TipoAmbiente
@@ -437,7 +437,7 @@ Public Class S2231Business
                         If QTDE = 0 Then
                             Dim s2231 As S2231Mapping = New S2231Mapping()
                             'VALORES FIXOS
-                            s2231.IDOperacao = 1
+                            s2231.IDOperacao = OperacaoEvento.INCLUSAO
                             s2231.indRetif = 1
                             s2231.nrRecibo = Nothing
                             s2231.tpAmb = [Shared].TipoAmbiente
@@ -479,7 +479,7 @@ Public Class S2231Business
                             If x.idTipoRetorno = TipoRetorno.REJEITADOS Or x.excluido = True Then
                                 Dim s2231 As S2231Mapping = New S2231Mapping()
                                 'VALORES FIXOS
-                                s2231.IDOperacao = 1
+                                s2231.IDOperacao = OperacaoEvento.INCLUSAO
                                 s2231.indRetif = 1
                                 s2231.nrRecibo = Nothing
                                 s2231.tpAmb = [Shared].TipoAmbiente
@@ -528,7 +528,7 @@ Public Class S2231Business
                     If Not IsNothing(s2231find) Then
                         Dim s2231 As S2231Mapping = New S2231Mapping()
                         'VALORES FIXOS
-                        s2231.IDOperacao = 1
+                        s2231.IDOperacao = OperacaoEvento.INCLUSAO
                         ' A correction carries the receipt of the record it corrects. numeroRecibo
                         ' on that row is written by UpdateEventoProcessado only after a successful
                         ' processing.

@@ -35,7 +35,7 @@ Partial Public Class S2240Business
                     ev.Protocolo = ""
                     ev.XmlRetorno = ""
 
-                    ev.IDOperacao = 1
+                    ev.IDOperacao = OperacaoEvento.INCLUSAO
                     ev.SituacaoEnvio = "Aguardando Envio"
                     ' Return type 4 marks an event not yet sent. The Id and receipt number stay
                     ' empty until a return is stored.
@@ -59,7 +59,7 @@ Partial Public Class S2240Business
                         ev2.XSD = Utils.eventoXml(ev2.Nome)
                         ev2.Protocolo = ""
                         ev2.XmlRetorno = ""
-                        ev2.IDOperacao = 1
+                        ev2.IDOperacao = OperacaoEvento.INCLUSAO
                         ev2.SituacaoEnvio = "Aguardando Envio"
                         ev2.idTipoRetorno = TipoRetorno.NAO_GERADO
                         ev2.NumeroRecibo = ""
@@ -94,7 +94,7 @@ Partial Public Class S2240Business
                             ev5.Protocolo = ""
                             ev5.XmlRetorno = ""
 
-                            ev5.IDOperacao = 1
+                            ev5.IDOperacao = OperacaoEvento.INCLUSAO
                             ev5.SituacaoEnvio = "Aguardando Envio"
                             ev5.idTipoRetorno = TipoRetorno.NAO_GERADO
                             ev5.NumeroRecibo = ""

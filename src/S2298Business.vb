@@ -198,7 +198,7 @@ Public Class S2298Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = ""
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Aguardando Envio"
                     evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
@@ -223,7 +223,7 @@ Public Class S2298Business
                         evento.XSD = Utils.eventoXml(evento.Nome)
                         evento.Protocolo = ""
                         evento.XmlRetorno = ""
-                        evento.IDOperacao = 1
+                        evento.IDOperacao = OperacaoEvento.INCLUSAO
                         evento.SituacaoEnvio = "Aguardando Envio"
                         evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                         evento.NumeroRecibo = ""
@@ -251,7 +251,7 @@ Public Class S2298Business
                             evento.XSD = Utils.eventoXml(evento.Nome)
                             evento.Protocolo = ""
                             evento.XmlRetorno = ""
-                            evento.IDOperacao = 1
+                            evento.IDOperacao = OperacaoEvento.INCLUSAO
                             evento.SituacaoEnvio = "Aguardando Envio"
                             evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                             evento.NumeroRecibo = ""
@@ -339,7 +339,7 @@ Public Class S2298Business
                         item.verProc = [Shared].VersaoAplicativoEsocial
                         item.versaoEsocial = [Shared].VersaoEsocial
                         item.IDTrabalhador = reg.IDTrabalhador
-                        item.IDOperacao = 1
+                        item.IDOperacao = OperacaoEvento.INCLUSAO
                         item.Usuario = [Shared].UsuarioBanco
                         item.Maquina = Environment.MachineName
                         item.tpInsc = 1
@@ -369,7 +369,7 @@ Public Class S2298Business
                             item.verProc = [Shared].VersaoAplicativoEsocial
                             item.versaoEsocial = [Shared].VersaoEsocial
                             item.IDTrabalhador = reg.IDTrabalhador
-                            item.IDOperacao = 1
+                            item.IDOperacao = OperacaoEvento.INCLUSAO
                             item.Usuario = [Shared].UsuarioBanco
                             item.Maquina = Environment.MachineName
                             item.tpInsc = 1
@@ -399,7 +399,7 @@ Public Class S2298Business
                                 item.verProc = [Shared].VersaoAplicativoEsocial
                                 item.versaoEsocial = [Shared].VersaoEsocial
                                 item.IDTrabalhador = reg.IDTrabalhador
-                                item.IDOperacao = 1
+                                item.IDOperacao = OperacaoEvento.INCLUSAO
                                 item.Usuario = [Shared].UsuarioBanco
                                 item.Maquina = Environment.MachineName
                                 item.tpInsc = 1
@@ -432,7 +432,7 @@ Public Class S2298Business
                             item.verProc = [Shared].VersaoAplicativoEsocial
                             item.versaoEsocial = [Shared].VersaoEsocial
                             item.IDTrabalhador = reg.IDTrabalhador
-                            item.IDOperacao = 1
+                            item.IDOperacao = OperacaoEvento.INCLUSAO
                             item.Usuario = [Shared].UsuarioBanco
                             item.Maquina = Environment.MachineName
                             item.tpInsc = 1
@@ -470,7 +470,7 @@ Public Class S2298Business
                         item.verProc = [Shared].VersaoAplicativoEsocial
                         item.versaoEsocial = [Shared].VersaoEsocial
                         item.IDTrabalhador = regFolha.IDTrabalhador
-                        item.IDOperacao = 1
+                        item.IDOperacao = OperacaoEvento.INCLUSAO
                         item.Usuario = [Shared].UsuarioBanco
                         item.Maquina = Environment.MachineName
                         item.tpInsc = 1

@@ -115,7 +115,7 @@ Partial Public Class S2299Business
                 mapping.idTipoRetorno = TipoRetorno.REJEITADOS
             End If
 
-            mapping.IDOperacao = 1
+            mapping.IDOperacao = OperacaoEvento.INCLUSAO
 
             mapping.retornoProcessamento = True
 

@@ -86,7 +86,7 @@ Partial Public Class S2299Business
                                     s2299.verProc = [Shared].VersaoAplicativoEsocial
                                     s2299.versaoEsocial = [Shared].VersaoEsocial
                                     s2299.IDTrabalhador = Folha.IDTrabalhador
-                                    s2299.IDOperacao = 1
+                                    s2299.IDOperacao = OperacaoEvento.INCLUSAO
                                     s2299.Usuario = [Shared].UsuarioBanco
                                     s2299.Maquina = Environment.MachineName
                                     s2299.tpInsc = 1 '1 – CNPJ; 2 – CPF
@@ -292,7 +292,7 @@ Partial Public Class S2299Business
                                         s2299.verProc = [Shared].VersaoAplicativoEsocial
                                         s2299.versaoEsocial = [Shared].VersaoEsocial
                                         s2299.IDTrabalhador = Folha.IDTrabalhador
-                                        s2299.IDOperacao = 1
+                                        s2299.IDOperacao = OperacaoEvento.INCLUSAO
                                         s2299.Usuario = [Shared].UsuarioBanco
                                         s2299.Maquina = Environment.MachineName
                                         s2299.tpInsc = 1 '1 – CNPJ; 2 – CPF
@@ -479,7 +479,7 @@ Partial Public Class S2299Business
                                         s2299.verProc = [Shared].VersaoAplicativoEsocial
                                         s2299.versaoEsocial = [Shared].VersaoEsocial
                                         s2299.IDTrabalhador = Folha.IDTrabalhador
-                                        s2299.IDOperacao = 1
+                                        s2299.IDOperacao = OperacaoEvento.INCLUSAO
                                         s2299.Usuario = [Shared].UsuarioBanco
                                         s2299.Maquina = Environment.MachineName
                                         s2299.tpInsc = 1 '1 – CNPJ; 2 – CPF
@@ -660,7 +660,7 @@ Partial Public Class S2299Business
                                                 s2299.verProc = [Shared].VersaoAplicativoEsocial
                                                 s2299.versaoEsocial = [Shared].VersaoEsocial
                                                 s2299.IDTrabalhador = Folha.IDTrabalhador
-                                                s2299.IDOperacao = 1
+                                                s2299.IDOperacao = OperacaoEvento.INCLUSAO
                                                 s2299.Usuario = [Shared].UsuarioBanco
                                                 s2299.Maquina = Environment.MachineName
                                                 s2299.tpInsc = 1 '1 – CNPJ; 2 – CPF
@@ -847,7 +847,7 @@ Partial Public Class S2299Business
                                 fol.verProc = [Shared].VersaoAplicativoEsocial
                                 fol.versaoEsocial = [Shared].VersaoEsocial
                                 fol.IDTrabalhador = Esocial.IDTrabalhador
-                                fol.IDOperacao = 1
+                                fol.IDOperacao = OperacaoEvento.INCLUSAO
                                 fol.Usuario = [Shared].UsuarioBanco
                                 fol.Maquina = Environment.MachineName
                                 fol.tpInsc = 1 '1 – CNPJ; 2 – CPF
@@ -1014,7 +1014,7 @@ Partial Public Class S2299Business
                         s2299.verProc = [Shared].VersaoAplicativoEsocial
                         s2299.versaoEsocial = [Shared].VersaoEsocial
                         s2299.IDTrabalhador = folha.IDTrabalhador
-                        s2299.IDOperacao = 1
+                        s2299.IDOperacao = OperacaoEvento.INCLUSAO
                         s2299.Usuario = [Shared].UsuarioBanco
                         s2299.Maquina = Environment.MachineName
                         s2299.tpInsc = 1 '1 – CNPJ; 2 – CPF

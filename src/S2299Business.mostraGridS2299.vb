@@ -79,7 +79,7 @@ Partial Public Class S2299Business
                                 ev.XmlRetorno = ""
                                 ' IDOperacao 1 marks a new event. The change branches below use 2
                                 ' for an event already sent.
-                                ev.IDOperacao = 1
+                                ev.IDOperacao = OperacaoEvento.INCLUSAO
                                 ev.SituacaoEnvio = "Aguardando Envio"
                                 ' Status 4 marks an event that is queued but not yet sent. The
                                 ' second pass uses 2 for rejected and 3 for awaiting processing.
@@ -152,7 +152,7 @@ Partial Public Class S2299Business
                                     ev.XSD = Utils.eventoXml(ev.Nome)
                                     ev.Protocolo = ""
                                     ev.XmlRetorno = ""
-                                    ev.IDOperacao = 1
+                                    ev.IDOperacao = OperacaoEvento.INCLUSAO
                                     ev.SituacaoEnvio = "Aguardando Envio"
                                     ev.idTipoRetorno = TipoRetorno.NAO_GERADO 'Aguardando Envio esocial
                                     ev.NumeroRecibo = ""
@@ -223,7 +223,7 @@ Partial Public Class S2299Business
                                     ev.XSD = Utils.eventoXml(ev.Nome)
                                     ev.Protocolo = ""
                                     ev.XmlRetorno = ""
-                                    ev.IDOperacao = 2
+                                    ev.IDOperacao = OperacaoEvento.ALTERACAO
                                     ev.SituacaoEnvio = "Alterarção"
                                     ev.idTipoRetorno = Utils.TipoRetorno.NAO_GERADO 'Alteração esocial
                                     ev.NumeroRecibo = ""
@@ -284,7 +284,7 @@ Partial Public Class S2299Business
                                                 ev.XSD = Utils.eventoXml(ev.Nome)
                                                 ev.Protocolo = ""
                                                 ev.XmlRetorno = ""
-                                                ev.IDOperacao = 2
+                                                ev.IDOperacao = OperacaoEvento.ALTERACAO
                                                 ev.SituacaoEnvio = "Alterarção"
                                                 ev.idTipoRetorno = Utils.TipoRetorno.NAO_GERADO 'Aguardando Envio esocial
                                                 ev.NumeroRecibo = ""

@@ -81,7 +81,7 @@ Partial Public Class S2300Business
 
             ' These values are the same for every record built from a reply.
             _mapping.excluido = False
-            _mapping.IDOperacao = 1
+            _mapping.IDOperacao = OperacaoEvento.INCLUSAO
             _mapping.retornoProcessamento = True
             _mapping.versaoEsocial = [Shared].VersaoEsocial
 

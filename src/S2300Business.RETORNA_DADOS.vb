@@ -34,7 +34,7 @@ Partial Public Class S2300Business
 
                         Dim linha = New S2300Mapping
 
-                        linha.IDOperacao = 1
+                        linha.IDOperacao = OperacaoEvento.INCLUSAO
                         ' indRetif 1 with nrRecibo left as Nothing marks a first submission. Only
                         ' the rectification branch sets a receipt.
                         linha.indRetif = 1
@@ -168,7 +168,7 @@ Partial Public Class S2300Business
 
                             Dim linha = New S2300Mapping
 
-                            linha.IDOperacao = 1
+                            linha.IDOperacao = OperacaoEvento.INCLUSAO
                             linha.indRetif = 1
                             linha.nrRecibo = Nothing
                             linha.tpAmb = [Shared].TipoAmbiente
@@ -296,7 +296,7 @@ Partial Public Class S2300Business
                                 ' payroll fields and the fixed header values are set.
                                 Dim novaLinha = New S2300Mapping
 
-                                novaLinha.IDOperacao = 1
+                                novaLinha.IDOperacao = OperacaoEvento.INCLUSAO
                                 novaLinha.indRetif = 1
                                 novaLinha.nrRecibo = Nothing
                                 novaLinha.tpAmb = [Shared].TipoAmbiente
@@ -434,7 +434,7 @@ Partial Public Class S2300Business
                     If Not IsNothing(linha) Then
                         Dim dados = New S2300Mapping
 
-                        dados.IDOperacao = 1
+                        dados.IDOperacao = OperacaoEvento.INCLUSAO
                         ' indRetif 2 together with the stored receipt marks a rectification of a
                         ' report already sent. The submission branches use indRetif 1 with no
                         ' receipt.

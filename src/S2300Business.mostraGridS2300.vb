@@ -29,7 +29,7 @@ Partial Public Class S2300Business
                     ev.XmlRetorno = ""
                     ' New events always carry IDOperacao 1 and idTipoRetorno 4. Type 4 is kept
                     ' apart from the returned statuses 1 to 3 handled below.
-                    ev.IDOperacao = 1
+                    ev.IDOperacao = OperacaoEvento.INCLUSAO
                     ev.SituacaoEnvio = "Aguardando Envio"
                     ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                     ev.NumeroRecibo = ""
@@ -73,7 +73,7 @@ Partial Public Class S2300Business
                         ev.XSD = Utils.eventoXml(ev.Nome)
                         ev.Protocolo = ""
                         ev.XmlRetorno = ""
-                        ev.IDOperacao = 1
+                        ev.IDOperacao = OperacaoEvento.INCLUSAO
                         ev.SituacaoEnvio = "Aguardando Envio"
                         ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                         ev.NumeroRecibo = ""
@@ -119,7 +119,7 @@ Partial Public Class S2300Business
                             ev.XSD = Utils.eventoXml(ev.Nome)
                             ev.Protocolo = ""
                             ev.XmlRetorno = ""
-                            ev.IDOperacao = 1
+                            ev.IDOperacao = OperacaoEvento.INCLUSAO
                             ev.SituacaoEnvio = "Aguardando Envio"
                             ev.idTipoRetorno = TipoRetorno.NAO_GERADO
                             ev.NumeroRecibo = ""

@@ -83,7 +83,7 @@ Partial Public Class S2306Business
                                     ' indRetif = 1 with no receipt marks this as a new event, not
                                     ' a rectification. The receipt branch below sets 2 and a
                                     ' receipt number instead.
-                                    mapping.IDOperacao = 1
+                                    mapping.IDOperacao = OperacaoEvento.INCLUSAO
                                     mapping.versaoEsocial = VersaoEsocial
                                     mapping.usuario = UsuarioBanco
                                     mapping.maquina = Environment.MachineName
@@ -165,7 +165,7 @@ Partial Public Class S2306Business
                                     If fazAlteracao = 1 Then
                                         Dim mapping As New S2306Mapping
                                         mapping.IDTrabalhador = item.IDTrabalhador
-                                        mapping.IDOperacao = 1
+                                        mapping.IDOperacao = OperacaoEvento.INCLUSAO
                                         mapping.versaoEsocial = VersaoEsocial
                                         mapping.usuario = UsuarioBanco
                                         mapping.maquina = Environment.MachineName
@@ -241,7 +241,7 @@ Partial Public Class S2306Business
                                     If fazAlteracao = 1 Then
                                         Dim mapping As New S2306Mapping
                                         mapping.IDTrabalhador = item.IDTrabalhador
-                                        mapping.IDOperacao = 1
+                                        mapping.IDOperacao = OperacaoEvento.INCLUSAO
                                         mapping.versaoEsocial = VersaoEsocial
                                         mapping.usuario = UsuarioBanco
                                         mapping.maquina = Environment.MachineName
@@ -323,7 +323,7 @@ Partial Public Class S2306Business
                                                 If fazAlteracao = 1 Then
                                                     Dim mapping As New S2306Mapping
                                                     mapping.IDTrabalhador = item.IDTrabalhador
-                                                    mapping.IDOperacao = 1
+                                                    mapping.IDOperacao = OperacaoEvento.INCLUSAO
                                                     mapping.versaoEsocial = VersaoEsocial
                                                     mapping.usuario = UsuarioBanco
                                                     mapping.maquina = Environment.MachineName
@@ -393,7 +393,7 @@ Partial Public Class S2306Business
                         If movimento.IDTipoRetorno = TipoRetorno.REJEITADOS Then
                             Dim mapping As New S2306Mapping
                             mapping.IDTrabalhador = item.IDTrabalhador
-                            mapping.IDOperacao = 1
+                            mapping.IDOperacao = OperacaoEvento.INCLUSAO
                             mapping.versaoEsocial = VersaoEsocial
                             mapping.usuario = UsuarioBanco
                             mapping.maquina = Environment.MachineName
@@ -469,7 +469,7 @@ Partial Public Class S2306Business
                         mapping.tpInsc = 1
                         mapping.tpAmb = TipoAmbiente
                         mapping.nrInsc = Mid(CNPJEmpregador, 1, 8)
-                        mapping.IDOperacao = 1
+                        mapping.IDOperacao = OperacaoEvento.INCLUSAO
                         mapping.usuario = UsuarioBanco
                         mapping.maquina = Environment.MachineName
                         mapping.Cpf = infoMovimento.Cpf

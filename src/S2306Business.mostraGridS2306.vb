@@ -124,7 +124,7 @@ Partial Public Class S2306Business
                                                .XSD = Utils.eventoXml(.Nome),
                                                .Protocolo = "",
                                                .XmlRetorno = "",
-                                               .IDOperacao = 1,
+                                               .IDOperacao = OperacaoEvento.INCLUSAO,
                                                .SituacaoEnvio = "Aguardando Envio",
                                                .idTipoRetorno = TipoRetorno.NAO_GERADO,
                                                .NumeroRecibo = ""}
@@ -215,7 +215,7 @@ Partial Public Class S2306Business
                                                .XSD = Utils.eventoXml(.Nome),
                                                .Protocolo = "",
                                                .XmlRetorno = "",
-                                               .IDOperacao = 1,
+                                               .IDOperacao = OperacaoEvento.INCLUSAO,
                                                .SituacaoEnvio = "Aguardando Envio",
                                                .idTipoRetorno = TipoRetorno.NAO_GERADO,
                                                .NumeroRecibo = ""}
@@ -307,7 +307,7 @@ Partial Public Class S2306Business
                                                                .XSD = Utils.eventoXml(.Nome),
                                                                .Protocolo = "",
                                                                .XmlRetorno = "",
-                                                               .IDOperacao = 2,
+                                                               .IDOperacao = OperacaoEvento.ALTERACAO,
                                                                .SituacaoEnvio = "Alterarção",
                                                                .idTipoRetorno = TipoRetorno.NAO_GERADO,
                                                                .NumeroRecibo = ""}
@@ -405,7 +405,7 @@ Partial Public Class S2306Business
                                                .XSD = Utils.eventoXml(.Nome),
                                                .Protocolo = "",
                                                .XmlRetorno = "",
-                                               .IDOperacao = 1,
+                                               .IDOperacao = OperacaoEvento.INCLUSAO,
                                                .SituacaoEnvio = "Aguardando Envio",
                                                .idTipoRetorno = TipoRetorno.NAO_GERADO,
                                                .NumeroRecibo = ""}

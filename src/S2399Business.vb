@@ -349,7 +349,7 @@ Public Class S2399Business
                                 evento.XSD = Utils.eventoXml(evento.Nome)
                                 evento.Protocolo = String.Empty
                                 evento.XmlRetorno = String.Empty
-                                evento.IDOperacao = 1
+                                evento.IDOperacao = OperacaoEvento.INCLUSAO
                                 evento.SituacaoEnvio = "Aguardando Envio"
                                 ' 4 marks an event not yet sent, so Id, Protocolo and NumeroRecibo
                                 ' stay empty.
@@ -387,7 +387,7 @@ Public Class S2399Business
                                     evento.XSD = Utils.eventoXml(evento.Nome)
                                     evento.Protocolo = String.Empty
                                     evento.XmlRetorno = String.Empty
-                                    evento.IDOperacao = 1
+                                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                                     evento.SituacaoEnvio = "Aguardando Envio"
                                     evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                                     evento.NumeroRecibo = String.Empty
@@ -425,7 +425,7 @@ Public Class S2399Business
                                     evento.XSD = Utils.eventoXml(evento.Nome)
                                     evento.Protocolo = String.Empty
                                     evento.XmlRetorno = String.Empty
-                                    evento.IDOperacao = 2
+                                    evento.IDOperacao = OperacaoEvento.ALTERACAO
                                     evento.SituacaoEnvio = "Alterarção"
                                     evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                                     evento.NumeroRecibo = String.Empty
@@ -459,7 +459,7 @@ Public Class S2399Business
                                                 evento.XSD = Utils.eventoXml(evento.Nome)
                                                 evento.Protocolo = String.Empty
                                                 evento.XmlRetorno = String.Empty
-                                                evento.IDOperacao = 2
+                                                evento.IDOperacao = OperacaoEvento.ALTERACAO
                                                 evento.SituacaoEnvio = "Alterarção"
                                                 evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                                                 evento.NumeroRecibo = String.Empty
@@ -570,7 +570,7 @@ Public Class S2399Business
                                 If temDesligamento = 1 Then
                                     Dim S2399 As New S2399Mapping()
                                     S2399.IDTrabalhador = item.IDTrabalhador
-                                    S2399.IDOperacao = 1
+                                    S2399.IDOperacao = OperacaoEvento.INCLUSAO
                                     S2399.versaoEsocial = [Shared].VersaoEsocial
                                     S2399.usuario = [Shared].UsuarioBanco
                                     S2399.maquina = Environment.MachineName
@@ -626,7 +626,7 @@ Public Class S2399Business
                                 If temDesligamento = 1 Then
                                     Dim S2399 As New S2399Mapping()
                                     S2399.IDTrabalhador = item.IDTrabalhador
-                                    S2399.IDOperacao = 1
+                                    S2399.IDOperacao = OperacaoEvento.INCLUSAO
                                     S2399.versaoEsocial = [Shared].VersaoEsocial
                                     S2399.usuario = [Shared].UsuarioBanco
                                     S2399.maquina = Environment.MachineName
@@ -676,7 +676,7 @@ Public Class S2399Business
                                 If seraAlterado = 1 Then
                                     Dim S2399 As New S2399Mapping()
                                     S2399.IDTrabalhador = item.IDTrabalhador
-                                    S2399.IDOperacao = 1
+                                    S2399.IDOperacao = OperacaoEvento.INCLUSAO
                                     S2399.versaoEsocial = [Shared].VersaoEsocial
                                     S2399.usuario = [Shared].UsuarioBanco
                                     S2399.maquina = Environment.MachineName
@@ -722,7 +722,7 @@ Public Class S2399Business
                                             If seraAlterado = 1 Then
                                                 Dim S2399 As New S2399Mapping()
                                                 S2399.IDTrabalhador = item.IDTrabalhador
-                                                S2399.IDOperacao = 1
+                                                S2399.IDOperacao = OperacaoEvento.INCLUSAO
                                                 S2399.versaoEsocial = [Shared].VersaoEsocial
                                                 S2399.usuario = [Shared].UsuarioBanco
                                                 S2399.maquina = Environment.MachineName
@@ -776,7 +776,7 @@ Public Class S2399Business
                         s2399.verProc = [Shared].VersaoAplicativoEsocial
                         s2399.versaoEsocial = [Shared].VersaoEsocial
                         s2399.IDTrabalhador = S2205.IDTrabalhador
-                        s2399.IDOperacao = 1
+                        s2399.IDOperacao = OperacaoEvento.INCLUSAO
                         s2399.usuario = [Shared].UsuarioBanco
                         s2399.maquina = Environment.MachineName
                         ' Identificação do Empregador
@@ -915,7 +915,7 @@ Public Class S2399Business
                 s2399.IDTipoRetorno = TipoRetorno.REJEITADOS
             End If
 
-            s2399.IDOperacao = 1
+            s2399.IDOperacao = OperacaoEvento.INCLUSAO
             s2399.retornoProcessamento = True
 
             Dim tbevtInclusao = ds.Tables("evtTSVTermino")

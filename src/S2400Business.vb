@@ -516,7 +516,7 @@ Public Class S2400Business
                     _itemAExibir.XSD = Utils.eventoXml(_itemAExibir.Nome)
                     _itemAExibir.Protocolo = ""
                     _itemAExibir.XmlRetorno = ""
-                    _itemAExibir.IDOperacao = 1
+                    _itemAExibir.IDOperacao = OperacaoEvento.INCLUSAO
                     _itemAExibir.SituacaoEnvio = "Aguardando Envio"
                     _itemAExibir.idTipoRetorno = ESocialTipoRetorno.AguardandoEnvio
                     _itemAExibir.NumeroRecibo = ""
@@ -541,7 +541,7 @@ Public Class S2400Business
                         _itemAExibir.XSD = Utils.eventoXml(_itemAExibir.Nome)
                         _itemAExibir.Protocolo = ""
                         _itemAExibir.XmlRetorno = ""
-                        _itemAExibir.IDOperacao = 1
+                        _itemAExibir.IDOperacao = OperacaoEvento.INCLUSAO
                         _itemAExibir.SituacaoEnvio = "Aguardando Envio"
                         _itemAExibir.idTipoRetorno = ESocialTipoRetorno.AguardandoEnvio
                         _itemAExibir.NumeroRecibo = ""
@@ -579,7 +579,7 @@ Public Class S2400Business
                             _itemAExibir.XSD = Utils.eventoXml(_itemAExibir.Nome)
                             _itemAExibir.Protocolo = ""
                             _itemAExibir.XmlRetorno = ""
-                            _itemAExibir.IDOperacao = 1
+                            _itemAExibir.IDOperacao = OperacaoEvento.INCLUSAO
                             _itemAExibir.SituacaoEnvio = "Aguardando Envio"
                             _itemAExibir.idTipoRetorno = ESocialTipoRetorno.AguardandoEnvio
                             _itemAExibir.NumeroRecibo = ""
@@ -738,7 +738,7 @@ Public Class S2400Business
                 If listESocial.Count = 0 Then
                     For Each f In listFolha
                         Dim item = New S2400Mapping
-                        item.IDOperacao = 1
+                        item.IDOperacao = OperacaoEvento.INCLUSAO
                         item.indRetif = 1
                         item.nrRecibo = Nothing
                         item.tpAmb = TipoAmbiente
@@ -785,7 +785,7 @@ Public Class S2400Business
                         Dim _cont = (From c In listESocial Where c.Cpf = _cpf).Count
                         If _cont = 0 Then
                             Dim itemInserir = New S2400Mapping
-                            itemInserir.IDOperacao = 1
+                            itemInserir.IDOperacao = OperacaoEvento.INCLUSAO
                             itemInserir.indRetif = 1
                             itemInserir.nrRecibo = Nothing
                             itemInserir.tpAmb = TipoAmbiente
@@ -833,7 +833,7 @@ Public Class S2400Business
 
                             If envioLoteProcessadoExcluido Then
                                 Dim itemInserir = New S2400Mapping
-                                itemInserir.IDOperacao = 1
+                                itemInserir.IDOperacao = OperacaoEvento.INCLUSAO
                                 itemInserir.indRetif = 1
                                 itemInserir.nrRecibo = Nothing
                                 itemInserir.tpAmb = TipoAmbiente
@@ -887,7 +887,7 @@ Public Class S2400Business
                     ' corrective event.
                     If Not IsNothing(itemFolha) Then
                         Dim newItem = New S2400Mapping
-                        newItem.IDOperacao = 1
+                        newItem.IDOperacao = OperacaoEvento.INCLUSAO
                         ' A corrective event: indRetif 2 carries the receipt of the record being
                         ' corrected, while the content comes from the current payroll.
                         newItem.indRetif = 2
@@ -1095,7 +1095,7 @@ Public Class S2400Business
             End If
 
             item.excluido = False
-            item.IDOperacao = 1
+            item.IDOperacao = OperacaoEvento.INCLUSAO
             item.retornoProcessamento = True
             item.versaoEsocial = VersaoEsocial
 

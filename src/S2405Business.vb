@@ -572,7 +572,7 @@ Public Class S2405Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = ""
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Aguardando Envio"
                     evento.idTipoRetorno = TipoRetorno.NAO_GERADO
                     evento.NumeroRecibo = ""
@@ -719,7 +719,7 @@ Public Class S2405Business
                                 Dim s2405 = New S2405Mapping
                                 ' nrRecibo stays Nothing because an original event (indRetif 1)
                                 ' carries no receipt. Only the rectification branch fills it.
-                                s2405.IDOperacao = 1
+                                s2405.IDOperacao = OperacaoEvento.INCLUSAO
                                 s2405.indRetif = 1
                                 s2405.nrRecibo = Nothing
                                 ' tpAmb follows the current TipoAmbiente. ListESocial reads only
@@ -801,7 +801,7 @@ Public Class S2405Business
                                     If alteraExclui = 1 Then
 
                                         Dim s2405 = New S2405Mapping
-                                        s2405.IDOperacao = 1
+                                        s2405.IDOperacao = OperacaoEvento.INCLUSAO
                                         s2405.indRetif = 1
                                         s2405.nrRecibo = Nothing
                                         s2405.tpAmb = TipoAmbiente
@@ -867,7 +867,7 @@ Public Class S2405Business
                                     If alteraExclui = 1 Then
 
                                         Dim s2405 = New S2405Mapping
-                                        s2405.IDOperacao = 1
+                                        s2405.IDOperacao = OperacaoEvento.INCLUSAO
                                         s2405.indRetif = 1
                                         s2405.nrRecibo = Nothing
                                         s2405.tpAmb = TipoAmbiente
@@ -938,7 +938,7 @@ Public Class S2405Business
                                                 If alteraExclui = 1 Then
 
                                                     Dim s2405 = New S2405Mapping
-                                                    s2405.IDOperacao = 1
+                                                    s2405.IDOperacao = OperacaoEvento.INCLUSAO
                                                     s2405.indRetif = 1
                                                     s2405.nrRecibo = Nothing
                                                     s2405.tpAmb = TipoAmbiente
@@ -1001,7 +1001,7 @@ Public Class S2405Business
                                                 If alteraExclui = 1 Then
 
                                                     Dim s2405 = New S2405Mapping
-                                                    s2405.IDOperacao = 1
+                                                    s2405.IDOperacao = OperacaoEvento.INCLUSAO
                                                     s2405.indRetif = 1
                                                     s2405.nrRecibo = Nothing
                                                     s2405.tpAmb = TipoAmbiente
@@ -1058,7 +1058,7 @@ Public Class S2405Business
                         If seSE.IDTipoRetorno = TipoRetorno.REJEITADOS Then
 
                             Dim s2405 = New S2405Mapping
-                            s2405.IDOperacao = 1
+                            s2405.IDOperacao = OperacaoEvento.INCLUSAO
                             s2405.indRetif = 1
                             s2405.nrRecibo = Nothing
                             s2405.tpAmb = TipoAmbiente
@@ -1109,7 +1109,7 @@ Public Class S2405Business
                     ' rectification.
                     If Not IsNothing(seFolha) Then 'Se tem o mesmo cpf na Folha, gera alteração
                         Dim s2405 = New S2405Mapping
-                        s2405.IDOperacao = 1
+                        s2405.IDOperacao = OperacaoEvento.INCLUSAO
                         ' indRetif 2 with the stored numeroRecibo makes this a rectification of
                         ' the event that receipt identifies, carrying the current payroll values.
                         s2405.indRetif = 2

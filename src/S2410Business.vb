@@ -471,7 +471,7 @@ Public Class S2410Business
                     item.XSD = Utils.eventoXml(item.Nome)
                     item.Protocolo = ""
                     item.XmlRetorno = ""
-                    item.IDOperacao = 1
+                    item.IDOperacao = OperacaoEvento.INCLUSAO
                     item.SituacaoEnvio = "Aguardando Envio"
                     item.idTipoRetorno = TipoRetorno.NAO_GERADO
                     item.NumeroRecibo = ""
@@ -495,7 +495,7 @@ Public Class S2410Business
                         item.XSD = Utils.eventoXml(item.Nome)
                         item.Protocolo = ""
                         item.XmlRetorno = ""
-                        item.IDOperacao = 1
+                        item.IDOperacao = OperacaoEvento.INCLUSAO
                         item.SituacaoEnvio = "Aguardando Envio"
                         item.idTipoRetorno = TipoRetorno.NAO_GERADO
                         item.NumeroRecibo = ""
@@ -522,7 +522,7 @@ Public Class S2410Business
                             item.XSD = Utils.eventoXml(item.Nome)
                             item.Protocolo = ""
                             item.XmlRetorno = ""
-                            item.IDOperacao = 1
+                            item.IDOperacao = OperacaoEvento.INCLUSAO
                             item.SituacaoEnvio = "Aguardando Envio"
                             item.idTipoRetorno = TipoRetorno.NAO_GERADO
                             item.NumeroRecibo = ""
@@ -668,7 +668,7 @@ Public Class S2410Business
                     For Each itemFolha In listaFolha
                         Dim item As New S2410Mapping
 
-                        item.IDOperacao = 1
+                        item.IDOperacao = OperacaoEvento.INCLUSAO
                         item.indRetif = 1
                         item.nrRecibo = Nothing
                         item.tpAmb = [Shared].TipoAmbiente
@@ -751,7 +751,7 @@ Public Class S2410Business
                         If qtd = 0 Then
                             Dim item As New S2410Mapping
 
-                            item.IDOperacao = 1
+                            item.IDOperacao = OperacaoEvento.INCLUSAO
                             item.indRetif = 1
                             item.nrRecibo = Nothing
                             item.tpAmb = [Shared].TipoAmbiente
@@ -827,7 +827,7 @@ Public Class S2410Business
                             If existe.idTipoRetorno = TipoRetorno.REJEITADOS Or existe.excluido Then
                                 Dim item As New S2410Mapping
 
-                                item.IDOperacao = 1
+                                item.IDOperacao = OperacaoEvento.INCLUSAO
                                 item.indRetif = 1
                                 item.nrRecibo = Nothing
                                 item.tpAmb = [Shared].TipoAmbiente
@@ -912,7 +912,7 @@ Public Class S2410Business
                     If Not IsNothing(existeFolha) Then
                         Dim item As New S2410Mapping
 
-                        item.IDOperacao = 1
+                        item.IDOperacao = OperacaoEvento.INCLUSAO
                         ' A rectification carries indRetif 2 and, as nrRecibo, the receipt number
                         ' of the stored event being corrected. Original events use indRetif 1 and
                         ' no nrRecibo.
@@ -1090,7 +1090,7 @@ Public Class S2410Business
             End If
             S2410.excluido = False
 
-            S2410.IDOperacao = 1
+            S2410.IDOperacao = OperacaoEvento.INCLUSAO
             S2410.retornoProcessamento = True
             S2410.versaoEsocial = [Shared].VersaoEsocial
 

@@ -306,7 +306,7 @@ Public Class S2416Business
                                     ' All identity and benefit fields come from benef, the payroll
                                     ' row, not from the record it was compared with.
                                     Dim alteracao As New S2416Mapping
-                                    alteracao.IDOperacao = 1
+                                    alteracao.IDOperacao = OperacaoEvento.INCLUSAO
                                     alteracao.indRetif = 1
                                     alteracao.nrRecibo = Nothing
                                     alteracao.tpAmb = tipoAmbiente
@@ -358,7 +358,7 @@ Public Class S2416Business
                                     End If
                                     If alt = 1 Then
                                         Dim alteracao As New S2416Mapping
-                                        alteracao.IDOperacao = 1
+                                        alteracao.IDOperacao = OperacaoEvento.INCLUSAO
                                         alteracao.indRetif = 1
                                         alteracao.nrRecibo = Nothing
                                         alteracao.tpAmb = tipoAmbiente
@@ -406,7 +406,7 @@ Public Class S2416Business
                                     End If
                                     If alt = 1 Then
                                         Dim alteracao As New S2416Mapping
-                                        alteracao.IDOperacao = 1
+                                        alteracao.IDOperacao = OperacaoEvento.INCLUSAO
                                         alteracao.indRetif = 1
                                         alteracao.nrRecibo = Nothing
                                         alteracao.tpAmb = tipoAmbiente
@@ -451,7 +451,7 @@ Public Class S2416Business
                                                 End If
                                                 If alt2 = 1 Then
                                                     Dim alteracao As New S2416Mapping
-                                                    alteracao.IDOperacao = 1
+                                                    alteracao.IDOperacao = OperacaoEvento.INCLUSAO
                                                     alteracao.indRetif = 1
                                                     alteracao.nrRecibo = Nothing
                                                     alteracao.tpAmb = tipoAmbiente
@@ -496,7 +496,7 @@ Public Class S2416Business
                     If Not IsNothing(esoc) Then
                         If esoc.idTipoRetorno = TipoRetorno.REJEITADOS Then
                             Dim alteracao As New S2416Mapping
-                            alteracao.IDOperacao = 1
+                            alteracao.IDOperacao = OperacaoEvento.INCLUSAO
                             alteracao.indRetif = 1
                             alteracao.nrRecibo = Nothing
                             alteracao.tpAmb = tipoAmbiente
@@ -539,7 +539,7 @@ Public Class S2416Business
 
                     If Not IsNothing(EnviadosFolha) Then
                         Dim retificacao As New S2416Mapping
-                        retificacao.IDOperacao = 1
+                        retificacao.IDOperacao = OperacaoEvento.INCLUSAO
                         ' indRetif 2 carries the receipt of the row being rectified. The new-event
                         ' paths use indRetif 1 and leave nrRecibo Nothing.
                         retificacao.indRetif = 2
@@ -641,7 +641,7 @@ Public Class S2416Business
                                 value.XSD = Utils.eventoXml(value.Nome)
                                 value.Protocolo = ""
                                 value.XmlRetorno = ""
-                                value.IDOperacao = 1
+                                value.IDOperacao = OperacaoEvento.INCLUSAO
                                 value.SituacaoEnvio = "Aguardando Envio"
                                 ' Code 4 marks rows not yet sent. Codes 2 and 3 come only from
                                 ' stored rows in the second pass.
@@ -678,7 +678,7 @@ Public Class S2416Business
                                     value.XSD = Utils.eventoXml(value.Nome)
                                     value.Protocolo = ""
                                     value.XmlRetorno = ""
-                                    value.IDOperacao = 1
+                                    value.IDOperacao = OperacaoEvento.INCLUSAO
                                     value.SituacaoEnvio = "Aguardando Envio"
                                     value.idTipoRetorno = TipoRetorno.NAO_GERADO
                                     value.NumeroRecibo = ""
@@ -715,7 +715,7 @@ Public Class S2416Business
                                     ' Pairs compared against their own S2416 row are shown with
                                     ' IDOperacao 2. Pairs compared against the listESocialPrimario
                                     ' record use IDOperacao 1.
-                                    value.IDOperacao = 2
+                                    value.IDOperacao = OperacaoEvento.ALTERACAO
                                     value.SituacaoEnvio = "Alterarção"
                                     value.idTipoRetorno = TipoRetorno.NAO_GERADO
                                     value.NumeroRecibo = ""
@@ -749,7 +749,7 @@ Public Class S2416Business
                                                 value.XSD = Utils.eventoXml(value.Nome)
                                                 value.Protocolo = ""
                                                 value.XmlRetorno = ""
-                                                value.IDOperacao = 2
+                                                value.IDOperacao = OperacaoEvento.ALTERACAO
                                                 value.SituacaoEnvio = "Alterarção"
                                                 value.idTipoRetorno = TipoRetorno.NAO_GERADO
                                                 value.NumeroRecibo = ""

@@ -263,7 +263,7 @@ Public Class S2420Business
                                 evt.XmlRetorno = ""
                                 ' New inclusion rows have no Id, protocol or receipt yet; those
                                 ' come back only after sending, through DeserializeXML.
-                                evt.IDOperacao = 1 ' 1-inclusão,2-alteração 3-exclusão
+                                evt.IDOperacao = OperacaoEvento.INCLUSAO ' 1-inclusão,2-alteração 3-exclusão
                                 evt.SituacaoEnvio = "Aguardando Envio"
                                 evt.idTipoRetorno = TipoRetorno.NAO_GERADO ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                                 evt.NumeroRecibo = ""
@@ -308,7 +308,7 @@ Public Class S2420Business
                                     evt.XSD = Utils.eventoXml(evt.Nome)
                                     evt.Protocolo = ""
                                     evt.XmlRetorno = ""
-                                    evt.IDOperacao = 1 ' 1-inclusão,2-alteração 3-exclusão
+                                    evt.IDOperacao = OperacaoEvento.INCLUSAO ' 1-inclusão,2-alteração 3-exclusão
                                     evt.SituacaoEnvio = "Aguardando Envio"
                                     evt.idTipoRetorno = TipoRetorno.NAO_GERADO ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                                     evt.NumeroRecibo = ""
@@ -348,7 +348,7 @@ Public Class S2420Business
                                     evt.XSD = Utils.eventoXml(evt.Nome)
                                     evt.Protocolo = ""
                                     evt.XmlRetorno = ""
-                                    evt.IDOperacao = 2 ' 1-inclusão,2-alteração 3-exclusão
+                                    evt.IDOperacao = OperacaoEvento.ALTERACAO ' 1-inclusão,2-alteração 3-exclusão
                                     evt.SituacaoEnvio = "Alterarção"
                                     evt.idTipoRetorno = TipoRetorno.NAO_GERADO ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                                     evt.NumeroRecibo = ""
@@ -387,7 +387,7 @@ Public Class S2420Business
                                             evt.XSD = Utils.eventoXml(evt.Nome)
                                             evt.Protocolo = ""
                                             evt.XmlRetorno = ""
-                                            evt.IDOperacao = 2 ' 1-inclusão,2-alteração 3-exclusão
+                                            evt.IDOperacao = OperacaoEvento.ALTERACAO ' 1-inclusão,2-alteração 3-exclusão
                                             evt.SituacaoEnvio = "Alterarção"
                                             evt.idTipoRetorno = TipoRetorno.NAO_GERADO ' 1-Processado com sucesso,2-Rejeitado,3-Aguardando Processamento,4-Aguardando Envio
                                             evt.NumeroRecibo = ""
@@ -515,7 +515,7 @@ Public Class S2420Business
                                     If validaCampos = 1 Then
 
                                         Dim evt As New S2420Mapping
-                                        evt.IDOperacao = 1
+                                        evt.IDOperacao = OperacaoEvento.INCLUSAO
                                         evt.indRetif = 1
                                         evt.nrRecibo = Nothing
                                         evt.tpAmb = [Shared].TipoAmbiente
@@ -578,7 +578,7 @@ Public Class S2420Business
                                         If validaCampos = 1 Then
 
                                             Dim evt As New S2420Mapping
-                                            evt.IDOperacao = 1
+                                            evt.IDOperacao = OperacaoEvento.INCLUSAO
                                             evt.indRetif = 1
                                             evt.nrRecibo = Nothing
                                             evt.tpAmb = [Shared].TipoAmbiente
@@ -639,7 +639,7 @@ Public Class S2420Business
                                                 If validaCampos = 1 Then
 
                                                     Dim evt As New S2420Mapping
-                                                    evt.IDOperacao = 1
+                                                    evt.IDOperacao = OperacaoEvento.INCLUSAO
                                                     evt.indRetif = 1
                                                     evt.nrRecibo = Nothing
                                                     evt.tpAmb = [Shared].TipoAmbiente
@@ -694,7 +694,7 @@ Public Class S2420Business
                             'SE FOR UM EVENTO INCLUSÃO
                             If (If(s2420.idTipoRetorno = TipoRetorno.REJEITADOS, True, False)) Then
                                 Dim evt As New S2420Mapping
-                                evt.IDOperacao = 1
+                                evt.IDOperacao = OperacaoEvento.INCLUSAO
                                 evt.indRetif = 1
                                 evt.nrRecibo = Nothing
                                 evt.tpAmb = [Shared].TipoAmbiente
@@ -745,7 +745,7 @@ Public Class S2420Business
                     ' without notice.
                     If Not IsNothing(s2420Folha) Then
                         Dim evt As New S2420Mapping
-                        evt.IDOperacao = 1
+                        evt.IDOperacao = OperacaoEvento.INCLUSAO
                         evt.indRetif = 2
                         ' nrRecibo carries the receipt of the stored event that this rectification
                         ' refers to.
@@ -912,7 +912,7 @@ Public Class S2420Business
             End If
 
             item.excluido = False
-            item.IDOperacao = 1
+            item.IDOperacao = OperacaoEvento.INCLUSAO
             item.retornoProcessamento = True
 
             Dim table = ds.Tables("evtCdBenTerm")

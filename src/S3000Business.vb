@@ -368,7 +368,7 @@ Public Class S3000Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = item.Protocolo
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Enviado com Sucesso"
                     evento.idTipoRetorno = TipoRetorno.SUCESSO
                     evento.NumeroRecibo = ""
@@ -389,7 +389,7 @@ Public Class S3000Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = item.Protocolo
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Rejeitado"
                     evento.idTipoRetorno = TipoRetorno.REJEITADOS
                     evento.NumeroRecibo = ""
@@ -408,7 +408,7 @@ Public Class S3000Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = item.Protocolo
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Aguardando Envio"
                     evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     evento.NumeroRecibo = ""
