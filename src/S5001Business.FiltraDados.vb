@@ -29,7 +29,7 @@ Partial Public Class S5001Business
             S5001.excluido = False
             S5001.idTipoRetorno = log.IDTipoRetorno
             S5001.IDEvento = evento.Nome
-            S5001.IDOperacao = 1   'evento de envio
+            S5001.IDOperacao = OperacaoEvento.INCLUSAO   'evento de envio
             S5001.Cpf = BuscaCPF(S5001.IDEvento, S5001.IDEsocialEvento)
             ' The name is looked up with the CPF found in the database. The cpfTrab value from the
             ' XML replaces Cpf further down, and nome is looked up again with it.

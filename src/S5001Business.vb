@@ -300,7 +300,7 @@ Partial Public Class S5001Business
                     eve.XSD = Utils.eventoXml(eve.Nome)
                     eve.Protocolo = item.Protocolo
                     eve.XmlRetorno = ""
-                    eve.IDOperacao = 1
+                    eve.IDOperacao = OperacaoEvento.INCLUSAO
                     eve.SituacaoEnvio = "Enviado com Sucesso"
                     eve.idTipoRetorno = TipoRetorno.SUCESSO
                     eve.NumeroRecibo = ""
@@ -318,7 +318,7 @@ Partial Public Class S5001Business
                     eve.XSD = Utils.eventoXml(eve.Nome)
                     eve.Protocolo = item.Protocolo
                     eve.XmlRetorno = ""
-                    eve.IDOperacao = 1
+                    eve.IDOperacao = OperacaoEvento.INCLUSAO
                     eve.SituacaoEnvio = "Rejeitado"
                     eve.idTipoRetorno = TipoRetorno.REJEITADOS
                     eve.NumeroRecibo = ""
@@ -336,7 +336,7 @@ Partial Public Class S5001Business
                     eve.XSD = Utils.eventoXml(eve.Nome)
                     eve.Protocolo = item.Protocolo
                     eve.XmlRetorno = ""
-                    eve.IDOperacao = 1
+                    eve.IDOperacao = OperacaoEvento.INCLUSAO
                     eve.SituacaoEnvio = "Aguardando Envio"
                     eve.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     eve.NumeroRecibo = ""

@@ -245,7 +245,7 @@ Public Class S5002Business
                     eventoGrid.XSD = Utils.eventoXml(eventoGrid.Nome)
                     eventoGrid.Protocolo = evt.Protocolo
                     eventoGrid.XmlRetorno = ""
-                    eventoGrid.IDOperacao = 1
+                    eventoGrid.IDOperacao = OperacaoEvento.INCLUSAO
                     eventoGrid.SituacaoEnvio = "Enviado com Sucesso"
                     eventoGrid.idTipoRetorno = TipoRetorno.SUCESSO
                     eventoGrid.NumeroRecibo = ""
@@ -264,7 +264,7 @@ Public Class S5002Business
                     eventoGrid.XSD = Utils.eventoXml(eventoGrid.Nome)
                     eventoGrid.Protocolo = evt.Protocolo
                     eventoGrid.XmlRetorno = ""
-                    eventoGrid.IDOperacao = 1
+                    eventoGrid.IDOperacao = OperacaoEvento.INCLUSAO
                     eventoGrid.SituacaoEnvio = "Rejeitado"
                     eventoGrid.idTipoRetorno = TipoRetorno.REJEITADOS
                     eventoGrid.NumeroRecibo = ""
@@ -283,7 +283,7 @@ Public Class S5002Business
                     eventoGrid.XSD = Utils.eventoXml(eventoGrid.Nome)
                     eventoGrid.Protocolo = evt.Protocolo
                     eventoGrid.XmlRetorno = ""
-                    eventoGrid.IDOperacao = 1
+                    eventoGrid.IDOperacao = OperacaoEvento.INCLUSAO
                     eventoGrid.SituacaoEnvio = "Aguardando Envio"
                     eventoGrid.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     eventoGrid.NumeroRecibo = ""
@@ -346,7 +346,7 @@ Public Class S5002Business
             s5002.excluido = False
             s5002.idTipoRetorno = log.IDTipoRetorno
             s5002.IDEvento = evento.Nome
-            s5002.IDOperacao = 1
+            s5002.IDOperacao = OperacaoEvento.INCLUSAO
             ' cpf is first fetched from the table of the originating event, with evento.Nome used
             ' as the table name, so the worker name can be resolved. The ideTrabalhador step later
             ' replaces cpf with cpfBenef from the XML, and nome is looked up again with it.

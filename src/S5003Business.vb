@@ -348,7 +348,7 @@ Public Class S5003Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = s5003.Protocolo
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Enviado com Sucesso"
                     evento.idTipoRetorno = TipoRetorno.SUCESSO
                     ' The grid leaves the receipt number empty even for records that have one
@@ -373,7 +373,7 @@ Public Class S5003Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = s5003.Protocolo
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Rejeitado"
                     evento.idTipoRetorno = TipoRetorno.REJEITADOS
                     evento.NumeroRecibo = ""
@@ -395,7 +395,7 @@ Public Class S5003Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = s5003.Protocolo
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Aguardando Envio"
                     evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     evento.NumeroRecibo = ""
@@ -450,7 +450,7 @@ Public Class S5003Business
             S5003.excluido = False
             S5003.idTipoRetorno = log.IDTipoRetorno
             S5003.IDEvento = evento.Nome
-            S5003.IDOperacao = 1
+            S5003.IDOperacao = OperacaoEvento.INCLUSAO
             ' The CPF is first fetched from the event table named by evento.Nome, and the worker
             ' name is resolved from that CPF right away. The cpfTrab read further down replaces
             ' Cpf, and nome is looked up again with it.
@@ -1608,7 +1608,7 @@ Public Class S5003Business
             S5003.excluido = False
             S5003.idTipoRetorno = log.IDTipoRetorno
             S5003.IDEvento = ""
-            S5003.IDOperacao = 1
+            S5003.IDOperacao = OperacaoEvento.INCLUSAO
             S5003.Cpf = BuscaCpf(S5003.IDEvento, S5003.IDEsocialEvento)
             S5003.nome = BuscaNomeTrabalhador(S5003.Cpf)
             S5003.verProc = [Shared].VersaoAplicativoEsocial

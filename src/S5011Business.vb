@@ -532,7 +532,7 @@ Public Class S5011Business
                     e.XSD = Utils.eventoXml(e.Nome)
                     e.Protocolo = listaS5011.Protocolo
                     e.XmlRetorno = ""
-                    e.IDOperacao = 1
+                    e.IDOperacao = OperacaoEvento.INCLUSAO
                     e.SituacaoEnvio = "Enviado com Sucesso"
                     e.idTipoRetorno = TipoRetorno.SUCESSO
                     e.NumeroRecibo = ""
@@ -551,7 +551,7 @@ Public Class S5011Business
                     e.XSD = Utils.eventoXml(e.Nome)
                     e.Protocolo = listaS5011.Protocolo
                     e.XmlRetorno = ""
-                    e.IDOperacao = 1
+                    e.IDOperacao = OperacaoEvento.INCLUSAO
                     e.SituacaoEnvio = "Rejeitado"
                     e.idTipoRetorno = TipoRetorno.REJEITADOS
                     e.NumeroRecibo = ""
@@ -570,7 +570,7 @@ Public Class S5011Business
                     e.XSD = Utils.eventoXml(e.Nome)
                     e.Protocolo = listaS5011.Protocolo
                     e.XmlRetorno = ""
-                    e.IDOperacao = 1
+                    e.IDOperacao = OperacaoEvento.INCLUSAO
                     e.SituacaoEnvio = "Aguardando Envio"
                     e.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     e.NumeroRecibo = ""
@@ -614,7 +614,7 @@ Public Class S5011Business
             s5011.excluido = False
             s5011.idTipoRetorno = log.IDTipoRetorno
             s5011.IdEvento = evento.Nome
-            s5011.IDOperacao = 1
+            s5011.IDOperacao = OperacaoEvento.INCLUSAO
             s5011.tpAmb = [Shared].TipoAmbiente
             ' These header fields come from the log, the event and the current settings, never
             ' from the XML. Only IdESocial is later replaced from the document.

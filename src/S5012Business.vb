@@ -178,7 +178,7 @@ Public Class S5012Business
             itemMapping.excluido = 0
             itemMapping.idTipoRetorno = log.IDTipoRetorno
             itemMapping.IdEvento = evento.Nome
-            itemMapping.IDOperacao = 1
+            itemMapping.IDOperacao = OperacaoEvento.INCLUSAO
             itemMapping.tpAmb = [Shared].TipoAmbiente
             itemMapping.verProc = [Shared].VersaoAplicativoEsocial
 
@@ -297,7 +297,7 @@ Public Class S5012Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = item.Protocolo
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Enviado com Sucesso"
                     evento.idTipoRetorno = TipoRetorno.SUCESSO
                     evento.NumeroRecibo = ""
@@ -317,7 +317,7 @@ Public Class S5012Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = item.Protocolo
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Rejeitado"
                     evento.idTipoRetorno = TipoRetorno.REJEITADOS
                     evento.NumeroRecibo = ""
@@ -336,7 +336,7 @@ Public Class S5012Business
                     evento.XSD = Utils.eventoXml(evento.Nome)
                     evento.Protocolo = item.Protocolo
                     evento.XmlRetorno = ""
-                    evento.IDOperacao = 1
+                    evento.IDOperacao = OperacaoEvento.INCLUSAO
                     evento.SituacaoEnvio = "Aguardando Envio"
                     evento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     evento.NumeroRecibo = ""

@@ -200,7 +200,7 @@ Public Class S5013Business
                     novoEvento.XSD = Utils.eventoXml(novoEvento.Nome)
                     novoEvento.Protocolo = itemXML.Protocolo
                     novoEvento.XmlRetorno = ""
-                    novoEvento.IDOperacao = 1
+                    novoEvento.IDOperacao = OperacaoEvento.INCLUSAO
                     novoEvento.SituacaoEnvio = "Enviado com Sucesso"
                     novoEvento.idTipoRetorno = TipoRetorno.SUCESSO
                     novoEvento.NumeroRecibo = ""
@@ -219,7 +219,7 @@ Public Class S5013Business
                     novoEvento.XSD = Utils.eventoXml(novoEvento.Nome)
                     novoEvento.Protocolo = itemXML.Protocolo
                     novoEvento.XmlRetorno = ""
-                    novoEvento.IDOperacao = 1
+                    novoEvento.IDOperacao = OperacaoEvento.INCLUSAO
                     novoEvento.SituacaoEnvio = "Rejeitado"
                     novoEvento.idTipoRetorno = TipoRetorno.REJEITADOS
                     novoEvento.NumeroRecibo = ""
@@ -238,7 +238,7 @@ Public Class S5013Business
                     novoEvento.XSD = Utils.eventoXml(novoEvento.Nome)
                     novoEvento.Protocolo = itemXML.Protocolo
                     novoEvento.XmlRetorno = ""
-                    novoEvento.IDOperacao = 1
+                    novoEvento.IDOperacao = OperacaoEvento.INCLUSAO
                     novoEvento.SituacaoEnvio = "Aguardando Envio"
                     novoEvento.idTipoRetorno = TipoRetorno.AGUARDANDO_PROCESSAMENTO
                     novoEvento.NumeroRecibo = ""
@@ -296,7 +296,7 @@ Public Class S5013Business
             nova.excluido = False
             nova.idTipoRetorno = log.IDTipoRetorno
             nova.IdEvento = evento.Nome
-            nova.IDOperacao = 1
+            nova.IDOperacao = OperacaoEvento.INCLUSAO
             nova.tpAmb = [Shared].TipoAmbiente
             nova.verProc = [Shared].VersaoAplicativoEsocial
 
