@@ -320,7 +320,7 @@ Partial Public Class PrincipalForm
                 ' validated.
                 For Each eventoRemover As Evento In eventoList
                     Dim ini As New InitiationBusiness
-                    Dim resultado As Integer = ini.RemoveLOG(eventoRemover)
+                    ini.RemoveLOG(eventoRemover)
                 Next
 
                 Utils.MsgBox10(eventoAtual.Nome.ToUpper + " - A estrutura do arquivo XML está em desconformidade com o esquema XSD!", "Confira a lista de erros e gere novamente os arquivos", MsgBoxStyle.OkCancel)

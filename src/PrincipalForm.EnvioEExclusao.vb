@@ -296,7 +296,7 @@ Partial Public Class PrincipalForm
 
                 Dim valida As Boolean = VerificaCertificadoSelecionado()
                 If Not valida Then
-                    Dim msg = MessageBox.Show("Favor Verifique o Certificado Digital", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    MessageBox.Show("Favor Verifique o Certificado Digital", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Dim certificadoForm = New CertificadoForm()
                     certificadoForm.ShowDialog()
                     certificadoForm.Dispose()

@@ -515,7 +515,7 @@ Partial Public Class PrincipalForm
 
                 If result = DialogResult.Yes Then
 
-                    Dim processo As Process = System.Diagnostics.Process.Start("https://www.microsoft.com/pt-br/download/details.aspx?id=53344")
+                    System.Diagnostics.Process.Start("https://www.microsoft.com/pt-br/download/details.aspx?id=53344")
                     Environment.Exit(0)
                 Else
 
@@ -579,7 +579,7 @@ Partial Public Class PrincipalForm
             eventoLabels = {evento1Label, evento2Label, evento3Label, evento4Label, evento5Label, evento6Label,
             evento7Label, evento8Label}
 
-            Dim resultadoCertificado = VerificaCertificadoSelecionado()
+            VerificaCertificadoSelecionado()
             [Shared].cnpjGravalog = Utils.VerificaCnpjLog()
             If String.IsNullOrEmpty([Shared].cnpjGravalog) Then
                 MessageBox.Show("Não foi possivel pegar o Cnpj para o Log: " & [Shared].cnpjGravalog, "", MessageBoxButtons.OK, MessageBoxIcon.Information)
