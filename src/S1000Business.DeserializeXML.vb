@@ -281,7 +281,7 @@ Partial Public Class S1000Business
         Dim verificaExistenciaS1000 = VerificaRegitroS1000(objEntity.idESocial)
         If verificaExistenciaS1000 = 0 Then
           If Insert(objEntity, objEntity.idTipoRetorno) Then
-            Dim statusLog = Utils.InsertLog(objEntity.idESocial.ToString, "S1000", strXmlS1000, strXmlReciboEventoS1000, objEntity.dataHora, objEntity.Protocolo)
+            Utils.InsertLog(objEntity.idESocial.ToString, "S1000", strXmlS1000, strXmlReciboEventoS1000, objEntity.dataHora, objEntity.Protocolo)
           End If
         End If
 

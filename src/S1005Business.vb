@@ -1081,7 +1081,7 @@ Public Class S1005Business
                 Dim countLogTable As Integer = VerificaRegitroS1005(obj.IdESocial)
                 If countLogTable = 0 Then
                     If Insert(obj, obj.idTipoRetorno) Then
-                        Dim retornoLog = Utils.InsertLog(obj.IdESocial.ToString, "S1005", xmlString, xmlReciboString, obj.dataHora, obj.Protocolo)
+                        Utils.InsertLog(obj.IdESocial.ToString, "S1005", xmlString, xmlReciboString, obj.dataHora, obj.Protocolo)
                     End If
                 End If
             End If

@@ -909,7 +909,7 @@ Public Class S1020Business
                 Dim ExisteS1020 As Integer = VerificaRegitroS1020(S1020BancoNovo.IdESocial)
                 If ExisteS1020 = 0 Then
                     If Insert(S1020BancoNovo, S1020BancoNovo.idTipoRetorno) Then
-                        Dim ExisteLog As Boolean = Utils.InsertLog(S1020BancoNovo.IdESocial.ToString, "S1020", retorno, objetoXMLrecibo, S1020BancoNovo.dataHora, S1020BancoNovo.Protocolo)
+                        Utils.InsertLog(S1020BancoNovo.IdESocial.ToString, "S1020", retorno, objetoXMLrecibo, S1020BancoNovo.dataHora, S1020BancoNovo.Protocolo)
                     End If
                 End If
             End If

@@ -93,7 +93,7 @@ Public Class S1070Business
             Using bdESocial = New Connection().bancoESocial
                 ' Changes only an open row not yet sent. It clears the previous processing result
                 ' so the row reads as awaiting send again.
-                Dim updateS1070 = bdESocial.Execute("UPDATE S1070 SET indAutoria=@indAutoria, indMatProc=@indMatProc, observacao=@observacao, ufVara=@ufVara, codMunic=@codMunic, idVara=@idVara, retornoProcessamento = null, mensagemProcessamento = null, dataHora = '" + DateAndTime.Now.ToString("MM/dd/yyyy HH:mm:ss") + "', usuario = '" + UsuarioBanco + "', maquina = '" + Environment.MachineName + "', idTipoRetorno = " & idTipoRetorno & " WHERE tpProc = @tpProc AND nrProc = @nrProc AND iniValid = @iniValid AND fimValid IS NULL AND protocolo IS NULL", S1070)
+                bdESocial.Execute("UPDATE S1070 SET indAutoria=@indAutoria, indMatProc=@indMatProc, observacao=@observacao, ufVara=@ufVara, codMunic=@codMunic, idVara=@idVara, retornoProcessamento = null, mensagemProcessamento = null, dataHora = '" + DateAndTime.Now.ToString("MM/dd/yyyy HH:mm:ss") + "', usuario = '" + UsuarioBanco + "', maquina = '" + Environment.MachineName + "', idTipoRetorno = " & idTipoRetorno & " WHERE tpProc = @tpProc AND nrProc = @nrProc AND iniValid = @iniValid AND fimValid IS NULL AND protocolo IS NULL", S1070)
 
                 ' Suspensions are replaced wholesale. Those of the open unsent row for this type,
                 ' number and validity start are deleted, then the current list is inserted under
@@ -358,7 +358,7 @@ Public Class S1070Business
                 Dim delete = bdESocial.Execute("delete from S1070 where tpAmb = 2") <> 0
 
                 For Each item In retorno
-                    Dim delete1070Susp = bdESocial.Execute("delete from S1070InfoSusp where idEsocial = @idEsocial", New With {.idEsocial = item.ToString}) <> 0
+                    bdESocial.Execute("delete from S1070InfoSusp where idEsocial = @idEsocial", New With {.idEsocial = item.ToString})
                 Next
 
                 Return True

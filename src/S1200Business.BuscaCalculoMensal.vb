@@ -14,7 +14,7 @@ Partial Public Class S1200Business
             Using conn = New Connection().banco
 
                 Dim perApur = Ano & "-" & Mes.PadLeft(2, "0")
-                Dim listaTipoMovimento = GetTipoMovimento()
+                GetTipoMovimento()
                 Dim listaDistinctCpfIrrfSalario As New List(Of S1200Mapping)
                 'IRRF SALARIO
 

@@ -297,7 +297,7 @@ Partial Public Class S1200Business
 
                         ' The log gets the evento XML and the return eSocial XML as text, with the
                         ' reception time and protocol.
-                        Dim inserttabelalog = BraleLio.Utils.InsertLog(S1210.IdESocial.ToString, "S1200", evtstr, eenvstr, S1210.dataHora, S1210.Protocolo)
+                        BraleLio.Utils.InsertLog(S1210.IdESocial.ToString, "S1200", evtstr, eenvstr, S1210.dataHora, S1210.Protocolo)
                     End If
                 End If
             End If

@@ -275,7 +275,7 @@ Partial Public Class S1200Business
 
                 ' Dapper fills @protocolo and @idESocial from the same-named properties of s1200.
                 ' The row is located by logXml.id, not by CPF or period.
-                Dim linhas As Integer = conn.Execute("UPDATE logXml SET protocolo = @protocolo WHERE id = @idESocial", s1200)
+                conn.Execute("UPDATE logXml SET protocolo = @protocolo WHERE id = @idESocial", s1200)
                 ' True only means the statement ran without error. It is returned even when no row
                 ' was updated.
                 Return True

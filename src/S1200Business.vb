@@ -359,7 +359,7 @@ Partial Public Class S1200Business
                             ' updated. Both changes commit separately.
                             Dim sqlAux3 As String = "update S1200 set excluido = 1 where idEsocial = @idAux"
                             If Not IsNothing(s12002) Then
-                                Dim respcex3 As Boolean = banco.Execute(sqlAux3, New With {.idAux = s12002.IdESocial}) <> 0
+                                banco.Execute(sqlAux3, New With {.idAux = s12002.IdESocial})
                             End If
                         End If
                     End If

@@ -171,7 +171,7 @@ Partial Public Class S1202Business
                     ' Nothing, children are written with an empty string and cannot be told apart
                     ' from other such events.
                     parametrosDmDev.Add("idESocialEvento", If(s1202.IdESocial, ""))
-                    Dim f As Boolean = contexto.Execute(sSQL3, parametrosDmDev, tran) > 0
+                    contexto.Execute(sSQL3, parametrosDmDev, tran)
 
                     If Not IsNothing(objDmDev) Then
 
@@ -182,7 +182,7 @@ Partial Public Class S1202Business
 
                             Dim parametrosIdeEstab As New DynamicParameters(infoPerApuIdeEstab)
                             parametrosIdeEstab.Add("idESocialEvento", If(s1202.IdESocial, ""))
-                            Dim fSQL1202InfoPerIdeEstab As Boolean = contexto.Execute(sSQL1202InfoPerIdeEstab, parametrosIdeEstab, tran) > 0
+                            contexto.Execute(sSQL1202InfoPerIdeEstab, parametrosIdeEstab, tran)
 
                             ' An establishment with no pay-statement list is saved without
                             ' children rather than failing.
@@ -192,7 +192,7 @@ Partial Public Class S1202Business
                                         "VALUES (@idESocialEvento, @matricula, @IDTrabalhador, @ideDmDev); "
                                     Dim parametrosRemunPerApur As New DynamicParameters(infoRemunPerApur)
                                     parametrosRemunPerApur.Add("idESocialEvento", If(s1202.IdESocial, ""))
-                                    Dim f4 As Boolean = contexto.Execute(sSQL4, parametrosRemunPerApur, tran) > 0
+                                    contexto.Execute(sSQL4, parametrosRemunPerApur, tran)
 
                                     If Not IsNothing(infoRemunPerApur) Then
                                         For Each infoItensRemun As S1202InfoPerApurItensRemun In infoRemunPerApur.listaInfoPerApurItensRemun
@@ -201,7 +201,7 @@ Partial Public Class S1202Business
                                                 "VALUES ( @idESocialEvento, @codRubr, @ideTabRubr, @qtdRubr, @fatorRubr, @vrRubr, @indApurIR, @ideDmDev) "
                                             Dim parametrosItensRemun As New DynamicParameters(infoItensRemun)
                                             parametrosItensRemun.Add("idESocialEvento", If(s1202.IdESocial, ""))
-                                            Dim f5 As Boolean = contexto.Execute(sSQL5, parametrosItensRemun, tran) > 0
+                                            contexto.Execute(sSQL5, parametrosItensRemun, tran)
 
                                         Next
                                     End If
@@ -257,7 +257,7 @@ Partial Public Class S1202Business
 
                             If Not IsNothing(objRec) Then
                                 Dim sTxt3 As String = "update S1202 set excluido = 1 where idEsocial = @idAux"
-                                Dim y As Boolean = contexto.Execute(sTxt3, New With {.idAux = objRec.IdESocial}) > 0
+                                contexto.Execute(sTxt3, New With {.idAux = objRec.IdESocial})
                             End If
                         End If
                     End If

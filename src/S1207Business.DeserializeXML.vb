@@ -326,7 +326,7 @@ Partial Public Class S1207Business
                 Dim card As Integer = VerificaRegitroS1207(s1207.IdESocial)
                 If card = 0 Then
                     If Me.Insert(s1207, s1207.idTipoRetorno) Then
-                        Dim logInserido As Boolean = Utils.InsertLog(s1207.IdESocial.ToString, "S1207", evento_strXML, strXMLrecibo, s1207.dataHora, s1207.Protocolo)
+                        Utils.InsertLog(s1207.IdESocial.ToString, "S1207", evento_strXML, strXMLrecibo, s1207.dataHora, s1207.Protocolo)
                     End If
                 End If
             End If

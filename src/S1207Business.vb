@@ -129,7 +129,7 @@ Partial Public Class S1207Business
 
                 ' The affected-row counts here and below are not checked. True means only that no
                 ' exception was raised.
-                Dim returnSqlAuxiliar = Execute(banco, sql, s1207, tran) > 0
+                Execute(banco, sql, s1207, tran)
                 ''--------------------------------------------------------------------------------
                 For Each dmDev In s1207.listaDmDev
 
@@ -141,7 +141,7 @@ Partial Public Class S1207Business
 
                     ' IDTrabalhador, ideDmDev and the other parameters come from the child object,
                     ' not from s1207. Each child must carry its own values.
-                    Dim returnSqlDmDev = Execute(banco, sqlDmDev, dmDev, tran) > 0
+                    Execute(banco, sqlDmDev, dmDev, tran)
 
                     '-----------------------------------------------------------------
 
@@ -152,7 +152,7 @@ Partial Public Class S1207Business
                         "INSERT INTO S1207InfoPerApurIdeEstab( idEsocial, IDTrabalhador, tpInsc, nrInsc, ideDmDev)" &
                         " VALUES ('" & Replace(s1207.IdESocial, "'", "''") & "', @IDTrabalhador, @tpInsc, @nrInsc, @ideDmDev)"
 
-                            Dim returnSqlInfoPerApurIdeEstab = Execute(banco, sqlInfoPerApurIdeEstab, iPerApurIdeEstab, tran) > 0
+                            Execute(banco, sqlInfoPerApurIdeEstab, iPerApurIdeEstab, tran)
 
                             ' Only listaInfoPerApur_IdeEstab is checked for Nothing. A Nothing
                             ' item list here throws.
@@ -161,7 +161,7 @@ Partial Public Class S1207Business
                                     "INSERT INTO S1207InfoPerApurItensRemun( idEsocial, ideDmDev, IDTrabalhador, codRubr, ideTabRubr, qtdRubr, fatorRubr, vrRubr, indApurIR)" &
                                     " VALUES ( '" & Replace(s1207.IdESocial, "'", "''") & "', @ideDmDev, @IDTrabalhador, @codRubr, @ideTabRubr, @qtdRubr, @fatorRubr, @vrRubr, @indApurIR );"
 
-                                Dim returnSqlInfoPerApurItensRemun = Execute(banco, sqlInfoPerApurItensRemun, iPerApurItensRemun, tran) > 0
+                                Execute(banco, sqlInfoPerApurItensRemun, iPerApurItensRemun, tran)
                             Next
                         Next
                     End If
@@ -199,7 +199,7 @@ Partial Public Class S1207Business
                             Dim recibex = (Query(Of S1207Mapping)(banco, sqlAux, New With {.numRec = trabalhadorRecbAux.nrRecibo})).SingleOrDefault
                             If Not IsNothing(recibex) Then
                                 Dim SQLUpdateAux = "update S1207 set excluido = 1 where idEsocial = @idAux"
-                                Dim returnSqlUpdateAux = Execute(banco, SQLUpdateAux, New With {.idAux = recibex.IdESocial}) > 0
+                                Execute(banco, SQLUpdateAux, New With {.idAux = recibex.IdESocial})
                             End If
                         End If
                     End If

@@ -294,7 +294,7 @@ Partial Public Class S1210Business
                 ' is written only together with the insert.
                 Dim S1210Inserido As Integer = VerificaRegitroS1210(mapping.IdESocial)
                 If S1210Inserido = 0 AndAlso Insert(mapping, mapping.idTipoRetorno.Value) <> 0 Then
-                    Dim Resultadora As Boolean = Utils.InsertLog(mapping.IdESocial.ToString, "S1210", respostaYmlEventoSemNameSpace, xmlRecibo, mapping.dataHora, mapping.Protocolo)
+                    Utils.InsertLog(mapping.IdESocial.ToString, "S1210", respostaYmlEventoSemNameSpace, xmlRecibo, mapping.dataHora, mapping.Protocolo)
                 End If
             End If
 

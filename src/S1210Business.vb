@@ -68,7 +68,7 @@ Partial Public Class S1210Business
                     ' set before Insert. The key is not generated or read back from the S1210
                     ' insert.
                     parametrosInfoPagto.Add("idESocialEvento", s1210.IdESocial)
-                    Dim retornoInfoPagto As Boolean = conn.Execute(sqlInfoPagto, parametrosInfoPagto, tran) <> 0
+                    conn.Execute(sqlInfoPagto, parametrosInfoPagto, tran)
 
                 Next
 
@@ -79,7 +79,7 @@ Partial Public Class S1210Business
                                 Dim sqlInfoIRCR As String = "INSERT INTO S1210InfoIRCR(idESocial, tpCR) VALUES (@idESocialEvento, @tpCR)"
                                 Dim parametrosInfoIRCR As New DynamicParameters(itemInfoIRCR)
                                 parametrosInfoIRCR.Add("idESocialEvento", s1210.IdESocial)
-                                Dim returnoInfoIRCR As Boolean = conn.Execute(sqlInfoIRCR, parametrosInfoIRCR, tran) <> 0
+                                conn.Execute(sqlInfoIRCR, parametrosInfoIRCR, tran)
 
                                 ' Each tpCR entry may carry its own dependant deductions. They are
                                 ' saved under the same event id, with no link to the tpCR row.
@@ -89,7 +89,7 @@ Partial Public Class S1210Business
                                             Dim sqlDdduneu As String = "INSERT INTO S1210DedDepen(idESocial, tpRend, cpfDep, vlrDedDep) VALUES (@idESocialEvento, @tpRend, @cpfDep, @vlrDedDep);"
                                             Dim parametrosDedDepen As New DynamicParameters(itemdeddepen)
                                             parametrosDedDepen.Add("idESocialEvento", s1210.IdESocial)
-                                            Dim retornodeddepen As Boolean = conn.Execute(sqlDdduneu, parametrosDedDepen, tran) <> 0
+                                            conn.Execute(sqlDdduneu, parametrosDedDepen, tran)
                                         Next
                                     End If
                                 End If
@@ -104,7 +104,7 @@ Partial Public Class S1210Business
                                         Dim sqlPensao As String = "INSERT INTO S1210PenAlim (idEsocial,tpRend,cpfDep,vlrDedPenAlim) VALUES (@idESocialEvento,@tpRend,@cpfDep,@vlrDedPenAlim)"
                                         Dim parametrosPensao As New DynamicParameters(itempenalim)
                                         parametrosPensao.Add("idESocialEvento", s1210.IdESocial)
-                                        Dim retornoPensao As Boolean = conn.Execute(sqlPensao, parametrosPensao, tran) <> 0
+                                        conn.Execute(sqlPensao, parametrosPensao, tran)
                                     Next
                                 End If
                             End If
@@ -114,7 +114,7 @@ Partial Public Class S1210Business
                                         Dim sqlPlaSaude As String = "INSERT INTO S1210PlanSaude (idEsocial,cnpjOper,regANS,vlrSaudeTit) VALUES (@idESocialEvento,@cnpjOper,@regANS,@vlrSaudeTit)"
                                         Dim parametrosPlaSaude As New DynamicParameters(itemPlaSaude)
                                         parametrosPlaSaude.Add("idESocialEvento", s1210.IdESocial)
-                                        Dim retornoPlaSaude As Boolean = conn.Execute(sqlPlaSaude, parametrosPlaSaude, tran) <> 0
+                                        conn.Execute(sqlPlaSaude, parametrosPlaSaude, tran)
                                     Next
                                 End If
                             End If
@@ -165,13 +165,13 @@ Partial Public Class S1210Business
                             Dim idAux = conn.Query(Of S1210Mapping)(sql, New With {.numRec = eventoS1210.nrRecibo}).SingleOrDefault()
                             If Not IsNothing(idAux) Then
                                 Dim updateAnterior As String = "update S1210 set excluido = 1 where idEsocial = @idAux"
-                                Dim retornoToUpdate As Boolean = conn.Execute(updateAnterior, New With {.idAux = idAux.IdESocial}) <> 0
+                                conn.Execute(updateAnterior, New With {.idAux = idAux.IdESocial})
                             End If
                         End If
 
                     End If
                     sql = "UPDATE S1210 SET retornoProcessamento = @retornoProcessamento, mensagemProcessamento = @mensagemProcessamento, idTipoRetorno = @idTipoRetorno, numeroRecibo = @numeroRecibo WHERE IdESocial = @IdESocial"
-                    Dim resultado As Int32 = conn.Execute(sql, New With {.retornoProcessamento = retornoProcessamento, .mensagemProcessamento = mensagemProcessamento, .idTipoRetorno = idTipoRetorno, .numeroRecibo = numeroRecibo, .IdESocial = IdESocial})
+                    conn.Execute(sql, New With {.retornoProcessamento = retornoProcessamento, .mensagemProcessamento = mensagemProcessamento, .idTipoRetorno = idTipoRetorno, .numeroRecibo = numeroRecibo, .IdESocial = IdESocial})
                     ' eventoS1210.Cpf is read here, so passing listLog requires that the event
                     ' exists in S1210. Otherwise this throws after the status is already saved.
                     If Not IsNothing(listLog) Then
@@ -181,7 +181,7 @@ Partial Public Class S1210Business
                     Return True
                 End If
                 sql = "UPDATE S1210 SET retornoProcessamento = @retornoProcessamento, mensagemProcessamento = @mensagemProcessamento, idTipoRetorno = @idTipoRetorno WHERE IdESocial = @IdESocial"
-                Dim resultado2 As Int32 = conn.Execute(sql, New With {.retornoProcessamento = retornoProcessamento, .mensagemProcessamento = mensagemProcessamento, .idTipoRetorno = idTipoRetorno, .IdESocial = IdESocial})
+                conn.Execute(sql, New With {.retornoProcessamento = retornoProcessamento, .mensagemProcessamento = mensagemProcessamento, .idTipoRetorno = idTipoRetorno, .IdESocial = IdESocial})
                 Return True
 
             End Using

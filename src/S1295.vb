@@ -55,7 +55,7 @@ Public Class S1295
                 ' Mes is padded, so month "7" gives Ano & "-07".
                 eventoAtual.IniValid = [Shared].Ano & "-" & [Shared].Mes.PadLeft(2, "0")
                 eventoAtual.FimValid = ""
-                Dim Resp1 = ArquivoEmUso("evento.xml")
+                ArquivoEmUso("evento.xml")
                 ' This is a relative path, so it resolves against the process current directory.
                 ' Every record overwrites the same evento.xml and eventoSigned.xml, so each one
                 ' must be signed and packaged before the next iteration.
@@ -129,11 +129,11 @@ Public Class S1295
                     Return Nothing
                 End If
 
-                Dim Resp = ArquivoEmUso("evento.xml")
+                ArquivoEmUso("evento.xml")
                 ' Only events that were packaged successfully are reported to the caller and
                 ' returned.
                 If (New Utils).Envelopar(eventoAtual) Then
-                    Dim Resp2 = ArquivoEmUso("evento.xml")
+                    ArquivoEmUso("evento.xml")
                     eventoList.Add(eventoAtual)
                     result.Add(entity)
                 End If

@@ -49,7 +49,7 @@ Public Class S1298
                 eventoAtual.IniValid = [Shared].Ano & "-" & [Shared].Mes.PadLeft(2, "0")
                 eventoAtual.FimValid = ""
 
-                Dim Resp1 = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
+                ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
 
                 ' The same file under CaminhoPastaXml is overwritten for each record, so signing
                 ' and packaging must finish before the next iteration.
@@ -106,11 +106,11 @@ Public Class S1298
                     Return Nothing
                 End If
 
-                Dim Resp = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
+                ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
 
                 ' Only packaged events reach eventoList and the result.
                 If (New Utils).Envelopar(eventoAtual) Then
-                    Dim Resp2 = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
+                    ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
                     eventoList.Add(eventoAtual)
                     result.Add(entity)
                 End If

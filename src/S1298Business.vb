@@ -87,7 +87,7 @@ Public Class S1298Business
                     ' A failed return keeps the stored numeroRecibo and reports True even when no
                     ' row matched IdESocial.
                     Dim sql As String = "UPDATE S1298 SET retornoProcessamento = @retornoProcessamento, mensagemProcessamento = @mensagemProcessamento, idTipoRetorno = @idTipoRetorno WHERE IdESocial = @IdESocial"
-                    Dim atualizado As Boolean = conn.Execute(sql, New With {.retornoProcessamento = retornoProcessamento, .mensagemProcessamento = mensagemProcessamento, .idTipoRetorno = idTipoRetorno, .IdESocial = IdESocial}) <> 0
+                    conn.Execute(sql, New With {.retornoProcessamento = retornoProcessamento, .mensagemProcessamento = mensagemProcessamento, .idTipoRetorno = idTipoRetorno, .IdESocial = IdESocial})
                     Return True
 
                 End If
@@ -658,7 +658,7 @@ Public Class S1298Business
 
                 ' Writes the protocol into logXml, matching its id to IdESocial. S1298 itself is
                 ' not touched, and True is returned whatever the row count.
-                Dim linhas As Integer = conn.Execute("UPDATE logXml SET protocolo = @protocolo WHERE id = @idESocial", s1298)
+                conn.Execute("UPDATE logXml SET protocolo = @protocolo WHERE id = @idESocial", s1298)
                 Return True
 
             End Using
@@ -712,7 +712,7 @@ Public Class S1298Business
                     ' the same latest dataHora make SingleOrDefault throw, and the method returns
                     ' False through the Catch.
                     Dim sql3 As String = "update S1298 set excluido = 1 where idEsocial = @id"
-                    Dim control As Boolean = conn.Execute(sql3, New With {.id = s1298.IdESocial}) <> 0
+                    conn.Execute(sql3, New With {.id = s1298.IdESocial})
 
                     Return True
                 Else
@@ -844,7 +844,7 @@ Public Class S1298Business
                     If Not Insert(retorno, retorno.idTipoRetorno) Then
                         Return Nothing
                     End If
-                    Dim retornolog = Utils.InsertLog(retorno.IdESocial.ToString, "S1298", Stringevento, informacoesReciboSemCabecalho, retorno.dataHora, retorno.Protocolo)
+                    Utils.InsertLog(retorno.IdESocial.ToString, "S1298", Stringevento, informacoesReciboSemCabecalho, retorno.dataHora, retorno.Protocolo)
                 End If
 
             End If

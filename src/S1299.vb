@@ -49,7 +49,7 @@ Public Class S1299
                 eventoAtual.Schema = "http://www.esocial.gov.br/schema/evt/evtFechaEvPer/" & Utils.RetornaVersaoXSD(Utils.eventoXml(eventoAtual.Nome), [Shared].VersaoEsocial)
                 eventoAtual.XSD = Utils.eventoXml(eventoAtual.Nome)
                 eventoAtual.IniValid = [Shared].Ano & "-" & [Shared].Mes.PadLeft(2, "0")
-                Dim Resp1 = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
+                ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
 
                 ' A single shared file under CaminhoPastaXml is rewritten for each record, so each
                 ' one must be signed and packaged before the loop moves on.
@@ -120,10 +120,10 @@ Public Class S1299
                     Return Nothing
                 End If
 
-                Dim Resp = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
+                ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
                 ' Only packaged events are added to eventoList and returned.
                 If (New Utils).Envelopar(eventoAtual) Then
-                    Dim Resp2 = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
+                    ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
                     eventoList.Add(eventoAtual)
                     result.Add(entity)
                 End If

@@ -50,7 +50,7 @@ Public Class S1300
                 ' Mes is padded, so month "7" gives Ano & "-07".
                 eventoAtual.IniValid = [Shared].Ano & "-" & [Shared].Mes.PadLeft(2, "0")
                 eventoAtual.FimValid = ""
-                Dim Resp1 = ArquivoEmUso("evento.xml")
+                ArquivoEmUso("evento.xml")
                 ' This is a relative path, resolved against the current directory. It is
                 ' overwritten per record, so each record is signed and packaged before the next.
                 Using writer = New System.Xml.XmlTextWriter("evento.xml", Nothing)
@@ -127,10 +127,10 @@ Public Class S1300
                     Return Nothing
                 End If
 
-                Dim Resp = ArquivoEmUso("evento.xml")
+                ArquivoEmUso("evento.xml")
                 ' Only packaged events reach eventoList and the result.
                 If (New Utils).Envelopar(eventoAtual) Then
-                    Dim Resp2 = ArquivoEmUso("evento.xml")
+                    ArquivoEmUso("evento.xml")
                     eventoList.Add(eventoAtual)
                     result.Add(entity)
                 End If
