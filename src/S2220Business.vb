@@ -190,7 +190,7 @@ Public Class S2220Business
                         Dim parametrosExame As New DynamicParameters(item)
                         parametrosExame.Add("IdESocialEvento", If(s2220.IdESocial, ""))
 
-                        Dim ok1 As Boolean = ux.Execute(sqlST1, parametrosExame, tran) <> 0
+                        ux.Execute(sqlST1, parametrosExame, tran)
 
                     Next
 

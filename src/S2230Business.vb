@@ -1555,7 +1555,7 @@ Public Class S2230Business
                     ' idTipoRetorno is the 1 or 2 decided above.
                     If Insert(s2230, s2230.idTipoRetorno) Then
 
-                        Dim Inseriu = Utils.InsertLog(s2230.idESocial.ToString, "S2230", stringEvento, stringReciboQ2, s2230.dataHora, s2230.Protocolo)
+                        Utils.InsertLog(s2230.idESocial.ToString, "S2230", stringEvento, stringReciboQ2, s2230.dataHora, s2230.Protocolo)
                     End If
 
                 End If

@@ -265,13 +265,13 @@ Public Class S2240
                     Return Nothing
                 End If
 
-                Dim result2 = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
+                ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
 
                 ' Records whose wrapping fails are skipped silently. Neither the event nor the
                 ' record is returned, and the loop continues.
                 Dim ok = New Utils().Envelopar(evento)
                 If ok Then
-                    Dim fimresult = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
+                    ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
                     eventoList.Add(evento)
                     dadosLista.Add(item)
                 End If

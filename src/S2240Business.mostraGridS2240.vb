@@ -215,7 +215,7 @@ Partial Public Class S2240Business
                 ' Dapper fills @protocolo and @idESocial from the properties of s2240 with
                 ' matching names. The returned row count is not checked, so True means only that
                 ' the statement ran.
-                Dim query As Integer = bd.Execute("UPDATE logXML SET protocolo = @protocolo WHERE  id = @idESocial", s2240)
+                bd.Execute("UPDATE logXML SET protocolo = @protocolo WHERE  id = @idESocial", s2240)
                 Return True
             End Using
         Catch ex As Exception

@@ -232,7 +232,7 @@ Partial Public Class S2240Business
                         ' comes from the parent, which ties the child row to its S2240 row.
                         Dim parametrosAgNoc = New DynamicParameters(agNoc)
                         parametrosAgNoc.Add("IdEsocial", s2240.IdESocial)
-                        Dim resultadoAgNoc = conexao.Execute(queryAgNoc, parametrosAgNoc, tran) > 0
+                        conexao.Execute(queryAgNoc, parametrosAgNoc, tran)
                         If Not IsNothing(agNoc.listaEpcEpi) Then
                             For Each epcEpi In agNoc.listaEpcEpi
                                 Dim queryEpcEpi = "INSERT INTO S2240EpcEpi(
@@ -257,7 +257,7 @@ Partial Public Class S2240Business
                                 ' agent and parent record.
                                 Dim parametrosEpcEpi = New DynamicParameters(epcEpi)
                                 parametrosEpcEpi.Add("IdEsocial", s2240.IdESocial)
-                                Dim resultadoEpcEpi = conexao.Execute(queryEpcEpi, parametrosEpcEpi, tran) > 0
+                                conexao.Execute(queryEpcEpi, parametrosEpcEpi, tran)
                             Next
                         End If
                     Next
@@ -289,7 +289,7 @@ Partial Public Class S2240Business
                         ' IDRisco; only IdEsocial is taken from the parent.
                         Dim parametrosRespReg = New DynamicParameters(respReg)
                         parametrosRespReg.Add("IdEsocial", s2240.IdESocial)
-                        Dim resultadoRespReg = conexao.Execute(queryRespReg, parametrosRespReg, tran) > 0
+                        conexao.Execute(queryRespReg, parametrosRespReg, tran)
 
                     Next
                 End If

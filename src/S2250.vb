@@ -52,7 +52,7 @@ Public Class S2250
                 evento.IniValid = [Shared].Ano & "-" & [Shared].Mes.PadLeft(2, "0")
                 evento.FimValid = ""
 
-                Dim result = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
+                ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
                 Using tw = New XmlTextWriter([Shared].CaminhoPastaXml & "\evento.xml", Nothing)
                     Dim confirmaModificacao = False
                     If (item.IdESocial = "0") OrElse IsNothing(item.IdESocial) Then
@@ -138,11 +138,11 @@ Public Class S2250
                     Return Nothing
                 End If
 
-                Dim result2 = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
+                ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
 
                 Dim ok = New Utils().Envelopar(evento)
                 If ok Then
-                    Dim fimresult = ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
+                    ArquivoEmUso([Shared].CaminhoPastaXml & "\evento.xml")
                     eventoList.Add(evento)
                     dadosLista.Add(item)
                 End If

@@ -193,7 +193,7 @@ Partial Public Class S2299Business
                         ' not through anything the item carries.
                         Dim parametrosDmDev As New DynamicParameters(itemDmDev)
                         parametrosDmDev.Add("idESocial", s2299.IdESocial)
-                        Dim retornoDmDev As Boolean = e.Execute(querySTRDmDev, parametrosDmDev, tran)
+                        e.Execute(querySTRDmDev, parametrosDmDev, tran)
 
                         ' A Nothing list is skipped. An empty list simply inserts no rows.
                         If Not IsNothing(itemDmDev.listaInfoPerApur_IdeEstabLot) Then
@@ -205,7 +205,7 @@ Partial Public Class S2299Business
                                 ' item. Only idESocial is taken from the parent.
                                 Dim parametrosIdeEstabLot As New DynamicParameters(itemIdeEstabLot)
                                 parametrosIdeEstabLot.Add("idESocial", s2299.IdESocial)
-                                Dim retornoIdeEstabLot As Boolean = e.Execute(querySTR_IdeEstabLot, parametrosIdeEstabLot, tran)
+                                e.Execute(querySTR_IdeEstabLot, parametrosIdeEstabLot, tran)
 
                                 If Not IsNothing(itemIdeEstabLot.listaDetVerbas) Then
                                     For Each itemDetVerbas As S2299InfoPerApur_DetVerbas In itemIdeEstabLot.listaDetVerbas
@@ -218,7 +218,7 @@ Partial Public Class S2299Business
                                         ' DmDev for the rows to line up.
                                         Dim parametrosDetVerbas As New DynamicParameters(itemDetVerbas)
                                         parametrosDetVerbas.Add("idESocial", s2299.IdESocial)
-                                        Dim retornoDetVerbas As Boolean = e.Execute(querySTR_DetVerbas, parametrosDetVerbas, tran)
+                                        e.Execute(querySTR_DetVerbas, parametrosDetVerbas, tran)
 
                                     Next
                                 End If
@@ -240,7 +240,7 @@ Partial Public Class S2299Business
                                 "VALUES (@idESocial, @IDTrabalhador, @tpInsc, @nrInsc, @codCateg, @vlrRemunOE)"
                         Dim parametrosRemunOE As New DynamicParameters(item)
                         parametrosRemunOE.Add("idESocial", s2299.IdESocial)
-                        Dim retornoRemunOE As Boolean = e.Execute(querySTR_remunOE, parametrosRemunOE, tran)
+                        e.Execute(querySTR_remunOE, parametrosRemunOE, tran)
 
                     Next
                 End If

@@ -338,7 +338,7 @@ Partial Public Class S2300Business
                     If Insert(_mapping, _mapping.IDTipoRetorno.Value) Then
                         ' The log keeps the event XML and the receipt XML side by side, with the
                         ' reception time and batch protocol.
-                        Dim Logs = Utils.InsertLog(_mapping.IdESocial.ToString, "S2300", outerXml, outerXml4, _mapping.dataHora, _mapping.Protocolo)
+                        Utils.InsertLog(_mapping.IdESocial.ToString, "S2300", outerXml, outerXml4, _mapping.dataHora, _mapping.Protocolo)
                     End If
                 End If
             End If

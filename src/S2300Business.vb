@@ -159,7 +159,7 @@ Partial Public Class S2300Business
                         ' A parent without IdESocial stores its dependents under an empty string,
                         ' not NULL.
                         parametros.Add("idESocialTrabalhador", If(s2300.IdESocial, ""))
-                        Dim resultDependente = banco.Execute(sql, parametros, tran) <> 0
+                        banco.Execute(sql, parametros, tran)
 
 
                     Next

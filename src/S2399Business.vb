@@ -122,7 +122,7 @@ Public Class S2399Business
                             ' taken from item.
                             parametrosDmDev.Add("idESocialEvento", s2399.IdESocial)
 
-                            Dim y As Integer = banco.Execute(consultaInsert2, parametrosDmDev, tran)
+                            banco.Execute(consultaInsert2, parametrosDmDev, tran)
 
                             If Not IsNothing(item.listaIdeEstabLot) Then
                                 If item.listaIdeEstabLot.Count > 0 Then
@@ -987,7 +987,7 @@ Public Class S2399Business
                     If Insert(s2399, s2399.IDTipoRetorno) Then
 
                         ' The log is written only when Insert succeeded.
-                        Dim error_ As Boolean = Utils.InsertLog(s2399.IdESocial.ToString(), "S2399", xml1, xml5, s2399.dataHora, s2399.Protocolo)
+                        Utils.InsertLog(s2399.IdESocial.ToString(), "S2399", xml1, xml5, s2399.dataHora, s2399.Protocolo)
                     End If
                 End If
 

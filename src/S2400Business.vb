@@ -192,7 +192,7 @@ Public Class S2400Business
 
                     sqlD = "INSERT INTO S2400Dependentes (idEsocial, tpDep, nmDep, dtNascto, cpfDep, sexoDep, depIRRF, incFisMen, IDTrabalhador, IDDependente, cpf) VALUES ( @idEsocial, @tpDep, @nmDep, @dtNascto, @cpfDep, @sexoDep, @depIRRF, @incFisMen, @IDTrabalhador, @IDDependente, @cpf)"
 
-                    Dim retD = banco.Execute(sqlD, d, tran) <> 0
+                    banco.Execute(sqlD, d, tran)
                 Next
 
 

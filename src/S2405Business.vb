@@ -100,7 +100,7 @@ Public Class S2405Business
                               " (idEsocial, tpDep, nmDep, dtNascto, cpfDep, sexoDep, depIRRF, incFisMen, IDTrabalhador, IDDependente, cpf)" &
                               " VALUES ( @idEsocial, @tpDep, @nmDep, @dtNascto, @cpfDep, @sexoDep, @depIRRF, @incFisMen, @IDTrabalhador, @IDDependente, @cpf)"
 
-                    Dim retornoDependente As Boolean = con.Execute(sqlDependente, dependente, tran)
+                    con.Execute(sqlDependente, dependente, tran)
                 Next
 
                 tran.Commit()

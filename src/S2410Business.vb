@@ -1279,7 +1279,7 @@ Public Class S2410Business
                 Dim reg = VerificaRegitroS2410(S2410.IdESocial)
                 If reg = 0 Then
                     If Insert(S2410, S2410.idTipoRetorno) Then
-                        Dim success As Boolean = Utils.InsertLog(S2410.IdESocial.ToString, "S2410", xmlEvento, xmlEsocialRecibo, S2410.dataHora, S2410.Protocolo)
+                        Utils.InsertLog(S2410.IdESocial.ToString, "S2410", xmlEvento, xmlEsocialRecibo, S2410.dataHora, S2410.Protocolo)
                     End If
                 End If
             End If

@@ -993,7 +993,7 @@ Public Class S2420Business
                     If Insert(item, item.idTipoRetorno) Then
                         ' The log uses the same IdESocial, reception time and protocol as the stored
                         ' row.
-                        Dim bll = Utils.InsertLog(item.IdESocial.ToString, "S2420", xmlEvento, ReceiptXML, item.dataHora, item.Protocolo)
+                        Utils.InsertLog(item.IdESocial.ToString, "S2420", xmlEvento, ReceiptXML, item.dataHora, item.Protocolo)
                     End If
                 End If
             End If
