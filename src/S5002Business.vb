@@ -59,7 +59,7 @@ Public Class S5002Business
 
                 Dim sqlIsertS5002 = "INSERT INTO S5002( idESocial, IDEvento, nome, nrRecArqBase, perApur, tpInsc, nrInsc, Cpf, Protocolo, retornoProcessamento, mensagemProcessamento, idTipoRetorno, numeroRecibo, IDOperacao, dataHora, Usuario, Maquina, excluido, versaoEsocial, IDEsocialEvento, tpAmb, verProc) VALUES ( @idESocial, @IDEvento, @nome, @nrRecArqBase, @perApur, @tpInsc, @nrInsc, @Cpf, @Protocolo, @retornoProcessamento, @mensagemProcessamento, @idTipoRetorno, @numeroRecibo, @IDOperacao, @dataHora, @Usuario, @Maquina, @excluido, @versaoEsocial, @IDEsocialEvento, @tpAmb, @verProc);"
 
-                Dim inserirs5002 As Boolean = Connection.Execute(sqlIsertS5002, s5002, tran) <> 0
+                Connection.Execute(sqlIsertS5002, s5002, tran)
 
                 ' Child objects carry the IDEsocial and ideDmDev values set by FiltraDados.
                 ' ValoresEsocial and RelatorioDadosEsocial later join on exactly these columns.
@@ -110,7 +110,7 @@ Public Class S5002Business
                     ' listaDmDev is not Nothing.
                     If Not IsNothing(s5002.infoIRComplem) Then
                         Dim sqlInfoIRComplem = "INSERT INTO [dbo].[S5002InfoIRComplem](idEsocial, dtLaudo) VALUES (@idEsocial, @dtLaudo);"
-                        Dim insertInfoIRComplem As Boolean = Connection.Execute(sqlInfoIRComplem, s5002.infoIRComplem, tran) <> 0
+                        Connection.Execute(sqlInfoIRComplem, s5002.infoIRComplem, tran)
 
 
                         If Not IsNothing(s5002.infoIRComplem.ideDep) Then
@@ -130,7 +130,7 @@ Public Class S5002Business
                                 If s5002.infoIRComplem.infoIRCR.Count > 0 Then
                                     For Each infoIRCR As S5002InfoIRCR In s5002.infoIRComplem.infoIRCR
                                         Dim sqlInsertinfoIRCR = "INSERT INTO [dbo].[S5002InfoIRCR](idEsocial, tpCR) VALUES (@idEsocial, @tpCR);"
-                                        Dim insertinfoIrcr As Boolean = Connection.Execute(sqlInsertinfoIRCR, infoIRCR, tran) <> 0
+                                        Connection.Execute(sqlInsertinfoIRCR, infoIRCR, tran)
 
 
                                         'Insere em [dbo].[S5002DedDepen]

@@ -195,21 +195,21 @@ Public Class S5003Business
                         ' also match idESocial.
                         Dim sSQL1 = "INSERT INTO S5003IdeEstab( idESocial, tpInsc, nrInsc, ideEstab_id, infoFgts_id)" &
                                 " VALUES ( @idESocial, @tpInsc, @nrInsc, @ideEstab_id, @infoFgts_id);"
-                        Dim i1 As Boolean = banco.Execute(sSQL1, ideEstabLot, tran) <> 0
+                        banco.Execute(sSQL1, ideEstabLot, tran)
 
                         If Not IsNothing(ideEstabLot.listaIdeLotacao) Then
 
                             For Each ideLotacao In ideEstabLot.listaIdeLotacao
                                 Dim sql2 = "INSERT INTO S5003IdeLotacao( idESocial, codLotacao, tpLotacao, ideEstab_id, ideLotacao_id, tpInsc, nrInsc)" &
                                 " VALUES ( @idESocial, @codLotacao, @tpLotacao, @ideEstab_id, @ideLotacao_id, @tpInsc, @nrInsc);"
-                                Dim i2 As Boolean = banco.Execute(sql2, ideLotacao, tran) <> 0
+                                banco.Execute(sql2, ideLotacao, tran)
 
                                 If Not IsNothing(ideLotacao.listaInfoTrabFGTS) Then
 
                                     For Each infoTrabFGTS In ideLotacao.listaInfoTrabFGTS
                                         Dim sSqlInfo = "INSERT INTO S5003InfoTrabFGTS( idesocial, matricula, codCateg, categOrig, tpRegTrab, remunSuc, dtDeslig, mtvDeslig, dtTerm, mtvDesligTSV, tpInsc, nrInsc, matricAnt, dtAdm, nrProcJud, infoTrabFGTS_id, ideLotacao_id)" &
                                 " VALUES ( @idesocial, @matricula, @codCateg, @categOrig, @tpRegTrab, @remunSuc, @dtDeslig, @mtvDeslig, @dtTerm, @mtvDesligTSV, @tpInsc, @nrInsc, @matricAnt, @dtAdm, @nrProcJud, @infoTrabFGTS_id, @ideLotacao_id ) ; "
-                                        Dim i3 As Boolean = banco.Execute(sSqlInfo, infoTrabFGTS, tran) <> 0
+                                        banco.Execute(sSqlInfo, infoTrabFGTS, tran)
 
                                         If Not IsNothing(infoTrabFGTS.listaBasePerApur) Then
 
@@ -220,14 +220,14 @@ Public Class S5003Business
                                                 ' not from infoTrabFGTS_id.
                                                 Dim sSqlPer = "INSERT INTO S5003BasePerApur( idesocial, tpValor, indIncid, remFGTS, dpsFGTS, infoBaseFgts_id)" &
                                 " VALUES ( @idesocial, @tpValor, @indIncid, @remFGTS, @dpsFGTS, @infoBaseFgts_id );"
-                                                Dim i4 As Boolean = banco.Execute(sSqlPer, basePerApur, tran) <> 0
+                                                banco.Execute(sSqlPer, basePerApur, tran)
 
                                                 If Not IsNothing(basePerApur.listaDetRubrSusp) Then
 
                                                     For Each detRubrSusp In basePerApur.listaDetRubrSusp
                                                         Dim sSqlDetalhe = "INSERT INTO S5003DetRubrSusp( idEsocial, codRubr, ideTabRubr, vrRubr, detRubrSusp_id, basePerApur_Id )" &
                                 " VALUES ( @idEsocial, @codRubr, @ideTabRubr, @vrRubr, @detRubrSusp_id, @basePerApur_Id);"
-                                                        Dim i5 As Boolean = banco.Execute(sSqlDetalhe, detRubrSusp, tran) <> 0
+                                                        banco.Execute(sSqlDetalhe, detRubrSusp, tran)
                                                     Next
                                                 End If
                                             Next

@@ -245,7 +245,7 @@ Public Class S5011Business
                 ' its own object, which FiltraDados filled with the header's IdESocial. Dapper
                 ' fills each @name from the property of the same name on the object passed as
                 ' param, and Execute returns the number of affected rows.
-                Dim s5011Inserido As Boolean = esocial.Execute(sql:=sqlESocial, param:=s5011, transaction:=tran) <> 0
+                esocial.Execute(sql:=sqlESocial, param:=s5011, transaction:=tran)
 
                 If Not IsNothing(s5011.listaIdeEstab) Then
                     For Each itemIdeEstab In s5011.listaIdeEstab
@@ -268,7 +268,7 @@ Public Class S5011Business
                             "@fap, " &
                             "@aliqRatAjust, " &
                             "@indSubstPatrObra );"
-                        Dim s5011IdeEstabInserido As Boolean = esocial.Execute(sql:=sqlS5011IdeEstab, param:=itemIdeEstab, transaction:=tran) <> 0
+                        esocial.Execute(sql:=sqlS5011IdeEstab, param:=itemIdeEstab, transaction:=tran)
 
                         If Not IsNothing(itemIdeEstab.listaIdeLotacao) Then
                             For Each itemIdeLotacao In itemIdeEstab.listaIdeLotacao
@@ -319,7 +319,7 @@ Public Class S5011Business
                                     "@vrBcCp13, " &
                                     "@vrDescCP, " &
                                     "@cnpjOpPortuarioInfoSubstPatrOpPort);"
-                                Dim s5011IdeLotacaoInserido As Boolean = esocial.Execute(sql:=sqlS5011IdeLotacao, param:=itemIdeLotacao, transaction:=tran) <> 0
+                                esocial.Execute(sql:=sqlS5011IdeLotacao, param:=itemIdeLotacao, transaction:=tran)
 
                                 If Not IsNothing(itemIdeLotacao.listaBasesRemun) Then
                                     For Each itemBasesRemun In itemIdeLotacao.listaBasesRemun
@@ -382,7 +382,7 @@ Public Class S5011Business
                                         "@vrCalcSenat, " &
                                         "@vrSalFam, " &
                                         "@vrSalMat);"
-                                        Dim s5011basesRemunInserido As Boolean = esocial.Execute(sql:=sqlBasesRemun, param:=itemBasesRemun, transaction:=tran) <> 0
+                                        esocial.Execute(sql:=sqlBasesRemun, param:=itemBasesRemun, transaction:=tran)
                                     Next
                                 End If
                             Next
@@ -407,7 +407,7 @@ Public Class S5011Business
                                     "@vrCPSusp, " &
                                     "@vrRatSusp, " &
                                     "@vrSenarSusp);"
-                                Dim s5011basesComercInserido As Boolean = esocial.Execute(sql:=sqlBasesComerc, param:=itemBasesComerc, transaction:=tran) <> 0
+                                esocial.Execute(sql:=sqlBasesComerc, param:=itemBasesComerc, transaction:=tran)
                             Next
                         End If
 
@@ -426,7 +426,7 @@ Public Class S5011Business
                                     "@tpCR, " &
                                     "@vrCR, " &
                                     "@vrSuspCR);"
-                                Dim s5011infoCREstabInserido As Boolean = esocial.Execute(sql:=sqlInfoCREstab, param:=itemInfoCREstab, transaction:=tran) <> 0
+                                esocial.Execute(sql:=sqlInfoCREstab, param:=itemInfoCREstab, transaction:=tran)
                             Next
                         End If
                     Next
@@ -445,7 +445,7 @@ Public Class S5011Business
                             "@tpCR, " &
                             "@vrCR, " &
                             "@vrCRSusp );"
-                        Dim listaInfoCRContribInserido As Boolean = esocial.Execute(sql:=sqlInfoCRContrib, param:=itemInfoCRContrib, transaction:=tran) <> 0
+                        esocial.Execute(sql:=sqlInfoCRContrib, param:=itemInfoCRContrib, transaction:=tran)
                     Next
                 End If
                 tran.Commit()

@@ -45,7 +45,7 @@ Public Class S5012Business
                 If conn.State = ConnectionState.Closed Then conn.Open()
                 Using tran = conn.BeginTransaction()
                 Dim stringSQL = "INSERT INTO [dbo].[S5012]( [IdESocial], [Protocolo], [retornoProcessamento], [mensagemProcessamento], [idTipoRetorno], [numeroRecibo], [IDOperacao], [dataHora], [Usuario], [Maquina], [excluido], [versaoEsocial], [IDEsocialEvento], [tpAmb], [IdEvento], [indApuracao], [perApur], [tpInsc], [nrInsc], [nrRecArqBase], [indExistInfo], [verProc]) VALUES ( @IdESocial, @Protocolo, @retornoProcessamento, @mensagemProcessamento, @idTipoRetorno, @numeroRecibo, @IDOperacao, @dataHora, @Usuario, @Maquina, @excluido, @versaoEsocial, @IDEsocialEvento, @tpAmb, @IdEvento, @indApuracao, @perApur, @tpInsc, @nrInsc, @nrRecArqBase, @indExistInfo, @verProc )"
-                Dim verificacao = conn.Execute(stringSQL, s5012, tran) <> 0
+                conn.Execute(stringSQL, s5012, tran)
 
                 'Criar as listas 
                 If Not IsNothing(s5012.listaInfoCRDia) Then

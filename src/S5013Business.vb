@@ -112,11 +112,11 @@ Public Class S5013Business
                         If Not IsNothing(ideEstab.listaIdeLotacao) Then
                             For Each ideLotacao In ideEstab.listaIdeLotacao
                                 Dim sql3 = ("INSERT INTO S5013IdeLotacao( IDEsocial, codLotacao, tpLotacao, tpInsc, nrInsc) VALUES ( @IDEsocial, @codLotacao, @tpLotacao, @tpInsc, @nrInsc);")
-                                Dim retorno3 = banco.Execute(sql3, ideLotacao, tran) <> 0
+                                banco.Execute(sql3, ideLotacao, tran)
                                 If Not IsNothing(ideLotacao.listaBasePerApur) Then
                                     For Each basePerApur In ideLotacao.listaBasePerApur
                                         Dim sql4 = ("INSERT INTO S5013BasePerApur( IDEsocial, tpValor, indIncid, baseFGTS, vrFGTS) VALUES (@IDEsocial, @tpValor, @indIncid, @baseFGTS, @vrFGTS );")
-                                        Dim retorno4 = banco.Execute(sql4, basePerApur, tran) <> 0
+                                        banco.Execute(sql4, basePerApur, tran)
                                     Next
                                 End If
                             Next
