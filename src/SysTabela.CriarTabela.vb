@@ -268,13 +268,13 @@ Partial Public Class SysTabela
                         ' are not listed, so they start as NULL. Adding another row with tpAmb 1
                         ' fails on the UNIQUE constraint.
                         Dim prodRestrita = "insert into ValoresParametros(ID,dataObrigatoriedade1,dataObrigatoriedade2, dataObrigatoriedade3, dataObrigatoriedade4, grupo, tpAmb) VALUES (1,'2021-01-01','2021-11-21','2022-04-01','2022-06-01',4,1);"
-                        Dim iret2 = conn.Execute(prodRestrita)
+                        conn.Execute(prodRestrita)
 
                         ' This row has ID 2 and tpAmb 2, which TiposAmbientes seeds as 'Produção
                         ' restrita'. Its second, third and fourth dates are all 2017-08-01. The
                         ' two gera* columns start as NULL here as well.
                         Dim homo = "insert into ValoresParametros(ID,dataObrigatoriedade1,dataObrigatoriedade2, dataObrigatoriedade3, dataObrigatoriedade4, grupo, tpAmb) VALUES (2,'2017-01-01','2017-08-01','2017-08-01','2017-08-01',4,2);"
-                        Dim iRet3 = conn.Execute(homo)
+                        conn.Execute(homo)
 
                         ' Only the CREATE TABLE result is returned. Either INSERT failing throws
                         ' and ends in the Catch, which returns False after the table has already

@@ -146,7 +146,7 @@ Partial Public Class SysTabela
                 If conn.State <> System.Data.ConnectionState.Open Then conn.Open()
                 Using tran As SqlClient.SqlTransaction = conn.BeginTransaction()
                     Dim queryDel As String = "Delete from RelatoriosErrosDescricoes"
-                    Dim resultadoDel As Boolean = conn.Execute(queryDel, Nothing, tran) <> 0
+                    conn.Execute(queryDel, Nothing, tran)
 
                     conn.Execute(queryInsert, Nothing, tran)
                     tran.Commit()

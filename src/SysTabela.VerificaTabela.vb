@@ -151,7 +151,7 @@ Partial Public Class SysTabela
                 resp = VerificaCriarColuna("ID", "int", "", 0, False, False, False, nomeTabela)
                 ' ComparaDadosRelatoriosErrosDescricoes runs only when the table already existed.
                 ' In the run that creates the table it is skipped until the next run.
-                Dim respComparador As Boolean = ComparaDadosRelatoriosErrosDescricoes()
+                ComparaDadosRelatoriosErrosDescricoes()
             End If
 
             'tabela de sincronizações e-social
@@ -1727,7 +1727,7 @@ Partial Public Class SysTabela
                             ' ADO.NET reports -1 rows affected for a DDL statement, so this number
                             ' says nothing about success. A failed drop throws into the Catch
                             ' below instead.
-                            Dim respAlterNulo As Integer = csc.Execute(sqlDeletaConstraint)
+                            csc.Execute(sqlDeletaConstraint)
 
                         End If
 

@@ -120,7 +120,7 @@ Public Class Utils
                             ' not from the database server. Every insert in this method uses that
                             ' format.
                             Dim sqlInserirLog = "INSERT INTO logXML( evento, xml_envio, xml_retorno, id, dataHora, usuario, maquina, IDTipoAmbiente, IDTipoRetorno, protocolo) VALUES ( @evento, @xml_envio, @xml_retorno, @id, '" & DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") & "', @usuario, @maquina, @IDTipoAmbiente, @IDTipoRetorno, @protocolo );"
-                            Dim RegistroInseridoLog As Boolean = cnnLog.Execute(sqlInserirLog, log) ' 1 Registro inserido, 0 Erro ao inserir
+                            cnnLog.Execute(sqlInserirLog, log) ' 1 Registro inserido, 0 Erro ao inserir
                         End If
                     End Using
                 Next
