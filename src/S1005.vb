@@ -84,12 +84,12 @@ Public Class S1005
 
                     xmlDoc.WriteStartElement("ideEvento")
                     xmlDoc.WriteElementString("tpAmb", [Shared].TipoAmbiente)
-                    xmlDoc.WriteElementString("procEmi", CInt(1))
+                    xmlDoc.WriteElementString("procEmi", 1)
                     xmlDoc.WriteElementString("verProc", [Shared].VersaoAplicativoEsocial)
                     xmlDoc.WriteEndElement()
 
                     xmlDoc.WriteStartElement("ideEmpregador")
-                    xmlDoc.WriteElementString("tpInsc", CInt(1))
+                    xmlDoc.WriteElementString("tpInsc", 1)
                     ' ideEmpregador carries only the eight-character CNPJ root. Substring throws
                     ' when the CNPJ is shorter than eight characters, and that lands in the outer
                     ' Catch.
@@ -112,7 +112,7 @@ Public Class S1005
                     ' then throws on the empty name, and the outer Catch ends the whole run.
                     xmlDoc.WriteStartElement(operacao)
                     xmlDoc.WriteStartElement("ideEstab")
-                    xmlDoc.WriteElementString("tpInsc", CInt(1))
+                    xmlDoc.WriteElementString("tpInsc", 1)
                     xmlDoc.WriteElementString("nrInsc", registro.CNPJ)
                     ' On an initial load iniValid is fixed to 2018-01. The record is updated as
                     ' well, so what is kept afterwards matches what was signed.
@@ -362,12 +362,12 @@ Public Class S1005
 
                     xmlDoc.WriteStartElement("ideEvento")
                     xmlDoc.WriteElementString("tpAmb", [Shared].TipoAmbiente)
-                    xmlDoc.WriteElementString("procEmi", CInt(1))
+                    xmlDoc.WriteElementString("procEmi", 1)
                     xmlDoc.WriteElementString("verProc", [Shared].VersaoAplicativoEsocial)
                     xmlDoc.WriteEndElement()
 
                     xmlDoc.WriteStartElement("ideEmpregador")
-                    xmlDoc.WriteElementString("tpInsc", CInt(1))
+                    xmlDoc.WriteElementString("tpInsc", 1)
                     xmlDoc.WriteElementString("nrInsc", [Shared].CNPJEmpregador.Substring(0, 8))
                     xmlDoc.WriteEndElement()
 
@@ -385,7 +385,7 @@ Public Class S1005
                     End If
                     xmlDoc.WriteStartElement(operacao)
                     xmlDoc.WriteStartElement("ideEstab")
-                    xmlDoc.WriteElementString("tpInsc", CInt(1))
+                    xmlDoc.WriteElementString("tpInsc", 1)
                     xmlDoc.WriteElementString("nrInsc", registro.CNPJ)
                     ' Every record gets the reference period as iniValid here, whatever its own
                     ' IniValid holds.
