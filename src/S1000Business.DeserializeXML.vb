@@ -170,14 +170,14 @@ Partial Public Class S1000Business
                   End If
 
                   If rowIsencao.Table.Columns.Contains("pagDou") Then
-                    objEntity.pagDou = CInt(CInt(rowIsencao("pagDou")).ToString())
+                    objEntity.pagDou = CInt(rowIsencao("pagDou"))
                   End If
 
                 Next
 
               End If
               If Not IsNothing(rwsS1000Evento.Tables("infoOrgInternacional")) AndAlso rwsS1000Evento.Tables("infoOrgInternacional").Rows.Count > 0 Then
-                objEntity.indAcordoIsenMulta = CInt(CInt(rwsS1000Evento.Tables("infoOrgInternacional").Rows(0)("indAcordoIsenMulta")).ToString())
+                objEntity.indAcordoIsenMulta = CInt(rwsS1000Evento.Tables("infoOrgInternacional").Rows(0)("indAcordoIsenMulta"))
               End If
             Next
           End If
@@ -241,13 +241,13 @@ Partial Public Class S1000Business
                       objEntity.dtDou = CDate(CDate(rowIsencao("dtDou")).ToString("yyyy-MM-dd"))
                     End If
                     If rowIsencao.Table.Columns.Contains("pagDou") Then
-                      objEntity.pagDou = CInt(CInt(rowIsencao("pagDou")).ToString())
+                      objEntity.pagDou = CInt(rowIsencao("pagDou"))
                     End If
                   Next
 
                 End If
                 If Not IsNothing(rwsS1000Evento.Tables("infoOrgInternacional")) AndAlso rwsS1000Evento.Tables("infoOrgInternacional").Rows.Count > 0 Then
-                  objEntity.indAcordoIsenMulta = CInt(CInt(rwsS1000Evento.Tables("infoOrgInternacional").Rows(0)("indAcordoIsenMulta")).ToString())
+                  objEntity.indAcordoIsenMulta = CInt(rwsS1000Evento.Tables("infoOrgInternacional").Rows(0)("indAcordoIsenMulta"))
                 End If
               Next
             End If

@@ -1008,14 +1008,14 @@ Public Class S1005Business
                             Dim gilrat As DataTable = dsEvento.Tables("aliqGilrat")
                             If Not IsNothing(gilrat) Then
                                 For Each aliq As DataRow In gilrat.Rows
-                                    If aliq.Table.Columns.Contains("AliqRat") Then obj.AliqRat = CInt(CInt(aliq("AliqRat")).ToString)
-                                    If aliq.Table.Columns.Contains("") Then obj.Fap = CDec(CDec(aliq("fap")).ToString)
+                                    If aliq.Table.Columns.Contains("AliqRat") Then obj.AliqRat = CInt(aliq("AliqRat"))
+                                    If aliq.Table.Columns.Contains("") Then obj.Fap = CDec(aliq("fap"))
                                 Next
                             End If
                             Dim infocaepf As DataTable = dsEvento.Tables("infoCaepf")
                             If Not IsNothing(infocaepf) Then
                                 For Each caepf As DataRow In infocaepf.Rows
-                                    obj.tpCaepf = CInt(CInt(caepf("tpCaepf")).ToString)
+                                    obj.tpCaepf = CInt(caepf("tpCaepf"))
                                 Next
                             End If
                         Next
@@ -1041,14 +1041,14 @@ Public Class S1005Business
                             Dim gilrat As DataTable = dsEvento.Tables("aliqGilrat")
                             If Not IsNothing(gilrat) Then
                                 For Each aliq As DataRow In gilrat.Rows
-                                    If aliq.Table.Columns.Contains("AliqRat") Then obj.AliqRat = CInt(CInt(aliq("AliqRat")).ToString)
-                                    If aliq.Table.Columns.Contains("") Then obj.Fap = CDec(CDec(aliq("fap")).ToString)
+                                    If aliq.Table.Columns.Contains("AliqRat") Then obj.AliqRat = CInt(aliq("AliqRat"))
+                                    If aliq.Table.Columns.Contains("") Then obj.Fap = CDec(aliq("fap"))
                                 Next
                             End If
                             Dim infocaepf As DataTable = dsEvento.Tables("infoCaepf")
                             If Not IsNothing(infocaepf) Then
                                 For Each caepf As DataRow In infocaepf.Rows
-                                    obj.tpCaepf = CInt(CInt(caepf("tpCaepf")).ToString)
+                                    obj.tpCaepf = CInt(caepf("tpCaepf"))
                                 Next
                             End If
                         Next
@@ -1063,7 +1063,7 @@ Public Class S1005Business
                     For Each r As DataRow In dtS1005Exclusao.Rows
                         Dim ideEstab As DataTable = dsEvento.Tables("ideEstab")
                         For Each a As DataRow In ideEstab.Rows
-                            obj.tpInsc = CInt(CInt(a("tpInsc")).ToString)
+                            obj.tpInsc = CInt(a("tpInsc"))
                             obj.nrInsc = a("nrInsc").ToString()
                             obj.IniValid = a("IniValid").ToString()
                             If a.Table.Columns.Contains("FimValid") Then obj.FimValid = a("FimValid").ToString()
