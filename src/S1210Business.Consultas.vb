@@ -66,11 +66,11 @@ Partial Public Class S1210Business
 
                     ' If ideDmDev has no "-", the whole string is used as the movement id.
                     Dim ListaIdeDmDev = ideDmDev.Split("-").ToList
-                    Dim idid As String = ListaIdeDmDev(0).ToString
+                    Dim idMovimento As String = ListaIdeDmDev(0).ToString
 
                     Dim queryNovo = "select movimento.pagamento from movimento where id = @id"
 
-                    Pagto = Dapper.SqlMapper.Query(Of Nullable(Of Date))(conn, queryNovo, New With {.id = idid}).SingleOrDefault
+                    Pagto = Dapper.SqlMapper.Query(Of Nullable(Of Date))(conn, queryNovo, New With {.id = idMovimento}).SingleOrDefault
 
                     If IsNothing(Pagto) Then
                         Dim cmd = "select dtPgto from S1207DmDev WHERE idEsocial = @idEsocial and ideDmDev = @ideDmDev"
@@ -88,20 +88,20 @@ Partial Public Class S1210Business
                     ' leaves the date Nothing.
                     If ListaIdeDmDev.Count = 2 Then
 
-                        Dim idid As String = ListaIdeDmDev(0).ToString
+                        Dim idMovimento As String = ListaIdeDmDev(0).ToString
 
                         ' For FGTS ids the movement id is the part before "|", so that "|" suffix
                         ' has to be removed before matching against listaMovimento.
-                        If idid.Contains("FGTS") Then
-                            Dim listaIdSplit = idid.Split("|").ToList
-                            idid = listaIdSplit(0).ToString
+                        If idMovimento.Contains("FGTS") Then
+                            Dim listaIdSplit = idMovimento.Split("|").ToList
+                            idMovimento = listaIdSplit(0).ToString
                         End If
 
-                        Dim contagem = listaMovimento.Where(Function(x) x.Id = idid).Count
+                        Dim contagem = listaMovimento.Where(Function(x) x.Id = idMovimento).Count
                         ' The count check comes first because FirstOrDefault returns Nothing when
                         ' no movement matches, and reading dataPagamento from it would throw.
                         If contagem > 0 Then
-                            Pagto = listaMovimento.Where(Function(x) x.Id = idid).FirstOrDefault.dataPagamento
+                            Pagto = listaMovimento.Where(Function(x) x.Id = idMovimento).FirstOrDefault.dataPagamento
                         End If
 
                         ' Lookup order is the in-memory movement list, then the event's DmDev
