@@ -187,10 +187,10 @@ Partial Public Class PrincipalForm
 
 
             For contador As Decimal = 1 To TotalDivididoPor50
-                Dim teste55 As XmlNodeList = xmlSave2.GetElementsByTagName("evento")
+                Dim eventosAntigos As XmlNodeList = xmlSave2.GetElementsByTagName("evento")
 
                 ' loop para remover todos eventos do doc
-                For retiraEventoDoc As Integer = 0 To teste55.Count - 1 Step 1
+                For retiraEventoDoc As Integer = 0 To eventosAntigos.Count - 1 Step 1
                     Dim evento_old As XmlNode
                     evento_old = xmlSave2.GetElementsByTagName("evento").Item(0)
                     ' remove evento antigo do doc que sera enviado
@@ -389,12 +389,12 @@ Partial Public Class PrincipalForm
                 Dim VerificaXml As ValidacaoXsd = New Utils().VerificaXml(item)
                 If Not IsNothing(item.Xml) Then
                     Dim stringXml = item.Xml
-                    Dim xmlx = New Utils().XmlBeautifier(stringXml)
+                    Dim xmlFormatado = New Utils().XmlBeautifier(stringXml)
                     ' If XmlBeautifier returns empty, the raw XML is shown instead.
-                    If String.IsNullOrEmpty(xmlx) Then
+                    If String.IsNullOrEmpty(xmlFormatado) Then
                         aux = aux & vbNewLine & " ------------------------------------------------------------------------------------------------------------------------------------------------------------------ " & vbNewLine & item.Xml.ToString
                     Else
-                        aux = aux & vbNewLine & " ------------------------------------------------------------------------------------------------------------------------------------------------------------------ " & vbNewLine & xmlx
+                        aux = aux & vbNewLine & " ------------------------------------------------------------------------------------------------------------------------------------------------------------------ " & vbNewLine & xmlFormatado
                     End If
                 End If
 
