@@ -177,12 +177,12 @@ Partial Public Class S2299Business
                             'Existe a necessidade de criar um novo evento de alteração
                             'Os dados que verificamos estão indicando uma necessidade de retificação 
 
-                            Dim tipoRetorno = existeESocialAlteracao.idTipoRetorno = Utils.TipoRetorno.SUCESSO
+                            Dim retorno = existeESocialAlteracao.idTipoRetorno = TipoRetorno.SUCESSO
                             Dim esocialExcluido = Not existeESocialAlteracao.excluido
 
                             ' Only a sent S2299 with status 1 that is not deleted can produce a
                             ' change event. Other states fall to the Else branch below.
-                            If tipoRetorno = True AndAlso esocialExcluido = True Then
+                            If retorno = True AndAlso esocialExcluido = True Then
 
                                 Dim cont As Integer = 0
 
@@ -225,7 +225,7 @@ Partial Public Class S2299Business
                                     ev.XmlRetorno = ""
                                     ev.IDOperacao = OperacaoEvento.ALTERACAO
                                     ev.SituacaoEnvio = "Alterarção"
-                                    ev.idTipoRetorno = Utils.TipoRetorno.NAO_GERADO 'Alteração esocial
+                                    ev.idTipoRetorno = TipoRetorno.NAO_GERADO 'Alteração esocial
                                     ev.NumeroRecibo = ""
                                     ev.Observacao = registroFolha.IDTrabalhador & " - " & registroFolha.cpf & " - " & registroFolha.matricula & " - " & registroFolha.nmTrab
                                     ev.Id = ""
@@ -236,16 +236,16 @@ Partial Public Class S2299Business
 
                             Else
 
-                                tipoRetorno = existeESocialAlteracao.idTipoRetorno = Utils.TipoRetorno.SUCESSO
+                                retorno = existeESocialAlteracao.idTipoRetorno = TipoRetorno.SUCESSO
                                 esocialExcluido = existeESocialAlteracao.excluido
 
-                                If tipoRetorno = True AndAlso esocialExcluido = True Then
+                                If retorno = True AndAlso esocialExcluido = True Then
 
                                     Dim eventoCriacao = listEsocialPrimario.Where(Function(x) x.cpf = registroFolha.cpf And x.IDTrabalhador = registroFolha.IDTrabalhador).SingleOrDefault
 
                                     If Not IsNothing(eventoCriacao) Then
 
-                                        Dim tipoRetornoCriacao = eventoCriacao.idTipoRetorno = Utils.TipoRetorno.SUCESSO
+                                        Dim tipoRetornoCriacao = eventoCriacao.idTipoRetorno = TipoRetorno.SUCESSO
                                         Dim esocialExcluidoCriacao = Not eventoCriacao.excluido
 
                                         If tipoRetornoCriacao = True AndAlso esocialExcluidoCriacao = True Then
@@ -286,7 +286,7 @@ Partial Public Class S2299Business
                                                 ev.XmlRetorno = ""
                                                 ev.IDOperacao = OperacaoEvento.ALTERACAO
                                                 ev.SituacaoEnvio = "Alterarção"
-                                                ev.idTipoRetorno = Utils.TipoRetorno.NAO_GERADO 'Aguardando Envio esocial
+                                                ev.idTipoRetorno = TipoRetorno.NAO_GERADO 'Aguardando Envio esocial
                                                 ev.NumeroRecibo = ""
                                                 ev.Observacao = registroFolha.IDTrabalhador & " - " & registroFolha.cpf & " - " & registroFolha.matricula & " - " & registroFolha.nmTrab
                                                 ev.Id = ""
