@@ -542,11 +542,12 @@ Public Class S1010Business
                         ' div is set to 1 when any linked suspension process differs. Entries are
                         ' paired by IDEsocial. Payroll entries carry the item's latest sent id
                         ' from ListFolha, and stored entries carry the id they were saved under,
-                        ' so the pairs line up. Only paired entries are compared.
+                        ' so the pairs line up. Only paired entries are compared; stored entries
+                        ' left once the payroll's entries run out stay unpaired.
                         Dim div As Integer = 0
                         For index As Integer = 0 To registro.listaideProcessoCP.Count - 1
                             For index2 As Integer = 0 To registroESOCIAL.listaideProcessoCP.Count - 1
-                                If registro.listaideProcessoCP(index).IDEsocial = registroESOCIAL.listaideProcessoCP(index2).IDEsocial Then
+                                If index < registro.listaideProcessoCP.Count AndAlso registro.listaideProcessoCP(index).IDEsocial = registroESOCIAL.listaideProcessoCP(index2).IDEsocial Then
                                     If registro.listaideProcessoCP(index).tpProc <> registroESOCIAL.listaideProcessoCP(index2).tpProc Or
                                         registro.listaideProcessoCP(index).nrProc <> registroESOCIAL.listaideProcessoCP(index2).nrProc Or
                                         registro.listaideProcessoCP(index).extDecisao <> registroESOCIAL.listaideProcessoCP(index2).extDecisao Or
@@ -562,7 +563,7 @@ Public Class S1010Business
                         Next
                         For index As Integer = 0 To registro.listaideProcessoIRRF.Count - 1
                             For index2 As Integer = 0 To registroESOCIAL.listaideProcessoIRRF.Count - 1
-                                If registro.listaideProcessoIRRF(index).IDEsocial = registroESOCIAL.listaideProcessoIRRF(index2).IDEsocial Then
+                                If index < registro.listaideProcessoIRRF.Count AndAlso registro.listaideProcessoIRRF(index).IDEsocial = registroESOCIAL.listaideProcessoIRRF(index2).IDEsocial Then
                                     If registro.listaideProcessoIRRF(index).codSusp <> registroESOCIAL.listaideProcessoIRRF(index2).codSusp Or registro.listaideProcessoIRRF(index).nrPRoc <> registroESOCIAL.listaideProcessoIRRF(index2).nrPRoc Then
                                         div = 1
                                         index = index + 1
@@ -574,7 +575,7 @@ Public Class S1010Business
                         Next
                         For index As Integer = 0 To registro.listaideProcessoFGTS.Count - 1
                             For index2 As Integer = 0 To registroESOCIAL.listaideProcessoFGTS.Count - 1
-                                If registro.listaideProcessoFGTS(index).IDEsocial = registroESOCIAL.listaideProcessoFGTS(index2).IDEsocial Then
+                                If index < registro.listaideProcessoFGTS.Count AndAlso registro.listaideProcessoFGTS(index).IDEsocial = registroESOCIAL.listaideProcessoFGTS(index2).IDEsocial Then
                                     If registro.listaideProcessoFGTS(index).nrProc <> registroESOCIAL.listaideProcessoFGTS(index2).nrProc Then
                                         div = 1
                                         index = index + 1
@@ -908,7 +909,7 @@ Public Class S1010Business
                             Dim div As Integer = 0
                             For index As Integer = 0 To registro.listaideProcessoCP.Count - 1
                                 For index2 As Integer = 0 To registroESOCIAL.listaideProcessoCP.Count - 1
-                                    If registro.listaideProcessoCP(index).IDEsocial = registroESOCIAL.listaideProcessoCP(index2).IDEsocial Then
+                                    If index < registro.listaideProcessoCP.Count AndAlso registro.listaideProcessoCP(index).IDEsocial = registroESOCIAL.listaideProcessoCP(index2).IDEsocial Then
                                         If registro.listaideProcessoCP(index).tpProc <> registroESOCIAL.listaideProcessoCP(index2).tpProc Or
                                             registro.listaideProcessoCP(index).nrProc <> registroESOCIAL.listaideProcessoCP(index2).nrProc Or
                                             registro.listaideProcessoCP(index).extDecisao <> registroESOCIAL.listaideProcessoCP(index2).extDecisao Or
@@ -924,7 +925,7 @@ Public Class S1010Business
                             Next
                             For index As Integer = 0 To registro.listaideProcessoIRRF.Count - 1
                                 For index2 As Integer = 0 To registroESOCIAL.listaideProcessoIRRF.Count - 1
-                                    If registro.listaideProcessoIRRF(index).IDEsocial = registroESOCIAL.listaideProcessoIRRF(index2).IDEsocial Then
+                                    If index < registro.listaideProcessoIRRF.Count AndAlso registro.listaideProcessoIRRF(index).IDEsocial = registroESOCIAL.listaideProcessoIRRF(index2).IDEsocial Then
                                         If registro.listaideProcessoIRRF(index).codSusp <> registroESOCIAL.listaideProcessoIRRF(index2).codSusp Or registro.listaideProcessoIRRF(index).nrPRoc <> registroESOCIAL.listaideProcessoIRRF(index2).nrPRoc Then
                                             div = 1
                                             index = index + 1
@@ -936,7 +937,7 @@ Public Class S1010Business
                             Next
                             For index As Integer = 0 To registro.listaideProcessoFGTS.Count - 1
                                 For index2 As Integer = 0 To registroESOCIAL.listaideProcessoFGTS.Count - 1
-                                    If registro.listaideProcessoFGTS(index).IDEsocial = registroESOCIAL.listaideProcessoFGTS(index2).IDEsocial Then
+                                    If index < registro.listaideProcessoFGTS.Count AndAlso registro.listaideProcessoFGTS(index).IDEsocial = registroESOCIAL.listaideProcessoFGTS(index2).IDEsocial Then
                                         If registro.listaideProcessoFGTS(index).nrProc <> registroESOCIAL.listaideProcessoFGTS(index2).nrProc Then
                                             div = 1
                                             index = index + 1
