@@ -227,10 +227,9 @@ Partial Public Class S1200Business
                                                         ' rubric code.
                                                         If categoria = 20 Or categoria = 12 Or categoria = 19 Or categoria = 2 Or categoria = 21 Then
 
-                                                            ' Exactly one row of this rubric may share the
-                                                            ' current table; two make SingleOrDefault throw into
-                                                            ' the outer Catch.
-                                                            Dim itemRubrica As S1200InfoPerApurItensRemun = listaItensRubrica.Where(Function(f) f.ideTabRubr = ItensRemunerac.ideTabRubr).SingleOrDefault
+                                                            ' The rows of this rubric that share the current
+                                                            ' table repeat it, so the first one is taken.
+                                                            Dim itemRubrica As S1200InfoPerApurItensRemun = listaItensRubrica.Where(Function(f) f.ideTabRubr = ItensRemunerac.ideTabRubr).FirstOrDefault
 
                                                             Dim qtdIncluidos = listaInfoPerApurItensRemun.Where(Function(f) f.codRubr = ItensRemunerac.codRubr AndAlso f.ideDmDev = ItensRemunerac.ideDmDev).Count
 
@@ -258,7 +257,7 @@ Partial Public Class S1200Business
 
                                                         Else
 
-                                                            Dim itemRubricaCateg As S1200InfoPerApurItensRemun = listaItensRubrica.Where(Function(f) f.ideTabRubr = ItensRemunerac.ideTabRubr AndAlso f.categoria = categoria).SingleOrDefault
+                                                            Dim itemRubricaCateg As S1200InfoPerApurItensRemun = listaItensRubrica.Where(Function(f) f.ideTabRubr = ItensRemunerac.ideTabRubr AndAlso f.categoria = categoria).FirstOrDefault
 
                                                             Dim qtdIncluidosCateg = listaInfoPerApurItensRemun.Where(Function(f) f.codRubr = ItensRemunerac.codRubr AndAlso f.ideDmDev = ItensRemunerac.ideDmDev).Count
 
