@@ -311,69 +311,74 @@ Partial Public Class S1207Business
                                                         ' This uses the same selection rule as the 20/21/22
                                                         ' branch. It needs exactly one 70/71 item with a
                                                         ' numeric code below 500 here, and exactly one 1015
-                                                        ' item on the next line. None or several of either
-                                                        ' ends the run through the Catch.
+                                                        ' item on the next line. Without either there is
+                                                        ' nothing to offset; several end the run through the
+                                                        ' Catch.
                                                         Dim DadosRubricasrubrica130 As S1207InfoPerApur_ItensRemun = listaValoresPorRubricaFiltradosRubricas.Where(Function(z) (z.codigoTabela = "70" Or z.codigoTabela = "71") And CDbl(z.ideTabRubr) < 500).SingleOrDefault
                                                         Dim DadosRubricasrubrica1015 As S1207InfoPerApur_ItensRemun = listaValoresPorRubricaFiltradosRubricas.Where(Function(z) z.ideTabRubr = "1015").SingleOrDefault
-                                                        ' Worked example: a deduction of 300.00 and an
-                                                        ' absence of 120.00 give 180.00, so the 1015 item
-                                                        ' becomes 180.00 and the deduction keeps 300.00. A
-                                                        ' deduction of 100.00 and an absence of 150.00 give
-                                                        ' -50.00, so the 1015 item takes 100.00 and the
-                                                        ' deduction item is removed.
-                                                        Dim Subtraído As Decimal = DadosRubricasrubrica130.vrRubr - DadosRubricasrubrica1015.vrRubr
-                                                        ' The code-50 item is removed before the index
-                                                        ' lookups below. The difference was already taken
-                                                        ' from item references and is unaffected. The
-                                                        ' indexes, however, must be found after this
-                                                        ' removal.
-                                                        Dim countFaltas = listaValoresPorRubricaFiltradosRubricas.Where(Function(z) z.codigoTabela = "50").Count
-                                                        If countFaltas > 0 Then
-                                                            Dim DescontoFaltaFSemAbono As S1207InfoPerApur_ItensRemun = listaValoresPorRubricaFiltradosRubricas.Where(Function(z) z.codigoTabela = "50").SingleOrDefault
-                                                            Dim IndexRubrica As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DescontoFaltaFSemAbono.ideTabRubr)
-                                                            listaValoresPorRubricaFiltradosRubricas.RemoveAt(IndexRubrica)
-                                                        End If
-                                                        If Subtraído < 0 Then
-                                                            ' Both indexes are taken after the code-50 removal
-                                                            ' and before this removal. Writing through
-                                                            ' IndexRubrica1015 before RemoveAt keeps it pointing
-                                                            ' at the right item.
-                                                            Dim IndexRubrica130 As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DadosRubricasrubrica130.ideTabRubr)
-                                                            Dim IndexRubrica1015 As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DadosRubricasrubrica1015.ideTabRubr)
-                                                            listaValoresPorRubricaFiltradosRubricas.ElementAt(IndexRubrica1015).vrRubr = DadosRubricasrubrica130.vrRubr
-                                                            listaValoresPorRubricaFiltradosRubricas.RemoveAt(IndexRubrica130)
-                                                        Else
-                                                            Dim IndexRubrica As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DadosRubricasrubrica1015.ideTabRubr)
-                                                            listaValoresPorRubricaFiltradosRubricas.ElementAt(IndexRubrica).vrRubr = Subtraído
+                                                        If DadosRubricasrubrica130 IsNot Nothing AndAlso DadosRubricasrubrica1015 IsNot Nothing Then
+                                                            ' Worked example: a deduction of 300.00 and an
+                                                            ' absence of 120.00 give 180.00, so the 1015 item
+                                                            ' becomes 180.00 and the deduction keeps 300.00. A
+                                                            ' deduction of 100.00 and an absence of 150.00 give
+                                                            ' -50.00, so the 1015 item takes 100.00 and the
+                                                            ' deduction item is removed.
+                                                            Dim Subtraído As Decimal = DadosRubricasrubrica130.vrRubr - DadosRubricasrubrica1015.vrRubr
+                                                            ' The code-50 item is removed before the index
+                                                            ' lookups below. The difference was already taken
+                                                            ' from item references and is unaffected. The
+                                                            ' indexes, however, must be found after this
+                                                            ' removal.
+                                                            Dim countFaltas = listaValoresPorRubricaFiltradosRubricas.Where(Function(z) z.codigoTabela = "50").Count
+                                                            If countFaltas > 0 Then
+                                                                Dim DescontoFaltaFSemAbono As S1207InfoPerApur_ItensRemun = listaValoresPorRubricaFiltradosRubricas.Where(Function(z) z.codigoTabela = "50").SingleOrDefault
+                                                                Dim IndexRubrica As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DescontoFaltaFSemAbono.ideTabRubr)
+                                                                listaValoresPorRubricaFiltradosRubricas.RemoveAt(IndexRubrica)
+                                                            End If
+                                                            If Subtraído < 0 Then
+                                                                ' Both indexes are taken after the code-50 removal
+                                                                ' and before this removal. Writing through
+                                                                ' IndexRubrica1015 before RemoveAt keeps it pointing
+                                                                ' at the right item.
+                                                                Dim IndexRubrica130 As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DadosRubricasrubrica130.ideTabRubr)
+                                                                Dim IndexRubrica1015 As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DadosRubricasrubrica1015.ideTabRubr)
+                                                                listaValoresPorRubricaFiltradosRubricas.ElementAt(IndexRubrica1015).vrRubr = DadosRubricasrubrica130.vrRubr
+                                                                listaValoresPorRubricaFiltradosRubricas.RemoveAt(IndexRubrica130)
+                                                            Else
+                                                                Dim IndexRubrica As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DadosRubricasrubrica1015.ideTabRubr)
+                                                                listaValoresPorRubricaFiltradosRubricas.ElementAt(IndexRubrica).vrRubr = Subtraído
+                                                            End If
                                                         End If
 
                                                     ElseIf tipoCalculo = 20 Or tipoCalculo = 21 Or tipoCalculo = 22 Then
                                                         Dim DescontoFaltaF As S1207InfoPerApur_ItensRemun = listaValoresPorRubricaFiltradosRubricas.Where(Function(z) (z.codigoTabela = "70" Or z.codigoTabela = "71") And CDbl(z.ideTabRubr) < 500).SingleOrDefault
                                                         Dim AbonoFaltaDE As S1207InfoPerApur_ItensRemun = listaValoresPorRubricaFiltradosRubricas.Where(Function(z) z.ideTabRubr = "1016").SingleOrDefault
-                                                        ' Worked example: a deduction of 250.00 and an
-                                                        ' advance of 200.00 give 50.00, so the deduction
-                                                        ' item is cut to 50.00 and the 1016 item keeps
-                                                        ' 200.00. A deduction of 80.00 and an advance of
-                                                        ' 200.00 give -120.00, so the 1016 item takes 80.00
-                                                        ' and the deduction item is removed.
-                                                        Dim Subtraídoadiantamento13 As Decimal = DescontoFaltaF.vrRubr - AbonoFaltaDE.vrRubr
-                                                        If Subtraídoadiantamento13 < 0 Then
-                                                            ' Both indexes are looked up before anything is
-                                                            ' removed. The value is written through
-                                                            ' IndexRubrica1016 before RemoveAt, because removing
-                                                            ' first would shift any item after the deduction
-                                                            ' down by one.
-                                                            Dim IndexRubrica70 As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DescontoFaltaF.ideTabRubr)
-                                                            Dim IndexRubrica1016 As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = AbonoFaltaDE.ideTabRubr)
-                                                            ' S1207InfoPerApur_ItensRemun is a reference type,
-                                                            ' since items are compared with Is above. Setting
-                                                            ' vrRubr on the element therefore changes the item
-                                                            ' held in the list.
-                                                            listaValoresPorRubricaFiltradosRubricas.ElementAt(IndexRubrica1016).vrRubr = DescontoFaltaF.vrRubr
-                                                            listaValoresPorRubricaFiltradosRubricas.RemoveAt(IndexRubrica70)
-                                                        Else
-                                                            Dim IndexRubrica As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DescontoFaltaF.ideTabRubr)
-                                                            listaValoresPorRubricaFiltradosRubricas.ElementAt(IndexRubrica).vrRubr = Subtraídoadiantamento13
+                                                        If DescontoFaltaF IsNot Nothing AndAlso AbonoFaltaDE IsNot Nothing Then
+                                                            ' Worked example: a deduction of 250.00 and an
+                                                            ' advance of 200.00 give 50.00, so the deduction
+                                                            ' item is cut to 50.00 and the 1016 item keeps
+                                                            ' 200.00. A deduction of 80.00 and an advance of
+                                                            ' 200.00 give -120.00, so the 1016 item takes 80.00
+                                                            ' and the deduction item is removed.
+                                                            Dim Subtraídoadiantamento13 As Decimal = DescontoFaltaF.vrRubr - AbonoFaltaDE.vrRubr
+                                                            If Subtraídoadiantamento13 < 0 Then
+                                                                ' Both indexes are looked up before anything is
+                                                                ' removed. The value is written through
+                                                                ' IndexRubrica1016 before RemoveAt, because removing
+                                                                ' first would shift any item after the deduction
+                                                                ' down by one.
+                                                                Dim IndexRubrica70 As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DescontoFaltaF.ideTabRubr)
+                                                                Dim IndexRubrica1016 As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = AbonoFaltaDE.ideTabRubr)
+                                                                ' S1207InfoPerApur_ItensRemun is a reference type,
+                                                                ' since items are compared with Is above. Setting
+                                                                ' vrRubr on the element therefore changes the item
+                                                                ' held in the list.
+                                                                listaValoresPorRubricaFiltradosRubricas.ElementAt(IndexRubrica1016).vrRubr = DescontoFaltaF.vrRubr
+                                                                listaValoresPorRubricaFiltradosRubricas.RemoveAt(IndexRubrica70)
+                                                            Else
+                                                                Dim IndexRubrica As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DescontoFaltaF.ideTabRubr)
+                                                                listaValoresPorRubricaFiltradosRubricas.ElementAt(IndexRubrica).vrRubr = Subtraídoadiantamento13
+                                                            End If
                                                         End If
                                                     End If
                                                 End If
@@ -384,9 +389,8 @@ Partial Public Class S1207Business
                                                 ' When a 1017 or 1018 item is present, the code-50
                                                 ' item and the 70/71 deduction are removed outright
                                                 ' rather than offset. This runs after the offset
-                                                ' above, so it needs a 70/71 deduction still in the
-                                                ' list. Without one, the lookup yields Nothing and
-                                                ' the Catch ends the run.
+                                                ' above, which may already have removed the 70/71
+                                                ' deduction; without one, only the code-50 item goes.
                                                 If count1 > 0 Or count2 > 0 Then
                                                     Dim countFaltas = listaValoresPorRubricaFiltradosRubricas.Where(Function(z) z.codigoTabela = "50").Count
                                                     If countFaltas > 0 Then
@@ -398,12 +402,16 @@ Partial Public Class S1207Business
                                                     End If
                                                     If tipoCalculo = 10 Or tipoCalculo = 11 Or tipoCalculo = 12 Or tipoCalculo = 40 Then
                                                         Dim DescontoFaltaF As S1207InfoPerApur_ItensRemun = listaValoresPorRubricaFiltradosRubricas.Where(Function(z) (z.codigoTabela = "70" Or z.codigoTabela = "71") And CDbl(z.ideTabRubr) < 500).SingleOrDefault
-                                                        Dim IndexRubrica As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DescontoFaltaF.ideTabRubr)
-                                                        listaValoresPorRubricaFiltradosRubricas.RemoveAt(IndexRubrica)
+                                                        If DescontoFaltaF IsNot Nothing Then
+                                                            Dim IndexRubrica As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DescontoFaltaF.ideTabRubr)
+                                                            listaValoresPorRubricaFiltradosRubricas.RemoveAt(IndexRubrica)
+                                                        End If
                                                     ElseIf tipoCalculo = 20 Or tipoCalculo = 21 Or tipoCalculo = 22 Then
                                                         Dim DescontoFaltaF As S1207InfoPerApur_ItensRemun = listaValoresPorRubricaFiltradosRubricas.Where(Function(z) (z.codigoTabela = "70" Or z.codigoTabela = "71") And CDbl(z.ideTabRubr) < 500).SingleOrDefault
-                                                        Dim IndexRubrica As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DescontoFaltaF.ideTabRubr)
-                                                        listaValoresPorRubricaFiltradosRubricas.RemoveAt(IndexRubrica)
+                                                        If DescontoFaltaF IsNot Nothing Then
+                                                            Dim IndexRubrica As Integer = listaValoresPorRubricaFiltradosRubricas.FindIndex(Function(x) x.ideTabRubr = DescontoFaltaF.ideTabRubr)
+                                                            listaValoresPorRubricaFiltradosRubricas.RemoveAt(IndexRubrica)
+                                                        End If
                                                     End If
                                                 End If
                                             End If

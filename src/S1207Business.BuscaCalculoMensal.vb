@@ -197,13 +197,12 @@ Partial Public Class S1207Business
                                             ' This takes the item rows of this person, payment and
                                             ' benefit.
                                             If itemInfoPerApur_ItensRemun.cpf = person.Cpf And itemInfoPerApur_ItensRemun.ideDmDev = itemFinal.ideDmDev And itemInfoPerApur_IdeEstab.nrBeneficio = itemInfoPerApur_ItensRemun.nrBeneficio Then
-                                                ' cont3 counts rows with the same ideTabRubr across
-                                                ' the whole combined list, over all persons and
-                                                ' payments of the month. A code seen only once goes
-                                                ' through the first branch. A code seen more than
-                                                ' once goes to the second branch, which copies a row
-                                                ' only while its guard item is absent.
-                                                Dim cont3 As Integer = listInfoPerApur_ItensRemunFinal.Where(Function(s) s.ideTabRubr = itemInfoPerApur_ItensRemun.ideTabRubr).Count()
+                                                ' cont3 counts this person's, payment's and benefit's
+                                                ' rows with the same ideTabRubr. A code seen only
+                                                ' once goes through the first branch. A code seen
+                                                ' more than once goes to the second branch, which
+                                                ' copies a row only while its guard item is absent.
+                                                Dim cont3 As Integer = listInfoPerApur_ItensRemunFinal.Where(Function(s) s.cpf = person.Cpf And s.ideDmDev = itemFinal.ideDmDev And s.nrBeneficio = itemInfoPerApur_IdeEstab.nrBeneficio And s.ideTabRubr = itemInfoPerApur_ItensRemun.ideTabRubr).Count()
 
                                                 If cont3 = 1 Then
 
@@ -361,65 +360,67 @@ Partial Public Class S1207Business
                                                     If tpCalc = 10 Or tpCalc = 11 Or tpCalc = 12 Or tpCalc = 40 Then
 
                                                         ' The gross item is the one whose codigoTabela is
-                                                        ' "70", or "71" with ideTabRubr below 500. Exactly
-                                                        ' one gross item and exactly one 1015 item must be
-                                                        ' in the list. Otherwise an exception ends the whole
-                                                        ' run through the outer Catch.
+                                                        ' "70", or "71" with ideTabRubr below 500. Without a
+                                                        ' gross item or a 1015 item there is nothing to net;
+                                                        ' more than one of either ends the whole run through
+                                                        ' the outer Catch.
                                                         Dim cancod719 As S1207InfoPerApur_ItensRemun = listItensRemun.Where(Function(z) z.codigoTabela = "70" Or (z.codigoTabela = "71" And z.ideTabRubr < 500)).SingleOrDefault()
                                                         Dim cancod65 As S1207InfoPerApur_ItensRemun = listItensRemun.Where(Function(z) z.ideTabRubr = "1015").SingleOrDefault()
-                                                        ' This is the gross value minus the 1015 deduction.
-                                                        ' With a gross of 1000.00 and a deduction of
-                                                        ' 1200.00, novM is -200.00, so the 1015 item takes
-                                                        ' 1000.00 and the gross item is removed. With
-                                                        ' 1500.00 and 200.00, the gross item becomes 1300.00
-                                                        ' and the 1015 item keeps 200.00. A result of zero
-                                                        ' takes the second path and leaves a gross item of
-                                                        ' 0.00.
-                                                        Dim novM As Decimal = cancod719.vrRubr - cancod65.vrRubr
+                                                        If cancod719 IsNot Nothing AndAlso cancod65 IsNot Nothing Then
+                                                            ' This is the gross value minus the 1015 deduction.
+                                                            ' With a gross of 1000.00 and a deduction of
+                                                            ' 1200.00, novM is -200.00, so the 1015 item takes
+                                                            ' 1000.00 and the gross item is removed. With
+                                                            ' 1500.00 and 200.00, the gross item becomes 1300.00
+                                                            ' and the 1015 item keeps 200.00. A result of zero
+                                                            ' takes the second path and leaves a gross item of
+                                                            ' 0.00.
+                                                            Dim novM As Decimal = cancod719.vrRubr - cancod65.vrRubr
 
-                                                        Dim contar1030 As Integer
-                                                        contar1030 = listItensRemun.Where(Function(z) z.codigoTabela = "50").Count()
+                                                            Dim contar1030 As Integer
+                                                            contar1030 = listItensRemun.Where(Function(z) z.codigoTabela = "50").Count()
 
-                                                        ' For types 10, 11, 12 and 40, the item with
-                                                        ' codigoTabela "50" is taken out before netting.
-                                                        ' There must be at most one such item.
-                                                        If contar1030 > 0 Then
+                                                            ' For types 10, 11, 12 and 40, the item with
+                                                            ' codigoTabela "50" is taken out before netting.
+                                                            ' There must be at most one such item.
+                                                            If contar1030 > 0 Then
 
-                                                            Dim cancod30 As S1207InfoPerApur_ItensRemun = listItensRemun.Where(Function(z) z.codigoTabela = "50").SingleOrDefault()
-                                                            ' FindIndex compares with Is, so it finds this exact
-                                                            ' object even when another item carries equal
-                                                            ' values. The index is needed because removal goes
-                                                            ' through RemoveAt.
-                                                            Dim posicao30 = listItensRemun.FindIndex(Function(z) z Is cancod30)
+                                                                Dim cancod30 As S1207InfoPerApur_ItensRemun = listItensRemun.Where(Function(z) z.codigoTabela = "50").SingleOrDefault()
+                                                                ' FindIndex compares with Is, so it finds this exact
+                                                                ' object even when another item carries equal
+                                                                ' values. The index is needed because removal goes
+                                                                ' through RemoveAt.
+                                                                Dim posicao30 = listItensRemun.FindIndex(Function(z) z Is cancod30)
 
-                                                            listItensRemun.RemoveAt(posicao30)
+                                                                listItensRemun.RemoveAt(posicao30)
 
-                                                        End If
+                                                            End If
 
-                                                        ' The indexes of both items are taken before
-                                                        ' anything is removed, and the 1015 value is written
-                                                        ' before the gross item is dropped. Removing first
-                                                        ' would shift posicao65 down by one whenever the
-                                                        ' 1015 item sits after the gross item.
-                                                        If novM < 0 Then
+                                                            ' The indexes of both items are taken before
+                                                            ' anything is removed, and the 1015 value is written
+                                                            ' before the gross item is dropped. Removing first
+                                                            ' would shift posicao65 down by one whenever the
+                                                            ' 1015 item sits after the gross item.
+                                                            If novM < 0 Then
 
-                                                            Dim posicao719 = listItensRemun.FindIndex(Function(z) z Is cancod719)
+                                                                Dim posicao719 = listItensRemun.FindIndex(Function(z) z Is cancod719)
 
-                                                            Dim posicao65 = listItensRemun.FindIndex(Function(z) z Is cancod65)
+                                                                Dim posicao65 = listItensRemun.FindIndex(Function(z) z Is cancod65)
 
-                                                            ' The items are reference objects, since Is is used
-                                                            ' on them, so setting vrRubr through ElementAt
-                                                            ' changes the item held in the list.
-                                                            listItensRemun.ElementAt(posicao65).vrRubr = cancod719.vrRubr
+                                                                ' The items are reference objects, since Is is used
+                                                                ' on them, so setting vrRubr through ElementAt
+                                                                ' changes the item held in the list.
+                                                                listItensRemun.ElementAt(posicao65).vrRubr = cancod719.vrRubr
 
-                                                            listItensRemun.RemoveAt(posicao719)
+                                                                listItensRemun.RemoveAt(posicao719)
 
-                                                        Else
+                                                            Else
 
-                                                            Dim posicao719 = listItensRemun.FindIndex(Function(z) z Is cancod719)
+                                                                Dim posicao719 = listItensRemun.FindIndex(Function(z) z Is cancod719)
 
-                                                            listItensRemun.ElementAt(posicao719).vrRubr = novM
+                                                                listItensRemun.ElementAt(posicao719).vrRubr = novM
 
+                                                            End If
                                                         End If
 
 
@@ -427,31 +428,33 @@ Partial Public Class S1207Business
 
                                                         Dim cancod7197182111 As S1207InfoPerApur_ItensRemun = listItensRemun.Where(Function(z) z.codigoTabela = "70" Or (z.codigoTabela = "71" And z.ideTabRubr < 500)).SingleOrDefault()
                                                         Dim cancod622 As S1207InfoPerApur_ItensRemun = listItensRemun.Where(Function(z) z.ideTabRubr = "1016").SingleOrDefault()
-                                                        ' This nets types 20, 21 and 22 against the 1016
-                                                        ' item in the same way, but no "50" item is removed
-                                                        ' first.
-                                                        Dim novM21 As Decimal = cancod7197182111.vrRubr - cancod622.vrRubr
+                                                        If cancod7197182111 IsNot Nothing AndAlso cancod622 IsNot Nothing Then
+                                                            ' This nets types 20, 21 and 22 against the 1016
+                                                            ' item in the same way, but no "50" item is removed
+                                                            ' first.
+                                                            Dim novM21 As Decimal = cancod7197182111.vrRubr - cancod622.vrRubr
 
-                                                        ' A negative result gives the gross value to the
-                                                        ' 1016 item and removes the gross item. A zero or
-                                                        ' positive result leaves the difference on the gross
-                                                        ' item.
-                                                        If novM21 < 0 Then
+                                                            ' A negative result gives the gross value to the
+                                                            ' 1016 item and removes the gross item. A zero or
+                                                            ' positive result leaves the difference on the gross
+                                                            ' item.
+                                                            If novM21 < 0 Then
 
-                                                            Dim posicao719111 = listItensRemun.FindIndex(Function(z) z Is cancod7197182111)
+                                                                Dim posicao719111 = listItensRemun.FindIndex(Function(z) z Is cancod7197182111)
 
-                                                            Dim posicao622 = listItensRemun.FindIndex(Function(z) z Is cancod622)
+                                                                Dim posicao622 = listItensRemun.FindIndex(Function(z) z Is cancod622)
 
-                                                            listItensRemun.ElementAt(posicao622).vrRubr = cancod7197182111.vrRubr
+                                                                listItensRemun.ElementAt(posicao622).vrRubr = cancod7197182111.vrRubr
 
-                                                            listItensRemun.RemoveAt(posicao719111)
+                                                                listItensRemun.RemoveAt(posicao719111)
 
-                                                        Else
+                                                            Else
 
-                                                            Dim posicao719111 = listItensRemun.FindIndex(Function(z) z Is cancod7197182111)
+                                                                Dim posicao719111 = listItensRemun.FindIndex(Function(z) z Is cancod7197182111)
 
-                                                            listItensRemun.ElementAt(posicao719111).vrRubr = novM21
+                                                                listItensRemun.ElementAt(posicao719111).vrRubr = novM21
 
+                                                            End If
                                                         End If
 
                                                     End If
@@ -460,9 +463,9 @@ Partial Public Class S1207Business
 
                                                 ' This check runs after the netting block, on the
                                                 ' list as that block left it. When a 1017 or 1018
-                                                ' item is present, the "50" item and the gross item
-                                                ' are removed, and every other item, including the
-                                                ' 1017 or 1018 one, stays.
+                                                ' item is present, the "50" item and the gross item,
+                                                ' where the netting left one, are removed, and every
+                                                ' other item, including the 1017 or 1018 one, stays.
                                                 If Count663lista2 > 0 Or conta1018lista2 > 0 Then
 
                                                     Dim cancontar1030 As Integer = listItensRemun.Where(Function(z) z.codigoTabela = "50").Count()
@@ -482,17 +485,21 @@ Partial Public Class S1207Business
                                                         ' rule as in the netting block.
                                                         Dim cancod30Rubr3 As S1207InfoPerApur_ItensRemun = listItensRemun.Where(Function(z) z.codigoTabela = "70" Or (z.codigoTabela = "71" And z.ideTabRubr < 500)).SingleOrDefault()
 
-                                                        Dim posicao30Rubr3 = listItensRemun.FindIndex(Function(z) z Is cancod30Rubr3)
+                                                        If cancod30Rubr3 IsNot Nothing Then
+                                                            Dim posicao30Rubr3 = listItensRemun.FindIndex(Function(z) z Is cancod30Rubr3)
 
-                                                        listItensRemun.RemoveAt(posicao30Rubr3)
+                                                            listItensRemun.RemoveAt(posicao30Rubr3)
+                                                        End If
 
                                                     ElseIf tpCalc = 20 Or tpCalc = 21 Or tpCalc = 22 Then
 
                                                         Dim cancod30Rubr32 As S1207InfoPerApur_ItensRemun = listItensRemun.Where(Function(z) z.codigoTabela = "70" Or (z.codigoTabela = "71" And z.ideTabRubr < 500)).SingleOrDefault()
 
-                                                        Dim posicao30Rubr32 = listItensRemun.FindIndex(Function(z) z Is cancod30Rubr32)
+                                                        If cancod30Rubr32 IsNot Nothing Then
+                                                            Dim posicao30Rubr32 = listItensRemun.FindIndex(Function(z) z Is cancod30Rubr32)
 
-                                                        listItensRemun.RemoveAt(posicao30Rubr32)
+                                                            listItensRemun.RemoveAt(posicao30Rubr32)
+                                                        End If
 
                                                     End If
 
