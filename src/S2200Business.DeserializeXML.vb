@@ -599,7 +599,7 @@ Partial Public Class S2200Business
 
                     For Each row As DataRow In observacoes.Rows
                         Dim S2200Observacoes As S2200Observacoes = New S2200Observacoes()
-
+                        S2200Observacoes.observacao = row("observacao").ToString()
                         observacoesList.Add(S2200Observacoes)
 
                     Next
