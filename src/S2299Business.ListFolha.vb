@@ -272,12 +272,12 @@ Partial Public Class S2299Business
                                                     Dim TipoVerba As Integer = ListaDetalheVerba.Select(Function(x) x.categoria).Distinct().SingleOrDefault().Value
 
                                                     ' A categoria of 20, 12, 19, 2 or 21 takes the base
-                                                    ' path, which adds the row with categoria 20. Any
-                                                    ' other categoria takes the value path, which looks
-                                                    ' for categoria 21.
+                                                    ' path, which skips the rubric once it is in
+                                                    ' ListaEsoc. Any other categoria takes the value
+                                                    ' path. Both take this worker's row of the rubric.
                                                     If TipoVerba = 20 Or TipoVerba = 12 Or TipoVerba = 19 Or TipoVerba = 2 Or TipoVerba = 21 Then
                                                         ' BASE
-                                                        Dim LinhaBase As S2299InfoPerApur_DetVerbas = (From a In ListaDetalheVerba Where a.categoria = 20).SingleOrDefault
+                                                        Dim LinhaBase As S2299InfoPerApur_DetVerbas = (From a In ListaDetalheVerba Where a.IDTrabalhador = Linha7.IDTrabalhador And a.ideDmDev = Linha7.ideDmDev).FirstOrDefault
                                                         ' One entry per codRubr within this ideDmDev. When
                                                         ' the same rubric comes round again in the loop, the
                                                         ' count is above zero and nothing is added.
@@ -317,7 +317,7 @@ Partial Public Class S2299Business
                                                         End If
                                                     Else
                                                         ' VALOR
-                                                        Dim linhaValor As S2299InfoPerApur_DetVerbas = (From a In ListaDetalheVerba Where a.categoria = 21).SingleOrDefault
+                                                        Dim linhaValor As S2299InfoPerApur_DetVerbas = (From a In ListaDetalheVerba Where a.IDTrabalhador = Linha7.IDTrabalhador And a.ideDmDev = Linha7.ideDmDev).FirstOrDefault
                                                         ' In this path, duplicates are checked by
                                                         ' ideTabRubr, not by codRubr as in the base path.
                                                         Dim IDEsoc2 As Integer = (From a In ListaEsoc Where a.ideTabRubr = linhaValor.ideTabRubr).Count
@@ -362,13 +362,11 @@ Partial Public Class S2299Business
 
                                         LinhaListaCalculo.listaDetVerbas = ListaEsoc
 
-                                        ' Matched by ideDmDev alone, and one ideDmDev can be
-                                        ' shared by several workers. With no match, grauExp keeps
-                                        ' the S2299InfoPerAnt_IdeEstabLot default. More than one
-                                        ' match makes SingleOrDefault throw, which ends in the
-                                        ' Catch.
+                                        ' Matched by worker and ideDmDev, since one ideDmDev can
+                                        ' be shared by several workers. With no match, grauExp
+                                        ' keeps the S2299InfoPerAnt_IdeEstabLot default.
                                         LinhaListaCalculo.grauExp = (From a In ListMolestia13Anterior _
-                                                                     Where a.ideDmDev = LinhaRetornoTabela.ideDmDev).DefaultIfEmpty(New S2299InfoPerAnt_IdeEstabLot).SingleOrDefault().grauExp
+                                                                     Where a.ideDmDev = LinhaRetornoTabela.ideDmDev And a.IDTrabalhador = LinhaRetornoTabela.IDTrabalhador).DefaultIfEmpty(New S2299InfoPerAnt_IdeEstabLot).SingleOrDefault().grauExp
 
                                         listaEstabelecimento.Add(LinhaListaCalculo)
 
