@@ -183,14 +183,14 @@ Partial Public Class S2300Business
                     NovoTrabalhador.nmSoc = Item.nmSoc
 
                     'Atribuição de dados da nascimento
-                    Dim DadosNascimeno = ListaNascimento.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).SingleOrDefault
+                    Dim DadosNascimeno = ListaNascimento.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).FirstOrDefault
                     NovoTrabalhador.dtNascto = DadosNascimeno.dtNascto
                     NovoTrabalhador.paisNascto = DadosNascimeno.paisNascto
                     NovoTrabalhador.paisNac = DadosNascimeno.paisNac
 
 
                     'Atribuição de dados de infoTrabNascImp (v. M1010)
-                    Dim DadosBrasil = ListaInfoTrabNascImp.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).SingleOrDefault
+                    Dim DadosBrasil = ListaInfoTrabNascImp.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).FirstOrDefault
                     NovoTrabalhador.tpLograd_brasil = DadosBrasil.tpLograd_brasil
                     NovoTrabalhador.dscLograd_brasil = DadosBrasil.dscLograd_brasil
                     NovoTrabalhador.nrLograd_brasil = DadosBrasil.nrLograd_brasil
@@ -201,7 +201,7 @@ Partial Public Class S2300Business
                     NovoTrabalhador.uf_brasil = DadosBrasil.uf_brasil
 
                     'atribuição de deficiencia      
-                    Dim DadosDeficiencia = ListaDeficiencia.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).SingleOrDefault
+                    Dim DadosDeficiencia = ListaDeficiencia.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).FirstOrDefault
                     NovoTrabalhador.defFisica = DadosDeficiencia.defFisica
                     NovoTrabalhador.defVisual = DadosDeficiencia.defVisual
                     NovoTrabalhador.defAuditiva = DadosDeficiencia.defAuditiva
@@ -233,12 +233,12 @@ Partial Public Class S2300Business
                     NovoTrabalhador.listaDependente = listadedependente
 
                     'Atribuição de InfoContato
-                    Dim DadosContato = ListaContato.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).SingleOrDefault
+                    Dim DadosContato = ListaContato.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).FirstOrDefault
                     NovoTrabalhador.fonePrinc = DadosContato.fonePrinc
                     NovoTrabalhador.emailPrinc = DadosContato.emailPrinc
 
                     'Atribuição de dados de contrato
-                    Dim Contratos = ListaInfoContrato.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).SingleOrDefault
+                    Dim Contratos = ListaInfoContrato.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).FirstOrDefault
                     NovoTrabalhador.cadIni = Contratos.cadIni
                     NovoTrabalhador.matricula = Contratos.matricula
                     NovoTrabalhador.codCateg = Contratos.codCateg
@@ -247,27 +247,27 @@ Partial Public Class S2300Business
 
                     'Vinculo cargo
 
-                    Dim DadosCargoFuncao = lista6.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300InfoContatoAux).SingleOrDefault
+                    Dim DadosCargoFuncao = lista6.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300InfoContatoAux).FirstOrDefault
                     NovoTrabalhador.nmCargo = DadosCargoFuncao.nmCargo
                     NovoTrabalhador.CBOCargo = DadosCargoFuncao.CBOCargo
 
-                    Dim DadosFuncao = lista7.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300InfoContatoAux).SingleOrDefault
+                    Dim DadosFuncao = lista7.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300InfoContatoAux).FirstOrDefault
                     NovoTrabalhador.nmFuncao = DadosFuncao.nmFuncao
                     NovoTrabalhador.CBOFuncao = DadosFuncao.CBOFuncao
 
                     'Atribuição de Remuneração Trabalhador
-                    Dim DadosRemuneracao = ListaRemuneracao.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).SingleOrDefault
+                    Dim DadosRemuneracao = ListaRemuneracao.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).FirstOrDefault
                     NovoTrabalhador.vrSalFx = DadosRemuneracao.vrSalFx
                     NovoTrabalhador.undSalFixo = DadosRemuneracao.undSalFixo
                     NovoTrabalhador.dscSalVar = DadosRemuneracao.dscSalVar
 
 
                     'Atribuição de FGTS
-                    Dim DadosFGTS = ListaFgts.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).SingleOrDefault
+                    Dim DadosFGTS = ListaFgts.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).FirstOrDefault
                     NovoTrabalhador.dtOpcFGTS = DadosFGTS.dtOpcFGTS
 
                     'Atribuição de InfoDirigenteSindical 
-                    Dim DadosInfoDirigenteSindical = ListaInfoDirigenteSindical.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).SingleOrDefault
+                    Dim DadosInfoDirigenteSindical = ListaInfoDirigenteSindical.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).FirstOrDefault
                     NovoTrabalhador.categOrig_infoDirigenteSindical = DadosInfoDirigenteSindical.categOrig_infoDirigenteSindical
                     NovoTrabalhador.tpInsc_infoDirigenteSindical = DadosInfoDirigenteSindical.tpInsc_infoDirigenteSindical
                     NovoTrabalhador.nrInsc_infoDirigenteSindical = DadosInfoDirigenteSindical.nrInsc_infoDirigenteSindical
@@ -277,7 +277,7 @@ Partial Public Class S2300Business
                     NovoTrabalhador.tpRegPrev_infoDirigenteSindical = DadosInfoDirigenteSindical.tpRegPrev_infoDirigenteSindical
 
                     'Atribuição de InfoTrabCednt
-                    Dim DadosInfoTrabCednt = ListaInfoTrabCednt.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).SingleOrDefault
+                    Dim DadosInfoTrabCednt = ListaInfoTrabCednt.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).FirstOrDefault
                     NovoTrabalhador.categOrig_infoTrabCedido = DadosInfoTrabCednt.categOrig_infoTrabCedido
                     NovoTrabalhador.cnpjCednt_infoTrabCedido = DadosInfoTrabCednt.cnpjCednt_infoTrabCedido
                     NovoTrabalhador.matricCed_infoTrabCedido = DadosInfoTrabCednt.matricCed_infoTrabCedido
@@ -286,13 +286,13 @@ Partial Public Class S2300Business
                     NovoTrabalhador.tpRegPrev_infoTrabCedido = DadosInfoTrabCednt.tpRegPrev_infoTrabCedido
 
                     'Atribuição de InfoMandelet
-                    Dim DadosInfoMandelet = ListaInfoMandelet.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).SingleOrDefault
+                    Dim DadosInfoMandelet = ListaInfoMandelet.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).FirstOrDefault
                     NovoTrabalhador.indRemunCargo_infoMandElet = DadosInfoMandelet.indRemunCargo_infoMandElet
                     NovoTrabalhador.tpRegTrab_infoMandElet = DadosInfoMandelet.tpRegTrab_infoMandElet
                     NovoTrabalhador.tpRegPrev_infoMandElet = DadosInfoMandelet.tpRegPrev_infoMandElet
 
                     'Atribuição de InfoEstagio
-                    Dim DadosInfoEstagio = ListaInfoEstagio.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).SingleOrDefault
+                    Dim DadosInfoEstagio = ListaInfoEstagio.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).FirstOrDefault
                     NovoTrabalhador.natEstagio = DadosInfoEstagio.natEstagio
                     NovoTrabalhador.nivEstagio = DadosInfoEstagio.nivEstagio
                     NovoTrabalhador.areaAtuacao = DadosInfoEstagio.areaAtuacao
@@ -300,7 +300,7 @@ Partial Public Class S2300Business
                     NovoTrabalhador.dtPrevTerm = DadosInfoEstagio.dtPrevTerm
 
                     'Atribuição de InfoInstEnsino
-                    Dim DadosInfoInstEnsino = ListaInfoInstEnsino.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).SingleOrDefault
+                    Dim DadosInfoInstEnsino = ListaInfoInstEnsino.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).FirstOrDefault
                     NovoTrabalhador.cnpjInstEnsino_instEnsino = DadosInfoInstEnsino.cnpjInstEnsino_instEnsino
                     NovoTrabalhador.nmRazao_instEnsino = DadosInfoInstEnsino.nmRazao_instEnsino
                     NovoTrabalhador.dscLograd_instEnsino = DadosInfoInstEnsino.dscLograd_instEnsino
@@ -311,11 +311,11 @@ Partial Public Class S2300Business
                     NovoTrabalhador.uf_instEnsino = DadosInfoInstEnsino.uf_instEnsino
 
                     'Atribuição de infoAgenteIteg
-                    Dim DadosInfoAgenteInteg = ListaInfoAgenteInteg.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).SingleOrDefault
+                    Dim DadosInfoAgenteInteg = ListaInfoAgenteInteg.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).FirstOrDefault
                     NovoTrabalhador.cnpjAgntInteg_ageIntegracao = DadosInfoAgenteInteg.cnpjAgntInteg_ageIntegracao
 
                     'Atribuição de SupervidorEstagio
-                    Dim DadosSupervisorEstagio = ListaSupervisorEstagio.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).SingleOrDefault
+                    Dim DadosSupervisorEstagio = ListaSupervisorEstagio.Where(Function(a) a.IDTrabalhador.Equals(Item.IDTrabalhador)).DefaultIfEmpty(New S2300Mapping).FirstOrDefault
                     NovoTrabalhador.cpfSupervisor = DadosSupervisorEstagio.cpfSupervisor
 
                     ' VB And does not short-circuit, so the Where/Count runs even when
