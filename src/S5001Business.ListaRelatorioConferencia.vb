@@ -112,9 +112,9 @@ Partial Public Class S5001Business
                     End If
 
                     If ferias = "S" Then
-                        Dim sqlT04 = "SELECT V.CHAPA AS matricula, a9.cpf, A9.NOME, V.BASEPREV AS BasePrevidencia, V.BASEPREVFUNC AS BasePrevidenciaFunc, V.BASEPREV13 AS BasePrevidenciaFunc, V.VALOR_PATRO AS ValorPatronal, V.VALOR_PATRO13 AS ValorPatronal, V.VALOR_FUNC AS ValorFuncional, V.VALOR_FUNC13 AS ValorFuncional, V.Rescisao, V.TIPOPREV AS TipoPrevidencia, CASE WHEN V.DEDUCAO > 0 THEN v.DEDUCAO ELSE NULL END AS DEDUCAO, 1 as tipo, '13º - Folha Mensal' as nomeTipo, a7.categoriaEsocial FROM VALORES V where ( V.BASEPREV <> 0 OR V.BASEPREVFUNC <> 0 OR V.BASEPREV13 <> 0 ) AND V.CODEMP = 16 AND V.CODFIRMA = 1 AND V.ANO = 2021 AND V.MES  = 11 AND V.BASEPREV13 <> 0 AND V.Rescisao = 'Não' AND A7.TIPOPREV = 1"
+                        Dim sqlT04 = "SELECT V.CHAPA AS matricula, a9.cpf, A9.NOME, V.BASEPREV AS BasePrevidencia, V.BASEPREVFUNC AS BasePrevidenciaFunc, V.BASEPREV13 AS BasePrevidenciaFunc, V.VALOR_PATRO AS ValorPatronal, V.VALOR_PATRO13 AS ValorPatronal, V.VALOR_FUNC AS ValorFuncional, V.VALOR_FUNC13 AS ValorFuncional, V.Rescisao, V.TIPOPREV AS TipoPrevidencia, CASE WHEN V.DEDUCAO > 0 THEN v.DEDUCAO ELSE NULL END AS DEDUCAO, 1 as tipo, '13º - Folha Mensal' as nomeTipo, a7.categoriaEsocial FROM VALORES V INNER JOIN AFPAI09 A9 ON A9.CODEMP = V.CODEMP AND A9.CODFIRMA = V.CODFIRMA AND A9.CHAPA = V.CHAPA INNER JOIN AFPAI07 A7 ON A7.CODEMP = V.CODEMP AND A7.CODFIRMA = V.CODFIRMA AND A7.ANO = V.ANO AND A7.MES = V.MES AND A7.CHAPA = V.CHAPA where ( V.BASEPREV <> 0 OR V.BASEPREVFUNC <> 0 OR V.BASEPREV13 <> 0 ) AND V.CODEMP = @Empresa AND V.CODFIRMA = @Firma AND V.ANO = @Ano AND V.MES = @Mes AND V.BASEPREV13 <> 0 AND V.Rescisao = 'Não' AND A7.TIPOPREV = 1"
 
-                        Dim valor = connSql.Query(Of S5001RelatorioFolha)(sqlT04).ToList()
+                        Dim valor = connSql.Query(Of S5001RelatorioFolha)(sqlT04, parametros).ToList()
                         valorFolhaTotal.AddRange(valor)
                     End If
 
