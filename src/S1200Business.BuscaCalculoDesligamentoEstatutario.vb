@@ -17,8 +17,7 @@ Partial Public Class S1200Business
     ''' <summary>
     ''' Builds one record per CPF returned by the first query below, for the period in [Shared].Ano
     ''' and [Shared].Mes. Each record nests payslips (ideDmDev), then workplace, then remuneration,
-    ''' then pay items. Any exception is caught and an empty list is returned, so callers see a
-    ''' failure the same way as a period with no rows.
+    ''' then pay items. Any exception is shown in a message box and an empty list is returned.
     ''' </summary>
     Public Function BuscaCalculoDesligamentoEstatutario(listaCpf As List(Of S1200Mapping)) As List(Of S1200Mapping)
         Try
@@ -270,7 +269,7 @@ Partial Public Class S1200Business
                 Return retorno
             End Using
         Catch ex As Exception
-            Dim erro = ex
+            MsgBox(ex.ToString)
             Return New List(Of S1200Mapping)
         End Try
     End Function
