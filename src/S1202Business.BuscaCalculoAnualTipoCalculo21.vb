@@ -155,12 +155,9 @@ Partial Public Class S1202Business
                                                         Dim categoria As Integer = itensRemunLocalX.Select(Function(x) x.categoria).Distinct.SingleOrDefault
 
                                                         If categoria = 20 Or categoria = 12 Or categoria = 19 Or categoria = 2 Then
-                                                            ' Expects exactly one row of nature 9201 among the
-                                                            ' matches. If there are none, valor is Nothing and
-                                                            ' reading its fields throws; if there are several,
-                                                            ' SingleOrDefault throws. Either way the Catch
-                                                            ' handles it.
-                                                            Dim valor = itensRemunLocalX.Where(Function(xx) xx.natRubr = "9201").SingleOrDefault
+                                                            ' Takes the first row of nature 9201 among the
+                                                            ' matches; with none, nothing is added.
+                                                            Dim valor = itensRemunLocalX.Where(Function(xx) xx.natRubr = "9201").FirstOrDefault
                                                             ' Each duplicate row of the same code reaches this
                                                             ' branch again, so this count keeps the code from
                                                             ' being added more than once for this worker and
@@ -168,7 +165,7 @@ Partial Public Class S1202Business
                                                             Dim equal9201Count = listInfoPerApurItensRemunLocal.Where(Function(xx) xx.IDTrabalhador = itensRemun.IDTrabalhador And
                                                 xx.ideDmDev = itensRemun.ideDmDev And xx.codRubr = itensRemun.codRubr).Count
 
-                                                            If equal9201Count = 0 Then
+                                                            If equal9201Count = 0 AndAlso valor IsNot Nothing Then
                                                                 Dim listInfoPerApurItensRemunLocalItem As New S1202InfoPerApurItensRemun
                                                                 listInfoPerApurItensRemunLocalItem.IDTrabalhador = valor.IDTrabalhador
                                                                 listInfoPerApurItensRemunLocalItem.ideDmDev = valor.ideDmDev
@@ -195,17 +192,15 @@ Partial Public Class S1202Business
 
                                                         Else
 
-                                                            ' Same rule as the 9201 branch, but for nature 6039:
-                                                            ' none or more than one matching row raises an
-                                                            ' exception.
-                                                            Dim valor = itensRemunLocalX.Where(Function(xx) xx.natRubr = "6039").SingleOrDefault
+                                                            ' Same rule as the 9201 branch, but for nature 6039.
+                                                            Dim valor = itensRemunLocalX.Where(Function(xx) xx.natRubr = "6039").FirstOrDefault
                                                             ' This prevents repeated rows of the same code from
                                                             ' adding the item again for this worker and
                                                             ' demonstrative.
                                                             Dim equal6039Count = listInfoPerApurItensRemunLocal.Where(Function(xx) xx.IDTrabalhador = itensRemun.IDTrabalhador And
                                                 xx.ideDmDev = itensRemun.ideDmDev And xx.codRubr = itensRemun.codRubr).Count
 
-                                                            If equal6039Count = 0 Then
+                                                            If equal6039Count = 0 AndAlso valor IsNot Nothing Then
                                                                 Dim listInfoPerApurItensRemunLocalItem As New S1202InfoPerApurItensRemun
                                                                 listInfoPerApurItensRemunLocalItem.IDTrabalhador = valor.IDTrabalhador
                                                                 listInfoPerApurItensRemunLocalItem.ideDmDev = valor.ideDmDev
@@ -263,7 +258,7 @@ Partial Public Class S1202Business
                 Return result
             End Using
         Catch ex As Exception
-            ' Every failure, including the SingleOrDefault and Nothing cases above, ends here as a
+            ' Every failure, including the SingleOrDefault case above, ends here as a
             ' message box. Callers must handle a Nothing result.
             MsgBox(ex.ToString)
             Return Nothing
