@@ -649,21 +649,19 @@ Partial Public Class S2240Business
                 'Reenviar 
                 For Each itemNumeroRecibo In listaNumeroRecibo
 
-                    ' A receipt is linked back to payroll by matching NovoID of its sent record
-                    ' against IDTrabalhador alone, with no risk ID. If ListFolha holds more than
-                    ' one row for that worker, SingleOrDefault throws and the error is passed on
-                    ' to the caller.
+                    ' A receipt is linked back to payroll by the worker and risk of its sent
+                    ' record.
                     Dim itemEnviado = New S2240Business().GetIdesocial(itemNumeroRecibo.IdESocial)
 
                     Dim itemBusiness = (From lnqBusiness In listaMapping
-                                        Where lnqBusiness.IDTrabalhador = itemEnviado.NovoID).SingleOrDefault
+                                        Where lnqBusiness.IDTrabalhador = itemEnviado.IDTrabalhador And lnqBusiness.IDRisco = itemEnviado.IDRisco).SingleOrDefault
 
                     ' A receipt whose worker no longer appears in ListFolha is skipped without
                     ' notice, so the result can be shorter than listaNumeroRecibo.
                     If Not IsNothing(itemBusiness) Then ' ISNOTHING 
 
                         ' The record is rebuilt from current payroll data. Nothing from the sent
-                        ' record is used except its NovoID.
+                        ' record is used except its worker and risk.
                         Dim itemMapping = New S2240Mapping
                         itemMapping.IDOperacao = AcaoTela.Incluir
                         itemMapping.indRetif = 1

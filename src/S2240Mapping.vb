@@ -1,11 +1,6 @@
 Public Class S2240Mapping
     Public Property IDTrabalhador As Integer?
     Public Property IDRisco As Integer?
-    ''' <summary>
-    ''' Payroll worker id a resent record is matched on (compared with IDTrabalhador). S2240 has no
-    ''' such column, so it stays Nothing when read from the table.
-    ''' </summary>
-    Public Property NovoID As Integer?
 
     Public Property nmTrab As String
     Public Property indRetif As Integer?
