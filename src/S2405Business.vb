@@ -1049,13 +1049,14 @@ Public Class S2405Business
                 Next
 
                 ' Every CPF whose latest stored record is rejected gets a fresh original event
-                ' here, even when the payroll data is unchanged.
+                ' here, even when the payroll data is unchanged, unless the loop above already
+                ' added one.
                 For Each folha As S2405Mapping In listFolha
                     Dim seSE = (From x In listESocial Where x.Cpf = folha.Cpf Select x).SingleOrDefault
 
 
                     If Not IsNothing(seSE) Then
-                        If seSE.IDTipoRetorno = TipoRetorno.REJEITADOS Then
+                        If seSE.IDTipoRetorno = TipoRetorno.REJEITADOS AndAlso Not listMapping.Any(Function(m) m.Cpf = folha.Cpf) Then
 
                             Dim s2405 = New S2405Mapping
                             s2405.IDOperacao = OperacaoEvento.INCLUSAO
