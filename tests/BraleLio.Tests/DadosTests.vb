@@ -40,4 +40,241 @@ Public Class DadosTests
         End Try
     End Sub
 
+    ''' <summary>An admission read back from its event and receipt keeps the text of its observations.</summary>
+    <Fact>
+    Public Sub AdmissaoLidaDoXmlGuardaAsObservacoes()
+        NovoPrincipal()
+        Const id = "ID1123456780001952026051700000000002"
+        Dim xml = "<download><evento><eSocial xmlns=""http://www.esocial.gov.br/schema/evt/evtAdmissao/v_S_01_03_00""><evtAdmissao Id=""" & id & """>" &
+            "<ideEvento><indRetif>1</indRetif><tpAmb>2</tpAmb><procEmi>1</procEmi><verProc>1.0</verProc></ideEvento>" &
+            "<ideEmpregador><tpInsc>1</tpInsc><nrInsc>12345678</nrInsc></ideEmpregador>" &
+            "<trabalhador><cpfTrab>11144477735</cpfTrab><nmTrab>ANA</nmTrab><sexo>F</sexo><racaCor>1</racaCor><grauInstr>07</grauInstr>" &
+            "<nascimento><dtNascto>1990-01-01</dtNascto><paisNascto>105</paisNascto><paisNac>105</paisNac></nascimento>" &
+            "<endereco><brasil><tpLograd>R</tpLograd><dscLograd>RUA A</dscLograd><nrLograd>1</nrLograd><cep>01001000</cep><codMunic>3550308</codMunic><uf>SP</uf></brasil></endereco></trabalhador>" &
+            "<vinculo><matricula>7-1</matricula><tpRegTrab>2</tpRegTrab><tpRegPrev>2</tpRegPrev><cadIni>N</cadIni>" &
+            "<infoRegimeTrab><infoEstatutario><tpProv>1</tpProv><dtExercicio>2026-05-01</dtExercicio></infoEstatutario></infoRegimeTrab>" &
+            "<infoContrato><codCateg>301</codCateg><observacoes><observacao>CEDIDA PELA PREFEITURA</observacao></observacoes></infoContrato></vinculo>" &
+            "</evtAdmissao></eSocial></evento><recibo><eSocial><retornoEvento><recepcao><dhRecepcao>2026-05-02T10:00:00</dhRecepcao><protocoloEnvioLote>1.2.3</protocoloEnvioLote></recepcao>" &
+            "<recibo><nrRecibo>1.2.0000000000000000009</nrRecibo></recibo></retornoEvento></eSocial></recibo></download>"
+        Try
+            Dim admissao As S2200Mapping = Nothing
+            Respondendo(DialogResult.OK, Sub() admissao = New S2200Business().DeserializeXML(xml))
+
+            Assert.Equal("CEDIDA PELA PREFEITURA", Assert.Single(admissao.listaObservacoes).observacao)
+        Finally
+            Consulta(Of Integer)("DELETE FROM S2200 WHERE IdESocial = @id; DELETE FROM logXML WHERE id = @id", New With {id})
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Two workers dismissed in the month, both paid rubric R300 in the termination calculation (type 30): S-2299
+    ''' lists each with his own amount.
+    ''' </summary>
+    <Fact>
+    Public Sub DesligamentoListaARubricaDeCadaTrabalhador()
+        NovoPrincipal()
+        Using folha = New Connection().banco
+            folha.Execute("DELETE FROM AFPAI07; DELETE FROM AFPAI09; DELETE FROM AFPAI06; DELETE FROM AFPAI20; DELETE FROM Movimento WHERE ID = 30;
+                INSERT INTO AFPAI06 (CODEMP, CODFIRMA, ANO, MES, CODFUN, Regime) VALUES (17, 1, 2026, 5, 5, 1);
+                INSERT INTO Movimento (ID, CodEmp, CodFirma, ANO, Mes, MOVTO, IDTipoCalculo, Pagamento) VALUES (30, 17, 1, 2026, 5, 30, 30, '2026-05-25');
+                INSERT INTO ItemESocial (ID, CodEmp, CodFirma, Ano, Mes, IDTipoCalculo, CodVendes, CodRubr, NatRubr, CodIncCP, CodIncFGTS, CodIncIRRF, codIncPisPasep) VALUES (30, 17, 1, 2026, 5, 30, 300, 'R300', 1000, 11, '11', 11, 0);
+                INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (31, 17, 1, 31, 'PRIMEIRO', '11144477735'), (32, 17, 1, 32, 'SEGUNDO', '52998224725');
+                INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, ATIVID, DTDEMISSAO, CategoriaEsocial, CATEGORIA, TIPMOVTO, NaoGerarEsocial, CGFUNCAO, TIPOPREV) VALUES (17, 1, 2026, 5, 31, 1, '2026-05-20', 101, 1, 1, 0, 5, 1), (17, 1, 2026, 5, 32, 1, '2026-05-20', 101, 1, 1, 0, 5, 1);
+                INSERT INTO AFPAI20 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, HVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 30, 31, 300, 30, 1500.00), (17, 1, 2026, 5, 30, 32, 300, 30, 900.00)")
+        End Using
+        Try
+            Dim desligados As List(Of S2299Mapping) = Nothing
+            Respondendo(DialogResult.OK, Sub() desligados = New S2299Business().ListFolha())
+
+            Assert.Equal({1500D, 900D}, desligados.Select(Function(d) Assert.Single(Assert.Single(Assert.Single(d.listaDmDev).listaInfoPerApur_IdeEstabLot).listaDetVerbas).vrRubr.Value))
+        Finally
+            Using folha = New Connection().banco
+                folha.Execute("DELETE FROM AFPAI06; DELETE FROM Movimento WHERE ID = 30; DELETE FROM ItemESocial WHERE ID = 30; DELETE FROM AFPAI20; DELETE FROM AFPAI07; DELETE FROM AFPAI09")
+            End Using
+        End Try
+    End Sub
+
+    ''' <summary>A trainee whose internship was renewed (two internship records) is listed once for S-2300.</summary>
+    <Fact>
+    Public Sub EstagiarioComEstagioRenovadoEntraNoS2300()
+        NovoPrincipal()
+        Using folha = New Connection().banco
+            folha.Execute("DELETE FROM AFPAI07; DELETE FROM AFPAI09;
+                INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (41, 17, 1, 41, 'ESTAGIARIO', '39053344705');
+                INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, ATIVID, CategoriaEsocial, TIPMOVTO, NaoGerarEsocial, TIPOPREV) VALUES (17, 1, 2026, 5, 41, 2, 901, 1, 0, 1);
+                INSERT INTO TrabalhadorEstagio (CODEMP, CODFIRMA, CHAPA, NaturezaEst, nivelEst, CNPJEns, CPFSup) VALUES (17, 1, 41, 'O', 1, '12345678000195', '11144477735'), (17, 1, 41, 'O', 1, '12345678000195', '11144477735')")
+        End Using
+        Try
+            Dim trabalhadores As List(Of S2300Mapping) = Nothing
+            Respondendo(DialogResult.OK, Sub() trabalhadores = New S2300Business().ListFolha())
+
+            Assert.Equal("39053344705", Assert.Single(trabalhadores).Cpf)
+        Finally
+            Using folha = New Connection().banco
+                folha.Execute("DELETE FROM TrabalhadorEstagio; DELETE FROM AFPAI07; DELETE FROM AFPAI09")
+            End Using
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A worker paid rubric R200 twice in one 13th-salary statement (type 20): the year's S-1200 keeps him, with the
+    ''' rubric once, at the first amount.
+    ''' </summary>
+    <Fact>
+    Public Sub DecimoTerceiroComRubricaRepetidaNaoEsvaziaOAno()
+        NovoPrincipal()
+        Using folha = New Connection().banco
+            folha.Execute("DELETE FROM AFPAI07; DELETE FROM AFPAI09;
+                INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (51, 17, 1, 51, 'DECIMO', '11144477735');
+                INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, ATIVID, CategoriaEsocial, CATEGORIA, TIPMOVTO, NaoGerarEsocial, TIPOPREV) VALUES (17, 1, 2026, 5, 51, 2, 101, 1, 1, 0, 1);
+                INSERT INTO Movimento (ID, CodEmp, CodFirma, ANO, Mes, MOVTO, IDTipoCalculo, Pagamento) VALUES (20, 17, 1, 2026, 5, 20, 20, '2026-05-29');
+                INSERT INTO ItemESocial (ID, CodEmp, CodFirma, Ano, Mes, IDTipoCalculo, CodVendes, CodRubr, NatRubr, CodIncCP, CodIncFGTS, CodIncIRRF, codIncPisPasep) VALUES (20, 17, 1, 2026, 5, 20, 200, 'R200', 5001, 12, '12', 12, 0);
+                INSERT INTO AFPAI16 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, HVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 20, 51, 200, 1, 600.00), (17, 1, 2026, 5, 20, 51, 200, 1, 400.00)")
+        End Using
+        Try
+            Dim ano As List(Of S1200Mapping) = Nothing
+            Respondendo(DialogResult.OK, Sub() ano = New S1200Business().BuscaCalculoAnualTipoCalculo20())
+
+            Dim remuneracao = Assert.Single(Assert.Single(Assert.Single(Assert.Single(ano).listaDmDev).listaInfoPerApurIdeEstabLot).listaRemunPerApur)
+            Assert.Equal("600,00", Assert.Single(remuneracao.listaInfoPerApurItensRemun).vrRubr)
+        Finally
+            Using folha = New Connection().banco
+                folha.Execute("DELETE FROM AFPAI16; DELETE FROM Movimento WHERE ID = 20; DELETE FROM ItemESocial WHERE ID = 20; DELETE FROM AFPAI07; DELETE FROM AFPAI09")
+            End Using
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A servant under a special regime paid rubric R210 (nature 6039) twice in one 13th-salary statement (type 21):
+    ''' the year's S-1202 keeps the rubric once, at the first amount.
+    ''' </summary>
+    <Fact>
+    Public Sub DecimoTerceiroDoServidorComRubricaRepetidaNaoEsvaziaOAno()
+        NovoPrincipal()
+        Using folha = New Connection().banco
+            folha.Execute("DELETE FROM AFPAI07; DELETE FROM AFPAI09;
+                INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (52, 17, 1, 52, 'SERVIDOR', '52998224725');
+                INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, ATIVID, CategoriaEsocial, CATEGORIA, TIPMOVTO, NaoGerarEsocial, TIPOPREV) VALUES (17, 1, 2026, 5, 52, 2, 301, 1, 1, 0, 2);
+                INSERT INTO Movimento (ID, CodEmp, CodFirma, ANO, Mes, MOVTO, IDTipoCalculo, Pagamento) VALUES (21, 17, 1, 2026, 5, 21, 21, '2026-05-29');
+                INSERT INTO ItemESocial (ID, CodEmp, CodFirma, Ano, Mes, IDTipoCalculo, CodVendes, CodRubr, NatRubr, CodIncCP, CodIncFGTS, CodIncIRRF, codIncPisPasep) VALUES (21, 17, 1, 2026, 5, 21, 210, 'R210', 6039, 12, '12', 12, 0);
+                INSERT INTO AFPAI16 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, HVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 21, 52, 210, 1, 700.00), (17, 1, 2026, 5, 21, 52, 210, 1, 300.00)")
+        End Using
+        Try
+            Dim ano As List(Of S1202Mapping) = Nothing
+            Respondendo(DialogResult.OK, Sub() ano = New S1202Business().BuscaCalculoAnualTipoCalculo21())
+
+            Dim remuneracao = Assert.Single(Assert.Single(Assert.Single(Assert.Single(ano).listaDmDev).listaInfoPerApur).listaInfoPerApurRemunPerApur)
+            Assert.Equal(700D, Assert.Single(remuneracao.listaInfoPerApurItensRemun).vrRubr.Value)
+        Finally
+            Using folha = New Connection().banco
+                folha.Execute("DELETE FROM AFPAI16; DELETE FROM Movimento WHERE ID = 21; DELETE FROM ItemESocial WHERE ID = 21; DELETE FROM AFPAI07; DELETE FROM AFPAI09")
+            End Using
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Two pension beneficiaries paid rubric R100 in the month: the first, of category 20, leaves it out as when he alone
+    ''' is paid it (its FGTS incidence is not 00); the second keeps it, with his income-tax deduction (1015) and no
+    ''' gross item to net it against.
+    ''' </summary>
+    <Fact>
+    Public Sub BeneficiosDoMesNaoDependemDeOutroBeneficiario()
+        NovoPrincipal()
+        Using folha = New Connection().banco
+            folha.Execute("DELETE FROM AFPAI07; DELETE FROM AFPAI09; DELETE FROM AFPAI12;
+                INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (61, 17, 1, 61, 'PRIMEIRO', '11144477735'), (62, 17, 1, 62, 'SEGUNDO', '52998224725');
+                INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, ATIVID, CategoriaEsocial, CATEGORIA, TIPMOVTO, NaoGerarEsocial, TIPOPREV) VALUES (17, 1, 2026, 5, 61, 2, 101, 20, 6, 0, 2), (17, 1, 2026, 5, 62, 2, 101, 1, 6, 0, 2);
+                INSERT INTO TrabalhadorBeneficioPrevidenciario (CODEMP, CODFIRMA, CHAPA, TipoBeneficio, NumeroBeneficio) VALUES (17, 1, 61, '0101', 'B61'), (17, 1, 62, '0101', 'B62');
+                INSERT INTO Movimento (ID, CodEmp, CodFirma, ANO, Mes, MOVTO, IDTipoCalculo, Pagamento) VALUES (11, 17, 1, 2026, 5, 11, 10, '2026-05-29');
+                INSERT INTO ItemESocial (ID, CodEmp, CodFirma, Ano, Mes, IDTipoCalculo, CodVendes, CodRubr, NatRubr, CodIncCP, CodIncFGTS, CodIncIRRF, codIncPisPasep) VALUES (15, 17, 1, 2026, 5, 10, 1015, 'R1015', 9201, 0, '00', 0, 0);
+                INSERT INTO AFPAI12 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, HVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 11, 61, 100, 1, 2000.00), (17, 1, 2026, 5, 11, 62, 100, 1, 1800.00);
+                INSERT INTO BasesItemIR (CODEMP, CODFIRMA, ANO, MES, CHAPA, IdMovimento, Desconto65) VALUES (17, 1, 2026, 5, 62, 11, 150.00)")
+        End Using
+        Try
+            Dim beneficios As List(Of S1207Mapping) = Nothing
+            Respondendo(DialogResult.OK, Sub() beneficios = New S1207Business().BuscaCalculoMensal())
+
+            Dim itens = Function(cpf As String) beneficios.Where(Function(b) b.Cpf = cpf).SelectMany(Function(b) b.listaDmDev).SelectMany(Function(d) d.listaInfoPerApur_IdeEstab).
+                SelectMany(Function(e) If(e.listaInfoPerApur_ItensRemun, New List(Of S1207InfoPerApur_ItensRemun))).Select(Function(i) i.ideTabRubr & "=" & i.vrRubr.Value.ToString("0.00", Globalization.CultureInfo.InvariantCulture))
+            Assert.Empty(itens("11144477735"))
+            Assert.Equal({"100=1800.00", "1015=150.00"}, itens("52998224725").OrderBy(Function(i) i))
+        Finally
+            Using folha = New Connection().banco
+                folha.Execute("DELETE FROM BasesItemIR; DELETE FROM AFPAI12; DELETE FROM ItemESocial WHERE ID = 15; DELETE FROM Movimento WHERE ID = 11; DELETE FROM TrabalhadorBeneficioPrevidenciario; DELETE FROM AFPAI07; DELETE FROM AFPAI09")
+            End Using
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A pension beneficiary's 13th salary (type 21) with an income-tax deduction (1016) and no gross item to net it
+    ''' against: the year's S-1207 keeps both items.
+    ''' </summary>
+    <Fact>
+    Public Sub DecimoTerceiroDoBeneficiarioSemDescontoBrutoMantemOsItens()
+        NovoPrincipal()
+        Using folha = New Connection().banco
+            folha.Execute("DELETE FROM AFPAI07; DELETE FROM AFPAI09; DELETE FROM AFPAI16;
+                INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (63, 17, 1, 63, 'PENSIONISTA', '39053344705');
+                INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, ATIVID, CategoriaEsocial, CATEGORIA, TIPMOVTO, NaoGerarEsocial, TIPOPREV) VALUES (17, 1, 2026, 5, 63, 2, 101, 1, 6, 0, 2);
+                INSERT INTO TrabalhadorBeneficioPrevidenciario (CODEMP, CODFIRMA, CHAPA, TipoBeneficio, NumeroBeneficio) VALUES (17, 1, 63, '0101', 'B63');
+                INSERT INTO Movimento (ID, CodEmp, CodFirma, ANO, Mes, MOVTO, IDTipoCalculo, Pagamento) VALUES (21, 17, 1, 2026, 5, 21, 21, '2026-05-29');
+                INSERT INTO ItemESocial (ID, CodEmp, CodFirma, Ano, Mes, IDTipoCalculo, CodVendes, CodRubr, NatRubr, CodIncCP, CodIncFGTS, CodIncIRRF, codIncPisPasep) VALUES (21, 17, 1, 2026, 5, 21, 210, 'R210', 5001, 12, '12', 12, 0), (16, 17, 1, 2026, 5, 21, 1016, 'R1016', 9201, 0, '00', 0, 0);
+                INSERT INTO AFPAI16 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, HVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 21, 63, 210, 1, 1200.00);
+                INSERT INTO BasesItemIR (CODEMP, CODFIRMA, ANO, MES, CHAPA, IdMovimento, Desconto65) VALUES (17, 1, 2026, 5, 63, 21, 100.00)")
+        End Using
+        Try
+            Dim beneficios As List(Of S1207Mapping) = Nothing
+            Respondendo(DialogResult.OK, Sub() beneficios = New S1207Business().BuscaCalculoAnual())
+
+            Dim estabelecimento = Assert.Single(Assert.Single(Assert.Single(beneficios).listaDmDev).listaInfoPerApur_IdeEstab)
+            Assert.Equal({"1016=100.00", "210=1200.00"}, estabelecimento.listaInfoPerApur_ItensRemun.Select(Function(i) i.ideTabRubr & "=" & i.vrRubr.Value.ToString("0.00", Globalization.CultureInfo.InvariantCulture)).OrderBy(Function(i) i))
+        Finally
+            Using folha = New Connection().banco
+                folha.Execute("DELETE FROM BasesItemIR; DELETE FROM AFPAI16; DELETE FROM ItemESocial WHERE ID IN (16, 21); DELETE FROM Movimento WHERE ID = 21; DELETE FROM TrabalhadorBeneficioPrevidenciario; DELETE FROM AFPAI07; DELETE FROM AFPAI09")
+            End Using
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A beneficiary whose latest alteration (S-2405), newer than his S-2400, was rejected, and whose name has since
+    ''' changed in the payroll: one new alteration is built for him.
+    ''' </summary>
+    <Fact>
+    Public Sub AlteracaoRejeitadaDoBeneficiarioGeraUmaSo()
+        NovoPrincipal()
+        Consulta(Of Integer)("DELETE FROM S2400; DELETE FROM S2405;
+            INSERT INTO S2400 (idESocial, Cpf, nmBenefic, dataHora, IDTipoRetorno, excluido, tpAmb) VALUES ('ID2400', '39053344705', 'ANTIGO', '2026-05-02 10:00:00', 1, 0, @TipoAmbiente);
+            INSERT INTO S2405 (idesocial, Cpf, nmBenefic, dataHora, IDTipoRetorno, excluido, tpAmb) VALUES ('ID2405', '39053344705', 'ANTIGO', '2026-05-03 10:00:00', 2, 0, @TipoAmbiente)", New With {[Shared].TipoAmbiente})
+        Using folha = New Connection().banco
+            folha.Execute("DELETE FROM AFPAI07; DELETE FROM AFPAI09;
+                INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (71, 17, 1, 71, 'NOVO', '39053344705');
+                INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, ATIVID, TIPMOVTO, NaoGerarEsocial, TIPOPREV) VALUES (17, 1, 2026, 5, 71, 0, 6, 0, 2)")
+        End Using
+        Try
+            Dim alteracoes As List(Of S2405Mapping) = Nothing
+            Respondendo(DialogResult.OK, Sub() alteracoes = New S2405Business().RETORNA_DADOS())
+
+            Assert.Equal("NOVO", Assert.Single(alteracoes).nmBenefic)
+        Finally
+            Consulta(Of Integer)("DELETE FROM S2400; DELETE FROM S2405")
+            Using folha = New Connection().banco
+                folha.Execute("DELETE FROM AFPAI07; DELETE FROM AFPAI09")
+            End Using
+        End Try
+    End Sub
+
+    ''' <summary>An S-2420 whose successor organ is a company (a 14-digit CNPJ) is stored, as the table the first start made allows.</summary>
+    <Fact>
+    Public Sub S2420GuardaCnpjDoOrgaoSucessor()
+        NovoPrincipal()
+        Consulta(Of Integer)("DELETE FROM S2420")
+        Dim evento As New S2420Mapping With {.IdESocial = "ID1123456780001952026051700000000001", .Cpf = "11144477735", .cnpjOrgaoSuc = "11222333000144", .novoCPF = "52998224725"}
+
+        Dim gravou As Boolean
+        Respondendo(DialogResult.OK, Sub() gravou = New S2420Business().Insert(evento, 4))
+
+        Assert.True(gravou)
+        Assert.Equal({"11222333000144", "52998224725"}, Consulta(Of S2420Mapping)("SELECT cnpjOrgaoSuc, novoCPF FROM S2420").Select(Function(s) {s.cnpjOrgaoSuc, s.novoCPF}).Single())
+    End Sub
+
 End Class

@@ -85,6 +85,31 @@ Public Class FormulariosTests
         End Try
     End Sub
 
+    ''' <summary>The S-5001 conference report over a vacation calculation (type 99) lists the 13th base of the month's payroll.</summary>
+    <Fact>
+    Public Sub RelatorioConferenciaS5001LeOCalculoDeFerias()
+        NovoPrincipal()
+        Using folha = New Connection().banco
+            folha.Execute("INSERT INTO Movimento (ID, CodEmp, CodFirma, ANO, Mes, MOVTO, IDTipoCalculo) VALUES (99, 17, 1, 2026, 5, 99, 99);
+                INSERT INTO TipoCalculo (ID, Descricao) VALUES (99, 'FERIAS');
+                INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (77, 17, 1, 77, 'FERIAS', '39053344705');
+                INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, TIPOPREV) VALUES (17, 1, 2026, 5, 77, 1);
+                INSERT INTO VALORES (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, TIPOPREV, rescisao, BASEPREV, BASEPREV13) VALUES (17, 1, 2026, 5, 99, 77, 1, 'Não', 0, 850.00)")
+        End Using
+        Try
+            Dim relatorio As List(Of S5001RelatorioConferencia) = Nothing
+            Respondendo(DialogResult.OK, Sub() relatorio = New S5001Business().ListaRelatorioConferencia(New List(Of Integer) From {99}))
+
+            Dim linha = Assert.Single(relatorio)
+            Assert.Equal({"77", "39053344705"}, {linha.matricula, linha.cpf})
+            Assert.Equal(1, linha.tipo)
+        Finally
+            Using folha = New Connection().banco
+                folha.Execute("DELETE FROM Movimento WHERE ID = 99; DELETE FROM TipoCalculo WHERE ID = 99; DELETE FROM AFPAI09 WHERE CHAPA = 77; DELETE FROM AFPAI07 WHERE CHAPA = 77; DELETE FROM VALORES WHERE CHAPA = 77")
+            End Using
+        End Try
+    End Sub
+
     <Fact>
     Public Sub TelaDeValoresCarregaESalvaOsParametros()
         NovoPrincipal()

@@ -445,4 +445,23 @@ Public Class PrincipalFormTests
         Assert.Equal("R100 - SALARIO", pendente.Descricao)
     End Sub
 
+    ''' <summary>
+    ''' A rubric sent and accepted with two CP suspension processes, which the payroll now gives one: the grid
+    ''' compares the pair it has and shows the sent rubric.
+    ''' </summary>
+    <Fact>
+    Public Sub RubricaComMenosProcessosQueOEnviadoFicaNaGrade()
+        NovoPrincipal()
+        Consulta(Of Integer)("DELETE FROM S1010; INSERT INTO S1010 (idESocial, codRubr, ideTabRubr, iniValid, dscRubr, dataHora, IDOperacao, idTipoRetorno, tpAmb) VALUES ('ID1', 'R100', '100', '2026-05', 'SALARIO', '2026-05-02 10:00:00', 1, 1, 2)")
+        Dim processo = Function(numero As String) New S1010ideProcessoCP With {.IDEsocial = "ID1", .codRubr = "R100", .tpProc = 1, .nrProc = numero, .extDecisao = 1, .codSusp = "1"}
+        Dim rubrica = Function(processos As IEnumerable(Of S1010ideProcessoCP)) New S1010Mapping With {.IdESocial = "ID1", .CodRubr = "R100", .IdeTabRubr = "100", .IniValid = "2026-05", .dscRubr = "SALARIO",
+            .dataHora = New Date(2026, 5, 2, 10, 0, 0), .idTipoRetorno = 1, .listaideProcessoCP = processos.ToList(), .listaideProcessoIRRF = New List(Of S1010ideProcessoIRRF), .listaideProcessoFGTS = New List(Of S1010ideProcessoFGTS)}
+
+        Dim grade As List(Of Evento) = Nothing
+        Respondendo(DialogResult.OK, Sub() grade = New S1010Business().mostraGridS1010({rubrica({processo("1"), processo("2")})}.ToList(), {rubrica({processo("1")})}.ToList()))
+
+        Dim linha = Assert.Single(grade)
+        Assert.Equal({"ID1", "Concluído"}, {linha.Id, linha.SituacaoEnvio})
+    End Sub
+
 End Class
