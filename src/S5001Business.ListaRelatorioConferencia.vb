@@ -102,7 +102,7 @@ Partial Public Class S5001Business
                     ' as tipo 0 and once with the 13th columns as tipo 1. A terminated employee
                     ' can therefore appear in two report rows.
                     If Rescisao = "S" Then
-                        Dim sql = "SELECT V.CHAPA AS matricula, a9.cpf, A9.NOME, V.BASEPREV AS BasePrevidencia, V.BASEPREVFUNC AS BasePrevidencia, V.VALOR_PATRO AS ValorPatronal, V.VALOR_FUNC AS ValorFuncional, V.Rescisao, V.TIPOPREV AS TipoPrevidencia, CASE WHEN V.DEDUCAO > 0 THEN v.DEDUCAO ELSE NULL END AS DEDUCAO, 0 as tipo, 'Rescisório' as nomeTipo, a7.categoriaEsocial FROM VALORES V INNER JOIN AFPAI09 A9 ON A9.CODEMP = V.CODEMP AND A9.CODFIRMA = V.CODFIRMA AND A9.CHAPA = V.CHAPA INNER JOIN AFPAI07 A7 ON A7.CODEMP = V.CODEMP AND A7.CODFIRMA = V.CODFIRMA AND A7.ANO = V.ANO AND A7.MES = V.MES AND A7.CHAPA = V.CHAPA INNER JOIN CATEGORIA C ON C.CODIGO = A7.CATEGORIA LEFT JOIN OCORRENCIA O ON O.CODIGO = A7.OCORRENCIA INNER JOIN AFPAI35 A35 ON A35.CODEMP = A7.CODEMP AND A35.CODFIRMA = A7.CODFIRMA AND A35.ANO = A7.ANO AND A35.MES = A7.MES AND A35.SECAO = A7.SECAO LEFT JOIN TrabalhadorAdmissao TA ON TA.CODEMP = A7.CODEMP AND TA.CODFIRMA = A7.CODFIRMA AND TA.CHAPA = A7.CHAPA LEFT JOIN VINCULO VR ON VR.CODIGO = A7.VINCRAIS LEFT JOIN AFPAI06 A6 ON A6.CODEMP = A7.CODEMP AND A6.CODFIRMA = A7.CODFIRMA AND A6.ANO = A7.ANO AND A6.MES = A7.MES AND A6.CODFUN = A7.CGFUNCAO INNER JOIN AFPAI02 A2 ON A2.CODEMP = A7.CODEMP AND A2.CODFIRMA = A7.CODFIRMA AND A2.ANO = A7.ANO AND A2.MES = A7.MES WHERE( V.BASEPREV <> 0 OR V.BASEPREVFUNC <> 0 OR V.BASEPREV13 <> 0) AND V.CODEMP = @Empresa AND V.CODFIRMA = @Firma AND V.ANO = @Ano AND V.MES = @Mes AND ( V.Rescisao = 'Sim' ) AND A7.TIPOPREV = 1"
+                        Dim sql = "SELECT V.CHAPA AS matricula, a9.cpf, A9.NOME, V.BASEPREV AS BasePrevidencia, V.BASEPREVFUNC AS BasePrevidenciaFunc, V.VALOR_PATRO AS ValorPatronal, V.VALOR_FUNC AS ValorFuncional, V.Rescisao, V.TIPOPREV AS TipoPrevidencia, CASE WHEN V.DEDUCAO > 0 THEN v.DEDUCAO ELSE NULL END AS DEDUCAO, 0 as tipo, 'Rescisório' as nomeTipo, a7.categoriaEsocial FROM VALORES V INNER JOIN AFPAI09 A9 ON A9.CODEMP = V.CODEMP AND A9.CODFIRMA = V.CODFIRMA AND A9.CHAPA = V.CHAPA INNER JOIN AFPAI07 A7 ON A7.CODEMP = V.CODEMP AND A7.CODFIRMA = V.CODFIRMA AND A7.ANO = V.ANO AND A7.MES = V.MES AND A7.CHAPA = V.CHAPA INNER JOIN CATEGORIA C ON C.CODIGO = A7.CATEGORIA LEFT JOIN OCORRENCIA O ON O.CODIGO = A7.OCORRENCIA INNER JOIN AFPAI35 A35 ON A35.CODEMP = A7.CODEMP AND A35.CODFIRMA = A7.CODFIRMA AND A35.ANO = A7.ANO AND A35.MES = A7.MES AND A35.SECAO = A7.SECAO LEFT JOIN TrabalhadorAdmissao TA ON TA.CODEMP = A7.CODEMP AND TA.CODFIRMA = A7.CODFIRMA AND TA.CHAPA = A7.CHAPA LEFT JOIN VINCULO VR ON VR.CODIGO = A7.VINCRAIS LEFT JOIN AFPAI06 A6 ON A6.CODEMP = A7.CODEMP AND A6.CODFIRMA = A7.CODFIRMA AND A6.ANO = A7.ANO AND A6.MES = A7.MES AND A6.CODFUN = A7.CGFUNCAO INNER JOIN AFPAI02 A2 ON A2.CODEMP = A7.CODEMP AND A2.CODFIRMA = A7.CODFIRMA AND A2.ANO = A7.ANO AND A2.MES = A7.MES WHERE( V.BASEPREV <> 0 OR V.BASEPREVFUNC <> 0 OR V.BASEPREV13 <> 0) AND V.CODEMP = @Empresa AND V.CODFIRMA = @Firma AND V.ANO = @Ano AND V.MES = @Mes AND ( V.Rescisao = 'Sim' ) AND A7.TIPOPREV = 1"
                         Dim valor = connSql.Query(Of S5001RelatorioFolha)(sql, parametros).ToList()
                         valorFolhaTotal.AddRange(valor)
 
@@ -221,7 +221,8 @@ Partial Public Class S5001Business
                         ' For category 771, the codTab 97 amount for the same year, month,
                         ' matricula and CPF is subtracted from the payroll deduction. If no row
                         ' exists, the payroll deduction is kept. More than one row makes
-                        ' SingleOrDefault throw, ending the report.
+                        ' SingleOrDefault throw, ending the report. Other categories keep the
+                        ' deduction set above, company 20's net of its codTab 08 amount.
                         If item.categoriaEsocial = 771 Then
                             deducao = "SELECT AFPAI12.VALVENDES as valorDeucao FROM AFPAI09 INNER JOIN AFPAI07 ON AFPAI09.CODEMP = AFPAI07.CODEMP AND AFPAI09.CODFIRMA = AFPAI07.CODFIRMA AND AFPAI09.CHAPA = AFPAI07.CHAPA INNER JOIN AFPAI12 ON AFPAI07.CODEMP = AFPAI12.CODEMP AND AFPAI07.CODFIRMA = AFPAI12.CODFIRMA AND AFPAI07.ANO = AFPAI12.ANO AND AFPAI07.MES = AFPAI12.MES AND AFPAI07.CHAPA = AFPAI12.CHAPA WHERE AFPAI07.CODEMP = @Empresa AND AFPAI07.CODFIRMA = @Firma AND AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND AFPAI07.CHAPA = @Matricula AND AFPAI09.CPF = @Cpf AND AFPAI07.CategoriaEsocial = 771 AND AFPAI12.codTab = 97"
                             Dim deducaoAtivo = connSql.Query(Of Decimal?)(deducao, New With {.Empresa = [Shared].Empresa, .Firma = [Shared].Firma, .Ano = [Shared].Ano, .Mes = [Shared].Mes, .Matricula = item.matricula, .Cpf = item.cpf}).SingleOrDefault
@@ -230,7 +231,7 @@ Partial Public Class S5001Business
                             Else
                                 confDTO.deducaoFolha = item.deducao
                             End If
-                        Else
+                        ElseIf [Shared].Empresa <> 20 Then
                             confDTO.deducaoFolha = item.deducao
                         End If
 
