@@ -215,9 +215,9 @@ Public Class S5003Business
 
                                             For Each basePerApur In infoTrabFGTS.listaBasePerApur
 
-                                                ' The link column is infoBaseFgts_id, taken from the
-                                                ' infoBaseFGTS element that held this basePerApur,
-                                                ' not from infoTrabFGTS_id.
+                                                ' The link column is infoBaseFgts_id. FiltraDados puts
+                                                ' the infoTrabFGTS_id of the worker that held this
+                                                ' basePerApur in it, which the report joins compare.
                                                 Dim sSqlPer = "INSERT INTO S5003BasePerApur( idesocial, tpValor, indIncid, remFGTS, dpsFGTS, infoBaseFgts_id)" &
                                 " VALUES ( @idesocial, @tpValor, @indIncid, @remFGTS, @dpsFGTS, @infoBaseFgts_id );"
                                                 banco.Execute(sSqlPer, basePerApur, tran)
@@ -742,9 +742,10 @@ Public Class S5003Business
                                                                             If dtInfoBaseFGTSRow("infoBaseFGTS_id").ToString() = dtBasePerApurRow("infoBaseFGTS_id").ToString() Then
                                                                                 Dim basePerApur = New S5003BasePerApur
                                                                                 basePerApur.IdESocial = S5003.IdESocial
-                                                                                ' This counter is the link Insert writes to
-                                                                                ' S5003BasePerApur.infoBaseFgts_id.
-                                                                                basePerApur.infoBaseFgts_id = dtBasePerApurRow("infoBaseFgts_id").ToString()
+                                                                                ' The worker's counter is the link Insert writes to
+                                                                                ' S5003BasePerApur.infoBaseFgts_id. The infoBaseFGTS
+                                                                                ' counter would skip a worker with no infoBaseFGTS.
+                                                                                basePerApur.infoBaseFgts_id = dtInfoTrabFGTSRow("infoTrabFGTS_id").ToString()
 
                                                                                 If Not String.IsNullOrEmpty(dtBasePerApurRow("tpValor").ToString()) Then
                                                                                     basePerApur.tpValor = CInt(dtBasePerApurRow("tpValor"))
@@ -1859,7 +1860,7 @@ Public Class S5003Business
                                                                             If dtInfoBaseFGTSRow("infoBaseFGTS_id").ToString() = dtBasePerApurRow("infoBaseFGTS_id").ToString() Then
                                                                                 Dim basePerApur = New S5003BasePerApur
                                                                                 basePerApur.IdESocial = S5003.IdESocial
-                                                                                basePerApur.infoBaseFgts_id = dtBasePerApurRow("infoBaseFgts_id").ToString()
+                                                                                basePerApur.infoBaseFgts_id = dtInfoTrabFGTSRow("infoTrabFGTS_id").ToString()
 
                                                                                 If Not String.IsNullOrEmpty(dtBasePerApurRow("tpValor").ToString()) Then
                                                                                     basePerApur.tpValor = dtBasePerApurRow("tpValor")
