@@ -97,7 +97,7 @@ Partial Public Class S1207Business
                 Dim listInfoPerApur_ItensRemun3 As List(Of S1207InfoPerApur_ItensRemun) = conn.Query(Of S1207InfoPerApur_ItensRemun)(sqlInfoPerApur_ItensRemun, parametros).ToList()
                 ' Items are appended in a fixed order: the three AFPAI groups first, then the IR
                 ' rows. That order becomes the order of items in each payment and decides which
-                ' row the "1790" and "65" guards admit first.
+                ' row of a repeated code is kept.
                 Dim listInfoPerApur_ItensRemunFinal As New List(Of S1207InfoPerApur_ItensRemun)
 
                 listInfoPerApur_ItensRemunFinal.AddRange(listInfoPerApur_ItensRemun1)
@@ -201,7 +201,8 @@ Partial Public Class S1207Business
                                                 ' rows with the same ideTabRubr. A code seen only
                                                 ' once goes through the first branch. A code seen
                                                 ' more than once goes to the second branch, which
-                                                ' copies a row only while its guard item is absent.
+                                                ' copies a row only while its code is not yet in the
+                                                ' payment.
                                                 Dim cont3 As Integer = listInfoPerApur_ItensRemunFinal.Where(Function(s) s.cpf = person.Cpf And s.ideDmDev = itemFinal.ideDmDev And s.nrBeneficio = itemInfoPerApur_IdeEstab.nrBeneficio And s.ideTabRubr = itemInfoPerApur_ItensRemun.ideTabRubr).Count()
 
                                                 If cont3 = 1 Then
@@ -270,12 +271,12 @@ Partial Public Class S1207Business
 
                                                     If categoria = 20 Or categoria = 12 Or categoria = 19 Or categoria = 2 Then 'ou FGTS simples
 
-                                                        Dim cancodRubr1790 = listaFiltrada.Where(Function(x) x.cpf = person.Cpf And x.ideDmDev = itemFinal.ideDmDev And x.codRubr = "1790").SingleOrDefault()
+                                                        Dim cancodRubr1790 = listaFiltrada.Where(Function(x) x.cpf = person.Cpf And x.ideDmDev = itemFinal.ideDmDev And x.codRubr = "1790").FirstOrDefault()
                                                         ' A copy is added only while listItensRemun holds no
-                                                        ' item with ideTabRubr "1790" for this person and
-                                                        ' payment. The item copied is the current row,
-                                                        ' whatever its own code.
-                                                        Dim copia1790Existente = listItensRemun.Where(Function(x) x.cpf = person.Cpf And x.ideDmDev = itemFinal.ideDmDev And x.ideTabRubr = "1790").Count
+                                                        ' item with the current row's ideTabRubr for this
+                                                        ' person and payment, so each repeated code is kept
+                                                        ' once, at its first row.
+                                                        Dim copia1790Existente = listItensRemun.Where(Function(x) x.cpf = person.Cpf And x.ideDmDev = itemFinal.ideDmDev And x.ideTabRubr = itemInfoPerApur_ItensRemun.ideTabRubr).Count
 
                                                         If copia1790Existente = 0 Then
 
@@ -299,11 +300,10 @@ Partial Public Class S1207Business
 
 
                                                     Else 'não é FGTS simples, entra aqui
-                                                        Dim cancodRubr1790Final = listaFiltrada.Where(Function(x) x.cpf = person.Cpf And x.ideDmDev = itemFinal.ideDmDev And x.ideTabRubr = "65").SingleOrDefault()
+                                                        Dim cancodRubr1790Final = listaFiltrada.Where(Function(x) x.cpf = person.Cpf And x.ideDmDev = itemFinal.ideDmDev And x.ideTabRubr = "65").FirstOrDefault()
 
-                                                        ' This is the same guard for the other categories,
-                                                        ' keyed on ideTabRubr "65".
-                                                        Dim copia1790Existente2 = listItensRemun.Where(Function(x) x.cpf = person.Cpf And x.ideDmDev = itemFinal.ideDmDev And x.ideTabRubr = "65").Count
+                                                        ' This is the same guard for the other categories.
+                                                        Dim copia1790Existente2 = listItensRemun.Where(Function(x) x.cpf = person.Cpf And x.ideDmDev = itemFinal.ideDmDev And x.ideTabRubr = itemInfoPerApur_ItensRemun.ideTabRubr).Count
 
                                                         If copia1790Existente2 = 0 Then
 
