@@ -107,7 +107,7 @@ Partial Public Class S2300Business
                 Dim ListaRemuneracao As List(Of S2300Mapping) = cone.Query(Of S2300Mapping)(RemuneracaoTrabalhador, Parametros).ToList
 
                 'Buscando FGTS
-                Dim FGTS As String = "SELECT AFPAI09.ID AS IDTrabalhador, AFPAI07.CHAPA AS matricula, AFPAI07.DTFGTS FROM AFPAI07 LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA WHERE AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes and afpai09.ID is not null ORDER BY AFPAI09.ID "
+                Dim FGTS As String = "SELECT AFPAI09.ID AS IDTrabalhador, AFPAI07.CHAPA AS matricula, AFPAI07.DTFGTS AS dtOpcFGTS FROM AFPAI07 LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA WHERE AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes and afpai09.ID is not null ORDER BY AFPAI09.ID "
                 Dim ListaFgts As List(Of S2300Mapping) = cone.Query(Of S2300Mapping)(FGTS, Parametros).ToList
 
                 'Buscando InfoDirigenteSindical 
