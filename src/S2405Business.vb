@@ -428,7 +428,7 @@ Public Class S2405Business
                                         If dependenteFolha.Cpf = seSE.Cpf Then
 
                                             If folha.listaDependentes.Count = seSE.listaDependentes.Count Then
-                                                For Each dependentePrim As S2400Dependente In sePrimario.listaDependentes
+                                                For Each dependentePrim As S2405Dependente In seSE.listaDependentes
                                                     If dependenteFolha.IDDependente = dependentePrim.IDDependente Then
                                                         If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> folha.incFisMen Then
                                                             alteraExclui = 1
@@ -498,7 +498,7 @@ Public Class S2405Business
                                                     If dependenteFolha.Cpf = se0.Cpf Then
 
                                                         If folha.listaDependentes.Count = se0.listaDependentes.Count Then
-                                                            For Each dependentePrim As S2400Dependente In sePrimario.listaDependentes
+                                                            For Each dependentePrim As S2405Dependente In se0.listaDependentes
                                                                 If dependenteFolha.IDDependente = dependentePrim.IDDependente Then
                                                                     If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> folha.incFisMen Then
                                                                         alteraExclui = 1
@@ -781,7 +781,7 @@ Public Class S2405Business
                                             If dependenteFolha.Cpf = seSE.Cpf Then
 
                                                 If folha.listaDependentes.Count = seSE.listaDependentes.Count Then
-                                                    For Each dependentePrim As S2400Dependente In sePrimario.listaDependentes
+                                                    For Each dependentePrim As S2405Dependente In seSE.listaDependentes
                                                         If dependenteFolha.IDDependente = dependentePrim.IDDependente Then
                                                             If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> folha.incFisMen Then
                                                                 alteraExclui = 1
@@ -918,7 +918,7 @@ Public Class S2405Business
                                                         If dependenteFolha.Cpf = se0.Cpf Then
 
                                                             If folha.listaDependentes.Count = se0.listaDependentes.Count Then
-                                                                For Each dependentePrim As S2400Dependente In sePrimario.listaDependentes
+                                                                For Each dependentePrim As S2405Dependente In se0.listaDependentes
                                                                     If dependenteFolha.IDDependente = dependentePrim.IDDependente Then
                                                                         If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> folha.incFisMen Then
                                                                             alteraExclui = 1
