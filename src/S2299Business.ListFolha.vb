@@ -235,16 +235,16 @@ Partial Public Class S2299Business
                                                     LinhaVerba.vrRubr = FormatDecimalPlaces(Linha7.vrRubr, 2)
                                                     LinhaVerba.indApurIR = Linha7.indApurIR
                                                     LinhaVerba.natRubr = Linha7.natRubr
-                                                    ' Only 9253 items get a descFolha, and only when at
-                                                    ' least one loan row exists. The data comes from the
+                                                    ' Only 9253 items get a descFolha, and only when the
+                                                    ' worker has a loan row. The data comes from his
                                                     ' first loan row with natRubr 9253; tpDesc is fixed
                                                     ' at 1 and observacao is left empty.
                                                     If Linha7.natRubr = "9253" Then
                                                         Dim countDescFolha As Integer = (From a In ListInfPerAnt_DetVerbasDescFolha _
-                                                                                         Where a.natRubr = LinhaVerba.natRubr).Count
+                                                                                         Where a.natRubr = LinhaVerba.natRubr And a.IDTrabalhador = LinhaVerba.IDTrabalhador).Count
                                                         If countDescFolha > 0 Then
                                                             Dim linhaInfPerAnt_DetVerbasDescFolha = (From a In ListInfPerAnt_DetVerbasDescFolha _
-                                                                                                     Where a.natRubr = LinhaVerba.natRubr).FirstOrDefault
+                                                                                                     Where a.natRubr = LinhaVerba.natRubr And a.IDTrabalhador = LinhaVerba.IDTrabalhador).FirstOrDefault
 
                                                             LinhaVerba.descFolha = New S2299InfoPerApur_DetVerbasDescFolha
 
@@ -295,10 +295,10 @@ Partial Public Class S2299Business
                                                             LinhaVerba.natRubr = Linha7.natRubr
                                                             If Linha7.natRubr = "9253" Then
                                                                 Dim countDescFolha As Integer = (From a In ListInfPerAnt_DetVerbasDescFolha _
-                                                                                                 Where a.natRubr = LinhaVerba.natRubr).Count
+                                                                                                 Where a.natRubr = LinhaVerba.natRubr And a.IDTrabalhador = LinhaVerba.IDTrabalhador).Count
                                                                 If countDescFolha > 0 Then
                                                                     Dim linhaInfPerAnt_DetVerbasDescFolha = (From a In ListInfPerAnt_DetVerbasDescFolha _
-                                                                                                             Where a.natRubr = LinhaVerba.natRubr).FirstOrDefault
+                                                                                                             Where a.natRubr = LinhaVerba.natRubr And a.IDTrabalhador = LinhaVerba.IDTrabalhador).FirstOrDefault
 
                                                                     LinhaVerba.descFolha = New S2299InfoPerApur_DetVerbasDescFolha
 
@@ -335,10 +335,10 @@ Partial Public Class S2299Business
 
                                                             If Linha7.natRubr = "9253" Then
                                                                 Dim countDescFolha As Integer = (From a In ListInfPerAnt_DetVerbasDescFolha _
-                                                                                                 Where a.natRubr = LinhaVerba.natRubr).Count
+                                                                                                 Where a.natRubr = LinhaVerba.natRubr And a.IDTrabalhador = LinhaVerba.IDTrabalhador).Count
                                                                 If countDescFolha > 0 Then
                                                                     Dim linhaInfPerAnt_DetVerbasDescFolha = (From a In ListInfPerAnt_DetVerbasDescFolha _
-                                                                                                             Where a.natRubr = LinhaVerba.natRubr).FirstOrDefault
+                                                                                                             Where a.natRubr = LinhaVerba.natRubr And a.IDTrabalhador = LinhaVerba.IDTrabalhador).FirstOrDefault
 
                                                                     LinhaVerba.descFolha = New S2299InfoPerApur_DetVerbasDescFolha
 
