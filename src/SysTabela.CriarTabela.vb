@@ -125,32 +125,25 @@ Partial Public Class SysTabela
                         conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2200','Cadastramento Inicial do Vínculo e Admissão/Ingresso de Trabalhador','2014-01-01')        ")
                         conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2205','Alteração de Dados Cadastrais do Trabalhador','2014-01-01')                               ")
                         conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2206','Alteração de Contrato de Trabalho/Relação Estatutária','2014-01-01')                      ")
-                        ' DataInicio is datetime, and for datetime SQL Server reads a 'yyyy-mm-dd'
-                        ' literal according to the session's DATEFORMAT and language. Under the
-                        ' default mdy it is 8 June 2021. Under a dmy setting the same text is read
-                        ' year-day-month, giving 6 August 2021. Rows dated '2014-01-01' read the
-                        ' same under either setting because day and month are equal.
-                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2210','Comunicação de Acidente de Trabalho','2021-06-08')                                        ")
-                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2220','Monitoramento da Saúde do Trabalhador','2021-06-08')                                      ")
+                        ' DataInicio is datetime, which reads a 'yyyy-mm-dd' literal by the session's
+                        ' DATEFORMAT and language, so the dates whose day and month differ are
+                        ' written 'yyyymmdd', which reads the same under any setting.
+                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2210','Comunicação de Acidente de Trabalho','20210608')                                        ")
+                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2220','Monitoramento da Saúde do Trabalhador','20210608')                                      ")
                         conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2230','Afastamento Temporário','2014-01-01')                                                     ")
-                        ' Under a dmy session setting '2021-05-10' would be read as 5 October 2021
-                        ' rather than 10 May 2021. See the note on S-2210 above.
-                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2231','Cessão/Exercício em Outro Órgão','2021-05-10')                                            ")
-                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2240','Condições Ambientais do Trabalho - Agentes Nocivos','2021-06-08')                         ")
+                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2231','Cessão/Exercício em Outro Órgão','20210510')                                            ")
+                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2240','Condições Ambientais do Trabalho - Agentes Nocivos','20210608')                         ")
                         conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2298','Reintegração/Outros Provimentos','2014-01-01')                                            ")
                         conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2299','Desligamento','2014-01-01')                                                               ")
                         conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2300','Trabalhador Sem Vínculo de Emprego/Estatutário - Início','2014-01-01')                    ")
                         conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2306','Trabalhador Sem Vínculo de Emprego/Estatutário - Alteração Contratual','2014-01-01')      ")
                         conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2399','Trabalhador Sem Vínculo de Emprego/Estatutário - Término','2014-01-01')                   ")
-                        ' Under a dmy session setting '2021-11-08' would be read as 11 August 2021
-                        ' rather than 8 November 2021. The five rows after this one carry the same
-                        ' date.
-                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2400','Cadastro de Beneficiário - Entes Públicos - Início','2021-11-08')                         ")
-                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2405','Cadastro de Beneficiário - Entes Públicos - Alteração','2021-11-08')                      ")
-                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2410','Cadastro de Benefício - Entes Públicos - Início','2021-11-08')                            ")
-                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2416','Cadastro de Benefício - Entes Públicos - Alteração','2021-11-08')                         ")
-                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2418','Reativação de Benefício - Entes Públicos','2021-11-08')                                   ")
-                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2420','Cadastro de Benefício - Entes Públicos - Término','2021-11-08')                           ")
+                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2400','Cadastro de Beneficiário - Entes Públicos - Início','20211108')                         ")
+                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2405','Cadastro de Beneficiário - Entes Públicos - Alteração','20211108')                      ")
+                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2410','Cadastro de Benefício - Entes Públicos - Início','20211108')                            ")
+                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2416','Cadastro de Benefício - Entes Públicos - Alteração','20211108')                         ")
+                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2418','Reativação de Benefício - Entes Públicos','20211108')                                   ")
+                        conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-2420','Cadastro de Benefício - Entes Públicos - Término','20211108')                           ")
                         conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-3000','Exclusão de Eventos','2014-01-01')                                                        ")
                         conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-5001','Informações das Contribuições Sociais por Trabalhador','2014-01-01')                      ")
                         conn.Execute("INSERT INTO tiposArquivosEsocial(Codigo,Descricao,DataInicio) VALUES ('S-5002','Imposto de Renda Retido na Fonte por Trabalhador','2014-01-01')                           ")
