@@ -264,11 +264,9 @@ Partial Public Class PrincipalForm
 
             End Try
 
-            ' The new version is inserted before VerificaTabela runs, so the next start sees the
-            ' current version even if the table check fails.
-            SysTabela.InserirUltimaVersao(versao)
-
-            SysTabela.VerificaTabela()
+            ' The new version is recorded only once VerificaTabela has run through, so a start
+            ' whose table check failed does the maintenance again.
+            If SysTabela.VerificaTabela() IsNot Nothing Then SysTabela.InserirUltimaVersao(versao)
             versaoAtual = SysTabela.UltimaVersao()
             If versaoAtual IsNot Nothing Then
                 IDVersaoSistema = versaoAtual.ID

@@ -2844,13 +2844,13 @@ Partial Public Class SysTabela
             ' VerificaRegistro runs only after every table block has finished without an
             ' exception. An exception in any block jumps to the Catch and skips it.
             Call VerificaRegistro()
+            Return True
 
         Catch ex As Exception
             ' ex.ToString puts the exception type, message and stack trace in front of the user.
             MsgBox(ex.ToString)
-            ' The function declares no return type, so it returns Object. It returns Nothing here
-            ' and also when it runs to the end, so a caller cannot tell success from failure by
-            ' the return value.
+            ' The function declares no return type, so it returns Object: Nothing here, True
+            ' when it runs to the end.
             Return Nothing
 
         End Try
