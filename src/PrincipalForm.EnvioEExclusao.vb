@@ -204,7 +204,7 @@ Partial Public Class PrincipalForm
 
             Dim posicao1 As Integer = InStr(novoXML, "<Signature")
             Dim posicao2 As Integer = InStr(novoXML, "</Signature>")
-            novoXML = novoXML.Substring(0, posicao1 - 1) & "<Signature />" & novoXML.Substring(posicao2 + 12)
+            If posicao1 > 0 Then novoXML = novoXML.Substring(0, posicao1 - 1) & "<Signature />" & novoXML.Substring(posicao2 + 12)
 
             xmlTextBox.Text = novoXML
             HighlightRTF(xmlTextBox)
