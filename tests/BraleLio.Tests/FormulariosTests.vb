@@ -110,6 +110,41 @@ Public Class FormulariosTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The S-5001 conference report of company 20 over a termination calculation (type 30): the terminated worker's row
+    ''' carries the payroll base, not the employee base, and a deduction net of his table-08 amount.
+    ''' </summary>
+    <Fact>
+    Public Sub RelatorioConferenciaS5001DaRescisaoNaEmpresa20()
+        NovoPrincipal()
+        Dim empresa = [Shared].Empresa
+        Using folha = New Connection().banco
+            folha.Execute("INSERT INTO Movimento (ID, CodEmp, CodFirma, ANO, Mes, MOVTO, IDTipoCalculo) VALUES (98, 20, 1, 2026, 5, 30, 30);
+                INSERT INTO TipoCalculo (ID, Descricao) VALUES (30, 'RESCISAO');
+                INSERT INTO CATEGORIA (CODIGO) VALUES (98);
+                INSERT INTO AFPAI35 (CODEMP, CODFIRMA, ANO, MES, SECAO) VALUES (20, 1, 2026, 5, 'S98');
+                INSERT INTO AFPAI02 (CODEMP, CODFIRMA, ANO, MES) VALUES (20, 1, 2026, 5);
+                INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (78, 20, 1, 78, 'RESCISAO', '39053344705');
+                INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, TIPOPREV, CATEGORIA, SECAO, CategoriaEsocial) VALUES (20, 1, 2026, 5, 78, 1, 98, 'S98', 101);
+                INSERT INTO AFPAI12 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, codTab, VALVENDES) VALUES (20, 1, 2026, 5, 30, 78, 800, 8, 50.00);
+                INSERT INTO VALORES (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, TIPOPREV, rescisao, BASEPREV, BASEPREVFUNC, DEDUCAO) VALUES (20, 1, 2026, 5, 30, 78, 1, 'Sim', 3000.00, 2500.00, 200.00)")
+        End Using
+        Try
+            [Shared].Empresa = "20"
+            Dim relatorio As List(Of S5001RelatorioConferencia) = Nothing
+            Respondendo(DialogResult.OK, Sub() relatorio = New S5001Business().ListaRelatorioConferencia(New List(Of Integer) From {30}))
+
+            Dim linha = relatorio.Single(Function(l) l.tipo = 0)
+            Assert.Equal({3000D, 150D}, {linha.baseCalculoFolha.Value, linha.deducaoFolha.Value})
+        Finally
+            [Shared].Empresa = empresa
+            Using folha = New Connection().banco
+                folha.Execute("DELETE FROM Movimento WHERE ID = 98; DELETE FROM TipoCalculo WHERE ID = 30; DELETE FROM CATEGORIA WHERE CODIGO = 98; DELETE FROM AFPAI35 WHERE CODEMP = 20; DELETE FROM AFPAI02 WHERE CODEMP = 20;
+                    DELETE FROM AFPAI09 WHERE CHAPA = 78; DELETE FROM AFPAI07 WHERE CHAPA = 78; DELETE FROM AFPAI12 WHERE CHAPA = 78; DELETE FROM VALORES WHERE CHAPA = 78")
+            End Using
+        End Try
+    End Sub
+
     <Fact>
     Public Sub TelaDeValoresCarregaESalvaOsParametros()
         NovoPrincipal()

@@ -259,7 +259,7 @@ Public Class PrincipalFormTests
         End Using
     End Sub
 
-    ''' <summary>On the "Estrutura XML / Mensagem" tab, each event name shows that type's events of the last batch, unsigned.</summary>
+    ''' <summary>On the "Estrutura XML / Mensagem" tab, each event name shows that type's events of the last batch, unsigned, and a type it lacks shows nothing.</summary>
     <Fact>
     Public Sub NomeDoEventoMostraSeuXmlDoLote()
         Dim form = PrincipalComS1000ES1005Enviados()
@@ -275,6 +275,10 @@ Public Class PrincipalFormTests
         Chamar(form, "evento1Label_Click", rotulos(1), EventArgs.Empty)
         Assert.Contains("evtTabEstab", texto.Text)
         Assert.DoesNotContain("evtInfoEmpregador", texto.Text)
+        ' A type the batch does not hold shows nothing.
+        rotulos(1).Text = "S1010"
+        Chamar(form, "evento1Label_Click", rotulos(1), EventArgs.Empty)
+        Assert.Equal("", texto.Text)
     End Sub
 
     ''' <summary>
