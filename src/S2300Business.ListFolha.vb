@@ -114,7 +114,7 @@ Partial Public Class S2300Business
                 Dim InfoDirigenteSindical As String = "SELECT " &
                                                      "AFPAI09.ID AS IDTrabalhador, " &
                                                      "AFPAI07.CategoriaEsocial AS categOrig_infoDirigenteSindical, " &
-                                                     "CASE WHEN len( CadSindicato.CNPJ) = 11 THEN 1 WHEN len( CadSindicato.CNPJ ) = 14 THEN 2 ELSE NULL END AS tpInsc_infoDirigenteSindical, " &
+                                                     "CASE WHEN len( CadSindicato.CNPJ) = 11 THEN 2 WHEN len( CadSindicato.CNPJ ) = 14 THEN 1 ELSE NULL END AS tpInsc_infoDirigenteSindical, " &
                                                      "CadSindicato.CNPJ AS nrInsc_infoDirigenteSindical, " &
                                                      "TrabalhadorSindicato.DATAFILIACAO AS dtAdmOrig_infoDirigenteSindical, " &
                                                      "AFPAI07.CHAPA AS matricOrig_infoDirigenteSindical, " &
@@ -134,7 +134,7 @@ Partial Public Class S2300Business
                 Dim ListaInfoTrabCednt As List(Of S2300Mapping) = cone.Query(Of S2300Mapping)(InfoTrabCedido, Parametros).ToList
 
                 'Buscando infoMandElet
-                Dim infoMandElet As String = "SELECT AFPAI09.ID AS IDTrabalhador, LOTACAOAGP.id AS IDLotacao, CASE WHEN LOTACAOAGP.indRemunCargo = 1 THEN 'S' WHEN LOTACAOAGP.indRemunCargo = 0 THEN 'N' ELSE NULL END as indRemunCargo, AFpai06.Regime AS tpRegTrab, AFPAI07.TIPOPREV AS tpRegPrev FROM AFPAI07 LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA LEFT JOIN AFPAI06 ON AFPAI06.CODEMP = AFPAI07.CODEMP AND AFPAI06.CODFIRMA = AFPAI07.CODFIRMA AND AFPAI06.ANO = AFPAI07.ANO AND AFPAI06.MES = AFPAI07.MES AND AFPAI06.CODFUN = AFPAI07.CGFUNCAO LEFT JOIN LOTACAOAGP ON AFPAI07.CODEMP = LOTACAOAGP.CODEMP AND AFPAI07.CODFIRMA = LOTACAOAGP.CODFIRMA AND AFPAI07.CHAPA = LOTACAOAGP.CHAPA AND LOTACAOAGP.TPREGISTRO = 1 WHERE AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND AFPAI07.ATIVID <> 1 and indRemunCargo = 1 and AFPAI07.categoriaEsocial <> 304 and afpai09.ID is not null ORDER BY AFPAI09.ID"
+                Dim infoMandElet As String = "SELECT AFPAI09.ID AS IDTrabalhador, LOTACAOAGP.id AS IDLotacao, CASE WHEN LOTACAOAGP.indRemunCargo = 1 THEN 'S' WHEN LOTACAOAGP.indRemunCargo = 0 THEN 'N' ELSE NULL END as indRemunCargo_infoMandElet, AFpai06.Regime AS tpRegTrab_infoMandElet, AFPAI07.TIPOPREV AS tpRegPrev_infoMandElet FROM AFPAI07 LEFT JOIN AFPAI09 ON AFPAI07.CODEMP = AFPAI09.CODEMP AND AFPAI07.CODFIRMA = AFPAI09.CODFIRMA AND AFPAI07.CHAPA = AFPAI09.CHAPA LEFT JOIN AFPAI06 ON AFPAI06.CODEMP = AFPAI07.CODEMP AND AFPAI06.CODFIRMA = AFPAI07.CODFIRMA AND AFPAI06.ANO = AFPAI07.ANO AND AFPAI06.MES = AFPAI07.MES AND AFPAI06.CODFUN = AFPAI07.CGFUNCAO LEFT JOIN LOTACAOAGP ON AFPAI07.CODEMP = LOTACAOAGP.CODEMP AND AFPAI07.CODFIRMA = LOTACAOAGP.CODFIRMA AND AFPAI07.CHAPA = LOTACAOAGP.CHAPA AND LOTACAOAGP.TPREGISTRO = 1 WHERE AFPAI07.ANO = @Ano AND AFPAI07.MES = @Mes AND AFPAI07.ATIVID <> 1 and indRemunCargo = 1 and AFPAI07.categoriaEsocial = 304 and afpai09.ID is not null ORDER BY AFPAI09.ID"
                 Dim ListaInfoMandelet As List(Of S2300Mapping) = cone.Query(Of S2300Mapping)(infoMandElet, Parametros).ToList
 
                 'Buscando InfoEstagio
