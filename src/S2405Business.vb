@@ -390,7 +390,7 @@ Public Class S2405Business
                                     If folha.listaDependentes.Count = sePrimario.listaDependentes.Count Then
                                         For Each dependentePrim As S2400Dependente In sePrimario.listaDependentes
                                             If dependenteFolha.IDDependente = dependentePrim.IDDependente Then
-                                                If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> folha.incFisMen Then
+                                                If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> dependentePrim.incFisMen Then
                                                     alteraExclui = 1
                                                 End If
                                             End If
@@ -430,7 +430,7 @@ Public Class S2405Business
                                             If folha.listaDependentes.Count = seSE.listaDependentes.Count Then
                                                 For Each dependentePrim As S2405Dependente In seSE.listaDependentes
                                                     If dependenteFolha.IDDependente = dependentePrim.IDDependente Then
-                                                        If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> folha.incFisMen Then
+                                                        If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> dependentePrim.incFisMen Then
                                                             alteraExclui = 1
                                                         End If
                                                     End If
@@ -464,7 +464,7 @@ Public Class S2405Business
                                             If folha.listaDependentes.Count = seSE.listaDependentes.Count Then
                                                 For Each dependentePrim As S2400Dependente In sePrimario.listaDependentes
                                                     If dependenteFolha.IDDependente = dependentePrim.IDDependente Then
-                                                        If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> folha.incFisMen Then
+                                                        If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> dependentePrim.incFisMen Then
                                                             alteraExclui = 1
                                                         End If
                                                     End If
@@ -500,7 +500,7 @@ Public Class S2405Business
                                                         If folha.listaDependentes.Count = se0.listaDependentes.Count Then
                                                             For Each dependentePrim As S2405Dependente In se0.listaDependentes
                                                                 If dependenteFolha.IDDependente = dependentePrim.IDDependente Then
-                                                                    If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> folha.incFisMen Then
+                                                                    If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> dependentePrim.incFisMen Then
                                                                         alteraExclui = 1
                                                                     End If
                                                                 End If
@@ -530,7 +530,7 @@ Public Class S2405Business
                                                         If folha.listaDependentes.Count = sePrimario.listaDependentes.Count Then
                                                             For Each dependentePrim As S2400Dependente In sePrimario.listaDependentes
                                                                 If dependenteFolha.IDDependente = dependentePrim.IDDependente Then
-                                                                    If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> folha.incFisMen Then
+                                                                    If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> dependentePrim.incFisMen Then
                                                                         alteraExclui = 1
                                                                     End If
                                                                 End If
@@ -698,7 +698,7 @@ Public Class S2405Business
                                         If folha.listaDependentes.Count = sePrimario.listaDependentes.Count Then
                                             For Each dependentePrim As S2400Dependente In sePrimario.listaDependentes
                                                 If dependenteFolha.IDDependente = dependentePrim.IDDependente Then
-                                                    If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> folha.incFisMen Then
+                                                    If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> dependentePrim.incFisMen Then
                                                         alteraExclui = 1
                                                     End If
                                                 End If
@@ -783,7 +783,7 @@ Public Class S2405Business
                                                 If folha.listaDependentes.Count = seSE.listaDependentes.Count Then
                                                     For Each dependentePrim As S2405Dependente In seSE.listaDependentes
                                                         If dependenteFolha.IDDependente = dependentePrim.IDDependente Then
-                                                            If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> folha.incFisMen Then
+                                                            If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> dependentePrim.incFisMen Then
                                                                 alteraExclui = 1
                                                             End If
                                                         End If
@@ -849,7 +849,7 @@ Public Class S2405Business
                                                 If folha.listaDependentes.Count = seSE.listaDependentes.Count Then
                                                     For Each dependentePrim As S2400Dependente In sePrimario.listaDependentes
                                                         If dependenteFolha.IDDependente = dependentePrim.IDDependente Then
-                                                            If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> folha.incFisMen Then
+                                                            If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> dependentePrim.incFisMen Then
                                                                 alteraExclui = 1
                                                             End If
                                                         End If
@@ -920,7 +920,7 @@ Public Class S2405Business
                                                             If folha.listaDependentes.Count = se0.listaDependentes.Count Then
                                                                 For Each dependentePrim As S2405Dependente In se0.listaDependentes
                                                                     If dependenteFolha.IDDependente = dependentePrim.IDDependente Then
-                                                                        If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> folha.incFisMen Then
+                                                                        If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> dependentePrim.incFisMen Then
                                                                             alteraExclui = 1
                                                                         End If
                                                                     End If
@@ -985,7 +985,7 @@ Public Class S2405Business
                                                             If folha.listaDependentes.Count = sePrimario.listaDependentes.Count Then
                                                                 For Each dependentePrim As S2400Dependente In sePrimario.listaDependentes
                                                                     If dependenteFolha.IDDependente = dependentePrim.IDDependente Then
-                                                                        If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> folha.incFisMen Then
+                                                                        If dependenteFolha.dtNascto <> dependentePrim.dtNascto Or dependenteFolha.tpDep <> dependentePrim.tpDep Or dependenteFolha.nmDep <> dependentePrim.nmDep Or dependenteFolha.cpfDep <> dependentePrim.cpfDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.sexoDep <> dependentePrim.sexoDep Or dependenteFolha.depIRRF <> dependentePrim.depIRRF Or dependenteFolha.incFisMen <> dependentePrim.incFisMen Then
                                                                             alteraExclui = 1
                                                                         End If
                                                                     End If
