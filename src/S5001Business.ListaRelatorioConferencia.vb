@@ -33,13 +33,13 @@ Partial Public Class S5001Business
                         ' DISTINCT collapses rows repeated by the S2200/S2300 left joins when a
                         ' worker matches several of them. The filter keeps a worker only if one of
                         ' those records is not deleted.
-                        Dim sql3 = "SELECT DISTINCT S5001.idESocial, S5001.cpf, s5001.perApur, s5001.idEvento, S5001IdeEstabLot.nrInsc, S5001IdeEstabLot.codLotacao, S5001InfoCategIncid.matricula, S5001InfoCategIncid.codCateg, S5001InfoCategIncid.indSimples, S5001InfoBaseCS.ind13, S5001InfoBaseCS.tpValor, S5001InfoBaseCS.valor AS ValorEsocial FROM S5001 INNER JOIN S5001IdeEstabLot ON S5001.idESocial = S5001IdeEstabLot.IDEsocial INNER JOIN S5001InfoCategIncid ON S5001.idESocial = S5001InfoCategIncid.IDEsocial INNER JOIN S5001InfoBaseCS ON S5001.idESocial = S5001InfoBaseCS.IDEsocial AND S5001InfoCategIncid.matricula = S5001InfoBaseCS.matricula LEFT JOIN S2200 ON S5001.cpf = S2200.Cpf AND S5001InfoCategIncid.matricula = S2200.matricula AND S5001.tpAmb = S2200.tpAmb LEFT JOIN S2300 on s5001.Cpf = S2300.Cpf AND S5001InfoCategIncid.matricula = S2300.matricula AND S5001.tpAmb = S2300.tpAmb WHERE s5001.tpAmb = @TipoAmbiente AND s5001.excluido = 0 AND s5001.perApur = @AnoMes AND(S2200.excluido = 0 or s2300.excluido = 0) ORDER BY S5001InfoCategIncid.matricula"
+                        Dim sql3 = "SELECT DISTINCT S5001.idESocial, S5001.cpf, s5001.perApur, s5001.idEvento, S5001IdeEstabLot.nrInsc, S5001IdeEstabLot.codLotacao, S5001InfoCategIncid.matricula, S5001InfoCategIncid.codCateg, S5001InfoCategIncid.indSimples, S5001InfoBaseCS.ind13, S5001InfoBaseCS.tpValor, S5001InfoBaseCS.valor AS ValorEsocial, S2200.tpRegTrab FROM S5001 INNER JOIN S5001IdeEstabLot ON S5001.idESocial = S5001IdeEstabLot.IDEsocial INNER JOIN S5001InfoCategIncid ON S5001.idESocial = S5001InfoCategIncid.IDEsocial INNER JOIN S5001InfoBaseCS ON S5001.idESocial = S5001InfoBaseCS.IDEsocial AND S5001InfoCategIncid.matricula = S5001InfoBaseCS.matricula LEFT JOIN S2200 ON S5001.cpf = S2200.Cpf AND S5001InfoCategIncid.matricula = S2200.matricula AND S5001.tpAmb = S2200.tpAmb LEFT JOIN S2300 on s5001.Cpf = S2300.Cpf AND S5001InfoCategIncid.matricula = S2300.matricula AND S5001.tpAmb = S2300.tpAmb WHERE s5001.tpAmb = @TipoAmbiente AND s5001.excluido = 0 AND s5001.perApur = @AnoMes AND(S2200.excluido = 0 or s2300.excluido = 0) ORDER BY S5001InfoCategIncid.matricula"
                         valorEsocialM.AddRange(conn.Query(Of S5001RelatorioEsocial)(sql3, New With {.TipoAmbiente = [Shared].TipoAmbiente, .AnoMes = AnoMes}).ToList())
                     Else
                         Dim AnoMes = [Shared].Ano & "-" & [Shared].Mes.PadLeft(2, "0")
                         ' Sorts numerically once hyphens are dropped, so "12-3" sorts as 123 and
                         ' comes after "9-3" (93).
-                        Dim sql3 = "SELECT S5001.idESocial, S5001.cpf, s5001.perApur, s5001.idEvento, S5001IdeEstabLot.nrInsc, S5001IdeEstabLot.codLotacao, S5001InfoCategIncid.matricula, S5001InfoCategIncid.codCateg, S5001InfoCategIncid.indSimples, S5001InfoBaseCS.ind13, S5001InfoBaseCS.tpValor, S5001InfoBaseCS.valor as ValorEsocial FROM S5001 INNER JOIN S5001IdeEstabLot ON S5001.idESocial = S5001IdeEstabLot.IDEsocial INNER JOIN S5001InfoCategIncid ON S5001.idESocial = S5001InfoCategIncid.IDEsocial INNER JOIN S5001InfoBaseCS ON S5001.idESocial = S5001InfoBaseCS.IDEsocial AND S5001InfoCategIncid.matricula = S5001InfoBaseCS.matricula  WHERE s5001.tpAmb = @TipoAmbiente and s5001.excluido = 0 and (s5001.perApur = @Ano or s5001.perApur = @AnoMes)  ORDER BY cast(REPLACE(S5001InfoCategIncid.matricula, '-', '')  as int)"
+                        Dim sql3 = "SELECT S5001.idESocial, S5001.cpf, s5001.perApur, s5001.idEvento, S5001IdeEstabLot.nrInsc, S5001IdeEstabLot.codLotacao, S5001InfoCategIncid.matricula, S5001InfoCategIncid.codCateg, S5001InfoCategIncid.indSimples, S5001InfoBaseCS.ind13, S5001InfoBaseCS.tpValor, S5001InfoBaseCS.valor as ValorEsocial, (SELECT MAX(S2200.tpRegTrab) FROM S2200 WHERE S2200.Cpf = S5001.cpf AND S2200.matricula = S5001InfoCategIncid.matricula AND S2200.tpAmb = S5001.tpAmb AND S2200.excluido = 0) AS tpRegTrab FROM S5001 INNER JOIN S5001IdeEstabLot ON S5001.idESocial = S5001IdeEstabLot.IDEsocial INNER JOIN S5001InfoCategIncid ON S5001.idESocial = S5001InfoCategIncid.IDEsocial INNER JOIN S5001InfoBaseCS ON S5001.idESocial = S5001InfoBaseCS.IDEsocial AND S5001InfoCategIncid.matricula = S5001InfoBaseCS.matricula  WHERE s5001.tpAmb = @TipoAmbiente and s5001.excluido = 0 and (s5001.perApur = @Ano or s5001.perApur = @AnoMes)  ORDER BY cast(REPLACE(S5001InfoCategIncid.matricula, '-', '')  as int)"
                         valorEsocialM.AddRange(conn.Query(Of S5001RelatorioEsocial)(sql3, New With {.TipoAmbiente = [Shared].TipoAmbiente, .Ano = [Shared].Ano, .AnoMes = AnoMes}).ToList())
                     End If
                     Dim tpClac = ""
@@ -147,8 +147,9 @@ Partial Public Class S5001Business
                             If count = 0 Then
                                 confDTO.baseCalculoEsocial = 0
                             Else
-                                ' With several tpValor 11 rows, the first row's tpRegTrab chooses
-                                ' whether tpValor 4 or tpValor 12 rows are summed instead.
+                                ' With several tpValor 11 rows, the first row's tpRegTrab (the
+                                ' regime of the worker's S2200) chooses whether tpValor 4 or
+                                ' tpValor 12 rows are summed instead.
                                 Dim valor = valorEsocial.Where(Function(x) x.tpValor = 11).ToList
                                 If valor.Count = 1 Then
                                     confDTO.baseCalculoEsocial = valorEsocial.Where(Function(x) x.tpValor = 11).Sum(Function(z) z.ValorEsocial)
@@ -246,9 +247,13 @@ Partial Public Class S5001Business
                                 If valor <> 0 Then
                                     confDTO.deducaoEsocial = valor
                                 Else
-                                    ' This lookup has no local handler. A missing or repeated
-                                    ' tpValor 95 row here fails the whole report.
-                                    confDTO.deducaoEsocial = valorEsocial.Where(Function(x) x.tpValor = 95).SingleOrDefault(Function(z) z.ValorEsocial).ValorEsocial
+                                    ' A missing or repeated tpValor 95 row lands in the Catch
+                                    ' and counts as 0, as in the branch below.
+                                    Try
+                                        confDTO.deducaoEsocial = valorEsocial.Where(Function(x) x.tpValor = 95).SingleOrDefault(Function(z) z.ValorEsocial).ValorEsocial
+                                    Catch ex As Exception
+                                        confDTO.deducaoEsocial = 0
+                                    End Try
                                 End If
                             Else
                                 ' With fewer than two tpValor 96 rows, only tpValor 95 is read. A
