@@ -1837,15 +1837,18 @@ Public Class S5002Business
             ds.ReadXml(docIdeEvento.CreateReader)
 
             Dim mapeamento As New S5002Mapping
-            mapeamento.Usuario = [Shared].UsuarioBanco
-            mapeamento.Maquina = Environment.MachineName
+            log.usuario = [Shared].UsuarioBanco
+            log.maquina = Environment.MachineName
+            ' A totalizer is the result of an accepted S-1210, the table its cpf is looked up in.
+            log.IDTipoRetorno = TipoRetorno.SUCESSO
+            ide.Nome = "S1210"
             Dim evtIrrfRem As DataTable = ds.Tables("evtIrrfBenef")
             For Each rowevtIrrfRem As DataRow In evtIrrfRem.Rows
                 mapeamento.IdESocial = rowevtIrrfRem("id").ToString
             Next
             ide.Id = mapeamento.IdESocial
             ' FiltraDados parses log.xml_retorno, the whole original document, and builds a new
-            ' object. Only ide.Id carries over from this method.
+            ' object from log and ide.
             mapeamento = Me.FiltraDados(log, ide)
             ' If FiltraDados returned Nothing, Insert fails on it, shows the message and returns
             ' False.
