@@ -228,113 +228,112 @@ Partial Public Class S2306Business
                     itemS2300.nmTrab = itens.nmTrab
                     ' DefaultIfEmpty(New ...) supplies a fresh instance when a list has no row for
                     ' the worker, so the property read gets that type's default instead of failing
-                    ' on Nothing. If a list holds two or more rows for the same ID,
-                    ' SingleOrDefault throws InvalidOperationException. The whole call then ends
-                    ' in the Catch below.
+                    ' on Nothing. If a list holds two or more rows for the same ID, the first is
+                    ' taken.
                     itemS2300.matricula = (From a In lista1
                                            Where a.IDTrabalhador = itens.IDTrabalhador
-                                           Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.matricula
+                                           Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.matricula
                     itemS2300.codCateg = itens.codCateg
                     itemS2300.natAtividade = (From a In lista1
                                               Where a.IDTrabalhador = itens.IDTrabalhador
-                                              Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.natAtividade
+                                              Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.natAtividade
                     ' lista2 and lista3 hold S2300InfoContatoAux rows, so the fallback instance
                     ' must be of that type, not S2306Mapping.
                     itemS2300.nmCargo = (From a In lista2
                                          Where a.IDTrabalhador = itens.IDTrabalhador
-                                         Select a).DefaultIfEmpty(New S2300InfoContatoAux).SingleOrDefault.nmCargo
+                                         Select a).DefaultIfEmpty(New S2300InfoContatoAux).FirstOrDefault.nmCargo
                     itemS2300.CBOCargo = (From a In lista2
                                           Where a.IDTrabalhador = itens.IDTrabalhador
-                                          Select a).DefaultIfEmpty(New S2300InfoContatoAux).SingleOrDefault.CBOCargo
+                                          Select a).DefaultIfEmpty(New S2300InfoContatoAux).FirstOrDefault.CBOCargo
                     itemS2300.nmFuncao = (From a In lista3
                                           Where a.IDTrabalhador = itens.IDTrabalhador
-                                          Select a).DefaultIfEmpty(New S2300InfoContatoAux).SingleOrDefault.nmFuncao
+                                          Select a).DefaultIfEmpty(New S2300InfoContatoAux).FirstOrDefault.nmFuncao
                     itemS2300.CBOFuncao = (From a In lista3
                                            Where a.IDTrabalhador = itens.IDTrabalhador
-                                           Select a).DefaultIfEmpty(New S2300InfoContatoAux).SingleOrDefault.CBOFuncao
+                                           Select a).DefaultIfEmpty(New S2300InfoContatoAux).FirstOrDefault.CBOFuncao
                     ' lista4 has no category or activity filter. Because it lists every worker in
                     ' the month, a worker with more than one payroll row in the month makes this
                     ' lookup throw.
                     itemS2300.vrSalFx = (From a In lista4
                                          Where a.IDTrabalhador = itens.IDTrabalhador
-                                         Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.vrSalFx
+                                         Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.vrSalFx
                     itemS2300.undSalFixo = (From a In lista4
                                             Where a.IDTrabalhador = itens.IDTrabalhador
-                                            Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.undSalFixo
+                                            Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.undSalFixo
                     itemS2300.dscSalVar = (From a In lista4
                                            Where a.IDTrabalhador = itens.IDTrabalhador
-                                           Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.dscSalVar
+                                           Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.dscSalVar
 
 
                     ' lista8 only holds category 401 workers with a union record. All other
                     ' workers get the default value here.
                     itemS2300.tpRegPrev_infoDirigenteSindical = (From a In lista8
                                                                  Where a.IDTrabalhador = itens.IDTrabalhador
-                                                                 Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.tpRegPrev_infoDirigenteSindical
+                                                                 Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.tpRegPrev_infoDirigenteSindical
 
                     itemS2300.tpRegPrev_infoTrabCedido = (From a In lista9
                                                           Where a.IDTrabalhador = itens.IDTrabalhador
-                                                          Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.tpRegPrev_infoTrabCedido
+                                                          Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.tpRegPrev_infoTrabCedido
                     itemS2300.indRemunCargo_infoMandElet = (From a In lista10
                                                             Where a.IDTrabalhador = itens.IDTrabalhador
-                                                            Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.indRemunCargo_infoMandElet
+                                                            Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.indRemunCargo_infoMandElet
                     itemS2300.tpRegPrev_infoMandElet = (From a In lista10
                                                         Where a.IDTrabalhador = itens.IDTrabalhador
-                                                        Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.tpRegPrev_infoMandElet
+                                                        Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.tpRegPrev_infoMandElet
 
 
                     ' The internship fields come from lista11. A worker with no TrabalhadorEstagio
                     ' row matches a row whose fields are NULL, so these stay Nothing.
                     itemS2300.natEstagio = (From a In lista11
                                             Where a.IDTrabalhador = itens.IDTrabalhador
-                                            Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.natEstagio
+                                            Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.natEstagio
                     itemS2300.nivEstagio = (From a In lista11
                                             Where a.IDTrabalhador = itens.IDTrabalhador
-                                            Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.nivEstagio
+                                            Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.nivEstagio
                     itemS2300.areaAtuacao = (From a In lista11
                                              Where a.IDTrabalhador = itens.IDTrabalhador
-                                             Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.areaAtuacao
+                                             Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.areaAtuacao
                     itemS2300.nrApol = (From a In lista11
                                         Where a.IDTrabalhador = itens.IDTrabalhador
-                                        Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.nrApol
+                                        Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.nrApol
                     itemS2300.dtPrevTerm = (From a In lista11
                                             Where a.IDTrabalhador = itens.IDTrabalhador
-                                            Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.dtPrevTerm
+                                            Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.dtPrevTerm
 
                     ' The institution fields come from lista12, which lines up with lista11 row
                     ' for row. Both use the same joins and filters.
                     itemS2300.cnpjInstEnsino_instEnsino = (From a In lista12
                                                            Where a.IDTrabalhador = itens.IDTrabalhador
-                                                           Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.cnpjInstEnsino_instEnsino
+                                                           Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.cnpjInstEnsino_instEnsino
                     itemS2300.nmRazao_instEnsino = (From a In lista12
                                                     Where a.IDTrabalhador = itens.IDTrabalhador
-                                                    Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.nmRazao_instEnsino
+                                                    Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.nmRazao_instEnsino
                     itemS2300.dscLograd_instEnsino = (From a In lista12
                                                       Where a.IDTrabalhador = itens.IDTrabalhador
-                                                      Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.dscLograd_instEnsino
+                                                      Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.dscLograd_instEnsino
                     itemS2300.nrLograd_instEnsino = (From a In lista12
                                                      Where a.IDTrabalhador = itens.IDTrabalhador
-                                                     Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.nrLograd_instEnsino
+                                                     Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.nrLograd_instEnsino
                     itemS2300.bairro_instEnsino = (From a In lista12
                                                    Where a.IDTrabalhador = itens.IDTrabalhador
-                                                   Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.bairro_instEnsino
+                                                   Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.bairro_instEnsino
                     itemS2300.cep_instEnsino = (From a In lista12
                                                 Where a.IDTrabalhador = itens.IDTrabalhador
-                                                Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.cep_instEnsino
+                                                Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.cep_instEnsino
                     itemS2300.codMunic_instEnsino = (From a In lista12
                                                      Where a.IDTrabalhador = itens.IDTrabalhador
-                                                     Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.codMunic_instEnsino
+                                                     Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.codMunic_instEnsino
                     itemS2300.uf_instEnsino = (From a In lista12
                                                Where a.IDTrabalhador = itens.IDTrabalhador
-                                               Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.uf_instEnsino
+                                               Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.uf_instEnsino
 
 
                     itemS2300.cnpjAgntInteg_ageIntegracao = (From a In lista13
                                                              Where a.IDTrabalhador = itens.IDTrabalhador
-                                                             Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.cnpjAgntInteg_ageIntegracao
+                                                             Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.cnpjAgntInteg_ageIntegracao
                     itemS2300.cpfSupervisor = (From a In lista14
                                                Where a.IDTrabalhador = itens.IDTrabalhador
-                                               Select a).DefaultIfEmpty(New S2306Mapping).SingleOrDefault.cpfSupervisor
+                                               Select a).DefaultIfEmpty(New S2306Mapping).FirstOrDefault.cpfSupervisor
                     ' Records are added in main-list order, so the output stays sorted by
                     ' AFPAI09.ID.
                     objlist.Add(itemS2300)
