@@ -343,8 +343,8 @@ Public Class S1010Business
         End Try
     End Function
     ''' <summary>
-    ''' All accepted sends in the current environment, across every period. CP and FGTS processes
-    ''' are attached by IdESocial.
+    ''' All accepted sends in the current environment, across every period. CP, IRRF and FGTS
+    ''' processes are attached by IdESocial.
     ''' </summary>
     Public Function ListESocialSucesso() As List(Of S1010Mapping)
         Try
@@ -378,7 +378,7 @@ Public Class S1010Business
 
                     Dim lIRRF = New List(Of S1010ideProcessoIRRF)
                     For index As Integer = 0 To registroirrf.Count - 1
-                        If registro(i).CodRubr = registroirrf(index).codRubr Then
+                        If registro(i).IdESocial = registroirrf(index).IDEsocial Then
                             Dim pro = New S1010ideProcessoIRRF()
                             pro.codRubr = registroirrf(index).codRubr
                             pro.nrPRoc = registroirrf(index).nrPRoc
@@ -1314,15 +1314,14 @@ Public Class S1010Business
     End Function
 
     ''' <summary>
-    ''' Lists receipted sends in the current environment. dataHora is in the GROUP BY, so MAX does
-    ''' not merge rows. Every distinct send time stays its own row, and one key can appear several
-    ''' times.
+    ''' Lists receipted sends in the current environment, one row per start date, code, table and
+    ''' return type, with the latest send time.
     ''' </summary>
     Public Function ListarEsocialEnviado() As List(Of S1010Mapping)
         Try
             Using banco As SqlClient.SqlConnection = New Connection().bancoESocial
 
-                Dim script As String = "SELECT iniValid, codRubr, ideTabRubr, idTipoRetorno, MAX(dataHora) as dataHora FROM S1010 WHERE tpAmb = " & TipoAmbiente & " and ISNULL(numeroRecibo, '') <> '' GROUP BY iniValid, codRubr, ideTabRubr, idTipoRetorno, dataHora"
+                Dim script As String = "SELECT iniValid, codRubr, ideTabRubr, idTipoRetorno, MAX(dataHora) as dataHora FROM S1010 WHERE tpAmb = " & TipoAmbiente & " and ISNULL(numeroRecibo, '') <> '' GROUP BY iniValid, codRubr, ideTabRubr, idTipoRetorno"
 
                 Dim registro = banco.Query(Of S1010Mapping)(script).ToList()
 
