@@ -101,7 +101,7 @@ Public Class DadosTests
         End Try
     End Sub
 
-    ''' <summary>A trainee whose internship was renewed (two internship records) is listed once for S-2300, with his FGTS option date.</summary>
+    ''' <summary>A trainee whose internship was renewed (two internship records) is listed once for S-2300, with his FGTS option date, and once for S-2306.</summary>
     <Fact>
     Public Sub EstagiarioComEstagioRenovadoEntraNoS2300()
         NovoPrincipal()
@@ -117,6 +117,9 @@ Public Class DadosTests
 
             Assert.Equal("39053344705", Assert.Single(trabalhadores).Cpf)
             Assert.Equal(New Date(2026, 5, 4), trabalhadores(0).dtOpcFGTS.Value)
+            Dim alteracoes As List(Of S2306Mapping) = Nothing
+            Respondendo(DialogResult.OK, Sub() alteracoes = New S2306Business().ListFolha())
+            Assert.Equal("O", Assert.Single(alteracoes).natEstagio)
         Finally
             Using folha = New Connection().banco
                 folha.Execute("DELETE FROM TrabalhadorEstagio; DELETE FROM AFPAI07; DELETE FROM AFPAI09")
@@ -383,12 +386,12 @@ Public Class DadosTests
 
     ''' <summary>
     ''' A beneficiary whose accepted alteration (S-2405), newer than his S-2400, renamed his dependant as the payroll now
-    ''' has her: no alteration is built.
+    ''' has her, a dependant with a disability (the beneficiary has none): no alteration is built.
     ''' </summary>
     <Fact>
     Public Sub AlteracaoAceitaEABaseDosDependentes()
         NovoPrincipal()
-        Dim dependente = "INSERT INTO {0}Dependentes (idEsocial, tpDep, nmDep, dtNascto, cpfDep, sexoDep, depIRRF, incFisMen, IDDependente, cpf) VALUES ('ID{0}', '03', '{1}', '2010-01-01', '52998224725', 'F', 'S', 'N', 1, '39053344705');"
+        Dim dependente = "INSERT INTO {0}Dependentes (idEsocial, tpDep, nmDep, dtNascto, cpfDep, sexoDep, depIRRF, incFisMen, IDDependente, cpf) VALUES ('ID{0}', '03', '{1}', '2010-01-01', '52998224725', 'F', 'S', 'S', 1, '39053344705');"
         Consulta(Of Integer)("DELETE FROM S2400; DELETE FROM S2405; DELETE FROM S2400Dependentes; DELETE FROM S2405Dependentes;
             INSERT INTO S2400 (idESocial, Cpf, nmBenefic, incFisMen, dataHora, IDTipoRetorno, excluido, tpAmb) VALUES ('IDS2400', '39053344705', 'MAE', 'N', '2026-05-02 10:00:00', 1, 0, @TipoAmbiente);
             INSERT INTO S2405 (idesocial, Cpf, nmBenefic, incFisMen, dataHora, IDTipoRetorno, excluido, tpAmb) VALUES ('IDS2405', '39053344705', 'MAE', 'N', '2026-05-03 10:00:00', 1, 0, @TipoAmbiente);" &
@@ -397,7 +400,7 @@ Public Class DadosTests
             folha.Execute("DELETE FROM AFPAI07; DELETE FROM AFPAI09; DELETE FROM AFPAI08;
                 INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (72, 17, 1, 72, 'MAE', '39053344705');
                 INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, ATIVID, TIPMOVTO, NaoGerarEsocial, TIPOPREV) VALUES (17, 1, 2026, 5, 72, 0, 6, 0, 2);
-                INSERT INTO AFPAI08 (CODEMP, CODFIRMA, ANO, MES, CHAPA, CODIGO, NomDep, CPF, DTNASC, SEXO, TipoDependente, DEPDEFFIS, DEPENIR) VALUES (17, 1, 2026, 5, 72, 1, 'FILHA', '52998224725', '2010-01-01', 'F', 3, 'N', 'S')")
+                INSERT INTO AFPAI08 (CODEMP, CODFIRMA, ANO, MES, CHAPA, CODIGO, NomDep, CPF, DTNASC, SEXO, TipoDependente, DEPDEFFIS, DEPENIR) VALUES (17, 1, 2026, 5, 72, 1, 'FILHA', '52998224725', '2010-01-01', 'F', 3, 'S', 'S')")
         End Using
         Try
             Dim alteracoes As List(Of S2405Mapping) = Nothing
@@ -435,6 +438,107 @@ Public Class DadosTests
             Using folha = New Connection().banco
                 folha.Execute("DELETE FROM ItemProcesso; DELETE FROM PROCESSO; DELETE FROM PROCESSOSUSPENSAO")
             End Using
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A union leader whose union has a 14-digit CNPJ and an elected official (category 304) paid for the office: S-2300
+    ''' gives the union registration type 1 (CNPJ) and the official his office's data.
+    ''' </summary>
+    <Fact>
+    Public Sub DirigenteSindicalEMandatoEletivoNoS2300()
+        NovoPrincipal()
+        Using folha = New Connection().banco
+            folha.Execute("DELETE FROM AFPAI07; DELETE FROM AFPAI09;
+                INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (43, 17, 1, 43, 'DIRIGENTE', '39053344705'), (44, 17, 1, 44, 'VEREADOR', '52998224725');
+                INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, ATIVID, CategoriaEsocial, TIPMOVTO, NaoGerarEsocial, TIPOPREV) VALUES (17, 1, 2026, 5, 43, 2, 401, 1, 0, 1), (17, 1, 2026, 5, 44, 2, 304, 1, 0, 2);
+                INSERT INTO CadSindicato (Codigo, CNPJ) VALUES (9, '12345678000195');
+                INSERT INTO TrabalhadorSindicato (CODEMP, CODFIRMA, CHAPA, IDCADSINDICATO, DATAFILIACAO) VALUES (17, 1, 43, 9, '2020-01-01');
+                INSERT INTO LOTACAOAGP (id, CODEMP, CODFIRMA, CHAPA, TPREGISTRO, indRemunCargo) VALUES (44, 17, 1, 44, 1, 1)")
+        End Using
+        Try
+            Dim trabalhadores As List(Of S2300Mapping) = Nothing
+            Respondendo(DialogResult.OK, Sub() trabalhadores = New S2300Business().ListFolha())
+
+            Assert.Equal(1, trabalhadores.Single(Function(t) t.Cpf = "39053344705").tpInsc_infoDirigenteSindical)
+            Dim vereador = trabalhadores.Single(Function(t) t.Cpf = "52998224725")
+            Assert.Equal({"S", "2"}, {vereador.indRemunCargo_infoMandElet, CStr(vereador.tpRegPrev_infoMandElet)})
+        Finally
+            Using folha = New Connection().banco
+                folha.Execute("DELETE FROM LOTACAOAGP WHERE id = 44; DELETE FROM TrabalhadorSindicato; DELETE FROM CadSindicato WHERE Codigo = 9; DELETE FROM AFPAI07; DELETE FROM AFPAI09")
+            End Using
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A beneficiary whose first benefit number was deleted and replaced, paid in a 13th-salary calculation (type 20):
+    ''' the month's S-1207 pays him under the current number, with his item.
+    ''' </summary>
+    <Fact>
+    Public Sub PagamentoDoBeneficioIgnoraONumeroExcluido()
+        NovoPrincipal()
+        Using folha = New Connection().banco
+            folha.Execute("DELETE FROM AFPAI07; DELETE FROM AFPAI09; DELETE FROM AFPAI16;
+                INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (63, 17, 1, 63, 'APOSENTADO', '11144477735');
+                INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, ATIVID, CategoriaEsocial, CATEGORIA, TIPMOVTO, NaoGerarEsocial, TIPOPREV) VALUES (17, 1, 2026, 5, 63, 2, 101, 1, 6, 0, 2);
+                INSERT INTO TrabalhadorBeneficioPrevidenciario (CODEMP, CODFIRMA, CHAPA, TipoBeneficio, NumeroBeneficio, DELETADO) VALUES (17, 1, 63, '0101', 'B63A', 1), (17, 1, 63, '0101', 'B63B', NULL);
+                INSERT INTO Movimento (ID, CodEmp, CodFirma, ANO, Mes, MOVTO, IDTipoCalculo, Pagamento) VALUES (12, 17, 1, 2026, 5, 12, 20, '2026-05-29');
+                INSERT INTO ItemESocial (ID, CodEmp, CodFirma, Ano, Mes, IDTipoCalculo, CodVendes, CodRubr, NatRubr, CodIncCP, CodIncFGTS, CodIncIRRF, codIncPisPasep) VALUES (16, 17, 1, 2026, 5, 20, 100, 'R100', 1000, 11, '11', 11, 0);
+                INSERT INTO AFPAI16 (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, CODVENDES, HVENDES, VALVENDES) VALUES (17, 1, 2026, 5, 12, 63, 100, 1, 1000.00)")
+        End Using
+        Try
+            Dim beneficios As List(Of S1207Mapping) = Nothing
+            Respondendo(DialogResult.OK, Sub() beneficios = New S1207Business().BuscaCalculoMensal())
+
+            Dim pagamento = Assert.Single(Assert.Single(beneficios).listaDmDev)
+            Assert.Equal("B63B", pagamento.nrBeneficio)
+            Assert.Equal("100", Assert.Single(Assert.Single(pagamento.listaInfoPerApur_IdeEstab).listaInfoPerApur_ItensRemun).ideTabRubr)
+        Finally
+            Using folha = New Connection().banco
+                folha.Execute("DELETE FROM AFPAI16; DELETE FROM ItemESocial WHERE ID = 16; DELETE FROM Movimento WHERE ID = 12; DELETE FROM TrabalhadorBeneficioPrevidenciario; DELETE FROM AFPAI07; DELETE FROM AFPAI09")
+            End Using
+        End Try
+    End Sub
+
+    ''' <summary>An income-tax totalizer (S-5002) imported from its file is stored as accepted, with its user and machine.</summary>
+    <Fact>
+    Public Sub TotalizadorDoIrImportadoFicaAceito()
+        NovoPrincipal()
+        Const id = "ID1123456780001952026053100000000005"
+        Dim xml = "<eSocial xmlns=""http://www.esocial.gov.br/schema/evt/evtIrrfBenef/v_S_01_03_00""><evtIrrfBenef Id=""" & id & """>" &
+            "<ideEvento><nrRecArqBase>1.2.0000000000000000005</nrRecArqBase><perApur>2026-05</perApur></ideEvento>" &
+            "<ideEmpregador><tpInsc>1</tpInsc><nrInsc>12345678</nrInsc></ideEmpregador>" &
+            "<ideTrabalhador><cpfBenef>11144477735</cpfBenef></ideTrabalhador></evtIrrfBenef></eSocial>"
+        Try
+            Respondendo(DialogResult.OK, Sub() Call New ImportaXmlBusiness().DeserializeXML(xml, "S5002"))
+
+            Assert.Equal(1, Consulta(Of Integer)("SELECT COUNT(*) FROM S5002 WHERE idESocial = @id AND idTipoRetorno = 1 AND Cpf = '11144477735' AND Maquina = @MachineName AND Usuario IS NOT NULL",
+                New With {id, Environment.MachineName}).Single())
+        Finally
+            Consulta(Of Integer)("DELETE FROM S5002 WHERE idESocial = @id", New With {id})
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Rubric R100 receipted twice for one start date, the second send with an IRRF suspension process: the period's
+    ''' S-1010 does not offer it again, and its accepted sends carry the process.
+    ''' </summary>
+    <Fact>
+    Public Sub RubricaRecebidaDuasVezesNaoVoltaComoInclusao()
+        NovoPrincipal()
+        Consulta(Of Integer)("DELETE FROM S1010; DELETE FROM S1010ideProcessoIRRF;
+            INSERT INTO S1010 (IdESocial, codRubr, ideTabRubr, dscRubr, iniValid, numeroRecibo, idTipoRetorno, dataHora, tpAmb) VALUES
+                ('IDR100A', 'R100', '100', 'SALARIO', '2026-01', '1.1.1', 1, '2026-01-10 10:00:00', @TipoAmbiente), ('IDR100B', 'R100', '100', 'SALARIO', '2026-01', '1.1.2', 1, '2026-02-10 10:00:00', @TipoAmbiente);
+            INSERT INTO S1010ideProcessoIRRF (IDEsocial, nrProc, codSusp) VALUES ('IDR100B', '00000000000000000006', '2')", New With {[Shared].TipoAmbiente})
+        Try
+            Dim rubricas As List(Of S1010Mapping) = Nothing
+            Respondendo(DialogResult.OK, Sub() rubricas = New S1010Business().RETORNA_DADOS())
+            Assert.DoesNotContain(rubricas, Function(r) r.CodRubr = "R100")
+
+            Respondendo(DialogResult.OK, Sub() rubricas = New S1010Business().ListESocialSucesso())
+            Assert.Equal("2", Assert.Single(rubricas.Single(Function(r) r.IdESocial = "IDR100B").listaideProcessoIRRF).codSusp)
+        Finally
+            Consulta(Of Integer)("DELETE FROM S1010; DELETE FROM S1010ideProcessoIRRF")
         End Try
     End Sub
 

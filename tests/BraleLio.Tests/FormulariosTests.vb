@@ -145,6 +145,45 @@ Public Class FormulariosTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The S-5001 conference report over a monthly calculation (type 10), for a worker of regime 1 (CLT in his S-2200)
+    ''' with two tpValor 11 bases and two tpValor 96 deductions that cancel out: his eSocial base is the tpValor 4 sum and
+    ''' his eSocial deduction 0.
+    ''' </summary>
+    <Fact>
+    Public Sub RelatorioConferenciaS5001PeloRegimeDoTrabalhador()
+        NovoPrincipal()
+        Using folha = New Connection().banco
+            folha.Execute("INSERT INTO Movimento (ID, CodEmp, CodFirma, ANO, Mes, MOVTO, IDTipoCalculo) VALUES (97, 17, 1, 2026, 5, 10, 10);
+                INSERT INTO TipoCalculo (ID, Descricao) VALUES (10, 'MENSAL');
+                INSERT INTO CATEGORIA (CODIGO) VALUES (97);
+                INSERT INTO AFPAI35 (CODEMP, CODFIRMA, ANO, MES, SECAO) VALUES (17, 1, 2026, 5, 'S97');
+                INSERT INTO AFPAI09 (ID, CODEMP, CODFIRMA, CHAPA, NOME, cpf) VALUES (79, 17, 1, 79, 'REGIME', '39053344705');
+                INSERT INTO AFPAI07 (CODEMP, CODFIRMA, ANO, MES, CHAPA, TIPOPREV, CATEGORIA, SECAO, CategoriaEsocial) VALUES (17, 1, 2026, 5, 79, 1, 97, 'S97', 101);
+                INSERT INTO VALORES (CODEMP, CODFIRMA, ANO, MES, MOVTO, CHAPA, TIPOPREV, rescisao, BASEPREV, BASEPREVFUNC, DEDUCAO) VALUES (17, 1, 2026, 5, 10, 79, 1, 'Não', 1500.00, 1500.00, 100.00)")
+        End Using
+        Consulta(Of Integer)("INSERT INTO S2200 (IdESocial, Cpf, matricula, tpRegTrab, excluido, tpAmb) VALUES ('IDS2200R', '39053344705', '79-1', 1, 0, @TipoAmbiente);
+            INSERT INTO S5001 (idESocial, Cpf, perApur, excluido, tpAmb) VALUES ('IDS5001R', '39053344705', '2026-05', 0, @TipoAmbiente);
+            INSERT INTO S5001IdeEstabLot (IDEsocial, tpInsc, nrInsc, codLotacao) VALUES ('IDS5001R', 1, '12345678000195', 'L1');
+            INSERT INTO S5001InfoCategIncid (IDEsocial, matricula, codCateg) VALUES ('IDS5001R', '79-1', 101);
+            INSERT INTO S5001InfoBaseCS (IDEsocial, ind13, tpValor, valor, matricula) VALUES ('IDS5001R', 0, 11, 1000.00, '79-1'), ('IDS5001R', 0, 11, 500.00, '79-1'), ('IDS5001R', 0, 4, 1500.00, '79-1'),
+                ('IDS5001R', 0, 96, 50.00, '79-1'), ('IDS5001R', 0, 96, -50.00, '79-1')", New With {[Shared].TipoAmbiente})
+        Try
+            Dim relatorio As List(Of S5001RelatorioConferencia) = Nothing
+            Respondendo(DialogResult.OK, Sub() relatorio = New S5001Business().ListaRelatorioConferencia(New List(Of Integer) From {10}))
+
+            Dim linha = Assert.Single(relatorio)
+            Assert.Equal({1500D, 0D}, {linha.baseCalculoEsocial.Value, linha.deducaoEsocial.Value})
+        Finally
+            Consulta(Of Integer)("DELETE FROM S2200 WHERE IdESocial = 'IDS2200R'; DELETE FROM S5001 WHERE idESocial = 'IDS5001R'; DELETE FROM S5001IdeEstabLot WHERE IDEsocial = 'IDS5001R';
+                DELETE FROM S5001InfoCategIncid WHERE IDEsocial = 'IDS5001R'; DELETE FROM S5001InfoBaseCS WHERE IDEsocial = 'IDS5001R'")
+            Using folha = New Connection().banco
+                folha.Execute("DELETE FROM Movimento WHERE ID = 97; DELETE FROM TipoCalculo WHERE ID = 10; DELETE FROM CATEGORIA WHERE CODIGO = 97; DELETE FROM AFPAI35 WHERE SECAO = 'S97';
+                    DELETE FROM AFPAI09 WHERE CHAPA = 79; DELETE FROM AFPAI07 WHERE CHAPA = 79; DELETE FROM VALORES WHERE CHAPA = 79")
+            End Using
+        End Try
+    End Sub
+
     <Fact>
     Public Sub TelaDeValoresCarregaESalvaOsParametros()
         NovoPrincipal()
