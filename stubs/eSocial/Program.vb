@@ -82,7 +82,9 @@ Module Program
         End If
         If cd = "201" Then
             Dim tpAmb = If(Valor(eventos(0).Elements().First().Elements().First(), "ideEvento", "tpAmb"), "2")
-            protocolo = "1." & tpAmb & "." & Now.ToString("yyyyMM") & "." & (Directory.GetFiles(pasta, "*.xml").Length + 1).ToString("D19")
+            ' The clock's ticks: a number no earlier batch had, also where the folder was emptied and the protocols already
+            ' kept (the MySQL history) stayed.
+            protocolo = "1." & tpAmb & "." & Now.ToString("yyyyMM") & "." & Date.UtcNow.Ticks.ToString("D19")
             Dim lote = New XElement("lote", New XAttribute("protocolo", protocolo), New XAttribute("dhRecepcao", dh), envio)
             lote.Save(Path.Combine(pasta, protocolo & ".xml"), SaveOptions.DisableFormatting)
         End If
